@@ -1,0 +1,42 @@
+namespace Norrilia.Reports
+{
+  using System.Xml;
+  using System.Xml.XPath;
+
+  using LORDATIX.UI.Win;
+  using Norrilia.Common;
+
+  /// <summary>
+  /// Base for report content panes. Every member is an empty virtual, so a pane overrides only the
+  /// steps it needs and the rest do nothing.
+  /// </summary>
+  public class ContentVM : ViewModelBase2
+  {
+    //---------------------------------------------------------------------------
+
+    public virtual void ClearData()
+    {
+    }
+
+    //---------------------------------------------------------------------------
+
+    public virtual void Read(IProjectReader2 aoReader, XPathNavigator aoParentNode)
+    {
+    }
+
+    //---------------------------------------------------------------------------
+
+    public virtual void Refresh()
+    {
+    }
+
+    //---------------------------------------------------------------------------
+
+    public virtual void Write(XmlWriter aoWriter)
+    {
+    }
+
+    //---------------------------------------------------------------------------
+  } // end ContentVM class
+
+} // end namespace Norrilia.Reports

@@ -1,0 +1,63 @@
+Public Class TGInt64 : Inherits ValuePropertyNumeric(Of Long)
+
+#Region " Shared Members "
+
+	Public Sub New()
+		Me.New(0, String.Empty)
+	End Sub
+
+	Public Sub New(ByVal aiID As Integer)
+		Me.New(aiID, String.Empty)
+	End Sub
+
+	Public Sub New(ByVal aiID As Integer, ByVal asName As String)
+		' 8 is the byte width of a Long.
+		MyBase.New(aiID, asName, eDataType.DTInt64, 8)
+	End Sub
+
+#End Region
+
+#Region " Public Members "
+
+	''' <summary>
+	''' Raises the change event even when aiValue is zero.
+	''' </summary>
+	Public Sub Add(ByVal aiValue As Long)
+		Me.InternalValue += aiValue
+		Me.OnPropertyChanged()
+	End Sub
+
+	''' <summary>
+	''' The event is raised only when the value actually differs.
+	''' </summary>
+	Public Overrides Sub SetValue(ByVal aoValue As Long)
+		If Me.InternalValue <> aoValue Then
+			Me.InternalValue = aoValue
+			Me.OnPropertyChanged()
+		End If
+	End Sub
+
+	''' <summary>
+	''' "n0" adds group separators and drops decimals. 12345 shows as "12,345" under an English
+	''' culture.
+	''' </summary>
+	Public Overrides Function ToString() As String
+		Return Me.InternalValue.ToString("n0", System.Globalization.CultureInfo.CurrentCulture)
+	End Function
+
+	Public Overrides Function ValueMatches(ByVal aoComparison As ValueProperty(Of Long)) As Boolean
+
+		' Only another TGInt64 can match. Any other ValueProperty(Of Long) returns False.
+		Dim loComp As TGInt64 = TryCast(aoComparison, TGInt64)
+
+		If loComp Is Nothing Then
+			Return False
+		Else
+			Return Me.InternalValue = loComp.GetValue()
+		End If
+
+	End Function
+
+#End Region
+
+End Class

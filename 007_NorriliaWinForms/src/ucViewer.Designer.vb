@@ -1,0 +1,50 @@
+Namespace Norrilia.WinForms
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class ucViewer
+    Inherits IContentControl
+
+    'UserControl reprodukuje metodu Dispose k čištění seznamu součástí.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Vyžadováno Návrhářem formulářů systému Windows.
+    Private components As System.ComponentModel.IContainer
+
+    Private WithEvents hostMap As System.Windows.Forms.Integration.ElementHost
+
+    'POZNÁMKA: Následující procedura je vyžadována Návrhářem formulářů systému Windows
+    'Může být upraveno pomocí Návrháře formulářů systému Windows.  
+    'Neupravujte to pomocí editoru kódu.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+      Me.hostMap = New System.Windows.Forms.Integration.ElementHost
+      Me.SuspendLayout()
+      '
+      'hostMap
+      '
+      Me.hostMap.Dock = System.Windows.Forms.DockStyle.Fill
+      Me.hostMap.Location = New System.Drawing.Point(3, 3)
+      Me.hostMap.Name = "hostMap"
+      Me.hostMap.Size = New System.Drawing.Size(831, 673)
+      Me.hostMap.TabIndex = 0
+      Me.hostMap.Child = Nothing
+      '
+      'ucViewer
+      '
+      Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
+      Me.Controls.Add(Me.hostMap)
+      Me.Name = "ucViewer"
+      Me.Padding = New System.Windows.Forms.Padding(3)
+      Me.Size = New System.Drawing.Size(837, 679)
+      Me.ResumeLayout(False)
+
+    End Sub
+
+
+  End Class
+End Namespace

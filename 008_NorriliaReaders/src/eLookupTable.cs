@@ -1,0 +1,15 @@
+namespace Norrilia.Readers
+{
+    /// <summary>
+    /// Lookup table kinds; None is zero so an unset value means no table.
+    /// </summary>
+    public enum eLookupTable
+    {
+        None = 0,
+        Machine = 1,
+        File = 2,
+        DesignName = 3,
+        SensorOffset = 4,
+        SensorID = 5
+    }
+}

@@ -1,0 +1,19 @@
+namespace Norrilia.Readers
+{
+    /// <summary>Type of machine</summary>
+    public enum eMachineCategory : int
+    {
+        /// <summary>Unknown</summary>
+        Unknown = 0,
+        /// <summary>Compactor</summary>
+        Compactor = 1,
+        /// <summary>Paving Thermal Profiler</summary>
+        PavingThermalProfiler = 2,
+        /// <summary>Inertial Profiler</summary>
+        InertialProfiler = 3,
+        /// <summary>Dielectric Profiler</summary>
+        DielectricProfiler = 4,
+        /// <summary>Laser Test Roller</summary>
+        LaserTestRoller = 5,
+    }
+}

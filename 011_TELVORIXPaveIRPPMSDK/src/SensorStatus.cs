@@ -1,0 +1,15 @@
+namespace TELVORIX.PaveIR.PPM.SDK
+{
+    /// <summary>
+    /// Enumeration to declare status flags for sensors.
+    /// </summary>
+    public enum SensorStatus : byte
+    {
+        /// <summary>
+        /// Stored as a byte. OK is 0, so a zeroed status reads as OK.
+        /// </summary>
+        OK = 0x00,
+		Missing = 0x01,
+        GeneralError = 0x02
+    };
+}

@@ -1,0 +1,10 @@
+namespace DraraRen.SDK.SegregationAnalysis
+{
+	/// <summary>
+	/// Position of a distance relative to a paver stop.
+	/// </summary>
+	enum ERelationToPaverStop
+	{
+		Before, Within, After
+	}
+}

@@ -1,0 +1,8 @@
+Public Enum FunctionType
+  ''' <summary>
+  ''' Undefined is first, so an unset value reads as Undefined.
+  ''' </summary>
+  Undefined
+  Linear
+  Exponential
+End Enum

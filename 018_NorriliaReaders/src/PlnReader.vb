@@ -1,0 +1,405 @@
+Imports System.Globalization
+Imports System.IO
+Imports System.Text
+Imports LORDATIX
+Imports LORDATIX.Arrays
+Imports LORDATIX.GeoFramework
+Imports LORDATIX.Units
+Imports Norrilia.Languages
+
+''' <summary>
+''' Reads PLN roller logs: an INI-style header followed by comma-separated rows after "[Current
+''' Data]".
+''' </summary>
+Public NotInheritable Class PlnReader
+    Inherits DataFileReaderBase
+
+    Private Enum eHeaderSection
+        None
+        ConstructionArea
+        EquipmentInfo
+        CoordinateSystemInfo
+        Unit
+        ConstructionInfo
+        ZAHYOUINFO
+        CurrentData
+    End Enum
+
+    Public Sub New(aoLookupTables As LookupTables, aMappingPath As String)
+        MyBase.New(aoLookupTables, aMappingPath)
+
+        AllPassesVersion = 6
+        AllPassesProcessorVersion = 9
+
+    End Sub
+
+    Public Overrides Sub DetermineFileType(aFileSourceManager As FileSourceManager, aFileSource As FileSource)
+        If aFileSource Is Nothing Then Throw New ArgumentNullException("aFileSource")
+
+        aFileSource.MajorTypeID = eFileSourceMajorType.GpsKinematicFile
+        ' The minor type is set only for a .PLN extension and is otherwise left unchanged.
+        If aFileSource.Paths(0).EndsWith(".PLN", StringComparison.OrdinalIgnoreCase) Then aFileSource.MinorTypeID = eFileSourceMinorType.Topcon
+
+    End Sub
+
+    Public Overrides Sub ImportData(aFileSourceManager As FileSourceManager, aFileSource As FileSource, aoParameters As FileInitialization, aoResult As FileImportResult, aoCancelToken As Threading.CancellationToken)
+        If aFileSourceManager Is Nothing Then Throw New ArgumentNullException("aFileSourceManager")
+        If aFileSource Is Nothing Then Throw New ArgumentNullException("aFileSource")
+        If aoParameters Is Nothing Then Throw New ArgumentNullException("aoParameters")
+        If aoResult Is Nothing Then Throw New ArgumentNullException("aoResult")
+
+        Try
+            ' Blocks until the data is retrieved.
+            Select Case aFileSourceManager.RetrieveData(aFileSource, False, aoCancelToken).Result
+                Case eFileSourceResult.Success
+
+                    Using loStream = aFileSource.OpenStream()
+                        Using loReader As New StreamReader(loStream, Encoding.ASCII)
+                            ReadData(loReader, aFileSource.UncompressedLength, aoParameters, aoResult)
+                        End Using
+                    End Using
+
+                Case eFileSourceResult.Empty
+                    aoResult.Result = eFileImportResult.FileIsEmpty
+                Case eFileSourceResult.Error
+                    aoResult.Result = eFileImportResult.Exception
+            End Select
+        Catch ex As Exception
+            ReaderUtils.LogException(Of PlnReader)(ex)
+            aoResult.Result = eFileImportResult.Exception
+            aoResult.Exception = ex
+        End Try
+
+    End Sub
+
+    Public Overrides Function CreateImportSettings(aFileSourceManager As FileSourceManager, aFileSource As FileSource) As FileInitialization
+        If aFileSourceManager Is Nothing Then Throw New ArgumentNullException("aFileSourceManager")
+        If aFileSource Is Nothing Then Throw New ArgumentNullException("aFileSource")
+
+        Dim id As String
+        Dim LL As Integer
+
+        ' Saved settings take precedence. The header is scanned only when none exist, and only
+        ' up to "[Current Data]".
+        Dim foResult As FileInitialization = ReadImportSettings(aFileSource)
+        If foResult Is Nothing Then
+            foResult = New FileInitialization
+            If aFileSourceManager.RetrieveData(aFileSource, False, Nothing).Result = eFileSourceResult.Success Then
+
+                Using loReader As New StreamReader(aFileSource.OpenStream, Encoding.ASCII)
+                    While Not loReader.EndOfStream
+                        id = loReader.ReadLine()
+                        If id.StartsWith("Plane Rectangular Coordinates=", StringComparison.Ordinal) Then
+                            LL = id.IndexOf("=", StringComparison.Ordinal) + 1
+                            If id.Substring(LL, 3) = "UTM" Then
+                                ' Metres is only a default. A Length line read earlier keeps
+                                ' its unit.
+                                If foResult.DistanceUnit = eUnit.eNone Then foResult.DistanceUnit = eUnit.eMetres
+                                ' Takes the four characters ending two before "(". For "UTM
+                                ' Zone 54S (x)" this gives "54S", zone 54, northern or
+                                ' southern from the last letter.
+                                LL = id.IndexOf("(", StringComparison.Ordinal) - 5
+                                id = id.Substring(LL, 4).Trim()
+                                If id.EndsWith("N", StringComparison.OrdinalIgnoreCase) Then
+                                    foResult.PrimarySRS = KnownSpatialReferences.FromUTMZoneID(CInt(id.Substring(0, id.Length - 1)), eHemisphere.eHSNorthern)
+                                ElseIf id.EndsWith("S", StringComparison.OrdinalIgnoreCase) Then
+                                    foResult.PrimarySRS = KnownSpatialReferences.FromUTMZoneID(CInt(id.Substring(0, id.Length - 1)), eHemisphere.eHSSouthern)
+                                End If
+                            ElseIf id.Substring(LL, 6) = "MGA94-" Then
+                                If foResult.DistanceUnit = eUnit.eNone Then foResult.DistanceUnit = eUnit.eMetres
+                                id = id.Substring(LL)
+                                id = id.Replace("-", " ")
+                                id = id.Replace("_", " ")
+                                ' Dashes and underscores become spaces before the
+                                ' case-insensitive name match. SingleOrDefault gives Nothing
+                                ' when no zone matches.
+                                foResult.PrimarySRS = KnownSpatialReferences.AustraliaZones.SingleOrDefault(Function(loItem) loItem.FriendlyShortName.Equals(id, StringComparison.OrdinalIgnoreCase))
+                            End If
+                        ElseIf id.StartsWith("Length", StringComparison.Ordinal) Then
+                            ' Seven characters skip "Length=". Inches are mapped to small
+                            ' inches.
+                            foResult.DistanceUnit = Unit.FromString(id.Substring(7))
+                            If foResult.DistanceUnit = eUnit.eInches Then foResult.DistanceUnit = eUnit.eSmallInches
+                        ElseIf id.StartsWith("[Current Data]", StringComparison.Ordinal) Then
+                            Exit While
+                        End If
+                    End While
+                End Using
+
+                ' With no recognised coordinate system, Web Mercator is used.
+                If foResult.PrimarySRS Is Nothing Then foResult.PrimarySRS = KnownSpatialReferences.WebMercator
+            End If
+        End If
+
+        Return foResult
+
+    End Function
+
+    Public Overrides Function Process(aDataFile As DataFile) As Boolean
+        If aDataFile Is Nothing Then Throw New ArgumentNullException("aDataFile")
+
+        ' Impacts are calculated before the base processing runs.
+        aDataFile.CalculateImpacts()
+        Return MyBase.Process(aDataFile)
+
+    End Function
+
+    Private Sub ReadData(aReader As StreamReader, aStreamLength As Long, aInitialization As FileInitialization, aResult As FileImportResult)
+
+        Dim id As String
+        Dim LF As Single
+        Dim foHeader As New StringBuilder
+        Dim lsParts(19) As String
+        Dim loStringSplitter As New StringSplitter(lsParts, ","c)
+        Dim lbHasTemperature, lbHasCompactionValue As Boolean
+        Dim lfHeight As Single
+        Dim llMachineID, llDesignID As Integer
+        Dim lsMachineName As String
+        Dim ldc As DataStorage
+
+        Dim lfiNumFormat As NumberFormatInfo = NumberFormatInfo.InvariantInfo
+        Dim ldfi As DateTimeFormatInfo = Nothing
+        Dim loFile As DataFile = Nothing
+        Dim seHeaderSection As eHeaderSection
+        ' CCV is assumed unless the header names CMV.
+        Dim seDataSource As eDataSource = eDataSource.CompactorIntegratedCompactionValue
+        Dim llLF As Integer
+
+        Try
+            Dim llFieldCount As Integer
+
+            ' The header ends only at "[Current Data]". If that line never appears, ReadLine
+            ' returns Nothing, the next call throws, and the Catch block reports an exception.
+            While True '1) Header
+                id = aReader.ReadLine
+                ' IndexOf returns -1 when there is no "=", so the offset becomes 0 and
+                ' Substring returns the whole line.
+                llLF = id.IndexOf("=", StringComparison.Ordinal) + 1
+                If id.StartsWith("[Construction Area]", StringComparison.OrdinalIgnoreCase) Then
+                    seHeaderSection = eHeaderSection.ConstructionArea
+                ElseIf id.StartsWith("[Equipment Info]", StringComparison.OrdinalIgnoreCase) Then
+                    seHeaderSection = eHeaderSection.EquipmentInfo
+                ElseIf id.StartsWith("[Coordinate System Info]", StringComparison.OrdinalIgnoreCase) Then
+                    seHeaderSection = eHeaderSection.CoordinateSystemInfo
+                ElseIf id.StartsWith("[Unit]", StringComparison.OrdinalIgnoreCase) Then
+                    seHeaderSection = eHeaderSection.Unit
+                ElseIf id.StartsWith("[Construction Info]", StringComparison.OrdinalIgnoreCase) Then
+                    seHeaderSection = eHeaderSection.ConstructionInfo
+                ElseIf id.StartsWith("[ZAHYOUINFO]", StringComparison.OrdinalIgnoreCase) Then
+                    seHeaderSection = eHeaderSection.ZAHYOUINFO
+                ElseIf id.StartsWith("[Current Data]", StringComparison.OrdinalIgnoreCase) Then
+                    Exit While
+                Else
+                    ' Section marker lines are not kept. Only the lines inside sections go
+                    ' into the stored header text.
+                    foHeader.AppendLine(id)
+                    ' Mesh size, machine model and design name are honoured only inside their
+                    ' own section. The compaction value type is honoured in any section.
+                    If seHeaderSection = eHeaderSection.ZAHYOUINFO AndAlso id.StartsWith("MESHSIZE=", StringComparison.OrdinalIgnoreCase) Then
+                        Single.TryParse(
+                            id.Substring(llLF),
+                            NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite Or NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint Or NumberStyles.AllowThousands Or NumberStyles.AllowExponent,
+                            lfiNumFormat,
+                            lfHeight
+                        )
+                    ElseIf seHeaderSection = eHeaderSection.EquipmentInfo AndAlso id.StartsWith("Machine Model=", StringComparison.OrdinalIgnoreCase) Then
+                        lsMachineName = id.Substring(llLF).Trim
+                        ' A blank model name is registered as the none item, so every file
+                        ' still gets a machine entry.
+                        If String.IsNullOrWhiteSpace(lsMachineName) Then lsMachineName = Strings.NoneItem
+                        llMachineID = LookupTables.Item(eLookupTable.Machine).Add(lsMachineName)
+                    ElseIf seHeaderSection = eHeaderSection.ConstructionArea AndAlso id.StartsWith("Name=", StringComparison.OrdinalIgnoreCase) Then
+                        llDesignID = LookupTables.Item(eLookupTable.DesignName).Add(id.Substring(llLF).Trim)
+                    ElseIf id.StartsWith("Compactor Measurement Value=", StringComparison.OrdinalIgnoreCase) Then
+                        If id.EndsWith("=CCV", StringComparison.OrdinalIgnoreCase) Then
+                            seDataSource = eDataSource.CompactorIntegratedCompactionValue
+                        ElseIf id.EndsWith("=CMV", StringComparison.OrdinalIgnoreCase) Then
+                            seDataSource = eDataSource.CompactorMeasurementValue
+                        End If
+                    End If
+                End If
+            End While
+
+            id = aReader.ReadLine() '2) Read data
+            ' Capacity is estimated from the stream length and the first data line's length.
+            ' Increment grows it later if the estimate is short.
+            ldc = New DataStorage(CountRows(aReader.BaseStream, aStreamLength, id.Length))
+
+            While True
+                llFieldCount = loStringSplitter.Split(id)
+                ' Rows whose fourth field ends in ".5" are dropped whole: no row is counted
+                ' and no column gets a value, so every stored column stays aligned with the
+                ' others.
+                If Not lsParts(3).EndsWith(".5", StringComparison.Ordinal) Then
+                    ldc.Increment()
+                    ldc.Easting.Add(Double.Parse(lsParts(0), lfiNumFormat))
+                    ldc.Northing.Add(Double.Parse(lsParts(1), lfiNumFormat))
+                    ldc.Frequency.Add(Single.Parse(lsParts(4), lfiNumFormat))
+                    LF = Single.Parse(lsParts(5), lfiNumFormat)
+                    ' A temperature of exactly 1.4 is stored as NaN and does not count as a
+                    ' reading. Surface temperature is only written when at least one other
+                    ' value was seen.
+                    If LF = 1.4F Then
+                        LF = Single.NaN
+                    ElseIf Not lbHasTemperature Then
+                        lbHasTemperature = True
+                    End If
+                    ldc.Temperature.Add(LF)
+                    LF = Single.Parse(lsParts(6), lfiNumFormat)
+                    ' A zero compaction value becomes NaN with RollerOff, so zero never
+                    ' reaches the compaction statistics as a real value.
+                    If LF = 0 Then
+                        ldc.Icmv.Add(Single.NaN)
+                        ldc.CompactionMode.Add(eCompactionMode.RollerOff)
+                    Else
+                        lbHasCompactionValue = True
+                        ldc.Icmv.Add(LF)
+                        ldc.CompactionMode.Add(eCompactionMode.Compacting)
+                    End If
+                    ' Fourteen digits, from year down to seconds. A Nothing provider means the
+                    ' current culture is used. Stored as ticks.
+                    ldc.DateTime.Add(DateTime.ParseExact(lsParts(7), "yyyyMMddHHmmss", ldfi).Ticks)
+                    ' Only "0" and "1" add a direction entry. Any other value adds nothing for
+                    ' this row.
+                    If String.Equals(lsParts(9), "0", StringComparison.Ordinal) Then
+                        ldc.RollerDirection.Add(eRollerDirection.ClockWise)
+                    ElseIf String.Equals(lsParts(9), "1", StringComparison.Ordinal) Then
+                        ldc.RollerDirection.Add(eRollerDirection.AntiClockWise)
+                    End If
+                    ' Speed is added only for rows with exactly 13 fields, so the speed list
+                    ' can hold fewer values than there are rows. It is written only when it
+                    ' holds at least one value.
+                    If llFieldCount = 13 Then
+                        'Speed does not appear in all current files
+                        ldc.Speed.Add(Single.Parse(lsParts(11), lfiNumFormat))
+                    End If
+                End If
+                If aReader.EndOfStream Then Exit While
+                id = aReader.ReadLine
+            End While
+
+            ' A mesh size that is missing, unparsable or zero falls back to 0.3 m. It is used
+            ' as both sample length and width.
+            If lfHeight = 0F Then lfHeight = 0.3F
+
+            loFile = New DataFile(MappingPath)
+            loFile.MachineCategory.SetValue(eMachineCategory.RollerDrum)
+            loFile.CoverageType.SetValue(eCoverageType.ConstructedSurface)
+            loFile.SampleLength.SetValue(lfHeight, eUnit.eMetres)
+            loFile.SampleWidth.SetValue(lfHeight, eUnit.eMetres)
+
+            ' A false result is reported as extents too large, and no data is written to the
+            ' file.
+            If ProcessCoordinates(ldc.Easting, ldc.Northing, loFile.Easting, loFile.Northing, aInitialization, loFile) Then
+
+                loFile.Timestamp.SetValues(ldc.DateTime.AsSegment)
+                ' Frequency is written only when some row had a nonzero compaction value.
+                If lbHasCompactionValue Then
+                    loFile.DataSourceAsSingle(seDataSource).SetValues(ldc.Icmv.AsSegment)
+                    loFile.Frequency.SetValues(ldc.Frequency.AsSegment, eUnit.eHertz)
+                End If
+                loFile.CompactionMode.SetValues(ldc.CompactionMode.AsSegment)
+                loFile.Speed.NumericInfo.InitializeUnits(eUnit.eKilometresPerHour, eUnit.eKilometresPerHour, eUnit.eMilesPerHour)
+                If ldc.Speed.Count > 0 Then
+                    loFile.Speed.SetValues(ldc.Speed.AsSegment)
+                End If
+                loFile.RollerDirection.SetValues(ldc.RollerDirection.AsSegment)
+
+                ' An ID of 0 means no machine line was read, so the none item is used for
+                ' every row.
+                If llMachineID = 0 Then llMachineID = LookupTables.Item(eLookupTable.Machine).Add(Strings.NoneItem)
+                loFile.MachineID.SetValues(Repeat(Of Integer)(loFile.Timestamp.Length, llMachineID))
+                If llDesignID = 0 Then llDesignID = LookupTables.Item(eLookupTable.DesignName).Add(Strings.NoneItem)
+                loFile.DesignName.SetValues(Repeat(Of Integer)(loFile.Timestamp.Length, llDesignID))
+
+                If lbHasTemperature Then loFile.SurfaceTemperature.SetValues(ldc.Temperature.AsSegment, eUnit.eCelsius)
+                If foHeader.Length <> 0 Then loFile.OriginalHeaders.SetValue(foHeader.ToString.Trim)
+
+                If Process(loFile) Then
+                    aResult.File = loFile
+                    aResult.Result = eFileImportResult.Success
+                    aResult.NumDataFound = loFile.Timestamp.Length
+                    aResult.NumImported = aResult.NumDataFound
+                    ' Clearing the reference hands the file to the result, so the Finally
+                    ' block does not dispose it.
+                    loFile = Nothing
+                Else
+                    aResult.Result = eFileImportResult.Exception
+                End If
+            Else
+                aResult.Result = eFileImportResult.ProjectCreationExtentsTooLarge
+            End If
+
+        Catch ex As Exception
+            If loFile IsNot Nothing Then loFile.Dispose()
+            aResult.Result = eFileImportResult.Exception
+            aResult.Exception = ex
+        Finally
+            If loFile IsNot Nothing Then loFile.Dispose()
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' Parallel column lists kept at one shared capacity. mLength counts the rows that were
+    ''' kept.
+    ''' </summary>
+    Private NotInheritable Class DataStorage
+        Public Easting As New Collections.FixedList(Of Double)
+        Public Northing As New Collections.FixedList(Of Double)
+        Public Frequency As New Collections.FixedList(Of Single)
+        Public Temperature As New Collections.FixedList(Of Single)
+        Public Icmv As New Collections.FixedList(Of Single)
+        Public [DateTime] As New Collections.FixedList(Of Long)
+        Public Speed As New Collections.FixedList(Of Single)
+        Public RollerDirection As New Collections.FixedList(Of Byte)
+        Public CompactionMode As New Collections.FixedList(Of Byte)
+        Private mCapacity As Integer, mLength As Integer
+
+        Public Sub New(aiInitialCapacity As Integer)
+
+            mCapacity = aiInitialCapacity
+            ResizeToCapacity()
+
+        End Sub
+
+        Public Sub Increment()
+
+            If mLength = mCapacity Then
+                ' Grows by 20% with rounding, e.g. 1000 becomes 1200 and 5 becomes 6.
+                mCapacity = Convert.ToInt32(1.2 * mCapacity)
+                ResizeToCapacity()
+            End If
+            mLength += 1
+
+        End Sub
+
+        Public Sub ResizeToCapacity()
+
+            Easting.Resize(mCapacity)
+            Northing.Resize(mCapacity)
+            Frequency.Resize(mCapacity)
+            Temperature.Resize(mCapacity)
+            Icmv.Resize(mCapacity)
+            [DateTime].Resize(mCapacity)
+            Speed.Resize(mCapacity)
+            RollerDirection.Resize(mCapacity)
+            CompactionMode.Resize(mCapacity)
+
+        End Sub
+
+    End Class
+
+End Class
+
+Friend NotInheritable Class TdsKnownBlocks
+
+    Friend Const ThresholdMinimum As String = "threshold-minimum"
+    Friend Const ThresholdMinimumComparison As String = "threshold-minimum-comparison"
+    Friend Const ThresholdMaximum As String = "threshold-maximum"
+    Friend Const ThresholdMaximumComparison As String = "threshold-maximum-comparison"
+    Friend Const OffsetParallel As String = "offset-parallel"
+    Friend Const OffsetPerpendicular As String = "offset-perpendicular"
+    Friend Const Quality As String = "quality"
+
+End Class

@@ -1,0 +1,49 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Class FilterReviewContainer
+    Inherits IAnalysisContent
+
+    'UserControl overrides Dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()>
+    Private Sub InitializeComponent()
+        Me.hostContent = New System.Windows.Forms.Integration.ElementHost()
+        Me.SuspendLayout()
+        '
+        'hostContent
+        '
+        Me.hostContent.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.hostContent.Location = New System.Drawing.Point(0, 0)
+        Me.hostContent.Name = "ElementHost1"
+        Me.hostContent.Size = New System.Drawing.Size(150, 150)
+        Me.hostContent.TabIndex = 0
+        Me.hostContent.Text = "ElementHost1"
+        Me.hostContent.Child = Nothing
+        '
+        'FilterReviewContainer
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.Controls.Add(Me.hostContent)
+        Me.Name = "FilterReviewContainer"
+        Me.ResumeLayout(False)
+
+    End Sub
+
+    Private WithEvents hostContent As System.Windows.Forms.Integration.ElementHost
+End Class

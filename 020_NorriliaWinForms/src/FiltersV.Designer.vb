@@ -1,0 +1,57 @@
+Imports System.ComponentModel
+Imports System.Windows.Forms.Integration
+
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class FiltersV
+    Inherits IContentControl
+
+    'UserControl overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing Then
+                components?.Dispose()
+                tbbOverrideFilterCreate?.Dispose()
+                tbbOperationFilterCreate?.Dispose()
+                tbbDataFilterCreate?.Dispose()
+                tbbGroupCreate?.Dispose()
+                mnuCreate?.Dispose()
+                tbbCreate?.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.hostContent = New System.Windows.Forms.Integration.ElementHost()
+        Me.SuspendLayout()
+        '
+        'hostContent
+        '
+        Me.hostContent.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.hostContent.Location = New System.Drawing.Point(0, 0)
+        Me.hostContent.Name = "hostContent"
+        Me.hostContent.Size = New System.Drawing.Size(847, 631)
+        Me.hostContent.TabIndex = 0
+        Me.hostContent.Child = Nothing
+        '
+        'FiltersV
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.Controls.Add(Me.hostContent)
+        Me.Name = csName
+        Me.ResumeLayout(False)
+
+    End Sub
+
+    Private WithEvents hostContent As ElementHost
+End Class

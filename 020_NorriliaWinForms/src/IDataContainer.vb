@@ -1,0 +1,8 @@
+''' <summary>
+''' Implemented by content that holds project data which can be cleared.
+''' </summary>
+Friend Interface IDataContainer
+
+    Sub ClearData()
+
+End Interface

@@ -1,0 +1,4 @@
+Partial Public NotInheritable Class StationSelectionV
+    Inherits System.Windows.Controls.UserControl
+    
+End Class

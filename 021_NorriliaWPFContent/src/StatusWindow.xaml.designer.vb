@@ -1,0 +1,4 @@
+Partial Public Class StatusV
+    Inherits System.Windows.Window
+    
+End Class
