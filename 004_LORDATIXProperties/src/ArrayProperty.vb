@@ -978,7 +978,7 @@ Public MustInherit Class ArrayProperty(Of T)
 
             Else
 
-                Common.Arrays.CopyFrom(aoStream, aiByteLength, mValues, 0)
+                Arrays.CopyFrom(aoStream, aiByteLength, mValues, 0)
 
             End If
 

@@ -236,7 +236,7 @@ Public MustInherit Class ArrayPropertyBase
         If String.IsNullOrEmpty(MappedFilename) Then
 
             ' Create a new filename.
-            MappedFilename = GetTempFileName(MappingFolder)
+            MappedFilename = Utility.GetTempFileName(MappingFolder)
 
         End If
 

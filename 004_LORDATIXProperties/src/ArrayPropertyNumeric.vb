@@ -38,7 +38,7 @@ Public MustInherit Class ArrayPropertyNumeric(Of T As {Structure, IComparable})
     ''' <remarks>
     ''' </remarks>
     ''' -----------------------------------------------------------------------------
-    Public Property NumericInfo() As NumericInfo
+    Public Property NumericInfo() As NumericInfo Implements INumericProperty.NumericInfo
         Get
             Return mNumericInfo
         End Get

@@ -171,7 +171,7 @@ Public NotInheritable Class PropertiesXmlWriter
     Friend Shared Sub Write(ByVal aoProperties As IEnumerable(Of PropertyBase), ByVal aoNode As XmlNode)
         ' This overload updates an existing document in place rather than creating elements.
         ' Each property needs a Property node with a matching ID under aoNode, and the
-        ' matching Value, Array or Units child must already exist. Otherwise the lookup
+        ' matching Value or Array child must already exist. Otherwise the lookup
         ' returns Nothing and the assignment throws.
         With aoNode
             For Each loProperty As PropertyBase In aoProperties
@@ -182,12 +182,12 @@ Public NotInheritable Class PropertiesXmlWriter
                 'find existing Node based on IDS
                 loPropNode = .SelectSingleNode("Property[@ID=" & loProperty.ID.ToString(CultureInfo.InvariantCulture) & "]")
 
-                ' The unit goes to the Current attribute of a Units child. That is a different
-                ' place from the Unit attribute used by the XmlWriter overload.
+                ' The unit goes to the Unit attribute, as in the XmlWriter overload, where the
+                ' reader looks for it.
                 If TypeOf loProperty Is INumericProperty Then
                     With DirectCast(loProperty, INumericProperty)
                         If .NumericInfo.HasUnits Then
-                            loPropNode.SelectSingleNode("Units/@Current").InnerText = CType(.NumericInfo.Unit.ID, Int32).ToString(CultureInfo.InvariantCulture)
+                            DirectCast(loPropNode, XmlElement).SetAttribute("Unit", CType(.NumericInfo.Unit.ID, Int32).ToString(CultureInfo.InvariantCulture))
                         End If
                     End With
                 End If

@@ -168,11 +168,10 @@ Public NotInheritable Class PropertyCollection
 
 #Region "Shared Indexers - helps reduce casting"
     ''' <summary>
-    ''' This default property hides the base Item(key), so coll(id) on this type always casts to
-    ''' TGBoolean. A missing id throws KeyNotFoundException, and an item of another type throws
-    ''' InvalidCastException. Use ItemAs(Of T) or the typed members for everything else.
+    ''' coll(id) is the base Item(key), which returns the PropertyBase. A missing id throws
+    ''' KeyNotFoundException, and an item of another type throws InvalidCastException here.
     ''' </summary>
-    Default Public Shadows ReadOnly Property ItemAsBoolean(ByVal aiID As Integer) As TGBoolean
+    Public Shadows ReadOnly Property ItemAsBoolean(ByVal aiID As Integer) As TGBoolean
         Get
             Return CType(MyBase.Item(aiID), TGBoolean)
         End Get

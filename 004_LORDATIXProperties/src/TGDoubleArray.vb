@@ -82,7 +82,7 @@ End Function
 
 	End Function
 
-	Public Function GetValues(ByVal aoUnit As Unit) As Double()
+	Public Overloads Function GetValues(ByVal aoUnit As Unit) As Double()
 
 		If aoUnit Is Nothing Then
 			Return Me.GetValues()
@@ -96,7 +96,7 @@ End Function
 	''' Returns a converted copy. If the units cannot be converted, this returns an empty array, not
 	''' the unconverted values.
 	''' </summary>
-	Public Function GetValues(ByVal aiUnitID As eUnit) As Double()
+	Public Overloads Function GetValues(ByVal aiUnitID As eUnit) As Double()
 
 		If aiUnitID = eUnit.None Then
 			Return Me.GetValues()

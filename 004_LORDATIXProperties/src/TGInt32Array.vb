@@ -98,4 +98,17 @@ Public Class TGInt32Array : Inherits ArrayPropertyNumeric(Of Integer)
 
 	End Function
 
+	''' <summary>
+	''' Integer arrays carry no unit, as with TGByte: a unit change is refused, and values given
+	''' in a unit are taken only when that unit is None.
+	''' </summary>
+	Public Overrides Sub SetUnit(ByVal aiNewUnit As Units.eUnit, ByVal abConvert As Boolean)
+		Throw New NotSupportedException()
+	End Sub
+
+	Public Overloads Overrides Sub SetValues(ByVal aoNewValues() As Integer, ByVal aiUnit As Units.eUnit)
+		If aiUnit <> Units.eUnit.None Then Throw New NotSupportedException()
+		Me.SetValues(aoNewValues)
+	End Sub
+
 End Class

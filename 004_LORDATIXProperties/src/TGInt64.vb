@@ -60,4 +60,11 @@ Public Class TGInt64 : Inherits ValuePropertyNumeric(Of Long)
 
 #End Region
 
+	''' <summary>
+	''' An integer value carries no unit, as with TGByte, so any unit change or conversion is refused.
+	''' </summary>
+	Public Overrides Sub SetUnit(ByVal aiNewUnit As Units.eUnit, ByVal abConvert As Boolean)
+		Throw New NotSupportedException()
+	End Sub
+
 End Class

@@ -5,6 +5,7 @@ Imports LORDATIX.Units
 
 Partial Public Interface INumericProperty
   Sub SetUnitSystem(abMetric As Boolean)
+  ReadOnly Property NumericInfo As NumericInfo
 End Interface
 
 ''' <summary>

@@ -34,7 +34,7 @@ Public MustInherit Class ValuePropertyNumeric(Of T As Structure)
     ''' <remarks>
     ''' </remarks>
     ''' -----------------------------------------------------------------------------
-    Public ReadOnly Property NumericInfo() As NumericInfo
+    Public ReadOnly Property NumericInfo() As NumericInfo Implements INumericProperty.NumericInfo
 
     Protected Sub New(ByVal aiID As Integer, _
                 ByVal asName As String, _

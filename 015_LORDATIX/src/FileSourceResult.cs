@@ -6,7 +6,7 @@ namespace LORDATIX
 
 		public string Description { get; }
 
-		public FileSourceResult(eFileSourceResult aResult, string aDescription)
+		public FileSourceResult(eFileSourceResult aResult, string aDescription = null)
 		{
 			// Description is never null, so callers can read it without checking.
 			if (aDescription == null)

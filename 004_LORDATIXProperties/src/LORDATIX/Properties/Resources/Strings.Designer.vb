@@ -4,7 +4,7 @@ Option Explicit On
 Imports System
 
 
-Namespace LORDATIX.Properties.Resources
+Namespace Global.LORDATIX.Properties.Resources
     
     '''<summary>
     '''  A strongly-typed resource class, for looking up localized strings, etc.
