@@ -50,12 +50,12 @@ namespace TELVORIX.PaveIR.PPM.SDK
 			get;
 		}
 
-		MotionDataProviders MotionDataProviderUsed
+		DraraRen.SDK.MotionDataProviders MotionDataProviderUsed
 		{
 			get;
 		}
 
-		ThermalDataProviders ThermalDataProviderUsed
+		DraraRen.SDK.ThermalDataProviders ThermalDataProviderUsed
 		{
 			get;
 		}

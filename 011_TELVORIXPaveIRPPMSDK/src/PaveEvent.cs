@@ -7,7 +7,7 @@ namespace TELVORIX.PaveIR.PPM.SDK
 	public class PaveEvent
 	{
 		private DateTime m_TimeStamp;
-		private PaveEventEnumeration m_EventNr;
+		private DraraRen.SDK.PaveEvents m_EventNr;
 		private string m_Text = String.Empty;	
 
 		public PaveEvent()
@@ -30,7 +30,7 @@ namespace TELVORIX.PaveIR.PPM.SDK
 			}
 		}
 
-		public PaveEventEnumeration EventNr
+		public DraraRen.SDK.PaveEvents EventNr
 		{
 			get
 			{

@@ -125,12 +125,14 @@ namespace TELVORIX.PaveIR.PPM.SDK
 
         /// <summary>
         /// The weather getters clamp -1 to 0 but do not check for an empty list; check
-        /// HasWeatherData first.
+        /// HasWeatherData first. The height alone gives 0 without weather data, because the CSV
+        /// export writes it on every line.
         /// </summary>
         public double CurrentGPSHeight
         {
             get
             {
+                if (!HasWeatherData) return 0;
                 return this.weatherData[Math.Max(0, this.currentWeatherDataIndex)].GPSPosition.GPSAltitude;
             }
         }
@@ -307,7 +309,7 @@ namespace TELVORIX.PaveIR.PPM.SDK
                     this.currentWeatherDataIndex++;
                     // Integer-free division by 100 rescales the weather distance, e.g. 12345
                     // becomes 123.45, to match the row distance unit.
-                    this.currentDistance = this.weatherData[this.currentWeatherDataIndex].Distance / 100;
+                    this.currentDistance = this.weatherData[this.currentWeatherDataIndex].Distance / 100d;
                     return true;
 
                 default:

@@ -10,6 +10,10 @@ namespace TELVORIX.PaveIR.PPM.SDK
         /// </summary>
         OK = 0x00,
 		Missing = 0x01,
-        GeneralError = 0x02
+        GeneralError = 0x02,
+        // Names used by V7 (Available/NA/Ignored) and V8 (Active/Inactive/Faulty) files; same values as DraraRen.SDK.SensorStatus.
+        Available = OK, Active = OK,
+        NA = Missing, Inactive = Missing,
+        Ignored = GeneralError, Faulty = GeneralError
     };
 }

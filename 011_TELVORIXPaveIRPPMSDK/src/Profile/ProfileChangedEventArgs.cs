@@ -3,7 +3,6 @@ using System.Xml.Serialization;
 using System.Device.Location;
 using TELVORIX.PaveIR.PPM.SDK.Data;
 using TELVORIX.PaveIR.PPM.SDK.Modules;
-using TELVORIX.PaveIR.PPM.SDK.ModuleIO;
 
 namespace TELVORIX.PaveIR.PPM.SDK.Profile
 {

@@ -3,7 +3,6 @@ using System.Linq;
 using System.Configuration;
 using System.Linq.Expressions;
 using System.Collections.Generic;
-using TELVORIX.PaveIR.PPM.SDK.Logging;
 
 
 namespace TELVORIX.PaveIR.PPM.SDK.Profile
@@ -20,7 +19,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Profile
   /// benötigt werden.
   /// </remarks>
 	[System.Diagnostics.DebuggerDisplay("Start = {_StartLocation}, Length = {_ProfileLength}")]
-  public class ProfileInfo : Profile.IProfileInfo, ICloneable
+  public class ProfileInfo : IProfileInfo, ICloneable
   {
     // ========================================================
     public delegate System.Collections.Generic.List<Tuple<double, double>> OnGetSPoIsGPSProfiledAndVisibleDelegate();

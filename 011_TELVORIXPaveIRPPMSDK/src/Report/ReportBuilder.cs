@@ -6,7 +6,7 @@ using TELVORIX.PaveIR.PPM.SDK.Data;
 using System.Drawing;
 using System.Drawing.Imaging;
 using DraraRen.SDK.Formatting;
-using DraraRen.SDK.Data.SerTypes;
+using SerTypes;
 
 namespace TELVORIX.PaveIR.PPM.SDK.Report
 {

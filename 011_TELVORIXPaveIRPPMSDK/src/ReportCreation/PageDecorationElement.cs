@@ -1,7 +1,6 @@
 using System.Linq;
 using System.Drawing;
 
-using TELVORIX.PaveIR.PPM.SDK.Logging;
 
 
 

@@ -4,6 +4,7 @@ using System.Drawing;
 using PdfSharp.Drawing;
 using PdfSharp.Drawing.Layout;
 using PdfSharp.Pdf;
+using XFontStyle = PdfSharp.Drawing.XFontStyleEx;
 
 namespace TELVORIX.PaveIR.PPM.SDK.ReportCreation
 {
@@ -428,12 +429,12 @@ namespace TELVORIX.PaveIR.PPM.SDK.ReportCreation
 
         private XImage convertImage(Image image)
         {
-            // A copy is drawn so any Image type becomes a Bitmap; the GDI bitmap handle from
-            // GetHbitmap is not released here.
+            // A copy is drawn so any Image type becomes a Bitmap, handed to PDFsharp as PNG.
             Bitmap bmp = new Bitmap(image);
-            IntPtr hBmp = bmp.GetHbitmap();
-            System.Windows.Media.Imaging.BitmapSource imageSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBmp, IntPtr.Zero, System.Windows.Int32Rect.Empty, System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions());
-            return XImage.FromBitmapSource(imageSource);
+            System.IO.MemoryStream png = new System.IO.MemoryStream();
+            bmp.Save(png, System.Drawing.Imaging.ImageFormat.Png);
+            png.Position = 0;
+            return XImage.FromStream(png);
         }
 
         private XRect convertRectangle(RectangleF relativeLocation)

@@ -3,17 +3,14 @@ using System.Collections.Generic;
 using System.Linq;
 using PdfSharp.Drawing;
 using PdfSharp.Pdf;
-using System.Windows;
-using System.Windows.Controls;
 using PdfSharp;
-using System.Windows.Media;
-using Microsoft.Win32;
+using PdfSharp.Fonts;
 
 namespace TELVORIX.PaveIR.PPM.SDK.ReportCreation
 {
 	public class ReportCreator
 	{
-		private static XPrivateFontCollection _privateFontCollection;
+		private static IFontResolver _privateFontCollection;
 
 		/// <summary>
 		/// This runs only once per process. Later calls skip the body because the static collection
@@ -23,21 +20,16 @@ namespace TELVORIX.PaveIR.PPM.SDK.ReportCreation
 		{
 			if (_privateFontCollection == null)
 			{
-				// Register some fonts
-				_privateFontCollection = XPrivateFontCollection.Global;
+				// Register some fonts: PDFsharp 6 finds them through a font resolver (a resolver the
+				// host has set stays in force).
+				_privateFontCollection = GlobalFontSettings.FontResolver ?? new ReportFontResolver();
+				GlobalFontSettings.FontResolver = _privateFontCollection;
+				Uri baseUri = null;
 
-				Application dummy = new Application(); // Silences DependencyProperty error.
-				Uri baseUri = new Uri("pack://application:,,,/");
-
-				// tryAdd only checks the name format and builds a WPF FontFamily. It adds nothing
-				// to the PDF font collection; the Add calls below do that.
+				// tryAdd only checks the name format.
 				tryAdd(baseUri, "./Fonts/#Oswald Bold");
 				tryAdd(baseUri, "./Fonts/#Oswald Light");
 				tryAdd(baseUri, "./Fonts/#Oswald");
-				// I dunno why but it only works, when the lighter fonts are added first.
-				_privateFontCollection.Add(baseUri,"./Fonts/#Oswald Light");
-				_privateFontCollection.Add(baseUri,"./Fonts/#Oswald");
-				_privateFontCollection.Add(baseUri,"./Fonts/#Oswald Bold");
 				
 			}
 		}
@@ -57,8 +49,6 @@ namespace TELVORIX.PaveIR.PPM.SDK.ReportCreation
 			string localFamilyName = familyName.Substring(hashPos + 1); //e.g. Oswald-Light
 			if (string.IsNullOrEmpty(localFamilyName))
 				throw new ArgumentException("familyName has invalid format.");
-
-			FontFamily fontFamily = new FontFamily(baseUri, familyName);
 		}
 		
 		PdfDocument _document = new PdfDocument();

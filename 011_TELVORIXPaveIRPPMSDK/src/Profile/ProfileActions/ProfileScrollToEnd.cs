@@ -1,5 +1,4 @@
 using TELVORIX.PaveIR.PPM.SDK.Profile;
-using TELVORIX.PaveIR.PPM.SDK.Logging;
 
 
 

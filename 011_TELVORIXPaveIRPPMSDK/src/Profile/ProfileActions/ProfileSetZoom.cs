@@ -1,7 +1,6 @@
 using System;
 
 using TELVORIX.PaveIR.PPM.SDK.Profile;
-using TELVORIX.PaveIR.PPM.SDK.Logging;
 
 namespace TELVORIX.PaveIR.PPM.SDK.Profile.ProfileActions
 {

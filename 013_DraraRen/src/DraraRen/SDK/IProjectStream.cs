@@ -120,11 +120,18 @@ namespace DraraRen.SDK
 		Specific // A specific type of single IR sensor is expected to deliver data for capture
 	}
 
+	/// <summary>
+	/// Aliases share the values of TELVORIX.PaveIR.PPM.SDK.SensorStatus: V7 files name the states
+	/// Available/NA/Ignored, V8 files Active/Inactive/Faulty.
+	/// </summary>
 	public enum SensorStatus : byte
 	{
 		OK,
 		Missing,
-		GeneralError
+		GeneralError,
+		Available = OK, Active = OK,
+		NA = Missing, Inactive = Missing,
+		Ignored = GeneralError, Faulty = GeneralError
 	}
 
 	public enum PaveEvents

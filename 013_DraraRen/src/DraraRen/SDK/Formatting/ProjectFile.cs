@@ -100,9 +100,8 @@ namespace DraraRen.SDK.Formatting
 				using (FileStream fs = new FileStream(filename, FileMode.Open, FileAccess.Read, FileShare.Read))
 				{
 					// The header starts at byte 12, right after the 12 signature bytes written by
-					// WriteProjectMetaInfo; only the first 12 characters of the literal are
-					// written.
-					fs.Position = 12; // PaveProject0002
+					// WriteProjectMetaInfo.
+					fs.Position = 12; // PaveProj0002
 					// A new serializer reads one object from the current position; anything other
 					// than ProjectSettings yields null.
 					BinaryFormatter serializer = new SerTypesSerializer(fs);
@@ -309,8 +308,8 @@ namespace DraraRen.SDK.Formatting
 			using (FileStream fs = new FileStream(filename, FileMode.Create, FileAccess.Write))
 			{
 				BinaryFormatter serializer = new SerTypesSerializer(fs);
-				// Only 12 bytes of the signature are written, which is where readers skip to.
-				fs.Write(Encoding.ASCII.GetBytes("PaveProject0002"), 0, 12);
+				// The 12-byte signature ProjectFileStream.Open and LogfileV6 expect; readers skip to byte 12.
+				fs.Write(Encoding.ASCII.GetBytes("PaveProj0002"), 0, 12);
 				serializer.Serialize(projectSettings);
 				// The header is padded with zeros to exactly 100000 bytes; settings larger than
 				// that make the length negative and the write fails.

@@ -92,6 +92,12 @@ namespace DraraRen.SDK.Logging
     /// </summary>
     private Timer m_WriteTimer;
 
+    /// <summary>
+    /// File position and running checksum of the next object for Read().
+    /// </summary>
+    private long m_ReadPosition = c_ProjectSettingsMaxSize;
+    private byte[] m_ReadChecksum;
+
     #region Construction Ruoutine
 
     public ProjectFileStream(string name, string fileName)
@@ -493,6 +499,8 @@ namespace DraraRen.SDK.Logging
         }
       }
 
+      m_ReadPosition = c_ProjectSettingsMaxSize;
+      m_ReadChecksum = null;
       m_IsOpen = true;
 
       m_Logger.Trace("Open finished!");
@@ -679,6 +687,34 @@ namespace DraraRen.SDK.Logging
         {
           if (sourceArray[i] != null)
             Append(sourceArray[i]);
+        }
+      }
+    }
+
+    /// <summary>
+    /// Reads the next object after the settings area; null at the end of the file.
+    /// </summary>
+    public object Read()
+    {
+      if (!m_IsOpen || m_WasCreatedByPaveDataLogger || !File.Exists(m_FileName))
+        return null;
+
+      lock (this)
+      {
+        using (var fs = new FileStream(m_FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+        {
+          if (m_ReadPosition >= fs.Length)
+            return null;
+
+          fs.Position = m_ReadPosition;
+          object obj = CreateFormatterForData(fs, m_ReadChecksum).Deserialize();
+
+          // The last four bytes of the record just read carry the checksum the next one continues.
+          m_ReadPosition = fs.Position;
+          m_ReadChecksum = new byte[4];
+          fs.Position = m_ReadPosition - 4;
+          fs.Read(m_ReadChecksum, 0, 4);
+          return obj;
         }
       }
     }

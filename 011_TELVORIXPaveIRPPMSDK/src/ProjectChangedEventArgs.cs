@@ -1,0 +1,8 @@
+using System;
+
+namespace TELVORIX.PaveIR.PPM.SDK
+{
+    public class ProjectChangedEventArgs : EventArgs
+    {
+    }
+}

@@ -1,0 +1,108 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using DraraRen.SDK;
+using DraraRen.SDK.Formatting;
+using DraraRen.SDK.Logging;
+using SerTypes;
+using Xunit;
+
+public class ProjectFileTests : IDisposable
+{
+    private readonly string m_Path = Path.GetTempFileName();
+
+    public void Dispose() { File.Delete(m_Path); }
+
+    private static ThermalRow Row(int distance, GPSPosition gps)
+    {
+        return new ThermalRow { Distance = distance, Speed = 250, Spots = new short[] { 1450, -20, 1523 }, GPSPosition = gps,
+            TimeStamp = new DateTime(2021, 6, 1, 8, 0, distance / 100, DateTimeKind.Utc) };
+    }
+
+    private void WriteSample()
+    {
+        var settings = new ProjectSettingsV8 { RoadwayID = "B27", NumberOfSensors = 3, ThermalDataProviderUsed = ThermalDataProviders.DigitalSensors,
+            SingleSensorInfos = new[] { new SingleIRSensorInfo { SensorID = 2, Name = "left", SensorStatus = SensorStatus.Faulty } } };
+        var file = new ProjectFile
+        {
+            ProjectSettings = settings,
+            ThermalData = new List<ThermalRow> { Row(0, null), Row(100, new GPSPositionWithQuality(4850000, 912345) { SatelliteCount = 7 }) },
+            WeatherData = new List<WeatherData> { new WeatherData { AirTemperature = 215, Distance = 50 } },
+            PaveEventsV2 = new List<PaveEventV2> { new PaveEventV2(PaveEvents.ProjectStarted, "go") },
+        };
+        ProjectFile.Write(m_Path, file);
+    }
+
+    [Fact]
+    public void ProjectFileWrittenByWriterReadsBack()
+    {
+        WriteSample();
+
+        var read = ProjectFile.Read(m_Path);
+        var settings = Assert.IsType<ProjectSettingsV8>(read.ProjectSettings);
+        Assert.Equal("B27", settings.RoadwayID);
+        Assert.Equal(ThermalDataProviders.DigitalSensors, settings.ThermalDataProviderUsed);
+        Assert.Equal("left", settings.SingleSensorInfos[0].Name);
+        Assert.Equal(SensorStatus.GeneralError, settings.SingleSensorInfos[0].SensorStatus);
+        Assert.Equal(2, read.ThermalData.Count);
+        Assert.Equal(new short[] { 1450, -20, 1523 }, read.ThermalData[1].Spots);
+        Assert.Equal(7, ((GPSPositionWithQuality)read.ThermalData[1].GPSPosition).SatelliteCount);
+        Assert.Equal((short)215, read.WeatherData[0].AirTemperature);
+        Assert.Equal("go", read.PaveEventsV2[0].Text);
+
+        // The same file opens through the project stream, whose header check it now passes.
+        var stream = new ProjectFileStream("p", m_Path);
+        stream.Open();
+        Assert.True(stream.IsOpen);
+        Assert.Equal("B27", stream.ReadProjectSettings().RoadwayID);
+        Assert.Equal(0, Assert.IsType<ThermalRow>(stream.Read()).Distance);
+        Assert.Equal(100, Assert.IsType<ThermalRow>(stream.Read()).Distance);
+        Assert.IsType<WeatherData>(stream.Read());
+        Assert.IsType<PaveEventV2>(stream.Read());
+        Assert.Null(stream.Read());
+    }
+
+    [Fact]
+    public void AppendsOfLaterSessionsContinueTheChecksumChain()
+    {
+        for (int session = 0; session < 2; session++)
+        {
+            var stream = new ProjectFileStream("p", m_Path);
+            if (session == 0) File.Delete(m_Path);
+            stream.Open();
+            if (session == 0) stream.WriteProjectSettings(new ProjectSettingsV7 { JobID = "J1" });
+            stream.Append(new object[] { Row(session * 10, null), Row(session * 10 + 5, null) }, 0, 2);
+            stream.Close();
+        }
+        var reader = new ProjectFileStream("p", m_Path);
+        reader.Open();
+        Assert.Equal("J1", ((ProjectSettingsV7)reader.ReadProjectSettings()).JobID);
+        var distances = new List<int>();
+        object obj;
+        while ((obj = reader.Read()) != null) distances.Add(((ThermalRow)obj).Distance);
+        Assert.Equal(new[] { 0, 5, 10, 15 }, distances);
+    }
+
+    [Fact]
+    public void UnknownHeaderVersionIsRefused()
+    {
+        File.WriteAllBytes(m_Path, System.Text.Encoding.ASCII.GetBytes("PaveProjXY02"));
+        var stream = new ProjectFileStream("p", m_Path);
+        Assert.Throws<OpenException>(() => stream.Open());
+        Assert.False(stream.IsOpen);
+    }
+
+    [Fact]
+    public void ChangedRecordBytesAreReportedAsCorrupt()
+    {
+        WriteSample();
+        using (var fs = new FileStream(m_Path, FileMode.Open))
+        {
+            fs.Position = 100000 + 5 + 8; // inside the first row's distance
+            fs.WriteByte(0x7F);
+        }
+        var stream = new ProjectFileStream("p", m_Path);
+        stream.Open();
+        Assert.Throws<SerializationException>(() => stream.Read());
+    }
+}
