@@ -10,14 +10,25 @@ namespace LORDATIX.GeoFramework
     WebUTM = 5,
     OregonCRS = 6,
     Australia = 7,
-    NewZealand = 8
+    NewZealand = 8,
+    // Further names the callers use: spellings of the members above, and two more systems.
+    Unknown = Undefined,
+    Geographic = GPS,
+    Minnesota = MinnesotaCounties,
+    MN = MinnesotaCounties,
+    Easting_Northing = 9,
+    Custom = 10
   }
 
   public enum eHemisphere
   {
     Undefined = 0,
     North = 1,
-    South = 2
+    South = 2,
+    Northern = North,
+    eHSNorthern = North,
+    Southern = South,
+    eHSSouthern = South
   }
 
   /// <summary>
@@ -26,6 +37,10 @@ namespace LORDATIX.GeoFramework
   public enum eConversionResult
   {
     Failed = 0,
-    Success = 1
+    Success = 1,
+    Successful = Success,
+    Suceeded = Success,
+    OK = Success,
+    NoError = Success
   }
 }

@@ -78,6 +78,20 @@ namespace LORDATIX.GeoFramework
     }
 
     /// <summary>
+    /// With abUseAssemblyFolder the data files (proj.db) are looked for in the assembly's folder
+    /// when it holds them; otherwise the native library keeps its own search path (on Linux the
+    /// system's PROJ data folder).
+    /// </summary>
+    public ProjEngine(bool abUseAssemblyFolder)
+    {
+      var lsFolder = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
+      if (abUseAssemblyFolder && File.Exists(Path.Combine(lsFolder, "proj.db")))
+      {
+        InitializePaths(lsFolder);
+      }
+    }
+
+    /// <summary>
     /// Sets where the native library looks for its data files. Context is still zero here unless
     /// something else set it, so the call works on the default context.
     /// </summary>
@@ -140,9 +154,9 @@ namespace LORDATIX.GeoFramework
       if ((aoSourceProjection != null) && (aoTargetProjection != null))
       {
         // Authority code format "EPSG:4326"
-        var loSourceCRS = $"{aoSourceProjection.Authority}:{aoSourceProjection.WellKnownID}";
+        var loSourceCRS = CrsText(aoSourceProjection);
         // Authority code format "EPSG:32633"
-        var loTargetCRS = $"{aoTargetProjection.Authority}:{aoTargetProjection.WellKnownID}";
+        var loTargetCRS = CrsText(aoTargetProjection);
 
         // The key only covers authority and ID, so two systems that differ only in Parameters or
         // Unit share one transform. For example, "EPSG:4326-EPSG:32633".
@@ -168,6 +182,15 @@ namespace LORDATIX.GeoFramework
       }
 
       return Result;
+    }
+
+    /// <summary>
+    /// "AUTHORITY:ID" for a system known by ID; a system given by its parameters (no ID) hands
+    /// those on as they are (a PROJ string or WKT).
+    /// </summary>
+    private static string CrsText(SpatialReferenceSystem aoSRS)
+    {
+      return aoSRS.WellKnownID == 0 && aoSRS.Parameters.Length > 0 ? aoSRS.Parameters : $"{aoSRS.Authority}:{aoSRS.WellKnownID}";
     }
 
     public static ArrayResult ConvertArray(double[] afX, //  In/Out array of X

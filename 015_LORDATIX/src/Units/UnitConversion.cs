@@ -50,7 +50,7 @@ namespace LORDATIX.Units
 			Add(eUnit.FeetSinceOrigin, loDistance, false, 2, "ft", "Feet", eUnit.Feet);
 			Add(eUnit.FeetAndInchesInternational, loDistance, false, 2, "ft-in", "Feet and Inches", eUnit.Feet);
 			Add(eUnit.XCHFT, loDistance, false, 2, "ch", "Chains (100 ft)", eUnit.Feet);
-			Add(eUnit.OregonDefinedUnit, loDistance, false, 2, "ft", "Feet (Oregon)", eUnit.Feet);
+			Add(eUnit.OregonDefinedUnit, loDistance, true, 2, "m", "Oregon CRS Unit (m)", eUnit.Meters);
 			Add(eUnit.InchChange, loDistance, false, 2, "in", "Inches", eUnit.Inches);
 			Add(eUnit.eSmallInches, loDistance, false, 3, "in", "Inches", eUnit.Inches);
 			Add(eUnit.SquareMeter, loArea, true, 0, "m²", "Square Meters");
