@@ -6,7 +6,7 @@ using System.Runtime.InteropServices;
 using System.Collections.Generic;
 
 using TELVORIX.PaveIR.PPM.SDK;
-using TELVORIX.PaveIR.PPM.SerTypes;
+using SerTypes;
 using TELVORIX.PaveIR.PPM.Strings;
 
 using NLog;
@@ -18,7 +18,7 @@ namespace TELVORIX.PaveIR.PPM.Logging
 	/// </summary>
 	[System.Diagnostics.DebuggerDisplay("LogfileV4Bin (file version = {Version})")]
 	public class LogfileV4Bin :
-		ILogfileV4
+		ILogfileV4, ILogfileStreaming
 	{
 		#region Member declarations
 

@@ -9,7 +9,7 @@ using System.Threading;
 using TELVORIX.PaveIR.PPM.SDK;
 using TELVORIX.PaveIR.PPM.SDK.Exceptions;
 using TELVORIX.PaveIR.PPM.Strings;
-using TELVORIX.PaveIR.SerTypes;
+using SerTypes;
 using NLog;
 
 namespace TELVORIX.PaveIR.PPM.Logging

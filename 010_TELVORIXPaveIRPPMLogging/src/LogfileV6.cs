@@ -7,6 +7,7 @@ using System.Threading;
 using TELVORIX.PaveIR.PPM.Logging.CustomStreamingEventArgs;
 using TELVORIX.PaveIR.PPM.SDK;
 using NLog;
+using DraraRen.SDK;
 using DraraRen.SDK.Formatting;
 
 namespace TELVORIX.PaveIR.PPM.Logging

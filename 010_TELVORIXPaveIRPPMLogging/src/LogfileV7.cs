@@ -6,7 +6,6 @@ using System.Text;
 using System.Linq;
 
 using TELVORIX.PaveIR.PPM.SDK;
-using TELVORIX.PaveIR.PPM.SDK.ThermalFilters;
 
 using PaveSensorStatus = DraraRen.SDK.SensorStatus;
 using StringsResources = TELVORIX.PaveIR.PPM.Strings.Strings;
@@ -347,7 +346,7 @@ namespace TELVORIX.PaveIR.PPM.Logging {
 			
 			if(this.SensorsOffMat != null) {
 				foreach(ISensorOffMat sensorOFFMat in this.SensorsOffMat) {
-					Int32 index = (sensorOFFMat as SDK.SensorOffMat).Index;
+					Int32 index = (sensorOFFMat as SensorOffMat).Index;
 					// Indexes outside the array are skipped silently instead of growing it.
 					if(index >= 0 && index < settings.SensorsOffMat.Length) {
 						settings.SensorsOffMat[index] = true;
@@ -363,6 +362,7 @@ namespace TELVORIX.PaveIR.PPM.Logging {
 			settings.QualityNoSegregation = QualityNoSegregation;
 			settings.QualityModerate = QualityModerate;
 			settings.ReportName = ReportName;
+			settings.GeneratedBy = GeneratedBy;
 			settings.GPSAntennaOffsetFromOuterLeftSensorX = GPSAntennaOffsetFromOuterLeftSensorX;
 			settings.GPSAntennaOffsetFromOuterLeftSensorY = GPSAntennaOffsetFromOuterLeftSensorY;
 

@@ -90,6 +90,7 @@ namespace TELVORIX.PaveIR.PPM.Logging {
             ps.QualityNoSegregation = this.QualityNoSegregation;
             ps.QualityModerate = this.QualityModerate;
             ps.ReportName = this.ReportName;
+            ps.GeneratedBy = this.GeneratedBy;
             ps.GPSAntennaOffsetFromOuterLeftSensorX = this.GPSAntennaOffsetFromOuterLeftSensorX;
             ps.GPSAntennaOffsetFromOuterLeftSensorY = this.GPSAntennaOffsetFromOuterLeftSensorY;
 

@@ -1,7 +1,7 @@
 using System;
 using System.Diagnostics;
 using TELVORIX.PaveIR.PPM.SDK;
-using TELVORIX.PaveIR.SerTypes;
+using SerTypes;
 
 namespace TELVORIX.PaveIR.PPM.Logging
 {

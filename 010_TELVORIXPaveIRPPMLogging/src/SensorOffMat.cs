@@ -3,7 +3,7 @@ using System.Diagnostics;
 using TELVORIX.PaveIR.PPM.SDK;
 using TELVORIX.PaveIR.PPM.SDK.Exceptions;
 using TELVORIX.PaveIR.PPM.Strings;
-using TELVORIX.PaveIR.SerTypes;
+using SerTypes;
 using NLog;
 
 namespace TELVORIX.PaveIR.PPM.Logging

@@ -36,9 +36,10 @@ namespace TELVORIX.PaveIR.eRoutesDownloader
         }
 
         /// <summary>
-        /// specifies the web service url currently in use
+        /// specifies the web service url currently in use; the application setting
+        /// "ERoutesDownloader.WebServiceUrl" replaces the default
         /// </summary>
-        private string serviceUrl = ERoutesDownloader.LOGIN_URL;
+        private string serviceUrl = System.Configuration.ConfigurationManager.AppSettings["ERoutesDownloader.WebServiceUrl"] ?? ERoutesDownloader.LOGIN_URL;
 
         /// <summary>
         /// specifies the user which is used to log into the logfile cloud
@@ -102,6 +103,8 @@ namespace TELVORIX.PaveIR.eRoutesDownloader
         {
             if (this.client == null)
             {
+                // A plain http address (a local service) carries the Basic credentials without TLS.
+                binding.Security.Mode = this.serviceUrl.StartsWith("http:", StringComparison.OrdinalIgnoreCase) ? BasicHttpSecurityMode.TransportCredentialOnly : BasicHttpSecurityMode.Transport;
                 this.client = new DraraRenService_v4_0Client(binding, new EndpointAddress(this.serviceUrl));
                 this.client.ClientCredentials.UserName.UserName = this.userName;
                 this.client.ClientCredentials.UserName.Password = this.password;
@@ -156,7 +159,7 @@ namespace TELVORIX.PaveIR.eRoutesDownloader
             result.LayerThickness = (downloadedProj.projectSetting.layerThickness ?? 0.0) * 100;
             result.Lift = downloadedProj.projectSetting.lift ?? 0;
             result.MeasureHeight = downloadedProj.projectSetting.measureHeight ?? 0;
-            result.MotionDataProviderUsed = (MotionDataProviders)(downloadedProj.projectSetting.motionDataProviderUsed ?? 0);
+            result.MotionDataProviderUsed = (DraraRen.SDK.MotionDataProviders)(downloadedProj.projectSetting.motionDataProviderUsed ?? 0);
             result.NumberOfSensors = downloadedProj.projectSetting.numberOfSensors ?? 0;
             result.OperatorName = downloadedProj.projectSetting.operatorName;
             result.PaverID = downloadedProj.projectSetting.paverID;
@@ -209,7 +212,7 @@ namespace TELVORIX.PaveIR.eRoutesDownloader
             result.StartTime = startTime;
             result.StationDistance = downloadedProj.projectSetting.stationDistance ?? 0;
             result.StationsAscending = downloadedProj.projectSetting.stationsAscending ?? false;
-            result.ThermalDataProviderUsed = (ThermalDataProviders)(downloadedProj.projectSetting.thermalDataProviderUsed ?? 0);
+            result.ThermalDataProviderUsed = (DraraRen.SDK.ThermalDataProviders)(downloadedProj.projectSetting.thermalDataProviderUsed ?? 0);
             // This throws if projectID is not a GUID string.
             result.UniqueID = new Guid(downloadedProj.projectSetting.projectID);
             result.UseMINDSUpload = true;
@@ -259,7 +262,7 @@ namespace TELVORIX.PaveIR.eRoutesDownloader
                 {
                     TELVORIX.PaveIR.PPM.SDK.PaveEvent paveEvent = new TELVORIX.PaveIR.PPM.SDK.PaveEvent()
                     {
-                        EventNr = (PaveEventEnumeration)(projEvent.eventNr ?? 0),
+                        EventNr = (DraraRen.SDK.PaveEvents)(projEvent.eventNr ?? 0),
                         Text = projEvent.text ?? String.Empty,
                         TimeStamp = new DateTime(projEvent.timeStamp.DateTime.ToUniversalTime().Ticks, DateTimeKind.Utc)
                     };
