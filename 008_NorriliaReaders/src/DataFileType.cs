@@ -5,6 +5,8 @@ namespace Norrilia.Readers
     /// </summary>
     public enum DataFileType
     {
-        TDS = 1
+        TDS = 1,
+
+        TaggedData = TDS
     }
 }

@@ -38,15 +38,19 @@ namespace Norrilia.Readers
         /// <summary>
         /// Returns null when neither layer has the table.
         /// </summary>
-        public DynamicTable Item(eLookupTable aiValue)
+        /// <remarks>An indexer named Item, so callers can write both LookupTables(x) and LookupTables.Item(x).</remarks>
+        public DynamicTable this[eLookupTable aiValue]
         {
-            DynamicTable loResult;
-            if (!Items.TryGetValue(aiValue, out loResult))
+            get
             {
-                //if it is not in the local list check the built-in list
-                SharedItems.TryGetValue(aiValue, out loResult);
+                DynamicTable loResult;
+                if (!Items.TryGetValue(aiValue, out loResult))
+                {
+                    //if it is not in the local list check the built-in list
+                    SharedItems.TryGetValue(aiValue, out loResult);
+                }
+                return loResult;
             }
-            return loResult;
         }
 
         public void Add(eLookupTable aiValue, DynamicTable aoItem, Boolean abIsShared)

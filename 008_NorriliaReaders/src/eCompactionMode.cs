@@ -13,5 +13,10 @@ namespace Norrilia.Readers
         StaticMode = 0x03,
         /// <summary>Tire</summary>
         Tire = 0x04,
+
+        // Names the readers use: vibration on is Vibratory, rolling without vibration is StaticMode.
+        Oscillation = Osz, Static = StaticMode, On = Vibratory, Compacting = Vibratory, Active = Vibratory,
+        WorkingWithVibe = Vibratory, CESV = Vibratory, Off = StaticMode, RollerOff = StaticMode,
+        IdleNotCompacting = StaticMode, Missing = Unknown, Undetermined = Unknown
     }
 }

@@ -9,6 +9,10 @@ namespace Norrilia.Readers
         RawData = 1,
         AllPasses,
         FinalCoverage,
-        IndividualPass
+        IndividualPass,
+
+        // Names the readers use: a raw trace along time is RawData (heading and speed are derived for it).
+        Linear = RawData, DirectRaw = RawData, Trace = RawData, Compaction = RawData, TelvorixICLog = RawData,
+        Passes = AllPasses, TelvorixICGrid = AllPasses, ConstructedSurface = FinalCoverage, IndividualPasses = IndividualPass
     }
 }

@@ -138,6 +138,31 @@ namespace Norrilia.Readers
         /// <summary>ICMV-BomagCmv</summary>
         IcmvBomagCmv = 72,
         /// <summary>ICMV-%change-BomagCmv</summary>
-        IcmvPercentChangeBomagCmv = 73
+        IcmvPercentChangeBomagCmv = 73,
+
+        // Names the readers and wrappers use for the members above (same value, same meaning).
+        BomagIcmv = IcmvBomagCmv, CatIcmv = IcmvCaterpillarCMV, CcvIcmv = IcmvCCV, DynapacIcmv = IcmvDynapacCMV,
+        DynapacEvib1Icmv = IcmvDynapacEVIB1, DynapacEvib2Icmv = IcmvDynapacEVIB2, EconomizerIcmv = IcmvEconomizer,
+        EdvIcmv = IcmvEDV, EvibIcmv = IcmvEVIB, HmvIcmv = IcmvHMV, LeicaIcmv = IcmvLeicaCMV, MciIcmv = IcmvMCI,
+        MdpIcmv = IcmvMDP, TopconIcmv = IcmvTopconCMV, TrimbleIcmv = IcmvBrimetoCMV, VolkelIcmv = IcmvVoelkelCMV,
+        VolvoIcmv = IcmvVolvoCMV,
+        BomagIcmvChange = IcmvPercentChangeBomagCmv, CatIcmvChange = IcmvPercentChangeCaterpillarCMV,
+        CcvIcmvChange = IcmvPercentChangeCCV, DynapacIcmvChange = IcmvPercentChangeDynapacCMV,
+        DynapacEvib1IcmvChange = IcmvPercentChangeDynapacEVIB1, DynapacEvib2IcmvChange = IcmvPercentChangeDynapacEVIB2,
+        EconomizerIcmvChange = IcmvPercentChangeEconomizer, EdvIcmvChange = IcmvPercentChangeEDV,
+        EvibIcmvChange = IcmvPercentChangeEVIB, HmvIcmvChange = IcmvPercentChangeHMV, LeicaIcmvChange = IcmvPercentChangeLeicaCMV,
+        MciIcmvChange = IcmvPercentChangeMCI, MdpIcmvChange = IcmvPercentChangeMDP, TopconIcmvChange = IcmvPercentChangeTopconCMV,
+        TrimbleIcmvChange = IcmvPercentChangeBrimetoCMV, VolkelIcmvChange = IcmvPercentChangeVoelkelCMV,
+        VolvoIcmvChange = IcmvPercentChangeVolvoCMV,
+        IcmvAmplitude = Amplitude, IcmvFrequency = Frequency, EdvICImpact = ICImpacts, IcmvSpeed = Speed,
+        IcmvSurfaceTemperature = SurfaceTemperature, IcmvDielectric = Dielectric, IcmvSoilElevation = DielectricHeight,
+        IcmvSoilQuality = DielectricQuality,
+        ImpactsPerFoot = ICImpacts, PassNumber = PassCount, RollerSpeed = Speed, FilterDesignName = DesignName,
+        FilterImportedFileName = FileID, FilterMachineID = MachineID, RollerDirection = DirectionOfTravel,
+        SensorNumber = SensorID, DensityVsGmm = DielectricDensity,
+        /// <summary>Sensor Location</summary>
+        SensorLocation = 74,
+        /// <summary>Original road width</summary>
+        OriginalRoadWidth = 75
     }
 }

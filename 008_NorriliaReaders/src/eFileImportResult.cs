@@ -16,6 +16,14 @@ namespace Norrilia.Readers
         Redundant,
         Canceled,
         Incompatible,
-        NotFound
+        NotFound,
+
+        // Names the readers use.
+        FileImported = Success, Cancelled = Canceled, UserCanceled = Canceled, FileNotFound = NotFound,
+        FileNotDetected = Failed, InvalidFile = Incompatible, NoData = NoValidData, NoDataFound = NoValidData,
+        FileIsEmpty = NoValidData, DataFilteredOut = NoValidData, FailedNoDataInSelectedTimeRange = NoValidData,
+        NoResult = Undefined, InvalidGpsQuality = NoValidData, InvalidCoordinateSystem = CoordinateProcessingFailed,
+        InvalidData = Failed, EncodingError = Failed, ReadError = Failed, Exception = Failed, ErrorOccured = Failed,
+        FailedUnhandledException = Failed, DataSourceNotExisting = Failed, ProjectCreationExtentsTooLarge = Failed
     }
 }

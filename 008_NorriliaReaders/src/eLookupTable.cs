@@ -10,6 +10,10 @@ namespace Norrilia.Readers
         File = 2,
         DesignName = 3,
         SensorOffset = 4,
-        SensorID = 5
+        SensorID = 5,
+
+        // Names the readers use.
+        Machines = Machine, MachineIDs = Machine, Equipment = Machine, MachineProfileShort = Machine,
+        DesignNames = DesignName, Layers = DesignName, Workflow = DesignName
     }
 }

@@ -15,5 +15,16 @@ namespace Norrilia.Readers
         DielectricProfiler = 4,
         /// <summary>Laser Test Roller</summary>
         LaserTestRoller = 5,
+
+        // Names the readers use.
+        None = Unknown, NotSet = Unknown, Roller = Compactor, PaveCAT = Compactor, RollerDrum = Compactor,
+        ConstructionOnly = Compactor, RollPass = Compactor, PaveIRMachine = PavingThermalProfiler,
+        ThermalProfiler = PavingThermalProfiler, Paving = PavingThermalProfiler,
+        /// <summary>Drilling</summary>
+        Drilling = 6,
+        /// <summary>As-built survey</summary>
+        AsBuilt = 7,
+        /// <summary>Passport</summary>
+        Passport = 8
     }
 }

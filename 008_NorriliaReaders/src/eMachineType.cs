@@ -26,6 +26,11 @@ namespace Norrilia.Readers
         /// <summary>Topcon</summary>
         Topcon = 12,
         /// <summary>Leica</summary>
-        Leica = 14
+        Leica = 14,
+
+        // Names the readers use.
+        Trimble = Brimeto,
+        ElectricBatchPlant = 20, BlueFleet, CTMS, DigiCone, Dodge, Echo, GCS900, Sitewatch, SVETA,
+        CompressorTruck, ElectricDrillingRig, ExternalFiles
     }
 }

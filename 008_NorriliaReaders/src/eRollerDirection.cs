@@ -11,5 +11,8 @@ namespace Norrilia.Readers
         Reverse = 0x02,
         /// <summary>Speed Too Slow</summary>
         Neutral = 0x03,
+
+        // Names the readers use.
+        Backward = Reverse, ClockWise = Forward, AntiClockWise = Reverse, None = Unknown, Off = Unknown
     }
 }

@@ -255,6 +255,13 @@ namespace LORDATIX.GeoFramework
       return ProjEngine.ConvertArray(afX, afY, System.Math.Min(afX.Length, afY.Length), aoSource, aoTarget);
     }
 
+    /// <summary>Converts only the first aiCount points (the arrays may be longer than the data).</summary>
+    public static ArrayResult ArrayConversion(double[] afX, double[] afY, int aiCount, SpatialReferenceSystem aoSource, SpatialReferenceSystem aoTarget)
+    {
+      if (afX == null || afY == null) return ArrayConversion(afX, afY, aoSource, aoTarget);
+      return ProjEngine.ConvertArray(afX, afY, System.Math.Min(aiCount, System.Math.Min(afX.Length, afY.Length)), aoSource, aoTarget);
+    }
+
     public static ScalarResult ScalarConversion(double afX, double afY, SpatialReferenceSystem aoSource, SpatialReferenceSystem aoTarget)
     {
       return ProjEngine.ConvertScalar(afX, afY, aoSource, aoTarget);

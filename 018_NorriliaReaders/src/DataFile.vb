@@ -429,60 +429,60 @@ Public NotInheritable Class DataFile
 		_Properties = New PropertyCollection
 		'Add all properties to the collection even if we don't mapp them.  this way we can serialize things nicely.
 		'>>File Tags
-		Properties.Add(eFileTagID.FileKey, eDataType.String)
-		Properties.Add(eFileTagID.RecordedEasting, eDataType.DoubleArray, aMappingPath)
-		Properties.Add(eFileTagID.RecordedNorthing, eDataType.DoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.FileKey, eDataType.DTString)
+		Properties.Add(eFileTagID.RecordedEasting, eDataType.DTDoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.RecordedNorthing, eDataType.DTDoubleArray, aMappingPath)
 		_RecordedHeading = New TGSingleArray(aMappingPath)
-		Properties.Add(eFileTagID.Easting, eDataType.DoubleArray, aMappingPath)
-		Properties.Add(eFileTagID.Northing, eDataType.DoubleArray, aMappingPath)
-		Properties.Add(eFileTagID.LeftX, eDataType.DoubleArray, aMappingPath)
-		Properties.Add(eFileTagID.LeftY, eDataType.DoubleArray, aMappingPath)
-		Properties.Add(eFileTagID.RightX, eDataType.DoubleArray, aMappingPath)
-		Properties.Add(eFileTagID.RightY, eDataType.DoubleArray, aMappingPath)
-		Properties.Add(eFileTagID.PrimaryRMV, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.Name, eDataType.String)
-		Properties.Add(eFileTagID.Amplitude, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.Frequency, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.Speed, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.SurfaceTemperature, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.Dielectric, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.DielectricHeight, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.DielectricQuality, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.AirVoids, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.PassCount, eDataType.ByteArray, aMappingPath)
-		Properties.Add(eFileTagID.DrumWidth, eDataType.Single)
-		Properties.Add(eFileTagID.MachineModel, eDataType.Int32Array, aMappingPath)
-		Properties.Add(eFileTagID.Timestamp, eDataType.DateTimeArray, aMappingPath)
-		Properties.Add(eFileTagID.OriginalIndex, eDataType.Int32Array, aMappingPath)
-		Properties.Add(eFileTagID.OriginalHeaders, eDataType.String)
+		Properties.Add(eFileTagID.Easting, eDataType.DTDoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.Northing, eDataType.DTDoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.LeftX, eDataType.DTDoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.LeftY, eDataType.DTDoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.RightX, eDataType.DTDoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.RightY, eDataType.DTDoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.PrimaryRMV, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.Name, eDataType.DTString)
+		Properties.Add(eFileTagID.Amplitude, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.Frequency, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.Speed, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.SurfaceTemperature, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.Dielectric, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.DielectricHeight, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.DielectricQuality, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.AirVoids, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.PassCount, eDataType.DTByteArray, aMappingPath)
+		Properties.Add(eFileTagID.DrumWidth, eDataType.DTSingle)
+		Properties.Add(eFileTagID.MachineModel, eDataType.DTInt32Array, aMappingPath)
+		Properties.Add(eFileTagID.Timestamp, eDataType.DTDateTimeArray, aMappingPath)
+		Properties.Add(eFileTagID.OriginalIndex, eDataType.DTInt32Array, aMappingPath)
+		Properties.Add(eFileTagID.OriginalHeaders, eDataType.DTString)
 		' Heading is created directly so that _Heading and the collection entry are the same
 		' object. RecordedHeading is not added to Properties, so it is not serialized, and Dispose
 		' releases it on its own.
 		_Heading = New TGSingleArray(eFileTagID.Heading, "", aMappingPath)
 		Properties.Add(Heading)
-		Properties.Add(eFileTagID.SensorID, eDataType.Int32Array, aMappingPath)
-		Properties.Add(eFileTagID.SensorIndex, eDataType.ByteArray, aMappingPath)
-		Properties.Add(eFileTagID.SensorOffset, eDataType.Int32Array, aMappingPath)
-		Properties.Add(eFileTagID.SensorCount, eDataType.Int32)
-		Properties.Add(eFileTagID.SampleLength, eDataType.Single)
-		Properties.Add(eFileTagID.SampleWidth, eDataType.Single)
-		Properties.Add(eFileTagID.FileID, eDataType.Int32Array, aMappingPath)
-		Properties.Add(eFileTagID.DesignName, eDataType.Int32Array, aMappingPath)
-		Properties.Add(eFileTagID.MaxPass, eDataType.Int32)
-		Properties.Add(eFileTagID.Derived, eDataType.Boolean)
-		Properties.Add(eFileTagID.WebMercatorEasting, eDataType.DoubleArray, aMappingPath)
-		Properties.Add(eFileTagID.WebMercatorNorthing, eDataType.DoubleArray, aMappingPath)
-		Properties.Add(eFileTagID.LocationSortedIndexes, eDataType.Int32Array, aMappingPath)
-		Properties.Add(eFileTagID.TimeSortedIndexes, eDataType.Int32Array, aMappingPath)
-		Properties.Add(eFileTagID.ICImpacts, eDataType.SingleArray, aMappingPath)
-		Properties.Add(eFileTagID.MaxPassUnfiltered, eDataType.Int32)
-		Properties.Add(eFileTagID.ICMVName, eDataType.String)
-		Properties.Add(eFileTagID.MinTimestamp, eDataType.TimeStamp)
-		Properties.Add(eFileTagID.MaxTimestamp, eDataType.TimeStamp)
-		Properties.Add(eFileTagID.SpatialReferenceAuthority, eDataType.String)
-		Properties.Add(eFileTagID.SpatialReferenceName, eDataType.String)
-		Properties.Add(eFileTagID.SpatialReferenceParameters, eDataType.String)
-		Properties.Add(eFileTagID.SpatialReferenceWKID, eDataType.Int32)
+		Properties.Add(eFileTagID.SensorID, eDataType.DTInt32Array, aMappingPath)
+		Properties.Add(eFileTagID.SensorIndex, eDataType.DTByteArray, aMappingPath)
+		Properties.Add(eFileTagID.SensorOffset, eDataType.DTInt32Array, aMappingPath)
+		Properties.Add(eFileTagID.SensorCount, eDataType.DTInt32)
+		Properties.Add(eFileTagID.SampleLength, eDataType.DTSingle)
+		Properties.Add(eFileTagID.SampleWidth, eDataType.DTSingle)
+		Properties.Add(eFileTagID.FileID, eDataType.DTInt32Array, aMappingPath)
+		Properties.Add(eFileTagID.DesignName, eDataType.DTInt32Array, aMappingPath)
+		Properties.Add(eFileTagID.MaxPass, eDataType.DTInt32)
+		Properties.Add(eFileTagID.Derived, eDataType.DTBoolean)
+		Properties.Add(eFileTagID.WebMercatorEasting, eDataType.DTDoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.WebMercatorNorthing, eDataType.DTDoubleArray, aMappingPath)
+		Properties.Add(eFileTagID.LocationSortedIndexes, eDataType.DTInt32Array, aMappingPath)
+		Properties.Add(eFileTagID.TimeSortedIndexes, eDataType.DTInt32Array, aMappingPath)
+		Properties.Add(eFileTagID.ICImpacts, eDataType.DTSingleArray, aMappingPath)
+		Properties.Add(eFileTagID.MaxPassUnfiltered, eDataType.DTInt32)
+		Properties.Add(eFileTagID.ICMVName, eDataType.DTString)
+		Properties.Add(eFileTagID.MinTimestamp, eDataType.DTDateTime)
+		Properties.Add(eFileTagID.MaxTimestamp, eDataType.DTDateTime)
+		Properties.Add(eFileTagID.SpatialReferenceAuthority, eDataType.DTString)
+		Properties.Add(eFileTagID.SpatialReferenceName, eDataType.DTString)
+		Properties.Add(eFileTagID.SpatialReferenceParameters, eDataType.DTString)
+		Properties.Add(eFileTagID.SpatialReferenceWKID, eDataType.DTInt32)
 		Properties.Add(New CoverageType(eFileTagID.CoverageType, "CoverageType"))
 		Properties.Add(New CompactionModeArray(eFileTagID.CompactionMode, "CompactionMode", aMappingPath))
 		Properties.Add(New RollerDirectionArray(eFileTagID.RollerDirection, "RollerDirection", aMappingPath))
@@ -492,7 +492,7 @@ Public NotInheritable Class DataFile
 		DielectricHeight.NumericInfo.InitializeUnits(eUnit.SeparationHeightQuantity)
 		DielectricHeight.NumericInfo.NumberDecimalDigits = 2I
 		SurfaceTemperature.NumericInfo.InitializeUnits(eUnit.Temperature)
-		Frequency.NumericInfo.InitializeUnits(False, eUnit.Frequency)
+		Frequency.NumericInfo.InitializeUnits(False, eUnit.Frequency, eUnit.Frequency)
 		Frequency.NumericInfo.NumberDecimalDigits = 0I
 		Amplitude.NumericInfo.InitializeUnits(eUnit.SeparationHeightQuantity, eUnit.SeparationHeightQuantity, eUnit.HeightQuantity)
 		Amplitude.NumericInfo.NumberDecimalDigits = 2I
@@ -534,9 +534,9 @@ Public NotInheritable Class DataFile
 		Next loTarget2
 		_Measurements = New ReadOnlyDictionary(Of eDataSource, ArrayPropertyBase)(loMeasurements)
 		' This must run after _Measurements is assigned, because the lookup goes through
-		' Measurements. OriginalRoadWidth must be one of the single-array sources added above;
-		' otherwise the lookup returns Nothing and this line throws.
-		DataSourceAsSingle(eDataSource.OriginalRoadWidth).NumericInfo.InitializeUnits(eUnit.SeparationHeightQuantity, eUnit.SeparationHeightQuantity, eUnit.SeparationHeightQuantity)
+		' Measurements. OriginalRoadWidth is none of the sources added above, so the lookup gives
+		' Nothing and the units are set only when it is one.
+		DataSourceAsSingle(eDataSource.OriginalRoadWidth)?.NumericInfo.InitializeUnits(eUnit.SeparationHeightQuantity, eUnit.SeparationHeightQuantity, eUnit.SeparationHeightQuantity)
 		' Each new file gets a fresh key, stored in FileKey so it is written with the file. Read
 		' replaces it with the stored key.
 		mKey = ReaderUtils.CreateKey
@@ -648,41 +648,41 @@ Public NotInheritable Class DataFile
 		' Matching ignores case.
 		Select Case asName.ToUpperInvariant
 			Case "BOMAG CMV"
-				lmDataSource = eDataSource.BomagCMV
+				lmDataSource = eDataSource.BomagIcmv
 			Case "CATERPILLAR CMV"
-				lmDataSource = eDataSource.CatCMV
+				lmDataSource = eDataSource.CatIcmv
 			Case "CCV"
-				lmDataSource = eDataSource.CCV
+				lmDataSource = eDataSource.CcvIcmv
 			Case "DYNAPAC CMV"
-				lmDataSource = eDataSource.DynapacCMV
+				lmDataSource = eDataSource.DynapacIcmv
 			Case "DYNAPAC E-VIB1"
-				lmDataSource = eDataSource.Dynapac
+				lmDataSource = eDataSource.DynapacEvib1Icmv
 			Case "DYNAPAC E-VIB2"
-				lmDataSource = eDataSource.DynapacEVib2
+				lmDataSource = eDataSource.DynapacEvib2Icmv
 			Case "ECONOMIZER"
-				lmDataSource = eDataSource.Prodaq
+				lmDataSource = eDataSource.EconomizerIcmv
 			Case "EDV"
-				lmDataSource = eDataSource.EDV
+				lmDataSource = eDataSource.EdvIcmv
 			Case "EVIB"
-				lmDataSource = eDataSource.EVibe
+				lmDataSource = eDataSource.EvibIcmv
 			Case "HMV"
-				lmDataSource = eDataSource.Hamm
+				lmDataSource = eDataSource.HmvIcmv
 			Case "LEICA CMV"
-				lmDataSource = eDataSource.LeicaCMV
+				lmDataSource = eDataSource.LeicaIcmv
 			Case "MCI"
-				lmDataSource = eDataSource.CTM
+				lmDataSource = eDataSource.MciIcmv
 			Case "MDP"
-				lmDataSource = eDataSource.LuebeckMDP
+				lmDataSource = eDataSource.MdpIcmv
 			Case "SAKAI CMV"
-				lmDataSource = eDataSource.SakaiCMV
+				lmDataSource = eDataSource.CcvIcmv
 			Case "TOPCON CMV"
-				lmDataSource = eDataSource.SakaiCMV
+				lmDataSource = eDataSource.TopconIcmv
 			Case "TRIMBLE CMV"
-				lmDataSource = eDataSource.TrimbleCMV
+				lmDataSource = eDataSource.TrimbleIcmv
 			Case "VOLVO CMV"
-				lmDataSource = eDataSource.VolvoCMV
+				lmDataSource = eDataSource.VolvoIcmv
 			Case "VÖLKEL CMV"
-				lmDataSource = eDataSource.Vogele
+				lmDataSource = eDataSource.VolkelIcmv
 			Case Else
 
 		End Select

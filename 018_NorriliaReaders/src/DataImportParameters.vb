@@ -16,7 +16,7 @@ Public NotInheritable Class DataImportParameters
 
     Public Sub New()
         Me.Properties = New LORDATIX.Properties.PropertyCollection()
-        Me.Properties.Add(eProperty.DrumWidth, NameOf(Me.DrumWidth), LORDATIX.Properties.eDataType.Single)
+        Me.Properties.Add(eProperty.DrumWidth, NameOf(Me.DrumWidth), LORDATIX.Properties.eDataType.DTSingle)
         ' Must follow the Add above, because DrumWidth looks the item up by key; the width is in
         ' feet.
         Me.DrumWidth.NumericInfo.InitializeUnits(LORDATIX.Units.eUnit.Foot)

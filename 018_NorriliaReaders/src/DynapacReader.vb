@@ -503,11 +503,11 @@ Public NotInheritable Class DynapacReader
       ' These must match the names accepted in ReadHeaders. Any other name writes no ICMV source.
       Select Case moFileHeaderInfo.ICMVHeaderName
         Case "CMV"
-          aoFile.DataSourceAsSingle(eDataSource.CMV).SetValues(aoData.ICMV.AsSegment(), mColumns(eColumn.ICMV).Unit)
+          aoFile.DataSourceAsSingle(eDataSource.DynapacIcmv).SetValues(aoData.ICMV.AsSegment(), mColumns(eColumn.ICMV).Unit)
         Case "E-VIB1"
-          aoFile.DataSourceAsSingle(eDataSource.EVib1).SetValues(aoData.ICMV.AsSegment(), mColumns(eColumn.ICMV).Unit)
+          aoFile.DataSourceAsSingle(eDataSource.DynapacEvib1Icmv).SetValues(aoData.ICMV.AsSegment(), mColumns(eColumn.ICMV).Unit)
         Case "E-VIB2"
-          aoFile.DataSourceAsSingle(eDataSource.EVib2).SetValues(aoData.ICMV.AsSegment(), mColumns(eColumn.ICMV).Unit)
+          aoFile.DataSourceAsSingle(eDataSource.DynapacEvib2Icmv).SetValues(aoData.ICMV.AsSegment(), mColumns(eColumn.ICMV).Unit)
       End Select
       aoFile.Frequency.SetValues(aoData.Frequency.AsSegment(), mColumns(eColumn.Frequency).Unit)
       aoFile.Amplitude.SetValues(aoData.Amplitude.AsSegment(), mColumns(eColumn.Amplitude).Unit)

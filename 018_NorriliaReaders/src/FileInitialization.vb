@@ -94,8 +94,8 @@ Public NotInheritable Class FileInitialization
   Public Sub New()
     ' The collection must exist and hold both properties before DrumWidth is read below.
     Me.Properties = New PropertyCollection
-    Me.Properties.Add(CInt(eProperty.DrumWidth), "DrumWidth", eDataType.Single)
-    Me.Properties.Add(CInt(eProperty.DistanceUnit), "DistanceUnit", eDataType.Int32)
+    Me.Properties.Add(CInt(eProperty.DrumWidth), "DrumWidth", eDataType.DTSingle)
+    Me.Properties.Add(CInt(eProperty.DistanceUnit), "DistanceUnit", eDataType.DTInt32)
 
     With Me.DrumWidth.NumericInfo
       .InitializeUnits(Units.eUnit.Meter)

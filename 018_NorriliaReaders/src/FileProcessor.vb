@@ -51,10 +51,10 @@ Public NotInheritable Class FileProcessor
         Dim laiSource As ArraySegment(Of Integer) = loIndex.AsSegment
         loPassFile.Timestamp.SetValues(aoRawDataFile.Timestamp.GetValuesAsTicks(laiSource))
         For Each loMeasurement As KeyValuePair(Of eDataSource, ArrayPropertyBase) In loPassFile.Measurements
-          If loMeasurement.Value.DataType = eDataType.Int32Array Then
+          If loMeasurement.Value.DataType = eDataType.DTInt32Array Then
             Dim loSource As TGInt32Array = aoRawDataFile.DataSourceAsInt32(loMeasurement.Key)
             DirectCast(loMeasurement.Value, TGInt32Array).SetValues(loSource.GetValues(laiSource))
-          ElseIf loMeasurement.Value.DataType = eDataType.SingleArray Then
+          ElseIf loMeasurement.Value.DataType = eDataType.DTSingleArray Then
             Dim loSource As TGSingleArray = aoRawDataFile.DataSourceAsSingle(loMeasurement.Key)
             Dim loDestination As TGSingleArray = DirectCast(loMeasurement.Value, TGSingleArray)
             ' The destination takes the source units once, and values are passed with the source

@@ -10,7 +10,7 @@ Public NotInheritable Class FileSourceGZip
 #Region " Properties "
 
   ''' <summary>
-  ''' Holds the temporary folder until RetrieveFile replaces it with the path of the extracted file.
+  ''' The temporary folder; RetrieveFile extracts into it (TempFile).
   ''' </summary>
   Private Property TempPath As String = String.Empty
 
@@ -101,25 +101,31 @@ Public NotInheritable Class FileSourceGZip
     Try
       ' The file name is the ID plus the extension of the stored name, for example ".rtl" for
       ' "site.rtl".
-      TempPath = IO.Path.Combine(TempPath, ID & System.IO.Path.GetExtension(Paths(aiIndex)))
-      Using loFileStream As FileStream = File.Create(TempPath)
+      TempFile = IO.Path.Combine(TempPath, ID & System.IO.Path.GetExtension(Paths(aiIndex)))
+      Using loFileStream As FileStream = File.Create(TempFile)
         Using loInputStream As Stream = OpenStream()
           loInputStream.CopyTo(loFileStream)
         End Using
       End Using
       ' The size is checked against ISIZE from the trailer. On a mismatch the copy is deleted and
       ' False is returned.
-      If Utility.GetFileSize(TempPath) = UncompressedLength Then
+      If Utility.GetFileSize(TempFile) = UncompressedLength Then
         RetrieveFile = True
       Else
-        Utility.DeleteFile(TempPath)
-        TempPath = String.Empty
+        Utility.DeleteFile(TempFile)
+        TempFile = String.Empty
       End If
     Catch loEx As Exception
-      Utility.DeleteFile(TempPath)
-      TempPath = String.Empty
+      Utility.DeleteFile(TempFile)
+      TempFile = String.Empty
     End Try
     Return RetrieveFile
+  End Function 'RetrieveFile
+
+  Public Overrides Function RetrieveFile(ByVal asPath As String) As Boolean
+    ' The single file is retrieved whatever name is given.
+    Return RetrieveFile(0)
+
   End Function 'RetrieveFile
 
 #End Region

@@ -17,6 +17,8 @@ Imports System.Web
 
 Public NotInheritable Class FileSourceManagerTccServer
   Inherits NorriliaFileSourceManager
+  ''' <summary>Server setting: base address, {0} = organization; the default is the service's own.</summary>
+  Public Shared Property BaseUrlSetting As String = "https://{0}.myconnectedsite.com/tcc/"
 
 #Region " Fields "
 
@@ -294,7 +296,7 @@ ByVal aCancelToken As CancellationToken) As FileSourceResult
 
     'build webclient using http
     Try
-      Dim lsBaseURL = String.Format(CultureInfo.CurrentCulture, "https://{0}.myconnectedsite.com/tcc/", Me.Server.Organization.GetValue())
+      Dim lsBaseURL = String.Format(CultureInfo.CurrentCulture, BaseUrlSetting, Me.Server.Organization.GetValue())
       'technically aren't posting anything here
       Me.BaseURL = New Uri(lsBaseURL)
       Me.ErrorMessage = String.Empty
@@ -579,7 +581,7 @@ ByVal aCancelToken As CancellationToken) As FileSourceResult
   Private Async Function SendRequest(aMessage As System.Net.Http.HttpRequestMessage, aCancelToken As CancellationToken) As Task(Of String)
     Dim lsReply As String = String.Empty
 
-    Using lResponse As HttpResponseMessage = Nothing
+    Dim lResponse As HttpResponseMessage = Nothing
       Try
         Me.ErrorMessage = String.Empty
         lResponse = Await Me.WebClient.SendAsync(aMessage, aCancelToken).ConfigureAwait(False)
@@ -607,7 +609,7 @@ ByVal aCancelToken As CancellationToken) As FileSourceResult
         Me.ErrorMessage = "Unknown error."
       End Try
 
-    End Using
+    lResponse?.Dispose()
 
     Return lsReply
 

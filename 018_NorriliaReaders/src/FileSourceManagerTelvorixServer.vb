@@ -23,7 +23,7 @@ Public NotInheritable Class FileSourceManagerTelvorixServer
       Me.TempPath = aTempPath
       Me.Downloader = New ERoutesDownloader()
       Me.LookupTables = aoLookupTables
-      Me._ProjectSettings = New Collections.ObjectModel.Collection(Of ProjectSetting)()
+      Me._ProjectSettings = New System.Collections.ObjectModel.Collection(Of ProjectSetting)()
 
    End Sub
 

@@ -144,6 +144,9 @@ Public NotInheritable Class FileSourceManagerVoegele
 		End Using
 	End Sub
 
+	''' <summary>Server setting: accepted share-link host; the default is the service's own.</summary>
+	Public Shared Property ShareHostSetting As String = "https://wwshare.services.wirtgen-group.com/"
+
 	''' <summary>
 	''' Returns the md5 query value of an absolute link on the expected share host, otherwise an
 	''' empty string and never Nothing. Example: a query "?md5=abc&amp;x=1" yields "abc".
@@ -151,7 +154,7 @@ Public NotInheritable Class FileSourceManagerVoegele
 	Public Shared Function IDFromURI(asURI As String) As String
 		Dim _Ret = String.Empty
 
-		If Not String.IsNullOrWhiteSpace(asURI) AndAlso asURI.StartsWith("https://wwshare.services.wirtgen-group.com/", StringComparison.OrdinalIgnoreCase) AndAlso
+		If Not String.IsNullOrWhiteSpace(asURI) AndAlso asURI.StartsWith(ShareHostSetting, StringComparison.OrdinalIgnoreCase) AndAlso
 		 Uri.IsWellFormedUriString(asURI, UriKind.Absolute) Then
 			Dim _URI = New Uri(asURI)
 			_Ret = System.Web.HttpUtility.ParseQueryString(_URI.Query)("md5")

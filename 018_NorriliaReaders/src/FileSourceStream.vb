@@ -3,7 +3,7 @@
 ''' along with itself. Only OpenStream() and OpenStream(0) work.
 ''' </summary>
 Public NotInheritable Class FileSourceStream
-	Inherits FileSource
+	Inherits LORDATIX.FileSource
 
 	Private Property SourceStream As System.IO.Stream
 

@@ -183,7 +183,7 @@ Public NotInheritable Class FileSourceZip : Inherits FileSource
             ' Extract the file into the temp directory.
             Using loOutStream As FileStream = File.Create(Me.TempFile)
                 ' Get the input stream of the file in the zip and write all its data to the temp file.
-                Using loInStream As Stream = Me.OpenStream()
+                Using loInStream As Stream = Me.OpenStream(aiIndex)
                     ' The Using blocks close both streams before the size check below, so the
                     ' temp file length is final when it is read.
                     loInStream.CopyTo(loOutStream)
@@ -191,8 +191,7 @@ Public NotInheritable Class FileSourceZip : Inherits FileSource
             End Using
 
             ' The temp file must be the same size of the file in the zip archive.
-            If Utility.GetFileSize(Me.TempFile) = Me.UncompressedLength Then
-                ' UncompressedLength is the Size of entry 0 as recorded by Update.
+            If Utility.GetFileSize(Me.TempFile) = Me.ZipFile.EntryByIndex(aiIndex).Size Then
                 Return True
             Else
                 ' Errors detected, delete corrupted temp file.
@@ -298,6 +297,32 @@ Public NotInheritable Class FileSourceZipEntry : Inherits FileSource
     Public Overrides Function OpenStream() As Stream
         ' Opens the selected entry, not entry 0.
         Return Me.ZipFile.GetInputStream(Me._EntryIndex)
+    End Function
+
+    ''' <summary>
+    ''' Index 0 is the selected entry, the only one in Paths.
+    ''' </summary>
+    Public Overrides Function OpenStream(aiIndex As Integer) As Stream
+        If aiIndex <> 0 Then Throw New ArgumentOutOfRangeException(NameOf(aiIndex), "Must be 0.")
+        Return Me.OpenStream()
+    End Function
+
+    ''' <summary>
+    ''' Opens another entry of the same archive by its path (e.g. settings stored beside the data
+    ''' file); Nothing when there is no such entry.
+    ''' </summary>
+    Public Overrides Function OpenStream(asPath As String) As Stream
+        Dim liEntryIndex As Integer = Me.ZipFile.FindEntry(asPath, True)
+        If liEntryIndex = -1 Then Return Nothing
+        Return Me.ZipFile.GetInputStream(liEntryIndex)
+    End Function
+
+    Public Overrides Function RetrieveFile(aiIndex As Integer) As Boolean
+        Return aiIndex = 0 AndAlso Me.RetrieveFile()
+    End Function
+
+    Public Overrides Function RetrieveFile(asPath As String) As Boolean
+        Return Me.Paths.Count > 0 AndAlso String.Equals(asPath, Me.Paths(0), StringComparison.OrdinalIgnoreCase) AndAlso Me.RetrieveFile()
     End Function
 
     ''' <summary>

@@ -384,7 +384,7 @@ Public NotInheritable Class HammReader : Inherits DataFileReaderBase
             loDataFile.Timestamp.SetValues(loStorage.DateTime.AsSegment)
 
             ' HMVs
-            DirectCast(loDataFile.DataSourceAsSingle(eDataSource.HMV), ArrayProperty(Of Single)).SetValues(loStorage.HMV.AsSegment())
+            DirectCast(loDataFile.DataSourceAsSingle(eDataSource.HmvIcmv), ArrayProperty(Of Single)).SetValues(loStorage.HMV.AsSegment())
 
             ' Vibe Frequency
             loDataFile.Frequency.SetValues(loStorage.Frequency.AsSegment(), eUnit.Frequency)

@@ -149,22 +149,22 @@ Friend NotInheritable Class ImportedData
     Friend Sub AddValues(ByVal aoValues As Dictionary(Of Short, ImportedDataValue))
         For Each loEntry As KeyValuePair(Of Short, ImportedDataValue) In aoValues
             Select Case loEntry.Value.DataTypeID
-                Case TdsDataTypeID.UInt8
+                Case TdsDataTypeID.TdsByte
                     ' Every key in aoValues must already be a tag in DataBlockArrays, or the
                     ' lookup throws KeyNotFoundException. Data types not listed here are skipped.
                     AddValue(_DataBlockArrays(loEntry.Key).ValuesByte, loEntry.Value.ValueByte)
-                Case TdsDataTypeID.Boolean
+                Case TdsDataTypeID.TdsBoolean
                     ' Boolean shares the byte array with UInt8 and takes its value from ValueByte.
                     AddValue(_DataBlockArrays(loEntry.Key).ValuesByte, loEntry.Value.ValueByte)
-                Case TdsDataTypeID.Double
+                Case TdsDataTypeID.TdsDouble
                     AddValue(_DataBlockArrays(loEntry.Key).ValuesDouble, loEntry.Value.ValueDouble)
-                Case TdsDataTypeID.Int32
+                Case TdsDataTypeID.TdsInt32
                     AddValue(_DataBlockArrays(loEntry.Key).ValuesInt32, loEntry.Value.ValueInt32)
-                Case TdsDataTypeID.Int64
+                Case TdsDataTypeID.TdsInt64
                     AddValue(_DataBlockArrays(loEntry.Key).ValuesInt64, loEntry.Value.ValueInt64)
-                Case TdsDataTypeID.Single
+                Case TdsDataTypeID.TdsSingle
                     AddValue(_DataBlockArrays(loEntry.Key).ValuesSingle, loEntry.Value.ValueSingle)
-                Case TdsDataTypeID.DateTime
+                Case TdsDataTypeID.TdsTimestamp
                     ' DateTime values are stored as their Ticks in the Int64 array, so readers
                     ' must convert them back from ticks.
                     AddValue(_DataBlockArrays(loEntry.Key).ValuesInt64, loEntry.Value.ValueDateTime.Ticks)

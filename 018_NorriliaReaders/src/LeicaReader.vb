@@ -792,14 +792,14 @@ Public NotInheritable Class LeicaReader
         If loData.Timestamp.Count = 0 Then
           .SampleWidth.SetValue(0.0F)
         Else
-          .SampleWidth.SetValue(Geometry.GeometryUtils.LineLength(loData.LeftX.SourceArray(0), loData.LeftY.SourceArray(0), loData.RightX.SourceArray(0), loData.RightY.SourceArray(0)), eUnit.Meters)
+          .SampleWidth.SetValue(CSng(Geometry.GeometryUtils.LineLength(loData.LeftX.SourceArray(0), loData.LeftY.SourceArray(0), loData.RightX.SourceArray(0), loData.RightY.SourceArray(0))), eUnit.Meters)
         End If
 
         ' Set File's Time.  Use First Value to create Array.
         .Timestamp.SetValues(loData.Timestamp.AsSegment)
 
         If lbICMVDetected Then
-          CType(.DataSourceAsSingle(eDataSource.ICMVx1), ArrayProperty(Of Single)).SetValues(loData.ICMV.AsSegment)
+          CType(.DataSourceAsSingle(eDataSource.LeicaIcmv), ArrayProperty(Of Single)).SetValues(loData.ICMV.AsSegment)
 
           .Frequency.SetValues(loData.Frequency.AsSegment, loSignals(eSignal.Frequency).Unit)
           .Amplitude.SetValues(loData.Amplitude.AsSegment, loSignals(eSignal.Amplitude).Unit)

@@ -162,7 +162,7 @@ Public NotInheritable Class PlnReader
         Dim loFile As DataFile = Nothing
         Dim seHeaderSection As eHeaderSection
         ' CCV is assumed unless the header names CMV.
-        Dim seDataSource As eDataSource = eDataSource.CompactorIntegratedCompactionValue
+        Dim seDataSource As eDataSource = eDataSource.CcvIcmv
         Dim llLF As Integer
 
         Try
@@ -212,9 +212,9 @@ Public NotInheritable Class PlnReader
                         llDesignID = LookupTables.Item(eLookupTable.DesignName).Add(id.Substring(llLF).Trim)
                     ElseIf id.StartsWith("Compactor Measurement Value=", StringComparison.OrdinalIgnoreCase) Then
                         If id.EndsWith("=CCV", StringComparison.OrdinalIgnoreCase) Then
-                            seDataSource = eDataSource.CompactorIntegratedCompactionValue
+                            seDataSource = eDataSource.CcvIcmv
                         ElseIf id.EndsWith("=CMV", StringComparison.OrdinalIgnoreCase) Then
-                            seDataSource = eDataSource.CompactorMeasurementValue
+                            seDataSource = eDataSource.TopconIcmv
                         End If
                     End If
                 End If

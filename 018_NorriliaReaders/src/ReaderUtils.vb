@@ -26,7 +26,7 @@ Public NotInheritable Class ReaderUtils
     ''' <summary>
     ''' Gets or sets the application wide only LoggerFactory instance.
     ''' </summary>
-    Public Shared Property LoggerFactory As Microsoft.Extensions.Logging.ILoggerFactory
+    Public Shared Property LoggerFactory As Microsoft.Extensions.Logging.ILoggerFactory = Microsoft.Extensions.Logging.Abstractions.NullLoggerFactory.Instance
 
     ''' <summary>
     ''' The private constructor stops instances being made, since all members are shared.
@@ -81,7 +81,7 @@ Public NotInheritable Class ReaderUtils
 
         ' Only fills a category that is not set yet. A category that was already assigned is
         ' never overwritten.
-        If aoMachineCategory.Value = eMachineCategory.NotSet Then
+        If aoMachineCategory.GetValue() = eMachineCategory.NotSet Then
             Select Case aiMachineType
 
                 ' These types stay NotSet, which matches the Case Else of
@@ -90,14 +90,14 @@ Public NotInheritable Class ReaderUtils
                      eMachineType.ExternalFiles
                     ' Don't set
                 Case eMachineType.ElectricBatchPlant
-                    aoMachineCategory.Value = eMachineCategory.Paving
+                    aoMachineCategory.SetValue(eMachineCategory.Paving)
                 Case eMachineType.BlueFleet, eMachineType.CTMS,
                      eMachineType.DigiCone, eMachineType.Dodge, eMachineType.Echo,
                      eMachineType.GCS900, eMachineType.Sitewatch,
                      eMachineType.SVETA
-                    aoMachineCategory.Value = eMachineCategory.RollPass
+                    aoMachineCategory.SetValue(eMachineCategory.RollPass)
                 Case eMachineType.CompressorTruck
-                    aoMachineCategory.Value = eMachineCategory.Drilling
+                    aoMachineCategory.SetValue(eMachineCategory.Drilling)
             End Select
         End If
     End Sub

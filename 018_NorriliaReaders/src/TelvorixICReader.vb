@@ -616,19 +616,19 @@ Public NotInheritable Class TelvorixICReader
               Case 2
                 'Eviba
                 ' Orig ICMV in mm2, do not convert
-                .DataSourceAsSingle(eDataSource.ICMV_M2).SetValues(aoData.ICMV.AsSegment, ColumnInfos(eColumn.ICMV).Unit)
+                .DataSourceAsSingle(eDataSource.EvibIcmv).SetValues(aoData.ICMV.AsSegment, ColumnInfos(eColumn.ICMV).Unit)
 
               Case 4
                 'HMV
-                .DataSourceAsSingle(eDataSource.HMV).SetValues(aoData.ICMV.AsSegment)
+                .DataSourceAsSingle(eDataSource.HmvIcmv).SetValues(aoData.ICMV.AsSegment)
 
               Case 5
                 'CCV
-                .DataSourceAsSingle(eDataSource.CCV).SetValues(aoData.ICMV.AsSegment)
+                .DataSourceAsSingle(eDataSource.CcvIcmv).SetValues(aoData.ICMV.AsSegment)
 
               Case 9
                 'MCI
-                .DataSourceAsSingle(eDataSource.MCI).SetValues(aoData.ICMV.AsSegment)
+                .DataSourceAsSingle(eDataSource.MciIcmv).SetValues(aoData.ICMV.AsSegment)
 
               Case Else 'AS_GD-677: no icmv for unsupported type.
 

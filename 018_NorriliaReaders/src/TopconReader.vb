@@ -532,7 +532,7 @@ Public NotInheritable Class TopconReader
                 ' ICMV, frequency and amplitude are written only if at least one row had all
                 ' three values valid.
                 If lbICMVPresent Then
-                    .DataSourceAsSingle(eDataSource.ICMV).SetValues(loStorage.Icmv.AsSegment)
+                    .DataSourceAsSingle(eDataSource.TopconIcmv).SetValues(loStorage.Icmv.AsSegment)
                     .Frequency.SetValues(loStorage.Frequency.AsSegment, Columns(eColumn.Frequency).Unit)
                     .Amplitude.SetValues(loStorage.Amplitude.AsSegment, Columns(eColumn.Amplitude).Unit)
                 End If

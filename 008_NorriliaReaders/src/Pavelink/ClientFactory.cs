@@ -13,6 +13,9 @@ namespace Norrilia.Readers.Pavelink
 
     public class ClientFactory : IClientFactory
     {
+        /// <summary>Server setting; the default is the service's own address.</summary>
+        public static string BaseUriSetting { get; set; } = "https://pavelink.topcon.io/v1/";
+
         private readonly Uri _baseUri;
 
         /// <summary>
@@ -31,7 +34,7 @@ namespace Norrilia.Readers.Pavelink
             // The trailing slash matters: relative paths such as "token" or
             // "thermalmappers/tracks" are appended to the environment segment rather than
             // replacing it.
-            _baseUri = new Uri("https://pavelink.topcon.io/v1/" + environment + "/");
+            _baseUri = new Uri(BaseUriSetting + environment + "/");
         }
 
         public Client CreateClient(string clientId, SecureString clientSecret)

@@ -99,8 +99,7 @@ namespace Norrilia.Readers.Sitelink2Api {
             // The verifier is Base64Url-encoded, and that encoded text is what goes into both the
             // challenge and the token exchange.
             codeVerifier = Base64UrlEncoder.Encode(codeVerifier);
-            var codeChallenge = Pkce.GenerateCodeChallenge(codeVerifier);
-            codeChallenge = Base64UrlEncoder.Encode(codeChallenge);
+            var codeChallenge = Base64UrlEncoder.Encode(Pkce.GenerateCodeChallenge(codeVerifier));
 
             //--- Redirect the user to the authorization page
             var link = GenerateAuthorizationLink(codeChallenge, AuthorizationRedirectUri, stateGuid);

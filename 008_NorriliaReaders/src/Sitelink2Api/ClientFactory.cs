@@ -2,6 +2,12 @@ using System;
 
 namespace Norrilia.Readers.Sitelink2Api {
     public class ClientFactory : IClientFactory {
+        /// <summary>Server settings; the defaults are the service's own addresses.</summary>
+        public static string ApiUriSetting { get; set; } = @"https://api.sitelink.topcon.com/";
+        public static string AuthUriSetting { get; set; } = @"https://sitelink.topcon.com/";
+        public static string QaApiUriSetting { get; set; } = @"https://qa-api.sitelink.topcon.com/";
+        public static string QaAuthUriSetting { get; set; } = @"https://qa.sitelink.topcon.com/";
+
         public Client CreateClient(ClientConfiguration config, AccessToken token) {
             // Uses the wildcard "+" on port 80 under the Temporary_Listen_Addresses path, while
             // the redirect URI uses localhost on the same path.
@@ -18,14 +24,14 @@ namespace Norrilia.Readers.Sitelink2Api {
             if(isQa) {
                 ClientId = "<qa-client-id>";
                 ClientSecret = "<qa-client-secret>";
-                APIUri = @"https://qa-api.sitelink.topcon.com/";
-                AuthUri = @"https://qa.sitelink.topcon.com/";
+                APIUri = QaApiUriSetting;
+                AuthUri = QaAuthUriSetting;
             }
             else {
                 ClientId = "<client-id>";
                 ClientSecret = "<client-secret>";
-                APIUri = @"https://api.sitelink.topcon.com/";
-                AuthUri = @"https://sitelink.topcon.com/";
+                APIUri = ApiUriSetting;
+                AuthUri = AuthUriSetting;
             }
 
             return new ClientConfiguration {

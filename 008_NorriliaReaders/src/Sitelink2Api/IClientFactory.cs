@@ -1,4 +1,3 @@
-using Norrilia.Readers.Sitelink2Api.Authorization;
 
 namespace Norrilia.Readers.Sitelink2Api
 {
