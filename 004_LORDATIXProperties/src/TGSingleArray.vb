@@ -194,6 +194,13 @@ Public Class TGSingleArray
 
   Public Overloads Overrides Sub SetValues(ByVal aoNewValues() As Single, ByVal aiUnit As eUnit)
 
+    ' An array without a unit takes the caller's unit, as the first SetUnit does.
+    If Not Me.NumericInfo.HasUnits Then
+      If aiUnit <> eUnit.None Then Me.SetUnit(aiUnit, False)
+      Me.SetValues(aoNewValues)
+      Return
+    End If
+
     If aiUnit = Me.NumericInfo.Unit.ID Then
       Me.SetValues(aoNewValues)
       Return
@@ -247,6 +254,8 @@ Public Class TGSingleArray
       Return
     End If
 
+    ' An array without a unit takes the caller's unit, as the first SetUnit does.
+    If Not Me.NumericInfo.HasUnits Then Me.SetUnit(aUnitID, False)
     If aUnitID = Me.NumericInfo.Unit.ID OrElse aoNewValues.Count = 0 Then
       Me.SetValues(aoNewValues)
       Return

@@ -37,6 +37,17 @@ Public Enum eDataType
   DTInt16Array = 22
   DTInt64 = 23
   DTInt64Array = 24
+  ' Other names the Norrilia.Common files give the same types (Text/Float/Array: string, single,
+  ' string array; the TG, edt and tdg prefixes name the same kinds).
+  [Byte] = DTByte : ByteArray = DTByteArray : [Int32] = DTInt32 : Int32Array = DTInt32Array
+  [Single] = DTSingle : SingleArray = DTSingleArray : [Double] = DTDouble : DoubleArray = DTDoubleArray
+  [String] = DTString : StringArray = DTStringArray : DateTime = DTDateTime : DateTimeArray = DTDateTimeArray
+  [Boolean] = DTBoolean : Color = DTColor : Text = DTString : Float = DTSingle : Array = DTStringArray
+  TGString = DTString : TGBoolean = DTBoolean : TGSingle = DTSingle : TGDoubleArray = DTDoubleArray
+  edtBoolean = DTBoolean : edtDateTime = DTDateTime : edtString = DTString
+  tdgBoolean = DTBoolean : tdgDateTime = DTDateTime : tdgDateTimeArray = DTDateTimeArray : tdgDouble = DTDouble
+  tdgDoubleArray = DTDoubleArray : tdgInt32 = DTInt32 : tdgInt32Array = DTInt32Array : tdgSingle = DTSingle
+  tdgSingleArray = DTSingleArray
 End Enum
 
 '=================================================================================================
@@ -456,6 +467,19 @@ Public NotInheritable Class TaggedDataStorage
     WriteHeader(aoWriter, aoProperty, True)
     WriteData(aoWriter, aoProperty, True, aIncludeMappedData)
 
+  End Sub
+
+  ''' <summary>Short forms: WriteData/WriteHeader write parallel data (no serial prefixes) as ReadParallelData reads it; no mapped data.</summary>
+  Public Shared Sub Write(aoProperty As PropertyBase, aoWriter As BinaryWriter)
+    Write(aoProperty, aoWriter, False)
+  End Sub
+
+  Public Shared Sub WriteData(aoBinaryWriter As BinaryWriter, aoProperty As PropertyBase)
+    WriteData(aoBinaryWriter, aoProperty, False, False)
+  End Sub
+
+  Public Shared Sub WriteHeader(aoBinaryWriter As BinaryWriter, aoProperty As PropertyBase)
+    WriteHeader(aoBinaryWriter, aoProperty, False)
   End Sub
 
   '----------------------------------------------------------------------------------------------------------------------------------

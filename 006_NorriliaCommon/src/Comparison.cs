@@ -45,32 +45,32 @@ public sealed class Comparison : TGInt32
     {
         switch (Value)
         {
-            case eComparison.EQUALS:
+            case eComparison.Equal:
                 {
                     return Strings.ComparisonEqual;
                 }
 
-            case eComparison.GTHAN:
+            case eComparison.GreaterThan:
                 {
                     return Strings.ComparisonGreaterThan;
                 }
 
-            case eComparison.GTHANEQ:
+            case eComparison.GreaterThanOrEqual:
                 {
                     return Strings.ComparisonGreaterThanOrEqual;
                 }
 
-            case eComparison.LTHAN:
+            case eComparison.LessThan:
                 {
                     return Strings.ComparisonLessThan;
                 }
 
-            case eComparison.LTHANEQ:
+            case eComparison.LessThanOrEqual:
                 {
                     return Strings.ComparisonlessThanOrEqual;
                 }
 
-            case eComparison.COMP_UNDEFINED:
+            case eComparison.Undefined:
                 {
                     return Strings.ComparisonUndefined;
                 }
@@ -81,23 +81,23 @@ public sealed class Comparison : TGInt32
 
     /// <summary>
     /// Accepts only the exact symbols "=", "&gt;", "&gt;=", "&lt;" and "&lt;="; null, blank, padded
-    /// or unknown text gives COMP_UNDEFINED.
+    /// or unknown text gives Undefined.
     /// </summary>
     public static eComparison Parse(string Value)
     {
         if (string.IsNullOrWhiteSpace(Value))
         {
-            return eComparison.COMP_UNDEFINED;
+            return eComparison.Undefined;
         }
 
         return Value switch
         {
-            "=" => eComparison.EQUALS,
-            ">" => eComparison.GTHAN,
-            ">=" => eComparison.GTHANEQ,
-            "<" => eComparison.LTHAN,
-            "<=" => eComparison.LTHANEQ,
-            _ => eComparison.COMP_UNDEFINED,
+            "=" => eComparison.Equal,
+            ">" => eComparison.GreaterThan,
+            ">=" => eComparison.GreaterThanOrEqual,
+            "<" => eComparison.LessThan,
+            "<=" => eComparison.LessThanOrEqual,
+            _ => eComparison.Undefined,
         };
     }
 }

@@ -53,7 +53,7 @@ namespace Norrilia.Common
             AllowEvents = false;
             FillColor = Color.Black;
             Threshold = 0f;
-            StartComparison = eComparison.GTHANEQ;
+            StartComparison = eComparison.GreaterThanOrEqual;
             AllowEvents = true;
         }
 

@@ -9,4 +9,5 @@ public enum SaveResult
 	Success = 1,
 	Failed = 2,
 	OutOfDiskSpace = 3,
+	Fail = Failed,
 }

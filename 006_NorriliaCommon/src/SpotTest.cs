@@ -11,6 +11,7 @@ using Norrilia.Readers;
 
 namespace Norrilia.Common
 {
+  using TaggedDataStorage = LORDATIX.Properties.TaggedDataStorage;
   /// <summary>
   /// An instance of a spot test
   /// </summary>
@@ -564,7 +565,7 @@ namespace Norrilia.Common
     {
       if (aoStream == null)
       {
-        return eFileImportResult.StreamDoesNotContainSpotTestData;
+        return eFileImportResult.NoValidData;
       }
 
       BinaryReader loReader = null;
@@ -584,7 +585,7 @@ namespace Norrilia.Common
         var liData = loReader.ReadInt32();
         if (liData != 1)
         {
-          return eFileImportResult.UnsupportedFileVersion;
+          return eFileImportResult.UnrecognizedVersion;
         }
 
         // Stays 0 when no DATS section is read, which selects the oldest header layout for a DATP
@@ -631,7 +632,7 @@ namespace Norrilia.Common
                 liData = loReader.ReadInt32(); //signature id 
                 if (liData != ciVersionTagID)
                 {
-                  return eFileImportResult.FileContainsUnsupportedData;
+                  return eFileImportResult.Incompatible;
                 }
 
                 liData = loReader.ReadInt32(); //version property length
@@ -648,7 +649,7 @@ namespace Norrilia.Common
                 break;
               }
             default:
-              return eFileImportResult.FileContainsUnsupportedData;
+              return eFileImportResult.Incompatible;
           }
         }
 

@@ -279,13 +279,13 @@ namespace Norrilia.Common
 				case Readers.eComparison.GreaterThan:
 					isMatch = value > threshold;
 					break;
-				case Readers.eComparison.GreaterThanEqualTo:
+				case Readers.eComparison.GreaterThanOrEqual:
 					isMatch = value >= threshold;
 					break;
 				case Readers.eComparison.LessThan:
 					isMatch = value < threshold;
 					break;
-				case Readers.eComparison.LessThanEqualTo:
+				case Readers.eComparison.LessThanOrEqual:
 					isMatch = value <= threshold;
 					break;
 				default:
@@ -296,7 +296,7 @@ namespace Norrilia.Common
 			float distance = -1;
 			if ( isMatch )
 			{
-				distance = Math.Abs( value - threshold );
+				distance = System.Math.Abs( value - threshold );
 			}
 
 			return distance;

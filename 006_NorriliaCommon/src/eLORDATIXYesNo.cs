@@ -1,10 +1,15 @@
 namespace Norrilia.Common;
 
 /// <summary>
-/// There is no zero member, so default(eLORDATIXYesNo) is neither Yes nor No.
+/// Unknown (0) is the default, neither Yes nor No; the native library relies on Yes = 1, No = 2.
 /// </summary>
 public enum eLORDATIXYesNo
 {
+	Unknown = 0,
 	eLORDATIXYes = 1,
-	eLORDATIXNo = 2
+	eLORDATIXNo = 2,
+	Yes = eLORDATIXYes,
+	No = eLORDATIXNo,
+	isYES = eLORDATIXYes,
+	isNO = eLORDATIXNo
 }
