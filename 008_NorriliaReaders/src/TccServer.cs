@@ -60,8 +60,9 @@ namespace Norrilia.Readers
             StopDate = new TGDateTime((int)eProperty.StopDate, "StopDate");
             Properties.Add(StopDate);
 
-            // UnselectedKeys is not added to Properties, so Write and Read leave it out.
+            // The files the user left out are kept with the settings (Write and Read).
             UnselectedKeys = new TGStringArray((int)eProperty.UnselectedKeys, "UnselectedKeys");
+            Properties.Add(UnselectedKeys);
 
             StartDate.SetValue(DateTime.Now.Date);
             StopDate.SetValue(DateTime.Now.Date);

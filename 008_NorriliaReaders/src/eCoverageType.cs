@@ -13,6 +13,19 @@ namespace Norrilia.Readers
 
         // Names the readers use: a raw trace along time is RawData (heading and speed are derived for it).
         Linear = RawData, DirectRaw = RawData, Trace = RawData, Compaction = RawData, TelvorixICLog = RawData,
-        Passes = AllPasses, TelvorixICGrid = AllPasses, ConstructedSurface = FinalCoverage, IndividualPasses = IndividualPass
+        Passes = AllPasses, TelvorixICGrid = AllPasses, ConstructedSurface = FinalCoverage, IndividualPasses = IndividualPass,
+
+        // Names Norrilia.Common uses: views over all passes, the final coverage, one pass; a paver's and a
+        // dielectric profiler's data are their raw traces.
+        All = AllPasses, PlacementDate = AllPasses, ExistingDataCoverage = AllPasses, FullCoverage = FinalCoverage,
+        Pass = IndividualPass, PaverCoverage = RawData, CMV = RawData, Standard = RawData,
+        /// <summary>Area totals (always compatible with a compactor's files)</summary>
+        AreaTotal = 5,
+        /// <summary>Spatial coverage analysis</summary>
+        Spatial = 6,
+        /// <summary>Analysis key of compaction (historical) curves</summary>
+        HistoricalCurve = 7,
+        /// <summary>Analysis key of coverage polygons</summary>
+        CoveragePoly = 8
     }
 }

@@ -24,6 +24,9 @@ namespace Norrilia.Readers
         FileIsEmpty = NoValidData, DataFilteredOut = NoValidData, FailedNoDataInSelectedTimeRange = NoValidData,
         NoResult = Undefined, InvalidGpsQuality = NoValidData, InvalidCoordinateSystem = CoordinateProcessingFailed,
         InvalidData = Failed, EncodingError = Failed, ReadError = Failed, Exception = Failed, ErrorOccured = Failed,
-        FailedUnhandledException = Failed, DataSourceNotExisting = Failed, ProjectCreationExtentsTooLarge = Failed
+        FailedUnhandledException = Failed, DataSourceNotExisting = Failed, ProjectCreationExtentsTooLarge = Failed,
+
+        // Alignment import states (Norrilia.Common): read but not yet taken, coordinates rejected, not readable.
+        None = Undefined, Read = 100, Converted = 101, UnableToRead = 102
     }
 }

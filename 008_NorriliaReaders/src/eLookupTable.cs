@@ -14,6 +14,7 @@ namespace Norrilia.Readers
 
         // Names the readers use.
         Machines = Machine, MachineIDs = Machine, Equipment = Machine, MachineProfileShort = Machine,
-        DesignNames = DesignName, Layers = DesignName, Workflow = DesignName
+        DesignNames = DesignName, Layers = DesignName, Workflow = DesignName,
+        ImportedFile = File, MachineIDLookupTable = Machine, DesignIDLookupTable = DesignName, Datalot = DesignName
     }
 }

@@ -25,6 +25,14 @@ namespace Norrilia.Readers
         /// <summary>As-built survey</summary>
         AsBuilt = 7,
         /// <summary>Passport</summary>
-        Passport = 8
+        Passport = 8,
+
+        // Names Norrilia.Common uses: the paver-mounted thermal profiler (units, filter defaults, analyzer,
+        // AASHTO control machine, multi-sensor rows) and the dielectric profiler.
+        Paver = PavingThermalProfiler, C532 = PavingThermalProfiler, Pmtp = PavingThermalProfiler,
+        Norrilia = PavingThermalProfiler, Mat = PavingThermalProfiler, Control = PavingThermalProfiler,
+        MultiSensor = PavingThermalProfiler, Dielectric = DielectricProfiler, MillingMachine = DielectricProfiler,
+        /// <summary>Legend sets of machines no reader produces</summary>
+        Barrel = 100, RegularBreaker = 101, RipRap = 102
     }
 }

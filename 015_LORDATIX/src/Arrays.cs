@@ -38,8 +38,12 @@ namespace LORDATIX
 
 		/// <summary>Reads byteLength bytes from the stream into the target, starting at element targetIndex.</summary>
 		public static void CopyFrom<T>(Stream aoStream, int aiByteLength, T[] aoTarget, int aiTargetIndex)
+			=> CopyFrom(aoStream, aiByteLength, (Array)aoTarget, aiTargetIndex);
+
+		/// <summary>Reads byteLength bytes from the stream into an array of primitives, starting at element targetIndex.</summary>
+		public static void CopyFrom(Stream aoStream, int aiByteLength, Array aoTarget, int aiTargetIndex)
 		{
-			int liOffset = aiTargetIndex * Marshal.SizeOf(typeof(T));
+			int liOffset = aiTargetIndex * Marshal.SizeOf(aoTarget.GetType().GetElementType());
 			byte[] laBuffer = new byte[System.Math.Min(System.Math.Max(aiByteLength, 1), ChunkBytes)];
 			while (aiByteLength > 0)
 			{
@@ -49,6 +53,12 @@ namespace LORDATIX
 				liOffset += liRead;
 				aiByteLength -= liRead;
 			}
+		}
+
+		/// <summary>Writes each source value times the scalar to the same index of the target (may be the source).</summary>
+		public static void MultiplyByScalar(double afScalar, double[] aoSource, double[] aoTarget)
+		{
+			for (int i = 0; i < aoSource.Length; i++) aoTarget[i] = aoSource[i] * afScalar;
 		}
 
 		/// <summary>An array of the given length holding the value in every element.</summary>

@@ -77,6 +77,12 @@ namespace LORDATIX
 			if (!string.IsNullOrEmpty(asFile) && File.Exists(asFile)) File.Delete(asFile);
 		}
 
+		/// <summary>Deletes a folder with its contents if it exists; an empty path does nothing.</summary>
+		public static void DeleteDirectory(string asFolder)
+		{
+			if (!string.IsNullOrEmpty(asFolder) && Directory.Exists(asFolder)) Directory.Delete(asFolder, true);
+		}
+
 		/// <summary>Creates a new empty file with a unique name in the folder and returns its path.</summary>
 		public static string GetTempFileName(string asFolder)
 		{

@@ -5,7 +5,8 @@ using LORDATIX;
 namespace LORDATIX
 {
 	/// <summary>
-	/// Source backed by a single file on disk. Every index or path overload returns that same file.
+	/// Source backed by a single file on disk. Every index overload returns that same file; a path
+	/// overload only the file's own name (other files, e.g. "Server.xml", are not in this source).
 	/// </summary>
 	public sealed class FileSourceUncompressed : FileSource
 	{
@@ -51,7 +52,7 @@ namespace LORDATIX
 
 		public override Stream OpenStream(string asPath)
 		{
-			return this.OpenStream();
+			return string.Equals(asPath, this.Paths[0], System.StringComparison.OrdinalIgnoreCase) ? this.OpenStream() : null;
 		}
 
 		public override bool RetrieveFile()

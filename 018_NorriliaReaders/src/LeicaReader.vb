@@ -436,9 +436,7 @@ Public NotInheritable Class LeicaReader
                       loSRSMatch = GeoFramework.KnownSpatialReferences.FromUTMZoneID(liEPSGCode, GeoFramework.eHemisphere.South)
                     End If
                   End If
-                End If
-
-                If lasColumns.Length > 2 Then
+                ElseIf lasColumns.Length > 2 Then
                   If Int32.TryParse(lasColumns(lasColumns.Length - 2), NumberStyles.Integer, NumberFormatInfo.InvariantInfo, liEPSGCode) Then
                     loSRSMatch = GeoFramework.KnownSpatialReferences.FromStatePlaneZoneID(liEPSGCode)
                   End If

@@ -1,11 +1,15 @@
 Imports System.IO
 Imports System.Threading
+Imports System.Xml
 Imports ICSharpCode.SharpZipLib.GZip
 Imports ICSharpCode.SharpZipLib.Zip
 Imports LORDATIX
+Imports LORDATIX.GeoFramework
 Imports LORDATIX.Units
 Imports Norrilia.Readers
 Imports TaggedDataStorage
+Imports TELVORIX.PaveIR.PPM.Logging
+Imports TELVORIX.PaveIR.PPM.SDK
 Imports Xunit
 
 ''' <summary>
@@ -16,9 +20,13 @@ Public Class ReaderImportTests
     Implements IDisposable
 
     Private ReadOnly mTemp As String = Path.Combine(Path.GetTempPath(), "readers-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly mTables As New LookupTables()
 
     Public Sub New()
         Directory.CreateDirectory(mTemp)
+        For Each iTable As eLookupTable In {eLookupTable.Machine, eLookupTable.DesignName}
+            mTables.Add(iTable, New DynamicTable(CInt(iTable)), False)
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -29,18 +37,15 @@ Public Class ReaderImportTests
         Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", asName)
     End Function
 
-    ''' <summary>Runs one file through the manager and its reader.</summary>
-    Private Function Import(asFile As String) As FileImportResult
-        Dim oTables As New LookupTables()
-        For Each iTable As eLookupTable In {eLookupTable.Machine, eLookupTable.DesignName}
-            oTables.Add(iTable, New DynamicTable(CInt(iTable)), False)
-        Next
-        Using oManager As New FileSourceManagerDataFile({asFile}, mTemp, New ServerCollection()) With {.LookupTables = oTables, .MappingPath = mTemp}
+    ''' <summary>Runs one file through the manager and its reader; aoSrs stands for the user's choice of system.</summary>
+    Private Function Import(asFile As String, Optional aoServers As ServerCollection = Nothing, Optional aoSrs As SpatialReferenceSystem = Nothing) As FileImportResult
+        Using oManager As New FileSourceManagerDataFile({asFile}, mTemp, If(aoServers, New ServerCollection())) With {.LookupTables = mTables, .MappingPath = mTemp}
             oManager.DetermineFileTypes()
             Dim oReader = DirectCast(oManager.CreateReader(0), DataFileReaderBase)
             Assert.NotNull(oReader)
             Dim oSettings As FileInitialization = oReader.CreateImportSettings(oManager, oManager.FileSources(0))
             oSettings.DrumWidth.SetValue(2.0F, eUnit.Meter)
+            If aoSrs IsNot Nothing Then oSettings.PrimarySRS = New SpatialReferenceSystem(aoSrs, oSettings.DistanceUnit)
             Dim oResult As New FileImportResult()
             oReader.ImportData(oManager, 0, oSettings, oResult, CancellationToken.None)
             Return oResult
@@ -53,14 +58,45 @@ Public Class ReaderImportTests
         Return sPath
     End Function
 
+    Private Shared Sub Zip(asArchive As String, asPassword As String, ParamArray aoEntries() As KeyValuePair(Of String, Byte()))
+        Using oZip As New ZipOutputStream(File.Create(asArchive))
+            oZip.Password = asPassword
+            For Each oEntry In aoEntries
+                oZip.PutNextEntry(New ZipEntry(oEntry.Key))
+                oZip.Write(oEntry.Value, 0, oEntry.Value.Length)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>Checks the imported file; afFirst is the first value of aiSource, read in aiUnit.</summary>
+    Private Shared Sub AssertImported(aoResult As FileImportResult, aiCategory As eMachineCategory, aiCoverage As eCoverageType,
+                                      aiRows As Integer, aiSource As eDataSource, aiUnit As eUnit, afFirst As Single,
+                                      Optional aoMore As Action(Of DataFile) = Nothing)
+        Assert.True(aoResult.Result = eFileImportResult.Success, aoResult.Result.ToString() & " " & aoResult.Exception?.ToString())
+        Using oFile As DataFile = aoResult.File
+            Assert.Equal(aiCategory, oFile.MachineCategory.GetValue())
+            Assert.Equal(aiCoverage, oFile.CoverageType.GetValue())
+            Assert.Equal(aiRows, oFile.Timestamp.Length)
+            Assert.Equal(afFirst, oFile.DataSourceAsSingle(aiSource).GetValues(aiUnit)(0), 2)
+            ' Northings are stored in metres (a feet value would be above 1.3e7 here).
+            Assert.InRange(oFile.Northing.GetValues()(0), 4000000.0, 6000000.0)
+            aoMore?.Invoke(oFile)
+        End Using
+    End Sub
+
     <Theory>
-    <InlineData("roller.csvr", "", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.BomagIcmv, 80.0F)>
-    <InlineData("ic.csv", "", eMachineCategory.Compactor, eCoverageType.RawData, 2, eDataSource.CcvIcmv, 25.0F)>
-    <InlineData("roller.csvr", ".zip", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.BomagIcmv, 80.0F)>
-    <InlineData("roller.csvr", ".gz", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.BomagIcmv, 80.0F)>
-    <InlineData("roller.csvr", ".vetaimport", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.BomagIcmv, 80.0F)>
+    <InlineData("roller.csvr", "", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.BomagIcmv, eUnit.None, 80.0F)>
+    <InlineData("roller.csvr", ".zip", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.BomagIcmv, eUnit.None, 80.0F)>
+    <InlineData("roller.csvr", ".gz", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.BomagIcmv, eUnit.None, 80.0F)>
+    <InlineData("roller.csvr", ".vetaimport", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.BomagIcmv, eUnit.None, 80.0F)>
+    <InlineData("roller.csva", "", eMachineCategory.Compactor, eCoverageType.AllPasses, 2, eDataSource.BomagIcmv, eUnit.None, 70.0F)>
+    <InlineData("ic.csv", "", eMachineCategory.Compactor, eCoverageType.RawData, 2, eDataSource.CcvIcmv, eUnit.None, 25.0F)>
+    <InlineData("roller_AMD.vexp", "", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.HmvIcmv, eUnit.None, 45.0F)>
+    <InlineData("passes.txt", "", eMachineCategory.Compactor, eCoverageType.AllPasses, 2, eDataSource.DynapacIcmv, eUnit.None, 42.0F)>
+    <InlineData("roller.cgt", "", eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.LeicaIcmv, eUnit.None, 55.0F)>
+    <InlineData("roller.pln", "", eMachineCategory.Compactor, eCoverageType.FinalCoverage, 3, eDataSource.CcvIcmv, eUnit.None, 35.0F)>
     Public Sub ImportsSampleFile(asName As String, asWrapper As String, aiCategory As eMachineCategory, aiCoverage As eCoverageType,
-                                 aiRows As Integer, aiIcmv As eDataSource, afFirstIcmv As Single)
+                                 aiRows As Integer, aiSource As eDataSource, aiUnit As eUnit, afFirst As Single)
         Dim sFile As String = Copy(asName, asName)
         Select Case asWrapper
             Case ".gz"
@@ -69,27 +105,50 @@ Public Class ReaderImportTests
                 End Using
                 sFile &= ".gz"
             Case ".zip", ".vetaimport"
-                Dim sArchive As String = Path.ChangeExtension(sFile, asWrapper)
-                Using oZip As New ZipOutputStream(File.Create(sArchive))
-                    ' The import archive carries the program's own password.
-                    If asWrapper = ".vetaimport" Then oZip.Password = "<VETAIMPORT_ARCHIVE_PASSWORD>"
-                    oZip.PutNextEntry(New ZipEntry(asName))
-                    Dim abData() As Byte = File.ReadAllBytes(sFile)
-                    oZip.Write(abData, 0, abData.Length)
-                End Using
-                sFile = sArchive
+                ' The import archive carries the program's own password.
+                Zip(Path.ChangeExtension(sFile, asWrapper), If(asWrapper = ".vetaimport", "<VETAIMPORT_ARCHIVE_PASSWORD>", Nothing),
+                    New KeyValuePair(Of String, Byte())(asName, File.ReadAllBytes(sFile)))
+                sFile = Path.ChangeExtension(sFile, asWrapper)
         End Select
 
-        Dim oResult As FileImportResult = Import(sFile)
+        AssertImported(Import(sFile), aiCategory, aiCoverage, aiRows, aiSource, aiUnit, afFirst)
+    End Sub
 
-        Assert.True(oResult.Result = eFileImportResult.Success, oResult.Result.ToString() & " " & oResult.Exception?.ToString())
-        Using oFile As DataFile = oResult.File
-            Assert.Equal(aiCategory, oFile.MachineCategory.GetValue())
-            Assert.Equal(aiCoverage, oFile.CoverageType.GetValue())
-            Assert.Equal(aiRows, oFile.Timestamp.Length)
-            Assert.Equal(afFirstIcmv, oFile.DataSourceAsSingle(aiIcmv).GetValues()(0))
-            Assert.True(oFile.Northing.GetValues()(0) > 4000000.0, "northing in metres")
-        End Using
+    ''' <summary>
+    ''' A Topcon CSV needs its site (time zone, tasks, layers): from Server.xml beside it in an
+    ''' archive, or else from the project's servers. Task 5 maps to layer 7, named "A".
+    ''' </summary>
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub ImportsTopconFileWithItsSite(abArchive As Boolean)
+        Dim oServer As New TopconServer()
+        oServer.SelectedSiteJSON.SetValue("{""id"":""1"",""name"":""Site"",""uuid"":""u"",""timeZone"":""Europe/Berlin"",""link"":[]}")
+        oServer.TasksJSON.SetValue("{""tasks"":[{""id"":5,""asbuiltLayerId"":7}]}")
+        oServer.LayersJSON.SetValue("{""layers"":[{""id"":7,""name"":""A""}]}")
+        Dim oServers As New ServerCollection()
+        Dim sFile As String = Copy("topcon.csv", "topcon.csv")
+        If abArchive Then
+            Using oXml As New MemoryStream()
+                Using oWriter As XmlWriter = XmlWriter.Create(oXml)
+                    oServer.Write(oWriter)
+                End Using
+                Zip(Path.ChangeExtension(sFile, ".zip"), Nothing, New KeyValuePair(Of String, Byte())("topcon.csv", File.ReadAllBytes(sFile)),
+                    New KeyValuePair(Of String, Byte())("Server.xml", oXml.ToArray()))
+            End Using
+            sFile = Path.ChangeExtension(sFile, ".zip")
+        Else
+            oServers.Add(oServer)
+        End If
+
+        Dim oResult As FileImportResult = Import(sFile, oServers, KnownSpatialReferences.FromUTMZoneID(32, eHemisphere.North))
+
+        ' Times are UTC in the file and local to the site in the DataFile.
+        AssertImported(oResult, eMachineCategory.Compactor, eCoverageType.RawData, 3, eDataSource.TopconIcmv, eUnit.None, 60.0F,
+                       Sub(f)
+                           Assert.Equal(New Date(2024, 5, 1, 12, 0, 0), f.Timestamp.GetValue(0))
+                           Assert.Equal("A", mTables(eLookupTable.DesignName)(f.DesignName.GetValue(0)))
+                       End Sub)
     End Sub
 
     <Fact>
@@ -135,6 +194,28 @@ Public Class ReaderImportTests
             Assert.Equal(New Single() {20, 21, 22}, oFile.DataSourceAsSingle(eDataSource.CcvIcmv).GetValues())
             Assert.InRange(oFile.Northing.GetValues()(2) - oFile.Northing.GetValues()(0), 2.0, 2.5)
         End Using
+    End Sub
+
+    ''' <summary>A Pave-IR project written by the log writer: one point per sensor spot and row.</summary>
+    <Fact>
+    Public Sub ImportsThermalProjectWrittenByLogfileWriter()
+        Dim oLog As New LogfileV7 With {.FileName = Path.Combine(mTemp, "paving.paveproj"), .NumberOfSensors = 2, .SensorDistance = 0.25,
+                                        .StartTime = New Date(2024, 5, 1, 12, 0, 0), .Data = New List(Of ISampleRow)}
+        For I As Integer = 0 To 2
+            Dim oRow As New SampleRow(I + 1)
+            oRow.CreateSampleSpots({150.0F + I, 140.0F})
+            oRow.SetDistance(I * 0.5)
+            oRow.SetGPS(11.5, 48.1 + I * 0.000005)
+            oRow.SetUtcDateTime(oLog.StartTime.AddSeconds(I))
+            oLog.Data.Add(oRow)
+        Next
+        Using oDone As New ManualResetEventSlim()
+            oLog.BeginWrite(Sub(r) oDone.Set())
+            Assert.True(oDone.Wait(TimeSpan.FromSeconds(60)))
+        End Using
+
+        AssertImported(Import(oLog.FileName), eMachineCategory.PavingThermalProfiler, eCoverageType.RawData, 6,
+                       eDataSource.IcmvSurfaceTemperature, eUnit.Celsius, 150.0F)
     End Sub
 
 End Class

@@ -118,9 +118,20 @@ namespace LORDATIX.Units
 			Add(eUnit.SQFeetFeetPerCycle, loPsdEl, false, 6, "ft²/(cycle/ft)", "Square Feet per Cycle per Foot");
 			Add(eUnit.SpcWtMPaPerMeter, loSpcWt, true, 3, "MPa/m", "Megapascals per Meter");
 			Add(eUnit.SpcWtPsiPerInch, loSpcWt, false, 3, "psi/in", "Pounds per Square Inch per Inch");
-			foreach (eUnit liQuantity in new[] { eUnit.Location, eUnit.CoordinateQuantity, eUnit.DistanceQuantity, eUnit.HeightQuantity,
-				eUnit.SeparationHeightQuantity, eUnit.SampleAreaQuantity, eUnit.VelocityQuantity, eUnit.DistancePerTime,
-				eUnit.DistancePerFrequency, eUnit.DEFAULT_VELOCITY, eUnit.Temperature, eUnit.DeltaTemperature, eUnit.Frequency, eUnit.Level })
+			// Quantity names: the unit the callers store that quantity in (coordinates and locations in
+			// meters; amplitude and sample sizes in inches, mm and feet; temperatures in °F as in
+			// "Temperature >= 180F"; impacts per foot = vpm / (ft/min)).
+			Add(eUnit.Location, loDistance, true, 2, "m", "Meters", eUnit.Meters);
+			Add(eUnit.CoordinateQuantity, loDistance, true, 2, "m", "Meters", eUnit.Meters);
+			Add(eUnit.DistanceQuantity, loDistance, true, 2, "m", "Meters", eUnit.Meters);
+			Add(eUnit.SeparationHeightQuantity, loDistance, false, 2, "in", "Inches", eUnit.Inches);
+			Add(eUnit.HeightQuantity, loDistance, true, 1, "mm", "Millimeters", eUnit.Millimeters);
+			Add(eUnit.SampleAreaQuantity, loDistance, false, 2, "ft", "Feet", eUnit.Feet);
+			Add(eUnit.Temperature, loTemp, false, 1, "°F", "Degrees Fahrenheit", eUnit.Fahrenheit);
+			Add(eUnit.DeltaTemperature, loDelta, false, 1, "°F", "Degrees Fahrenheit", eUnit.FahrenheitDelta);
+			Add(eUnit.Frequency, loFrequency, false, 0, "vpm", "Vibrations per Minute", eUnit.VibrationsPerMinute);
+			Add(eUnit.DistancePerTime, loVelocity, false, 1, "ft/min", "Feet per Minute", eUnit.FeetPerMinute);
+			foreach (eUnit liQuantity in new[] { eUnit.VelocityQuantity, eUnit.DistancePerFrequency, eUnit.DEFAULT_VELOCITY, eUnit.Level })
 			{
 				Add(liQuantity, null, true, 2, "", liQuantity.ToString());
 			}

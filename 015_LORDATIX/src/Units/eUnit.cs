@@ -3,8 +3,8 @@ namespace LORDATIX.Units
 	/// <summary>
 	/// Units of measure. The callers spell many units several ways; every spelling of one unit is an
 	/// alias with that unit's value, so one unit has one number (values are stored in files).
-	/// Names ending in Quantity, and Location/Temperature/Frequency/Level, stand for a quantity whose
-	/// unit the data carries itself; they are kept as their own values and convert to nothing else.
+	/// Names ending in Quantity, and Location/Temperature/Frequency/..., keep their own values; most
+	/// have the size of the unit their callers store the quantity in (UnitConversion lists them).
 	/// </summary>
 	public enum eUnit
 	{
@@ -52,8 +52,8 @@ namespace LORDATIX.Units
 		// Time and frequency
 		Second = 50, SECON = Second,
 		Minutes = 51,
-		Hertz = 52, eHertz = Hertz,
-		VibrationsPerMinute = 53, HertzUS = VibrationsPerMinute,
+		Hertz = 52, eHertz = Hertz, HertzUS = Hertz,
+		VibrationsPerMinute = 53,
 		StampsMinute = 54,
 
 		// Ratios and counts
