@@ -117,7 +117,7 @@ Public NotInheritable Class CircleFilter
         Me.Properties.AllowNotifications = False
         ' Notifications are off while defaults are set, so building a filter raises no change
         ' events. They are turned back on once the defaults are in place.
-        Me.Variable.SetValue(eExtendedDataSource.MachineLocation)
+        Me.Variable.SetValue(eFilterVariable.Circle)
         Me.CenterEasting.NumericInfo.InitializeUnits(eUnit.Meters)
         Me.CenterNorthing.NumericInfo.InitializeUnits(eUnit.Meters)
         Me.Radius.NumericInfo.InitializeUnits(eUnit.Meters, eUnit.Minutes, eUnit.Meters)
@@ -181,7 +181,7 @@ Public NotInheritable Class CircleFilter
     ''' Narrows indexes in place to the points inside the circle. An empty list returns True without
     ''' converting the center. A failed conversion returns False and leaves indexes unchanged.
     ''' </summary>
-    Public Function Filter(dataX As IReadOnlyList(Of Double), dataY As IReadOnlyList(Of Double), aoSRS As SpatialReferenceSystem, indexes As LORDATIX.Collections.FixedList(Of Integer)) As Boolean
+    Public Overloads Function Filter(dataX As IReadOnlyList(Of Double), dataY As IReadOnlyList(Of Double), aoSRS As SpatialReferenceSystem, indexes As LORDATIX.Collections.FixedList(Of Integer)) As Boolean
 
         If indexes.Count = 0 Then Return True
 
@@ -288,7 +288,7 @@ Public NotInheritable Class CircleFilter
     ''' afX and afY are expressed in aoSRS. Returns 0 if the center cannot be converted or the
     ''' native call throws, because liMatchCount then keeps its default.
     ''' </summary>
-    Friend Function Filter(ByVal afX() As Double, ByVal afY() As Double, aoSRS As SpatialReferenceSystem, aiMatches() As Integer) As Integer
+    Friend Overloads Function Filter(ByVal afX() As Double, ByVal afY() As Double, aoSRS As SpatialReferenceSystem, aiMatches() As Integer) As Integer
         '
         Dim liMatchCount As Integer
         Dim laCenter(1) As Double

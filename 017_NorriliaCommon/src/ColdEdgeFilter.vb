@@ -7,7 +7,7 @@ Imports LORDATIX.Units
 Imports Norrilia.Languages
 
 Public NotInheritable Class ColdEdgeFilter
-    Inherits Norrilia.Common.Filter
+    Inherits FilterBase
 #Region "Enumerations"
     Private Enum eProperty
         Name = 1
@@ -27,7 +27,7 @@ Public NotInheritable Class ColdEdgeFilter
         Properties.AllowNotifications = False
         Name.SetValue(Strings.ColdEdgeFilter)
         Method.SetValue(eColdEdgeFilterMethod.None)
-        Variable.SetValue(eFilterVariable.Temperature)
+        Variable.SetValue(eFilterVariable.ColdEdgeAndBracket)
         IsApplicable.SetValue(True)
         MyBase.IsValid = True
         'Re-enable events
@@ -78,7 +78,7 @@ Public NotInheritable Class ColdEdgeFilter
 
 #Region "Functions"
 
-    Friend Overrides Function Copy(abUseNewKeys As Boolean) As Filter
+    Friend Overrides Function Copy(abUseNewKeys As Boolean) As FilterBase
         Dim loCopy As New ColdEdgeFilter
         Me.CopyTo(loCopy, abUseNewKeys)
         Return (loCopy)
@@ -964,7 +964,7 @@ Public NotInheritable Class ColdEdgeFilter
     ''' <summary>
     ''' Only Method is compared. Name, Variable and IsApplicable do not affect a match.
     ''' </summary>
-    Friend Overrides Function Matches(ByVal aoComparison As Filter) As Boolean
+    Friend Overrides Function Matches(ByVal aoComparison As FilterBase) As Boolean
         If (TypeOf aoComparison Is ColdEdgeFilter = False) Then
             Return (False)
         End If

@@ -966,7 +966,7 @@ Friend NotInheritable Class CompactorAnalyzer
         Else
             laFootprint(0) = aoView.FootprintMeters.Height
             laFootprint(1) = aoView.FootprintMeters.Width
-            loFilterInputs = New FilterInputs(CurrentMachineProject.ImportedFiles, CurrentMachineProject.LookupTables.Item(eLookupTable.Alignment))
+            loFilterInputs = New FilterInputs(CurrentMachineProject.ImportedFiles, CurrentMachineProject.LookupTables.Item(eLookupTable.File))
             Dim loLevels = CurrentMachineProject.DataLegends(eDataSource.Pass).Levels
             ' The pass legend levels become coverage bins. The first bin starts at level 0's
             ' lower bound and has an upper bound of -1. Each middle bin runs from its own

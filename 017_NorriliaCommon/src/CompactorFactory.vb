@@ -147,7 +147,7 @@ Public NotInheritable Class CompactorFactory
     Dim loUnits As UnitInformation = Workspace.Options.CurrentUnits.MachineUnits.Item(Readers.eMachineCategory.Roller)
     Dim loFilters As FilterCollection = Workspace.Options.SelectedFilterDefaults.Filters.Item(Readers.eMachineCategory.Roller)
 
-    Dim loFilter As c = loFilters.Find(eFilterVariable.Amplitude)
+    Dim loFilter As FilterBase = loFilters.Find(eFilterVariable.Amplitude)
     ' The object returned by Copy(True) is what gets added, not the object held in the defaults
     ' collection.
     loFilter = loFilter.Copy(True)
@@ -267,7 +267,7 @@ Public NotInheritable Class CompactorFactory
     Dim loUnits As UnitInformation = Workspace.Options.CurrentUnits.MachineUnits.Item(Readers.eMachineCategory.Roller)
     Dim loFilters As FilterCollection = Workspace.Options.SelectedFilterDefaults.Filters.Item(Readers.eMachineCategory.Roller)
 
-    Dim loFilter As c = loFilters.Find(eFilterVariable.FileID)
+    Dim loFilter As FilterBase = loFilters.Find(eFilterVariable.FileID)
     loFilter = loFilter.Copy(True)
     aoFilter.DataFilter.Add(loFilter)
 
@@ -284,7 +284,7 @@ Public NotInheritable Class CompactorFactory
   ''' </summary>
   Friend Shared Sub InitializeFilter(ByVal aoFilter As Common.OverrideFilter)
 
-    Dim loFilter As c
+    Dim loFilter As FilterBase
     Dim loUnits As UnitInformation = Workspace.Options.CurrentUnits.MachineUnits.Item(Readers.eMachineCategory.Roller)
     Dim loFilters As FilterCollection = Workspace.Options.SelectedFilterDefaults.Filters.Item(Readers.eMachineCategory.Roller)
 

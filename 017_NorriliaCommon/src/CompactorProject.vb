@@ -229,8 +229,8 @@ Public NotInheritable Class CompactorProject
           loFileSources.DetermineFileTypes()
           ' These counts decide which version family is checked below: raw-data importer and
           ' processor, or all-passes.
-          liRawDataCount = loFileSources.FileTypeCount(Category, eProjectFileType.RawData)
-          liAutoTypeCount = loFileSources.FileTypeCount(Category, eProjectFileType.AutoPass)
+          liRawDataCount = loFileSources.FileTypeCount(Category, eCoverageType.RawData)
+          liAutoTypeCount = loFileSources.FileTypeCount(Category, eCoverageType.AllPasses)
 
           ' Only the first imported source's reader supplies the versions for the whole project.
           loRawFileReader = TryCast(loFileSources.CreateReader(0), DataFileReaderBase)

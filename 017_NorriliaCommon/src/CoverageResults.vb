@@ -135,31 +135,31 @@ Public NotInheritable Class CoverageResults
     End With
 
     With Me.BinPercentage
-      .SetUnit(eUnit.PercentFull)
+      .SetUnit(eUnit.PercentFull, False)
     End With
 
     With Me.BinCompactionArea
-      .SetUnit(eUnit.AcresMetric)
+      .SetUnit(eUnit.AcresMetric, False)
     End With
 
     ' The percentage shows one decimal place. The area values below show none.
     With Me.SelectionPercentCovered
-      .SetUnit(eUnit.PercentFull)
+      .SetUnit(eUnit.PercentFull, False)
       .NumericInfo.NumberDecimalDigits = 1
     End With
 
     With Me.SelectionAreaCovered
-      .SetUnit(eUnit.AcresMetric)
+      .SetUnit(eUnit.AcresMetric, False)
       .NumericInfo.NumberDecimalDigits = 0
     End With
 
     With Me.SelectionArea
-      .SetUnit(eUnit.AcresMetric)
+      .SetUnit(eUnit.AcresMetric, False)
       .NumericInfo.NumberDecimalDigits = 0
     End With
 
     With Me.Length
-      .SetUnit(eUnit.Feet)
+      .SetUnit(eUnit.Feet, False)
     End With
 
     ' All four bin arrays get the same size, so index i in each one refers to the same bin.

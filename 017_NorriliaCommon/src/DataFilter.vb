@@ -15,7 +15,7 @@ Imports Norrilia.Readers
 ''' any other change raises Changed with the key.
 ''' </summary>
 Public NotInheritable Class DataFilter
-	Implements Generic.IEnumerable(Of FilterParameter)
+	Implements Generic.IEnumerable(Of FilterBase)
 	Implements LORDATIX.Collections.IKey(Of String)
 
 #Region " Events "
@@ -40,7 +40,7 @@ Public NotInheritable Class DataFilter
 
 #Region " Fields "
 
-	Private _Items As Collection(Of FilterParameter)
+	Private _Items As Collection(Of FilterBase)
 	Private _Properties As PropertyCollection
 	Private msKey As String
 	Private _IsThermal As Boolean
@@ -56,7 +56,7 @@ Public NotInheritable Class DataFilter
 		Me.Properties.Add(eProperty.Name, "Name", eDataType.Text)
 		Me.Properties.Add(eProperty.GeneratorID, "GeneratorID", eDataType.Text)
 		AddHandler Me.Properties.PropertyChanged, New LORDATIX.GenericEventHandler(Of PropertyBase, PropertyChangedEventArgs)(AddressOf Properties_PropertyChanged)
-		Me._Items = New Collection(Of FilterParameter)()
+		Me._Items = New Collection(Of FilterBase)()
 	End Sub
 
 	Public Sub New(ByVal asKey As String)
@@ -95,7 +95,7 @@ Public NotInheritable Class DataFilter
 
 #Region " Properties "
 
-	Private ReadOnly Property Items As Collection(Of FilterParameter)
+	Private ReadOnly Property Items As Collection(Of FilterBase)
 		Get
 			Return _Items
 		End Get
@@ -134,11 +134,11 @@ Public NotInheritable Class DataFilter
 		End Get
 	End Property
 
-	Public ReadOnly Property ApplicableItems As Generic.IEnumerable(Of FilterParameter)
+	Public ReadOnly Property ApplicableItems As Generic.IEnumerable(Of FilterBase)
 		Get
-			Dim loItems As New Collection(Of FilterParameter)()
+			Dim loItems As New Collection(Of FilterBase)()
 
-			For Each loItem As FilterParameter In Me
+			For Each loItem As FilterBase In Me
 				If loItem.IsApplicable.GetValue() Then
 					loItems.Add(loItem)
 				End If
@@ -155,7 +155,7 @@ Public NotInheritable Class DataFilter
 	Default Public ReadOnly Property ItemAsByte(ByVal aiKey As eFilterVariable) As FilterParameterByte
 		Get
 
-			For Each Item As FilterParameter In Me.Items
+			For Each Item As FilterBase In Me.Items
 				If Item.Variable.GetValue() = aiKey Then
 					Return DirectCast(Item, FilterParameterByte)
 				End If
@@ -169,7 +169,7 @@ Public NotInheritable Class DataFilter
 	Public ReadOnly Property ItemAsInt32(ByVal aiKey As eFilterVariable) As FilterParameterInt32
 		Get
 
-			For Each Item As FilterParameter In Me.Items
+			For Each Item As FilterBase In Me.Items
 				If Item.Variable.GetValue() = aiKey Then
 					Return DirectCast(Item, FilterParameterInt32)
 				End If
@@ -183,7 +183,7 @@ Public NotInheritable Class DataFilter
 	Public ReadOnly Property ItemAsSingle(ByVal aiKey As eFilterVariable) As FilterParameterSingle
 		Get
 
-			For Each Item As FilterParameter In Me.Items
+			For Each Item As FilterBase In Me.Items
 				If Item.Variable.GetValue() = aiKey Then
 					Return DirectCast(Item, FilterParameterSingle)
 				End If
@@ -194,10 +194,10 @@ Public NotInheritable Class DataFilter
 		End Get
 	End Property
 
-	Public ReadOnly Property Parameter(ByVal aiKey As eFilterVariable) As FilterParameter
+	Public ReadOnly Property Parameter(ByVal aiKey As eFilterVariable) As FilterBase
 		Get
 
-			For Each Item As FilterParameter In Me.Items
+			For Each Item As FilterBase In Me.Items
 				If Item.Variable.GetValue() = aiKey Then
 					Return Item
 				End If
@@ -222,7 +222,7 @@ Public NotInheritable Class DataFilter
 	''' Sets Variable to aiKey before adding. Duplicate variables are not checked, and lookups
 	''' return the first match.
 	''' </summary>
-	Public Overloads Sub Add(ByVal aiKey As eFilterVariable, ByVal aoItem As FilterParameter)
+	Public Overloads Sub Add(ByVal aiKey As eFilterVariable, ByVal aoItem As FilterBase)
 
 		If aoItem Is Nothing Then _
 		Throw New ArgumentNullException(NameOf(aoItem))
@@ -233,7 +233,7 @@ Public NotInheritable Class DataFilter
 
 	End Sub
 
-	Public Overloads Sub Add(ByVal aoItem As FilterParameter)
+	Public Overloads Sub Add(ByVal aoItem As FilterBase)
 
 		If aoItem Is Nothing Then _
 		Throw New ArgumentNullException(NameOf(aoItem))
@@ -243,11 +243,11 @@ Public NotInheritable Class DataFilter
 
 	End Sub
 
-	Friend Sub Remove(ByVal aoFilter As FilterParameter)
+	Friend Sub Remove(ByVal aoFilter As FilterBase)
 		Me.Items.Remove(aoFilter)
 	End Sub
 
-	Public Function GetEnumerator() As Generic.IEnumerator(Of FilterParameter) Implements Generic.IEnumerable(Of FilterParameter).GetEnumerator
+	Public Function GetEnumerator() As Generic.IEnumerator(Of FilterBase) Implements Generic.IEnumerable(Of FilterBase).GetEnumerator
 		Return Me.Items.GetEnumerator()
 	End Function
 
@@ -277,7 +277,7 @@ Public NotInheritable Class DataFilter
 
 			PropertiesXmlReader.LoadData(Me.Properties, aoNavigator)
 
-			For Each loItem As FilterParameter In Me
+			For Each loItem As FilterBase In Me
 				lsPath = String.Format("Parameters/*[Property[@Name='Variable']/Value={0:d}]", loItem.Variable.GetValue())
 				loXml = aoNavigator.SelectSingleNode(lsPath)
 
@@ -378,7 +378,7 @@ Public NotInheritable Class DataFilter
 		PropertiesXmlWriter.Write(Me.Properties, aoWriter)
 
 		aoWriter.WriteStartElement("Parameters")
-		For Each loParameter As FilterParameter In Me.Items
+		For Each loParameter As FilterBase In Me.Items
 			loParameter.Write(aoWriter)
 		Next
 		aoWriter.WriteEndElement()
@@ -402,8 +402,8 @@ Public NotInheritable Class DataFilter
 			Return False
 		Else
 
-			For Each loOriginal As FilterParameter In Me.ApplicableItems
-				Dim loModified As FilterParameter = aoComparison.Parameter(loOriginal.Variable.GetValue())
+			For Each loOriginal As FilterBase In Me.ApplicableItems
+				Dim loModified As FilterBase = aoComparison.Parameter(loOriginal.Variable.GetValue())
 
 				If loModified Is Nothing OrElse loOriginal.IsApplicable.GetValue() <> loModified.IsApplicable.GetValue() OrElse
 				loOriginal.IsConfigured <> loModified.IsConfigured Then
@@ -417,8 +417,8 @@ Public NotInheritable Class DataFilter
 				End If
 			Next
 
-			For Each loModified As FilterParameter In aoComparison.ApplicableItems
-				Dim loOriginal As FilterParameter = Me.Parameter(loModified.Variable.GetValue())
+			For Each loModified As FilterBase In aoComparison.ApplicableItems
+				Dim loOriginal As FilterBase = Me.Parameter(loModified.Variable.GetValue())
 
 				If loOriginal Is Nothing OrElse loModified.IsApplicable.GetValue() <> loOriginal.IsApplicable.GetValue() OrElse loModified.IsConfigured <> loOriginal.IsConfigured Then
 					Return False
@@ -482,7 +482,7 @@ Public NotInheritable Class DataFilter
 			Throw New ArgumentNullException(NameOf(aoTarget))
 
 		For Each loItem In Me.Items
-			Dim loCopy As FilterParameter = loItem.Copy(True)
+			Dim loCopy As FilterBase = loItem.Copy(True)
 			aoTarget.Add(loCopy.Variable.GetValue(), loCopy)
 		Next
 
@@ -573,7 +573,7 @@ Public NotInheritable Class DataFilter
 
 	Friend Sub SetUnitSystem(ByVal aoUnits As UnitInformation)
 
-		For Each loItem As FilterParameter In Me.Items
+		For Each loItem As FilterBase In Me.Items
 			loItem.SetUnits(aoUnits)
 		Next
 

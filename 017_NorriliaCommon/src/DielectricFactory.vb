@@ -118,7 +118,7 @@ Public NotInheritable Class DielectricFactory
     Dim loUnits As UnitInformation = Workspace.Options.CurrentUnits.MachineUnits.Item(Readers.eMachineCategory.Dielectric)
     Dim loFilters As FilterCollection = Workspace.Options.SelectedFilterDefaults.Filters.Item(Readers.eMachineCategory.Dielectric)
 
-    Dim loFilter As c = loFilters.Find(eFilterVariable.AirVoids)
+    Dim loFilter As FilterBase = loFilters.Find(eFilterVariable.AirVoids)
     loFilter = loFilter.Copy(True)
     loFilter.SetUnits(loUnits)
     aoFilter.Add(loFilter)
@@ -166,7 +166,7 @@ Public NotInheritable Class DielectricFactory
 
     ' The operation data filter holds only the file, machine and sensor filters, none of which get
     ' SetUnits.
-    Dim loFilter As c = loFilters.Find(eFilterVariable.FileID)
+    Dim loFilter As FilterBase = loFilters.Find(eFilterVariable.FileID)
     loFilter = loFilter.Copy(True)
     aoFilter.DataFilter.Add(loFilter)
 
@@ -202,7 +202,7 @@ Public NotInheritable Class DielectricFactory
   Friend Shared Sub InitializeFilter(ByVal aoFilter As Common.OverrideFilter)
 
     Dim loFilters As FilterCollection = Workspace.Options.SelectedFilterDefaults.Filters.Item(Readers.eMachineCategory.Dielectric)
-    Dim loFilter As c = loFilters.Find(eFilterVariable.MachineID)
+    Dim loFilter As FilterBase = loFilters.Find(eFilterVariable.MachineID)
     loFilter = loFilter.Copy(True)
     aoFilter.DataFilter.Add(loFilter)
 

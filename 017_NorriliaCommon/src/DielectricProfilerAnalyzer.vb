@@ -138,71 +138,71 @@ Friend NotInheritable Class DielectricProfilerAnalyzer
             Case eDataSource.dZ1WaterContent
                 Dim laDataValues As ValueTuple(Of Single(), eUnit) = aoView.GetDataSingle(aiMeasurement)
                 ' Only the unit is recorded. The values are left as read.
-                InputDataInfo.SetUnit(laDataValues.Item2, blConvertValue:=False)
+                InputDataInfo.SetUnit(laDataValues.Item2, abConvert:=False)
 
                 CleanFilterResults(laGridIndex, laDataValues.Item1)
                 ' Values are read through the filtered index, so laValues(i) belongs to the
                 ' point at position i of laGridIndex.
-                laValues = laDataValues.Item1.GetValues(Of Single)(laGridIndex.AsSegment())
+                laValues = laDataValues.Item1.GetValues(laGridIndex.AsSegment())
                 loSetup.Correlation = True
                 loSetup.Distribution = True
                 loSetup.SublotsDistribution = True
 
             Case eDataSource.dZ2WaterContent
                 Dim laDataValues As ValueTuple(Of Single(), eUnit) = aoView.GetDataSingle(aiMeasurement)
-                InputDataInfo.SetUnit(laDataValues.Item2, blConvertValue:=False)
+                InputDataInfo.SetUnit(laDataValues.Item2, abConvert:=False)
 
                 CleanFilterResults(laGridIndex, laDataValues.Item1)
-                laValues = laDataValues.Item1.GetValues(Of Single)(laGridIndex.AsSegment())
+                laValues = laDataValues.Item1.GetValues(laGridIndex.AsSegment())
                 loSetup.Correlation = True
                 loSetup.Distribution = True
                 loSetup.SublotsDistribution = True
 
             Case eDataSource.SpatialDepthSingleLine
                 Dim laDataValues As ValueTuple(Of Single(), eUnit) = aoView.GetDataSingle(aiMeasurement)
-                InputDataInfo.SetUnit(laDataValues.Item2, blConvertValue:=False)
+                InputDataInfo.SetUnit(laDataValues.Item2, abConvert:=False)
 
                 CleanFilterResults(laGridIndex, laDataValues.Item1)
-                laValues = laDataValues.Item1.GetValues(Of Single)(laGridIndex.AsSegment())
+                laValues = laDataValues.Item1.GetValues(laGridIndex.AsSegment())
                 loSetup.Correlation = True
                 loSetup.Distribution = True
                 loSetup.SublotsDistribution = True
 
             Case eDataSource.dZ1OverburdenThickness
                 Dim laDataValues As ValueTuple(Of Single(), eUnit) = aoView.GetDataSingle(aiMeasurement)
-                InputDataInfo.SetUnit(laDataValues.Item2, blConvertValue:=False)
+                InputDataInfo.SetUnit(laDataValues.Item2, abConvert:=False)
 
                 CleanFilterResults(laGridIndex, laDataValues.Item1)
-                laValues = laDataValues.Item1.GetValues(Of Single)(laGridIndex.AsSegment())
+                laValues = laDataValues.Item1.GetValues(laGridIndex.AsSegment())
                 loSetup.Correlation = True
                 loSetup.Distribution = True
                 loSetup.SublotsDistribution = True
 
             Case eDataSource.dZ2OverburdenThickness
                 Dim laDataValues As ValueTuple(Of Single(), eUnit) = aoView.GetDataSingle(aiMeasurement)
-                InputDataInfo.SetUnit(laDataValues.Item2, blConvertValue:=False)
+                InputDataInfo.SetUnit(laDataValues.Item2, abConvert:=False)
 
                 CleanFilterResults(laGridIndex, laDataValues.Item1)
-                laValues = laDataValues.Item1.GetValues(Of Single)(laGridIndex.AsSegment())
+                laValues = laDataValues.Item1.GetValues(laGridIndex.AsSegment())
                 loSetup.Correlation = True
                 loSetup.Distribution = True
                 loSetup.SublotsDistribution = True
 
             Case eDataSource.Average_SpatialDepth_dZ1
                 Dim laDataValues As ValueTuple(Of Single(), eUnit) = aoView.GetDataSingle(eDataSource.Average_SpatialDepth_dZ1)
-                InputDataInfo.SetUnit(laDataValues.Item2, blConvertValue:=False)
+                InputDataInfo.SetUnit(laDataValues.Item2, abConvert:=False)
 
-                laValues = laDataValues.Item1.GetValues(Of Single)(laGridIndex.AsSegment())
+                laValues = laDataValues.Item1.GetValues(laGridIndex.AsSegment())
                 loSetup.Correlation = True
                 loSetup.Distribution = True
                 loSetup.SublotsDistribution = True
 
             Case eDataSource.OverburdenThickness
                 Dim laDataValues As ValueTuple(Of Single(), eUnit) = aoView.GetDataSingle(aiMeasurement)
-                InputDataInfo.SetUnit(laDataValues.Item2, blConvertValue:=False)
+                InputDataInfo.SetUnit(laDataValues.Item2, abConvert:=False)
 
                 CleanFilterResults(laGridIndex, laDataValues.Item1)
-                laValues = laDataValues.Item1.GetValues(Of Single)(laGridIndex.AsSegment())
+                laValues = laDataValues.Item1.GetValues(laGridIndex.AsSegment())
                 loSetup.Correlation = True
                 loSetup.Distribution = True
                 loSetup.SublotsDistribution = True
@@ -418,7 +418,7 @@ Friend NotInheritable Class DielectricProfilerAnalyzer
             ' With fewer than three points inside, statistics run on an empty array.
             If liCount > 2 Then
                 loSublotIndex = New ArraySegment(Of Int32)(laFilterResult, 0, liCount)
-                Dim larGI As New ArraySegment(Of Int32)(aiGroupIndexes.GetValues(Of Int32)(loSublotIndex))
+                Dim larGI As New ArraySegment(Of Int32)(aiGroupIndexes.GetValues(loSublotIndex))
 
                 ReDim laData(liCount - 1)
                 For lC As Int32 = 0 To liCount - 1

@@ -74,8 +74,8 @@ Public NotInheritable Class DifferentialResults
   ''' </summary>
   Friend Sub InitializeUnits(ByVal aoProperty As NumericInfo)
 
-    Me.MinValue.SetUnit(aoProperty.Unit.ID)
-    Me.MaxValue.SetUnit(aoProperty.Unit.ID)
+    Me.MinValue.SetUnit(aoProperty.Unit.ID, False)
+    Me.MaxValue.SetUnit(aoProperty.Unit.ID, False)
 
     With CType(Me.MinValue, TGSingle).NumericInfo
       .EnforcePrecision = True

@@ -118,7 +118,7 @@ Public NotInheritable Class DistanceFilter
         ' before comparing.
         Me.MinValue.SetUnit(eUnit.Meters, False)
         Me.MaxValue.SetUnit(eUnit.Meters, False)
-        Me.Variable.SetValue(eExtendedDataSource.MachineDistance)
+        Me.Variable.SetValue(eFilterVariable.Distance)
     End Sub
 
     Friend Overrides Function Copy(abUseNewKeys As Boolean) As FilterBase
@@ -135,6 +135,15 @@ Public NotInheritable Class DistanceFilter
     ''' Describes only the enabled bounds with their unit symbol. It returns an empty string when
     ''' neither bound is used, and Exclusion is not shown.
     ''' </summary>
+    ''' <summary>
+    ''' Applies this filter alone, the way DistanceFilterCollection applies each of its filters.
+    ''' </summary>
+    Friend Overrides Function Filter(aoView As MachineDataView, aoMatchedIndexes As LORDATIX.Collections.FixedList(Of Integer), aoFilterInputs As FilterInputs) As Boolean
+        Dim loSingle As New DistanceFilterCollection()
+        loSingle.Add(Me)
+        Return loSingle.Filter(aoView, aoMatchedIndexes, aoFilterInputs)
+    End Function
+
     Public Overrides Function ToString() As String
 
         Dim lsName As New StringBuilder

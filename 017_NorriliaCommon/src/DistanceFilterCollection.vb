@@ -64,7 +64,7 @@ Public NotInheritable Class DistanceFilterCollection
         Dim laMatches() As Integer = aoView.GetIndex(aoMatchedIndexes.AsSegment()).Array
         ' Item2 is the unit of the stored distances. Bounds are read in that unit so comparisons
         ' match; for example, a 1 km bound against data in meters compares as 1000.
-        Dim loUnitVal = aoView.GetDataSingle(eExtendedDataSource.MachineDistance)
+        Dim loUnitVal = aoView.GetDataSingle(eDataSource.Distance)
         laValues = loUnitVal.Item1
 
         For Each loFilter As DistanceFilter In Me

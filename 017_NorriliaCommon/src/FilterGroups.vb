@@ -165,7 +165,7 @@ Public NotInheritable Class CombinedFilterGroup
 		' variable overwritten, not just the first.
 		For Each oParameter In aoOverride.DataFilter.ApplicableItems.Where(Function(aoItem) aoItem.IsConfigured)
 			Dim bMatch As Boolean = False
-			Dim oTargetSource As Comparison = Me.DataFilter.Parameter(oParameter.Variable.GetValue)
+			Dim oTargetSource As FilterBase = Me.DataFilter.Parameter(oParameter.Variable.GetValue)
 			If oTargetSource IsNot Nothing Then
 				bMatch = True
 				oParameter.CopyTo(oTargetSource, True)
@@ -181,7 +181,7 @@ Public NotInheritable Class CombinedFilterGroup
 			End If
 			If bMatch = False Then
 				'Copy the override comparison and insert it into the target DataFilter if we didn't find a match
-				Dim oCopy As Comparison = oParameter.Copy(True)
+				Dim oCopy As FilterBase = oParameter.Copy(True)
 				DataFilter.Add(oCopy.Variable.GetValue, oCopy)
 			End If
 		Next

@@ -237,6 +237,10 @@ Public Class FilterLibrary
       Next
     End If
 
+    ' The null group is written by Write and read back here.
+    Dim loNullGroup = aoXML.SelectSingleNode("NullFilterGroup/*")
+    If loNullGroup IsNot Nothing Then Me.NullFilterGroup.Read(loNullGroup)
+
     Dim loLibraryCollection As New FilterLibraryCollection(aoProject.FilterLibrary)
     For Each loMachine In aoProject.MachineProjects
       loLibraryCollection.Add(loMachine.Category, loMachine.FilterLibrary)

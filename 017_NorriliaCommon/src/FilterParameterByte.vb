@@ -8,7 +8,7 @@ Imports Norrilia.Readers
 ''' Define filter parameter that compares a byte value against a list of bytes
 ''' </summary>
 Public NotInheritable Class FilterParameterByte
-  Inherits FilterParameter
+  Inherits FilterBase
 
 #Region "Members"
   ''' <summary>
@@ -169,7 +169,7 @@ Public NotInheritable Class FilterParameterByte
   ''' values they hold. Otherwise the value lists must be equal regardless of order, duplicates
   ''' included: {1,1,2} does not match {1,2}. Variable and Comparison are not compared.
   ''' </summary>
-  Friend Overrides Function Matches(ByVal aoComparison As FilterParameter) As Boolean
+  Friend Overrides Function Matches(ByVal aoComparison As FilterBase) As Boolean
     If aoComparison Is Nothing Then Return False
     Dim loComparison As FilterParameterByte = CType(aoComparison, FilterParameterByte)
 
@@ -227,7 +227,7 @@ Public NotInheritable Class FilterParameterByte
     IsValid = True
   End Sub
 
-  Friend Overloads Overrides Function Copy(ByVal abUseNewKeys As Boolean) As FilterParameter
+  Friend Overloads Overrides Function Copy(ByVal abUseNewKeys As Boolean) As FilterBase
     Dim loNewParameter As New FilterParameterByte
     CopyTo(loNewParameter, abUseNewKeys)
     Return loNewParameter

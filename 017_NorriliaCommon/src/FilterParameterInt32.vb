@@ -5,7 +5,7 @@ Imports LORDATIX.Units
 Imports Norrilia.Readers
 
 Public Class FilterParameterInt32
-       Inherits Comparison
+       Inherits FilterBase
 
 	#Region " Public Properties "
 	''' <summary>
@@ -23,9 +23,9 @@ Public Class FilterParameterInt32
 		SelectAll = 14
 	End Enum
 
-	Public ReadOnly Property Comparison As Norrilia.Readers.Comparison
+	Public ReadOnly Property Comparison As Comparison
 		Get
-			Return Properties.ItemAs(Of Norrilia.Readers.Comparison)(eProperty.Comparison)
+			Return Properties.ItemAs(Of Comparison)(eProperty.Comparison)
 		End Get
 	End Property
 
@@ -85,7 +85,7 @@ Public Class FilterParameterInt32
 	#Region " Constructor "
 	Public Sub New()
 		Properties.Add(New FilterVariable(eProperty.Variable, NameOf(eProperty.Variable)))
-		Properties.Add(New Norrilia.Readers.Comparison(eProperty.Comparison, NameOf(eProperty.Comparison)))
+		Properties.Add(New Comparison(eProperty.Comparison, NameOf(eProperty.Comparison)))
 		Properties.Add(eProperty.IsApplicable, NameOf(IsApplicable), eDataType.Boolean)
 		Properties.Add(eProperty.SelectedValues, NameOf(SelectedValues), eDataType.Int32Array)
 		Properties.Add(eProperty.Name, NameOf(Name), eDataType.String)
@@ -101,7 +101,7 @@ Public Class FilterParameterInt32
 #End Region
 
        #Region " Public Sub "
-	Friend Overrides Function Copy(abUseNewKeys As Boolean) As Comparison
+	Friend Overrides Function Copy(abUseNewKeys As Boolean) As FilterBase
 		Dim oCopy As New FilterParameterInt32
            CopyTo(oCopy, abUseNewKeys)
            Return oCopy
@@ -173,7 +173,7 @@ Public Class FilterParameterInt32
 	''' are not compared. A Comparison of another type throws InvalidCastException on this
 	''' conversion.
 	''' </summary>
-	Friend Overrides Function Matches(aoComparison As Comparison) As Boolean
+	Friend Overrides Function Matches(aoComparison As FilterBase) As Boolean
 		If aoComparison Is Nothing Then Return False
 		Dim oTarget As FilterParameterInt32 = aoComparison
 		If SelectAll.GetValue = True AndAlso oTarget.SelectAll.GetValue = True Then Return True
@@ -226,7 +226,7 @@ Public Class FilterParameterInt32
    End Class
 
    Public NotInheritable Class FilterParameterSingle
-       Inherits Comparison
+       Inherits FilterBase
 
        #Region " Public Properties "
        Private Enum eProperty
@@ -254,13 +254,13 @@ Public Class FilterParameterInt32
 		End Get
 	End Property
 
-	Public ReadOnly Property MinComparison As Norrilia.Readers.Comparison
+	Public ReadOnly Property MinComparison As Comparison
 		Get
 			Return Properties.Item(eProperty.MinComparison)
 		End Get
 	End Property
 
-	Public ReadOnly Property MaxComparison As Norrilia.Readers.Comparison
+	Public ReadOnly Property MaxComparison As Comparison
 		Get
 			Return Properties.Item(eProperty.MaxComparison)
 		End Get
@@ -306,8 +306,8 @@ Public Class FilterParameterInt32
 		Properties.Add(eProperty.MinValue, NameOf(MinValue), eDataType.Single)
 		Properties.Add(eProperty.MaxValue, NameOf(MaxValue), eDataType.Single)
 		Properties.Add(eProperty.IsApplicable, NameOf(IsApplicable), eDataType.Boolean)
-		Properties.Add(New Norrilia.Readers.Comparison(eProperty.MinComparison, NameOf(eProperty.MinComparison)))
-		Properties.Add(New Norrilia.Readers.Comparison(eProperty.MaxComparison, NameOf(eProperty.MaxComparison)))
+		Properties.Add(New Comparison(eProperty.MinComparison, NameOf(eProperty.MinComparison)))
+		Properties.Add(New Comparison(eProperty.MaxComparison, NameOf(eProperty.MaxComparison)))
 		Properties.Add(eProperty.Name, NameOf(Name), eDataType.String)
 		Properties.Add(eProperty.IsSelected, NameOf(IsSelected), eDataType.Boolean)
 	End Sub
@@ -321,7 +321,7 @@ Public Class FilterParameterInt32
 #End Region
 
        #Region " Public Sub "
-       Friend Overrides Function Copy(abUseNewKeys As Boolean) As Comparison
+       Friend Overrides Function Copy(abUseNewKeys As Boolean) As FilterBase
 		Dim oCopy As New FilterParameterSingle
            CopyTo(oCopy, abUseNewKeys)
            Return oCopy
@@ -392,7 +392,7 @@ Public Class FilterParameterInt32
 	''' exact match. The margin uses only this side's value, so a.Matches(b) and b.Matches(a)
 	''' can differ.
 	''' </summary>
-	Friend Overrides Function Matches(aoComparison As Comparison) As Boolean
+	Friend Overrides Function Matches(aoComparison As FilterBase) As Boolean
 		Dim oTarget As FilterParameterSingle = aoComparison
 		If MinComparison.GetValue <> oTarget.MinComparison.GetValue Then
 			Return False

@@ -237,7 +237,7 @@ Public NotInheritable Class FilterReview
   Private Shared Sub CheckFiltersMatchDefaults(aoGroup As CombinedFilterGroup, aoDefaults As FilterCollection, aoResult As FilterReviewResult)
     If aoGroup IsNot Nothing Then
       For Each loItem In aoGroup.DataFilter.ApplicableItems
-        Dim loDefault As FilterParameter = aoDefaults.Find(loItem.Variable.GetValue)
+        Dim loDefault As FilterBase = aoDefaults.Find(loItem.Variable.GetValue)
         CheckFiltersMatch(loItem, loDefault, aoResult)
       Next
       ' Only the operation filter named like the group is compared with the defaults.
@@ -245,14 +245,14 @@ Public NotInheritable Class FilterReview
       Dim loOperation As CombinedOperationFilter = aoGroup.OperationFilters.SingleOrDefault(Function(item) item.Name.GetValue = aoGroup.Name)
       If loOperation IsNot Nothing Then
         For Each loItem In loOperation.DataFilter.ApplicableItems
-          Dim loDefault As FilterParameter = aoDefaults.Find(loItem.Variable.GetValue)
+          Dim loDefault As FilterBase = aoDefaults.Find(loItem.Variable.GetValue)
           CheckFiltersMatch(loItem, loDefault, aoResult)
         Next
       End If
     End If
   End Sub
 
-  Private Shared Sub CheckFiltersMatch(aoFilter As FilterParameter, aoDefaults As FilterParameter, aoResult As FilterReviewResult)
+  Private Shared Sub CheckFiltersMatch(aoFilter As FilterBase, aoDefaults As FilterBase, aoResult As FilterReviewResult)
     Dim loData As FilterParameterInt32 = Nothing
     Dim loParameter As FilterParameterByte = Nothing
 

@@ -62,14 +62,14 @@ Public NotInheritable Class FinalCoverageView
             For Each aoOpFilter In CombinedGroup.OperationFilters
                 Dim aoParam = aoOpFilter.DataFilter.Parameter(aoItem.Variable.GetValue())
                 If (aoParam IsNot Nothing) Then
-                    Call aoItem.CopyTo(aoParam)
+                    Call aoItem.CopyTo(aoParam, True)
                     lbProcessed = True
                 End If
             Next
             If (Not lbProcessed) Then
                 Dim aoParam = CombinedGroup.DataFilter.Parameter(aoItem.Variable.GetValue())
                 If (aoParam IsNot Nothing) Then
-                    Call aoItem.CopyTo(aoParam)
+                    Call aoItem.CopyTo(aoParam, True)
                     lbProcessed = True
                 End If
             End If

@@ -5,4 +5,5 @@ Public Enum FunctionType
   Undefined
   Linear
   Exponential
+  None = Undefined
 End Enum

@@ -190,7 +190,7 @@ Public NotInheritable Class Line
 #End Region
 
 #Region "Properties"
-    Private Property Properties As PropertyCollection
+    Private Property Properties As LORDATIX.Properties.PropertyCollection
 
     Private msKey As String
     Public Property Key As String
@@ -220,7 +220,7 @@ Public NotInheritable Class Line
 
     Friend Sub New()
         Me.Key = ReaderUtils.CreateKey
-        Me.Properties = New PropertyCollection()
+        Me.Properties = New LORDATIX.Properties.PropertyCollection()
         Me.Properties.Add(eProperty.Eastings, eProperty.Eastings.ToString, eDataType.TGDoubleArray)
         Me.Properties.Add(eProperty.Northings, eProperty.Northings.ToString, eDataType.TGDoubleArray)
         Me.Properties.Add(eProperty.Name, eProperty.Name.ToString, eDataType.TGString)

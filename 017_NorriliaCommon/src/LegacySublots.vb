@@ -96,8 +96,8 @@ Friend NotInheritable Class LegacySublots
 
         ' Both coordinate arrays are resized to the same count so that each easting has a matching
         ' northing.
-        Eastings.Resize(2)
-        Northings.Resize(2)
+        Eastings.Resize(2, True)
+        Northings.Resize(2, True)
     End Sub
 
     Friend Sub Read(aoXML As Xml.XPath.XPathNavigator)

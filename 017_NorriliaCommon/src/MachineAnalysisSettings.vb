@@ -130,6 +130,29 @@ Public NotInheritable Class MachineAnalysisSettings
 #End Region
 
 #Region "Methods"
+  Friend Sub New()
+    Key = Norrilia.Readers.ReaderUtils.CreateKey()
+    Properties = New PropertyCollection()
+    Properties.AllowNotifications = False
+    Properties.Add(eProperty.Radius, "Radius", eDataType.Single)
+    Properties.Add(eProperty.IncludeSVG, "IncludeSVG", eDataType.Boolean)
+    Properties.Add(eProperty.MinPaverStop, "MinPaverStop", eDataType.Int32)
+    Properties.Add(eProperty.RemovePaverStops, "RemovePaverStops", eDataType.Boolean)
+    Properties.Add(New MeasurementArray(eProperty.Measurements, "Measurements"))
+    Properties.Add(New CoverageTypeArray(eProperty.Coverages, "Coverages"))
+    Properties.Add(eProperty.IncludeSublots, "IncludeSublots", eDataType.Boolean)
+    Properties.Add(eProperty.IsValid, "IsValid", eDataType.Boolean)
+    Properties.Add(eProperty.SublotLength, "SublotLength", eDataType.Single)
+    Properties.Add(eProperty.FilterGroupKey, "FilterGroupKey", eDataType.String)
+    ' Lengths start in the unit system of the options; SetUnitSystem moves them to the project's location unit.
+    SublotLength.NumericInfo.InitializeUnits(Workspace.Options.UseMetric, LORDATIX.Units.eUnit.Feet, LORDATIX.Units.eUnit.Meter)
+    Radius.NumericInfo.InitializeUnits(Workspace.Options.UseMetric, LORDATIX.Units.eUnit.Feet, LORDATIX.Units.eUnit.Meter)
+    _Specification = New Specification()
+    Properties.AllowNotifications = True
+    Validate()
+    AddHandler Properties.PropertyChanged, AddressOf Properties_PropertyChanged
+  End Sub
+
   Private Sub Properties_PropertyChanged(sender As LORDATIX.Properties.PropertyBase, e As ComponentModel.PropertyChangedEventArgs)
     Select Case e.PropertyName
       ' SublotLength is matched by literal name. A FilterGroupKey change is neither revalidated

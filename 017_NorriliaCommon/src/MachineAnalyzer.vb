@@ -15,7 +15,7 @@ Friend MustInherit Class MachineAnalyzer
   ''' <summary>
   ''' This is Nothing when LoggerFactory is Nothing.
   ''' </summary>
-  Protected ReadOnly Property Logger As ILogger(Of MachineAnalyzer) = LoggerFactory?.CreateLogger(Of MachineAnalyzer)
+  Protected ReadOnly Property Logger As ILogger(Of MachineAnalyzer) = Instrumentation.LoggerFactory?.CreateLogger(Of MachineAnalyzer)
 
 
   Friend MustOverride Sub Analyze(ByVal aoCombinedGroup As CombinedFilterGroup,
@@ -126,7 +126,7 @@ Friend MustInherit Class MachineAnalyzer
       End If
       Return True
     Else
-      LogError(loEvt, Me.Logger)
+      Instrumentation.LogError(loEvt, Me.Logger)
     End If
   End Function
 

@@ -120,7 +120,7 @@ Public Class MachineDataView
                 ' A configured data filter is copied into every operation filter that has the
                 ' variable. Only if none has it does it go to the shared filter, and failing that
                 ' it is added.
-                Dim loParam As DataFilterParameter = loOperation.DataFilter.Parameter(loFilter.Variable.GetValue)
+                Dim loParam As FilterBase = loOperation.DataFilter.Parameter(loFilter.Variable.GetValue)
                 If loParam IsNot Nothing Then
                     loFilter.CopyTo(loParam, True)
                     lbAssigned = True
@@ -131,7 +131,7 @@ Public Class MachineDataView
 
             'If param hasn't been assigned in shared filters, set it in the shared filters
             If Not lbAssigned Then
-                Dim loParam As DataFilterParameter = CombinedGroup.DataFilter.Parameter(loFilter.Variable.GetValue)
+                Dim loParam As FilterBase = CombinedGroup.DataFilter.Parameter(loFilter.Variable.GetValue)
                 If loParam IsNot Nothing Then
                     loFilter.CopyTo(loParam, True)
                     lbAssigned = True
@@ -839,7 +839,7 @@ Public Class MachineDataView
 
     End Function
 
-    Public Function GetDataSingle(ByVal aiItem As eDataSource) As ValueTuple(Of Single(), eUnit)
+    Public Function GetDataSingle(ByVal aiItem As eDataSource) As (Values As Single(), Unit As eUnit)
         Dim liCopyIndex As Int32
         Dim lUnits As eUnit = eUnit.None
         Dim ldData As ArrayPropertyBase = Nothing
@@ -1336,14 +1336,14 @@ Public Class MachineDataView
             lFilteredMatches = CType(New FixedList(Of Integer)(laIndex), FixedList(Of Integer))
 
         Else
-            Dim loTempFilter As DataFilterParameter = Nothing
+            Dim loTempFilter As FilterBase = Nothing
 
             ' For compactors the surface temperature filter runs before the operation filters, so
             ' every group filters the reduced set. The shared loop below then skips it for
             ' compactors.
             If MachineCategory = eMachineCategory.Compactor Then
                 'Find surface temperature.
-                loTempFilter = CombinedGroup.DataFilter.ApplicableItems.SingleOrDefault(Function(item As DataFilterParameter) item.Variable.GetValue = eFilterVariable.SurfaceTemperature)
+                loTempFilter = CombinedGroup.DataFilter.ApplicableItems.SingleOrDefault(Function(item As FilterBase) item.Variable.GetValue = eFilterVariable.SurfaceTemperature)
 
             End If
 

@@ -10,4 +10,12 @@ Public Enum OpenProjectResult
   EarlierVersion
   NewerVersion
   DiskFull
+  ''' <summary>
+  ''' The file holds no project data this version can read (an old format or not a project).
+  ''' </summary>
+  VeryOldVersion
+  ' Names the WinForms home view uses.
+  ErrorNone = Success
+  ErrorDiskFull = DiskFull
+  OldVersion = EarlierVersion
 End Enum

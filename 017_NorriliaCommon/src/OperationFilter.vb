@@ -288,10 +288,10 @@ Public Class OperationFilter
       Using reader As New StringReader(filterXML)
         Dim settings As New XmlReaderSettings()
         settings.IgnoreWhitespace = True
-        Using xmlReader = XmlReader.Create(reader, settings)
+        Using loXmlReader = XmlReader.Create(reader, settings)
           ' write current node and deeper
           ' this also advances reader to next node of same "level"
-          aoWriter.WriteNode(xmlReader, False)
+          aoWriter.WriteNode(loXmlReader, False)
         End Using
       End Using
     Next filterXML
@@ -340,7 +340,7 @@ Public Class OperationFilter
     oXMLWriterSettings.CloseOutput = False
     Dim oSource As XPath.XPathDocument
     Dim oReader As XPath.XPathNavigator
-    Dim oSourceParam As DataFilterParameter
+    Dim oSourceParam As FilterBase
     Using oXMLStream As New MemoryStream()
       Using oWriter As XmlWriter = XmlWriter.Create(oXMLStream, oXMLWriterSettings)
         Me.Write(oWriter)
@@ -436,7 +436,7 @@ Public Class OperationFilter
     ' so it sees the already narrowed matches.
     Dim oColdEdgeFilter As IFilter = Nothing
     If (bOK) AndAlso DataFilter.HasEnabledParameters() Then
-      For Each oParam As DataFilterParameter In (From item In DataFilter.ApplicableItems Where item.IsConfigured())
+      For Each oParam As FilterBase In (From item In DataFilter.ApplicableItems Where item.IsConfigured())
         If (oParam.Variable.GetValue() = eFilterVariable.ColdEdgeAndBracket) Then
           oColdEdgeFilter = oParam
         Else

@@ -19,7 +19,7 @@ Public NotInheritable Class OperationFilterCollection
   ''' </summary>
   Friend Default ReadOnly Property ItemByName(ByVal asName As String) As OperationFilter
     Get
-      For Each item In Me
+      For Each item As OperationFilter In Me
         If String.Equals(item.Name.GetValue(), asName, StringComparison.OrdinalIgnoreCase) Then Return item
       Next item
       Return Nothing

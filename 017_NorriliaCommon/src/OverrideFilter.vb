@@ -261,7 +261,7 @@ Public NotInheritable Class OverrideFilterCollection
 
 	Friend Default ReadOnly Property ItemByName(ByVal asName As String) As OverrideFilter
 		Get
-			For Each item In Me
+			For Each item As OverrideFilter In Me
 				' When names differ only in case, the first item in collection order wins. The
 				' property returns Nothing when no name matches.
 				If String.Equals(item.Name.GetValue(), asName, StringComparison.OrdinalIgnoreCase) Then

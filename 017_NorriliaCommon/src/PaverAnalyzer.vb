@@ -679,7 +679,7 @@ Friend NotInheritable Class PaverAnalyzer
                 Next liMatchPtr
 
                 Dim lilengths As Integer = 0
-                If loFilter.LocationFilters.Inclusion.Source.GetValue() = eAreaSource.None OrElse
+                If loFilter.LocationFilters.Inclusion.Source.GetValue() = eLocationFilterSource.None OrElse
                    loFilter.LocationFilters.Inclusion.ActualEastings.Length = 0 OrElse
                    loFilter.LocationFilters.Inclusion.ActualNorthings.Length = 0 Then
 
@@ -689,7 +689,7 @@ Friend NotInheritable Class PaverAnalyzer
                     ' filled. lilengths tells the native call how many are valid.
                     ReDim laInclusionExclusionAreas(loFilter.LocationFilters.Count - 1)
 
-                    For Each loInclusionArea As LocationFilter In loFilter.LocationFilters.Where(Function(item) item.Source.GetValue() <> eAreaSource.None)
+                    For Each loInclusionArea As LocationFilter In loFilter.LocationFilters.Where(Function(item) item.Source.GetValue() <> eLocationFilterSource.None)
                         ' loLocations is reused for the area outline once the data points have
                         ' been copied into laDataMatches.
                         loLocations = Projection.ArrayConversion(loInclusionArea.ActualEastings.GetValues(), loInclusionArea.ActualNorthings.GetValues(), loInclusionArea.SpatialReference, loLocations.SpatialReference)
@@ -843,7 +843,7 @@ Friend NotInheritable Class PaverAnalyzer
         laFootprintDims(0) = aoGroupView.FootprintMeters.Height
         laFootprintDims(1) = aoGroupView.FootprintMeters.Width
 
-        Dim loInputs As New FilterInputs(CurrentMachineProject.ImportedFiles, CurrentMachineProject.LookupTables(eLookupTable.PassTypes))
+        Dim loInputs As New FilterInputs(CurrentMachineProject.ImportedFiles, CurrentMachineProject.LookupTables(eLookupTable.File))
         ReDim laBinInfo(0)
         laBinInfo(0).LowerBound = 1
         laBinInfo(0).UpperBound = -1
@@ -872,7 +872,7 @@ Friend NotInheritable Class PaverAnalyzer
 
         ' Only exclusion areas with a source are used here. The sublot outline takes the place of
         ' any inclusion area.
-        For Each loLocationFilter As LocationFilter In aoLocationFilters.Where(Function(item) item.IsExclusion.GetValue() AndAlso (item.Source.GetValue() <> eAreaSource.None))
+        For Each loLocationFilter As LocationFilter In aoLocationFilters.Where(Function(item) item.IsExclusion.GetValue() AndAlso (item.Source.GetValue() <> eLocationFilterSource.None))
 
             Dim loLameResults As ArrayResult = Utils.ConvertLocations(loLocationFilter.ActualEastings.GetValues(), loLocationFilter.ActualNorthings.GetValues(), loLocationFilter.SpatialReference, aoSublotGeometry.SpatialReference)
             ' Perform the check for all exclusions (filter only the sublotmatches...)

@@ -68,7 +68,7 @@ Public NotInheritable Class PlnAlignmentReader
     End If
 
     Try
-      loStream = New IO.StreamReader(aFileSource.OpenStream, Text.Encoding.UTF8)
+      loStream = New IO.StreamReader(aFileSource.OpenStream, System.Text.Encoding.UTF8)
       ReadAlignment(loStream, aoParameters, aoResult)
 
       ' The version is recorded only for a full Read.

@@ -30,7 +30,7 @@ Public NotInheritable Class PmtpFactory
     Dim loUnit As UnitInformation = Workspace.Options.CurrentUnits.MachineUnits(eMachineCategory.Norrilia)
     Dim loFilters As FilterCollection = Workspace.Options.SelectedFilterDefaults.Filters(eMachineCategory.Norrilia)
 
-    Dim loParameter As FilterParameter
+    Dim loParameter As FilterBase
     loParameter = loFilters.Find(eFilterVariable.Speed)
     loParameter = loParameter.Copy(True)
     loParameter.SetUnits(loUnit)
@@ -51,7 +51,7 @@ Public NotInheritable Class PmtpFactory
     ' The unit system is set on the whole filter, so the copied parameters get no SetUnits call.
     aoFilter.SetUnitSystem(loUnit)
 
-    Dim loParameter As FilterParameter
+    Dim loParameter As FilterBase
     loParameter = loFilters.Find(eFilterVariable.FileID)
     loParameter = loParameter.Copy(True)
     aoFilter.DataFilter.Add(loParameter)
@@ -72,7 +72,7 @@ Public NotInheritable Class PmtpFactory
 
   Friend Shared Sub InitializeFilter(ByVal aoFilter As OverrideFilter)
     Dim loFilters As FilterCollection = Workspace.Options.SelectedFilterDefaults.Filters(eMachineCategory.Norrilia)
-    Dim loParameter As FilterParameter = loFilters.Find(eFilterVariable.MachineID)
+    Dim loParameter As FilterBase = loFilters.Find(eFilterVariable.MachineID)
     loParameter = loParameter.Copy(True)
     aoFilter.DataFilter.Add(loParameter)
   End Sub
@@ -122,7 +122,7 @@ Public NotInheritable Class PmtpFactory
 
     If Not aoFilters.Contains(eFilterVariable.ColdEdgeAndBracket) Then
       Dim loFilter As New ColdEdgeFilter
-      loFilter.Method.SetValue(eColdEdgeFilter.Filter)
+      loFilter.Method.SetValue(eColdEdgeFilterMethod.Slope1)
       loFilter.Variable.SetValue(eFilterVariable.ColdEdgeAndBracket)
       aoFilters.Add(loFilter)
     End If

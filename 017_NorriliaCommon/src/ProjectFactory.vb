@@ -65,7 +65,7 @@ Public NotInheritable Class ProjectFactory
       loLocationFilter.OffsetUseStationing.SetValue(False)
     End If
 
-    Dim loParameter As FilterParameter
+    Dim loParameter As FilterBase
 
     loParameter = loFilters.Find(eFilterVariable.DesignName)
     loParameter = loParameter.Copy(True)

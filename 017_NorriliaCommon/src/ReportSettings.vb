@@ -197,6 +197,23 @@ Partial Public NotInheritable Class ReportSettings
     ''' Key has a private setter, so this constructor and Read are the only places shown that
     ''' assign it.
     ''' </summary>
+    ''' <summary>
+    ''' Registers every setting; the report type comes from the typed constructor or from Read.
+    ''' </summary>
+    Public Sub New()
+        _Properties = New PropertyCollection
+        Properties.Add(eProperty.LogoPath, "LogoPath", eDataType.String)
+        Properties.Add(New CoverageTypeArray(eProperty.Coverages, "Coverages"))
+        Properties.Add(New MeasurementArray(eProperty.Measurements, "Measurements"))
+        For Each liID In {eProperty.IncludeLogo, eProperty.IncludeOverall, eProperty.IncludeSublotSummary, eProperty.IncludeSublotDetails,
+                          eProperty.IncludePaverStops, eProperty.IncludeThermalMap, eProperty.IncludeCoverage, eProperty.IncludeSignature,
+                          eProperty.ImportedFiles, eProperty.FilterGroupsDetails, eProperty.SublotsDetails, eProperty.AnalysisSetupDetails,
+                          eProperty.QualityControlCharts, eProperty.ImportedFilesDetails}
+            Properties.Add(liID, liID.ToString(), eDataType.Boolean)
+        Next
+        AddHandler Properties.PropertyChanged, AddressOf Properties_PropertyChanged
+    End Sub
+
     Public Sub New(ByVal aiType As eReportType)
         Me.New()
         Key = aiType

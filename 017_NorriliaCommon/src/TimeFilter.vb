@@ -12,7 +12,7 @@ Imports System.Xml.Schema
 ''' Represents a filter on local machine time.
 ''' </summary>
 Public NotInheritable Class TimeFilter
-    Inherits c
+    Inherits FilterBase
 
 #Region "Constants"
 
@@ -127,7 +127,7 @@ Public NotInheritable Class TimeFilter
         Me.Properties.AllowNotifications = False
 
         Me.Name.SetValue(Languages.Strings.NewTimeFilter)
-        Me.Variable.SetValue(VVCS.eFilterVariable.MachineTime)
+        Me.Variable.SetValue(eFilterVariable.Time)
 
         Me.Properties.AllowNotifications = True
     End Sub
@@ -136,7 +136,7 @@ Public NotInheritable Class TimeFilter
 
 #Region "Friend Methods"
 
-    Friend Overrides Function Copy(ByVal abUseNewKeys As Boolean) As c
+    Friend Overrides Function Copy(ByVal abUseNewKeys As Boolean) As FilterBase
         Dim loFilter As New TimeFilter
         Me.CopyTo(loFilter, abUseNewKeys)
         Return loFilter
@@ -396,7 +396,7 @@ Public NotInheritable Class TimeFilter
     ''' Only the fields Source uses are compared. A bound value is ignored when its Use flag is
     ''' off, and Name and Key are never compared.
     ''' </summary>
-    Friend Overrides Function Matches(ByVal aoComparison As c) As Boolean
+    Friend Overrides Function Matches(ByVal aoComparison As FilterBase) As Boolean
         Dim loTime As TimeFilter = TryCast(aoComparison, TimeFilter)
         If loTime Is Nothing Then Return False
 

@@ -59,6 +59,7 @@ Public NotInheritable Class UnitInformation
         ' Undefined.
         Me._Units = New Dictionary(Of eDataSource, eUnit)(10)
         Me.Units.Add(eDataSource.Temperature, eUnit.Undefined)
+        Me.Units.Add(eDataSource.DeltaTemperature, eUnit.Undefined)
         Me.Units.Add(eDataSource.Voltage, eUnit.Undefined)
         Me.Units.Add(eDataSource.ElectricalConductivity, eUnit.Undefined)
         Me.Units.Add(eDataSource.DielectricPermittivity, eUnit.Undefined)
@@ -80,11 +81,12 @@ Public NotInheritable Class UnitInformation
     Friend Sub Update(abUsingMetric As Boolean, aiDistanceUnit As eUnit)
         Me.UsingMetric = abUsingMetric
         Me.LocationUnit = aiDistanceUnit
-        ' Each branch sets the same six sources, so switching systems replaces them all.
+        ' Each branch sets the same seven sources, so switching systems replaces them all.
         ' Sources not listed keep their current units.
         If abUsingMetric Then
             Units(eDataSource.SurfaceTemperature) = eUnit.Celsius
             Units(eDataSource.Temperature) = eUnit.Celsius
+            Units(eDataSource.DeltaTemperature) = eUnit.CelsiusDelta
             Units(eDataSource.ElectricalConductivity) = eUnit.MilliSiemensPerMeter
             Units(eDataSource.DielectricPermittivity) = eUnit.FaradPerMeter
             Units(eDataSource.Strain) = eUnit.MillimeterPerMeter
@@ -92,6 +94,7 @@ Public NotInheritable Class UnitInformation
         Else
             Units(eDataSource.SurfaceTemperature) = eUnit.Fahrenheit
             Units(eDataSource.Temperature) = eUnit.Fahrenheit
+            Units(eDataSource.DeltaTemperature) = eUnit.FahrenheitDelta
             Units(eDataSource.ElectricalConductivity) = eUnit.MilliSiemensPerFeet
             Units(eDataSource.DielectricPermittivity) = eUnit.FaradPerFeet
             Units(eDataSource.Strain) = eUnit.InchPerInch

@@ -26,7 +26,7 @@ Public NotInheritable Class UnitManager
         '
         loItem = CompactorFactory.CreateDefaultUnits(abUseMetric)
         loItem.LocationUnit = aiLocationUnit
-        loTemp.Add(eMachineCategory.Paver, loItem)
+        loTemp.Add(eMachineCategory.Compactor, loItem)
         '
         loItem = PmtpFactory.CreateDefaultUnits(abUseMetric)
         loItem.LocationUnit = aiLocationUnit

@@ -16,5 +16,9 @@ Public Enum eAnalysisStatus
 
   ''' <summary> Analysis was canceled by user before completion. </summary>
   Canceled
+  ' Names the analysis view uses.
+  Completed = Success
+  Failed = Failure
+  NoData = EmptyData
 
 End Enum

@@ -7,4 +7,9 @@ Public Enum eColdEdgeFilterMethod
   ''' </summary>
   Undefined
   Slope1
+  ' Other names for the same two states: no filtering, or the slope filter excluding cold edges.
+  None = Undefined
+  Off = Undefined
+  Exclude = Slope1
+  ExcludeAboveThreshold = Slope1
 End Enum

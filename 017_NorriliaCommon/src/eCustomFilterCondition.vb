@@ -19,6 +19,12 @@ Public Enum eTravelDirection
   SB
   EB
   WB
+  ' Long names used by the AASHTO naming view.
+  None = Undefined
+  NorthBound = NB
+  SouthBound = SB
+  EastBound = EB
+  WestBound = WB
 End Enum
 
 ''' <summary>

@@ -59,4 +59,5 @@ Public Enum eFilterVariable
   IcmvVoelkelCMV = 46
   IcmvEconomizer = 47
   IcmvBomagCmv = 48
+  PassType = 49
 End Enum

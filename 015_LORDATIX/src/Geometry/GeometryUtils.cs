@@ -92,6 +92,28 @@ namespace LORDATIX.Geometry
 			return System.Math.Sqrt(lfDX * lfDX + lfDY * lfDY);
 		}
 
+		public static double LineLength(PointD aoFrom, PointD aoTo) => LineLength(aoFrom.X, aoFrom.Y, aoTo.X, aoTo.Y);
+
+		/// <summary>
+		/// The part of the path between the points closest to start and stop: the start point, the
+		/// vertices between them and the stop point (reversed when stop lies before start).
+		/// With abClosed the segment from the last vertex back to the first counts too.
+		/// </summary>
+		public static PointD[] CreateSubPath(double[] afPathX, double[] afPathY, double afStartX, double afStartY, double afStopX, double afStopY, bool abClosed)
+		{
+			ClosestSegmentStats loStart = ClosestSegmentToPoint(afStartX, afStartY, afPathX, afPathY, abClosed);
+			ClosestSegmentStats loStop = ClosestSegmentToPoint(afStopX, afStopY, afPathX, afPathY, abClosed);
+			if (loStart.StartIndex < 0 || loStop.StartIndex < 0) return new PointD[0];
+			bool lbReverse = loStop.StartIndex < loStart.StartIndex ||
+				(loStop.StartIndex == loStart.StartIndex && loStop.IntersectionDistanceFromStart < loStart.IntersectionDistanceFromStart);
+			if (lbReverse) { var loSwap = loStart; loStart = loStop; loStop = loSwap; }
+			var loPath = new List<PointD> { loStart.ClosestPointStats.Intersection };
+			for (int i = loStart.StartIndex + 1; i <= loStop.StartIndex; i++) loPath.Add(new PointD(afPathX[i], afPathY[i]));
+			loPath.Add(loStop.ClosestPointStats.Intersection);
+			if (lbReverse) loPath.Reverse();
+			return loPath.ToArray();
+		}
+
 		public static double LineLengthDouble(double afX1, double afY1, double afX2, double afY2) => LineLength(afX1, afY1, afX2, afY2);
 
 		public static double PathLength(double[] afX, double[] afY)
