@@ -91,6 +91,7 @@ namespace Norrilia.Readers.Pavelink
                         var body = await response.Content.ReadAsStringAsync();
                         _token = JsonConvert.DeserializeObject<AccessToken>(body);
 
+                        request.Headers.Authorization = new AuthenticationHeaderValue("Bearer", _token.Token);
                         response = await base.SendAsync(request, cancellationToken);
                     }
                 }

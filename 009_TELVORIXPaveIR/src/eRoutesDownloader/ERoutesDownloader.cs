@@ -36,10 +36,15 @@ namespace TELVORIX.PaveIR.eRoutesDownloader
         }
 
         /// <summary>
-        /// specifies the web service url currently in use; the application setting
+        /// web service url new downloaders start with (a server setting); the application setting
         /// "ERoutesDownloader.WebServiceUrl" replaces the default
         /// </summary>
-        private string serviceUrl = System.Configuration.ConfigurationManager.AppSettings["ERoutesDownloader.WebServiceUrl"] ?? ERoutesDownloader.LOGIN_URL;
+        public static string DefaultWebServiceUrl { get; set; } = System.Configuration.ConfigurationManager.AppSettings["ERoutesDownloader.WebServiceUrl"] ?? ERoutesDownloader.LOGIN_URL;
+
+        /// <summary>
+        /// specifies the web service url currently in use
+        /// </summary>
+        private string serviceUrl = DefaultWebServiceUrl;
 
         /// <summary>
         /// specifies the user which is used to log into the logfile cloud
