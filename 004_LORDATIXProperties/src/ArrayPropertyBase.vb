@@ -331,6 +331,8 @@ Public MustInherit Class ArrayPropertyBase
     ''' </remarks>
     Public Function OpenReadStream() As Stream
 
+        ' Writes still buffered in MappedFile must reach the file before another stream reads it.
+        MappedFile?.Flush()
         ' Ensure the file exists, otherwise, the property is an empty array.
         If File.Exists(MappedFilename) Then Return New FileStream(MappedFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 

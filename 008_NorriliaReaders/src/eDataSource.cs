@@ -187,8 +187,8 @@ namespace Norrilia.Readers
         PctKs = 208, PctMdp = 209, PctOmega = 210, PctPtf = 211, PctRollerFrequency = 212, PctSpotDensity = 213,
         PlaneA = 214, PlaneAPercentChange = 215, PlaneB = 216, RangeCalibrationOffset = 217, RangeCalibrationOffsetPercentChange = 218, RangeCalibrationSlope = 219,
         RangeCalibrationSlopePercentChange = 220, RawData = 221, Rdv = 222, RmvFour = 223, RmvGPSChange = 224, RmvMAS = 225,
-        RmvPass = 226, Roller = 227, RotationCount = 228, RoundsNbValidityRatio = 229, RowCoordinateX = 230, RowCoordinateY = 231,
-        RowId = 232, Settlement = 233, SettlementPercentChange = 234, SpatialAirVoid = 235, SpatialDepthSingleLine = 236, SpotDensity = 237,
+        RmvPass = 226, Roller = 227, RotationCount = 228, RoundsNbValidityRatio = 229,
+        Settlement = 233, SettlementPercentChange = 234, SpatialAirVoid = 235, SpatialDepthSingleLine = 236, SpotDensity = 237,
         SpotDensityWithOffset = 238, SpotSprayFlag = 239, Strain = 240, SwathSpacing = 241, TargetSpeedCmdSec = 242, Temperature = 243,
         TemperatureDifferential = 244, TemperatureIR = 245, ThermalProfile = 246, ThermalProfileIndex = 247, TimestampTicks = 248, TotalRoundsPerPosition = 249,
         ValueFromReference = 250, Vibration = 251, Vibration1 = 252, Vibration1PercentChange = 253, VibrationPercentChange = 254, VibrationRMVBand1 = 255,
@@ -199,6 +199,8 @@ namespace Norrilia.Readers
         SensorID, SNSR_OFFSET = SensorOffset, Height = DielectricHeight, ModelQuality = DielectricQuality, VehicleID =
         MachineID, Time = Timestamp, IcmvTrimbleCMV = IcmvBrimetoCMV, CoordinateX = Easting, CoordinateY = Northing,
         TSen = SurfaceTemperature, CCV = IcmvCCV, MDP = IcmvMDP, Evib = IcmvEVIB, RollerFrequency = Frequency,
-        LiftThick = LiftThickness
+        LiftThick = LiftThickness,
+        // A multi-point record's row: its raw record index and that record's recorded position.
+        RowId = OriginalIndex, RowCoordinateX = RecordedEasting, RowCoordinateY = RecordedNorthing
     }
 }

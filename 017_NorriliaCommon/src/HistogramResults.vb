@@ -88,10 +88,10 @@ Public NotInheritable Class HistogramResults
   Private Sub New()
 
     With Me.Properties
-      .Add(CUShort(eProperty.MiddleBounds), eProperty.MiddleBounds.ToString, eDataType.Single)
-      .Add(CUShort(eProperty.Statistic), eProperty.Statistic.ToString, eDataType.Single)
-      .Add(CUShort(eProperty.Cumulative), eProperty.Cumulative.ToString, eDataType.Single)
-      .Add(CUShort(eProperty.TotalPercentBad), eProperty.TotalPercentBad.ToString, eDataType.Double)
+      .Add(CUShort(eProperty.MiddleBounds), eProperty.MiddleBounds.ToString, eDataType.SingleArray)
+      .Add(CUShort(eProperty.Statistic), eProperty.Statistic.ToString, eDataType.SingleArray)
+      .Add(CUShort(eProperty.Cumulative), eProperty.Cumulative.ToString, eDataType.SingleArray)
+      .Add(CUShort(eProperty.TotalPercentBad), eProperty.TotalPercentBad.ToString, eDataType.Single)
       .Add(CUShort(eProperty.LowerBoundCapped), eProperty.LowerBoundCapped.ToString, eDataType.Boolean)
       .Add(CUShort(eProperty.UpperBoundCapped), eProperty.UpperBoundCapped.ToString, eDataType.Boolean)
       .Add(New Measurement(CUInt(eProperty.DataID), eProperty.DataID.ToString))

@@ -475,7 +475,9 @@ Public Class MachineDataView
 
         'Process coverages
         Dim laIndexMapped As Integer() = New Integer(UnfilteredDataCount - 1) {}
-        If MachineCategory = eMachineCategory.Compactor Then
+        ' Row IDs serve the compactor's path length and the multi-sensor paver's rows (stops,
+        ' cold edges, transverse semivariograms, sublot endpoints).
+        If MachineCategory = eMachineCategory.Compactor OrElse MachineCategory = eMachineCategory.MultiSensor Then
             Dim laRawRowId As Int32() = GetDataInt32(eDataSource.RowId)
             Dim laRowId As Integer() = New Integer(laIndexSorted.Length - 1) {}
             Dim liRowOffset As Integer = 0
@@ -498,7 +500,7 @@ Public Class MachineDataView
             Next
 
             RowIDs.SetValues(laRowId)
-            ' The row count is the highest combined ID + 1. Only compactors set it, and
+            ' The row count is the highest combined ID + 1. Only row machines set it, and
             ' InitializeCoordinates sizes the row arrays from it.
             UnfilteredRowCount = liMaxValue + 1
 

@@ -382,7 +382,7 @@ Public NotInheritable Class Utils
   ''' newest to oldest.
   ''' </summary>
   Friend Shared Function GetAppDataPaths() As Collection(Of String)
-    Const lsSharedData As String = "The Prisavia Group\Norrilia 8.0"
+    Dim lsSharedData As String = Path.Combine("The Prisavia Group", "Norrilia 8.0")
     Dim lsPath As String
     Dim loPaths As New Collection(Of String)
     lsPath = Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), lsSharedData)

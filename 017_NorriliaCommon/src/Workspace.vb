@@ -14,7 +14,7 @@ Public NotInheritable Class Workspace
   ''' <summary>
   ''' This is the same folder as the first entry of Utils.GetAppDataPaths.
   ''' </summary>
-  Public Shared ReadOnly Property LocalAppDataPath As String = IO.Path.Combine(Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData), "The Prisavia Group\Norrilia 8.0")
+  Public Shared ReadOnly Property LocalAppDataPath As String = IO.Path.Combine(Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData), "The Prisavia Group", "Norrilia 8.0")
 
   ''' <summary>
   ''' This is the per-product folder under the user's temp path. ClearCache empties it.

@@ -1,0 +1,79 @@
+Imports System.IO
+Imports System.Threading
+Imports LORDATIX.GeoFramework
+Imports Norrilia.Common
+Imports Norrilia.Readers
+Imports Xunit
+
+<Collection("Workspace")>
+Public Class AnalysisTests
+  Implements IDisposable
+
+  Private ReadOnly mWorkspace As Workspace
+
+  Public Sub New(aoFixture As WorkspaceFixture)
+    mWorkspace = aoFixture.Workspace
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    mWorkspace.CloseProject()
+  End Sub
+
+  Private Shared Function Sample(asName As String) As String
+    Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", asName)
+  End Function
+
+  ''' <summary>
+  ''' grid.csv holds four all-pass cells of one roller with CCV 20, 30, 40 and 50: the analysis of
+  ''' its placement-date coverage gives their statistics and a histogram of four equal bins.
+  ''' </summary>
+  <Fact>
+  Public Sub CompactorAnalysisGivesStatisticsAndHistogramOfItsCells()
+    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
+    Dim oProject = mWorkspace.Project
+    Using oManager As New FileSourceManagerDataFile({Sample("grid.csv")}, Workspace.TempPath, oProject.Servers)
+      Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, Nothing, CancellationToken.None).Single().Result)
+    End Using
+    Dim oRoller = oProject.MachineProjects(eMachineCategory.Compactor)
+    ' As the analysis setup does: the measurements offered are those with a spec.
+    oRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.PlacementDate})
+    oRoller.AnalysisSettings.Measurements.SetValues({eDataSource.CCV})
+    oProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+    oProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Compactor)})
+
+    Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(oProject, CancellationToken.None).Status)
+
+    Dim oResults = Assert.Single(Assert.Single(oRoller.Analyses.Values).OverallResults)
+    Assert.Equal(eDataSource.CCV, oResults.Measurement)
+    With oResults.Statistics
+      Assert.Equal(4.0F, .SampleSize.GetValue())
+      Assert.Equal(35.0F, .Mean.GetValue(), 3)
+      Assert.Equal(20.0F, .Min.GetValue())
+      Assert.Equal(50.0F, .Max.GetValue())
+      Assert.Equal(CSng(Math.Sqrt(500.0 / 3)), .StandardDeviation.GetValue(), 3)
+    End With
+    Assert.Equal({25.0F, 25.0F, 25.0F, 25.0F}, oResults.Histograms.Statistic.GetValues())
+    Assert.Equal(100.0F, oResults.Histograms.Cumulative.GetValues().Last(), 3)
+  End Sub
+
+  ''' <summary>LandXML gives its line; a .pln file its construction area polyline.</summary>
+  <Theory>
+  <InlineData("road.xml", 100.0)>
+  <InlineData("road.pln", 30.0)>
+  Public Sub AlignmentIsImported(asFile As String, afLength As Double)
+    Using oManager As New FileSourceManagerAlignment({Sample(asFile)})
+      oManager.DetermineFileTypes()
+      Dim oReader = Assert.IsAssignableFrom(Of AlignmentReaderBase)(oManager.CreateReader(0))
+      ' A .pln file has no headers to parse; both get the coordinate system the user would pick.
+      Dim oParameters As New AlignmentImportParameters With {.SpatialReference = KnownSpatialReferences.UTMZones.First(), .DistanceUnit = LORDATIX.Units.eUnit.Meter}
+      Dim oResult As New AlignmentImportResult
+      oReader.ImportData(oManager, 0, oParameters, oResult, CancellationToken.None)
+      Assert.Equal(eFileImportResult.Success, oResult.Result)
+      Dim oAlignment = Assert.Single(oResult.Alignment.Alignments)
+      Dim oLine = Assert.Single(oAlignment.GeometryCollection.Values)
+      Dim aX = oLine.ActualEastings.GetValues(LORDATIX.Units.eUnit.Meter), aY = oLine.ActualNorthings.GetValues(LORDATIX.Units.eUnit.Meter)
+      Assert.Equal(afLength, Enumerable.Range(1, aX.Length - 1).Sum(Function(i) Math.Sqrt((aX(i) - aX(i - 1)) ^ 2 + (aY(i) - aY(i - 1)) ^ 2)), 3)
+    End Using
+  End Sub
+
+End Class
