@@ -20,18 +20,27 @@ namespace Norrilia.Reports
 
     //---------------------------------------------------------------------------
 
+    /// <summary>
+    /// Loads the content from the underlying data files
+    /// </summary>
     public virtual void Read(IProjectReader2 aoReader, XPathNavigator aoParentNode)
     {
     }
 
     //---------------------------------------------------------------------------
 
+    /// <summary>
+    /// Does nothing here; sections override it to update their shown values.
+    /// </summary>
     public virtual void Refresh()
     {
     }
 
     //---------------------------------------------------------------------------
 
+    /// <summary>
+    /// Writes the content to the report file
+    /// </summary>
     public virtual void Write(XmlWriter aoWriter)
     {
     }

@@ -194,6 +194,9 @@ namespace Norrilia.Readers
         ValueFromReference = 250, Vibration = 251, Vibration1 = 252, Vibration1PercentChange = 253, VibrationPercentChange = 254, VibrationRMVBand1 = 255,
         VibrationRMVBand2 = 256, VibrationRMVBand3 = 257, VibrationRMVRAW = 258, Voltage = 259, WeightLift1 = 260, Yield = 261,
         dZ1OverburdenThickness = 262, dZ1WaterContent = 263, dZ2OverburdenThickness = 264, dZ2WaterContent = 265,
+        // Names Norrilia.Reports uses that nothing else defines.
+        ExperimentalPoints = 266, PCI_Elevation = 267, Sidepin = 268, Bearings = 269, BandwidthPercentage = 270, HeadingCount = 271,
+        MachineValue = 272, HSValue = 273, CCValue = 274,
         // Names Norrilia.Common uses for members above (same meaning).
         Undefined = None, NoData = None, PassCNT = PassCount, Pass = PassCount, DES_NAME = DesignName, SNSR_AMU_ID =
         SensorID, SNSR_OFFSET = SensorOffset, Height = DielectricHeight, ModelQuality = DielectricQuality, VehicleID =

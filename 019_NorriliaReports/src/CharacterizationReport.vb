@@ -277,7 +277,7 @@ Public NotInheritable Class AllSublotsDrs
 		_StartDistanceCaption = String.Format("{0}{1}{2}", Strings.StartDistance, lsLineSplit, lsDistanceUnit)
 		_SublotLengthCaption = String.Format("{0}{1}{2}", Strings.SublotLength, lsLineSplit, lsDistanceUnit)
 
-		Dim lsValueUnit As String = String.Format("({0})", LORDATIX.Units.UnitConversion.Units(aoDisplayUnits.Units(eDataSource.Differential)))
+		Dim lsValueUnit As String = String.Format("({0})", LORDATIX.Units.UnitConversion.Units(aoDisplayUnits.Units(eDataSource.TemperatureDifferential)))
 		_DrsValueCaption = String.Format("{0}{1}{2}", Strings.Differential, lsLineSplit, lsValueUnit)
 		_DrsCategoryCaption = Strings.DifferentialCategory
 		_PriceAdjustmentCaption = String.Format("Adjustment ({0})", loCultureSettings.CurrencySymbol)
@@ -306,7 +306,7 @@ Public NotInheritable Class AllSublotsDrs
 				For Each loKVP As KeyValuePair(Of String, Sublots) In loMachineAnalysis.Sublots
 					Dim loResultsCol As AnalysisResultsCollection = Nothing
 					' Sublots without a matching profile analysis add no rows instead of failing.
-					If loKVP.Value.TryGetAnalysis(eCoverageType.Profile, eDataSource.TSI, loResultsCol) Then
+					If loKVP.Value.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, loResultsCol) Then
 						For Each loResult As AnalysisResults In loResultsCol
 							loItems.Add(New SublotDrs(loFilterGroup.Name, aoFilterLibrary.OperationFilters(loKVP.Key).Name.GetValue, loResult.Differentials, aoSpec))
 						Next
@@ -380,7 +380,7 @@ Public NotInheritable Class AllSublotsTsi
 		_StartDistanceCaption = String.Format("{0}{1}{2}", Strings.StartDistance, lsLineSplit, lsDistanceUnit)
 		_SublotLengthCaption = String.Format("{0}{1}{2}", Strings.SublotLength, lsLineSplit, lsDistanceUnit)
 
-		Dim lsStdDevUnit As String = String.Format("({0})", LORDATIX.Units.UnitConversion.Units(aoDisplayUnits.Units(eDataSource.TSI)))
+		Dim lsStdDevUnit As String = String.Format("({0})", LORDATIX.Units.UnitConversion.Units(aoDisplayUnits.Units(eDataSource.ThermalProfileIndex)))
 		_StandardDeviationCaption = String.Format("{0}{1}{2}", Strings.StandardDeviation, lsLineSplit, lsStdDevUnit)
 		_StandardDeviationCategoryCaption = Strings.TsvStdDevCategory
 
@@ -414,7 +414,7 @@ Public NotInheritable Class AllSublotsTsi
 			If lsFilterTag = "3363BC5ED724437287C205E58D10A277" Then
 				For Each loKVP As KeyValuePair(Of String, Sublots) In loMachineAnalysis.Sublots
 					Dim loResultsCol As AnalysisResultsCollection = Nothing
-					If loKVP.Value.TryGetAnalysis(eCoverageType.Profile, eDataSource.TSI, loResultsCol) Then
+					If loKVP.Value.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, loResultsCol) Then
 						For Each loResult As AnalysisResults In loResultsCol
 							loItems.Add(New SublotTsi(loFilterGroup.Name, aoFilterLibrary.OperationFilters(loKVP.Key).Name.GetValue, loResult.TransverseSemivariogram, aoSpec))
 						Next

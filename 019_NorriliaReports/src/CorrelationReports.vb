@@ -59,7 +59,7 @@ Public NotInheritable Class CorrelationReports
 
       loTable.Columns.Add(Strings.Value, GetType(Single))
       loTable.Columns.Add(Strings.Mean, GetType(Single))
-      loTable.Columns.Add(Strings.FittedValue, GetType(Single)).ExtendedProperties.Add(eNumericUtility.eNumericProperty.DisplayFormat, aoResults.FittedValues.NumericInfo.DisplayFormat)
+      loTable.Columns.Add(Strings.FittedValue, GetType(Single)).ExtendedProperties.Add(ExtendedPropertyName.NumberFormat, aoResults.FittedValues.NumericInfo.DisplayFormat)
       loTable.Columns.Add(Strings.Name, GetType(String))
       If llWriteSpotTestPass Then
         ' The column name stays "Pass" so DrawCorrelationChart can find it; only the caption is
@@ -227,7 +227,7 @@ Public NotInheritable Class CorrelationReports
 
       If loColInfo.Count > 0 Then
         ' For example, a format with 2 decimal digits gives the pattern "{V:f2}".
-        loAxisY.Label.TextPattern = String.Format("{{V:f{0}}}", DirectCast(loColInfo(eNumericUtility.eNumericProperty.DisplayFormat), System.Globalization.NumberFormatInfo).NumberDecimalDigits)
+        loAxisY.Label.TextPattern = String.Format("{{V:f{0}}}", DirectCast(loColInfo(ExtendedPropertyName.NumberFormat), System.Globalization.NumberFormatInfo).NumberDecimalDigits)
       Else
         loAxisY.Label.TextPattern = "{V}"
       End If

@@ -198,6 +198,28 @@ Public NotInheritable Class CoverageReports
     Return loTable
   End Function
 
+  ''' <summary>
+  ''' Draws one pie slice per coverage bin (its share of the covered area), named as in the tables
+  ''' and coloured by the legend level that holds the bin's lower pass count, under the title.
+  ''' </summary>
+  Public Shared Sub DrawPieChart(ByVal aoChart As DXChartEx, ByVal aoResults As CoverageResults, ByVal aoLegend As DataLegend, ByVal asTitle As String)
+    aoChart.ClearData()
+    aoChart.Titles.Clear()
+    Using loTable As DataTable = CreateViewForChart(aoResults)
+      Dim loSeries As New DevExpress.XtraCharts.Series(Strings.Coverage, DevExpress.XtraCharts.ViewType.Pie)
+      For liBin As Integer = 0 To loTable.Rows.Count - 1
+        Dim loPoint As New DevExpress.XtraCharts.SeriesPoint(CStr(loTable.Rows(liBin)(eCoverageDetailsTableColumn.BinName)), CDbl(loTable.Rows(liBin)(eCoverageDetailsTableColumn.Percentage)))
+        If aoLegend IsNot Nothing Then
+          Dim loLevel As DataLegendLevel = aoLegend.Levels.LastOrDefault(Function(item) item.LowerBound.GetValue() <= aoResults.BinLowerPassCount.GetValue(liBin))
+          If loLevel IsNot Nothing Then loPoint.Color = loLevel.Color.GetValue()
+        End If
+        loSeries.Points.Add(loPoint)
+      Next
+      aoChart.Series.Add(loSeries)
+    End Using
+    aoChart.Titles.Add(New DevExpress.XtraCharts.ChartTitle() With {.Text = asTitle, .Dock = DevExpress.XtraCharts.ChartTitleDockStyle.Top, .WordWrap = True, .Font = New System.Drawing.Font(System.Drawing.FontFamily.GenericSansSerif, 12.0F)})
+  End Sub
+
   Private Shared Function CreateViewForChart(ByVal aoResults As CoverageResults) As DataTable
     Dim loTable As DataTable = Nothing
     Try

@@ -42,9 +42,9 @@ Public NotInheritable Class DifferentialReports
 			Dim loRow As DataRow
 
 			For Each loCategory As SpecThreshold In aoCategories
-				Dim lnCount As Integer = CInt(aoSublotResults.LongCount(Function(item) item.Differentials IsNot Nothing AndAlso item.Differentials.CategoryKey.Value = loCategory.Key))
+				Dim lnCount As Integer = CInt(aoSublotResults.LongCount(Function(item) item.Differentials IsNot Nothing AndAlso item.Differentials.CategoryKey.GetValue = loCategory.Key))
 				loRow = loDataTable.Rows.Add()
-				loRow(eSummaryColumn.Category) = loCategory.Name.Value
+				loRow(eSummaryColumn.Category) = loCategory.Name.GetValue
 				loRow(eSummaryColumn.Count) = lnCount
 				' VB "/" divides as floating point, so 3 of 8 gives 37.5, not 0. The divisor
 				' counts every result, including those without differentials, so the percents
@@ -157,17 +157,17 @@ Public NotInheritable Class DifferentialReports
 				loRow("SublotKey") = loResult.Tag
 
 				If loResult.Differentials IsNot Nothing Then
-					loRow("StartDistance") = loResult.Differentials.StartDistance.Value
-					loRow("Length") = loResult.Differentials.Length.Value
+					loRow("StartDistance") = loResult.Differentials.StartDistance.GetValue
+					loRow("Length") = loResult.Differentials.Length.GetValue
 
-					Dim loCategory As SpecThreshold = aoCategories.ItemByKey(loResult.Differentials.CategoryKey.Value)
+					Dim loCategory As SpecThreshold = aoCategories.ItemByKey(loResult.Differentials.CategoryKey.GetValue)
 					' An unknown category key leaves the Category cell DBNull.
 					If loCategory IsNot Nothing Then
-						loRow("Category") = loCategory.Name.Value
+						loRow("Category") = loCategory.Name.GetValue
 					End If
-					loRow("MinValue") = loResult.Differentials.MinValue.Value
-					loRow("MaxValue") = loResult.Differentials.MaxValue.Value
-					loRow("DifferentialValue") = loResult.Differentials.DifferentialValue.Value
+					loRow("MinValue") = loResult.Differentials.MinValue.GetValue
+					loRow("MaxValue") = loResult.Differentials.MaxValue.GetValue
+					loRow("DifferentialValue") = loResult.Differentials.DifferentialValue.GetValue
 
 					If abPricingEnabled Then
 						loRow("Pricing") = loResult.Differentials.PriceAdjustment
@@ -221,13 +221,13 @@ Public NotInheritable Class DifferentialReports
 			loRow(eOneLotColumn.Value) = aoDifferential.DifferentialValue.ToString("f1")
 			loTable.Rows.Add(loRow)
 
-			If aAcceptance.IsEnabled.Value Then
+			If aAcceptance.IsEnabled.GetValue Then
 				loRow = loTable.Rows.Add()
 				loRow(eOneLotColumn.Item) = Norrilia.Languages.Strings.Category
-				loRow(eOneLotColumn.Value) = aAcceptance.ItemByKey(aoDifferential.CategoryKey.Value).Name.Value
+				loRow(eOneLotColumn.Value) = aAcceptance.ItemByKey(aoDifferential.CategoryKey.GetValue).Name.GetValue
 			End If
 
-			If aPricing.IsEnabled.Value Then
+			If aPricing.IsEnabled.GetValue Then
 				Dim loRegion As New System.Globalization.RegionInfo(System.Globalization.CultureInfo.CurrentCulture.Name)
 				loRow = loTable.Rows.Add()
 				loRow(eOneLotColumn.Item) = String.Format("{0} ({1})", Norrilia.Languages.Strings.PriceAdjustment, loRegion.CurrencySymbol)
@@ -263,7 +263,7 @@ Public NotInheritable Class DifferentialReports
 		' Bars sit at the centre of each equal-length segment. With a length of 10 the x
 		' values are 5, 15, 25 and so on.
 		Dim dfx As Double = 0.5
-		Dim dfl As Double = aoSublotLength.Value
+		Dim dfl As Double = aoSublotLength.GetValue
 		For tnp As Integer = 0 To locsPoints.Length - 1
 			locsPoints(tnp) = dfx * dfl
 			dfx += 1
@@ -283,7 +283,7 @@ Public NotInheritable Class DifferentialReports
 		aoChart.ChartGroups.Group0.Stacked = True
 
 		' When the spec is disabled no series are added, but the axes are still set up.
-		If aoDifferentialSpec.IsEnabled.Value Then
+		If aoDifferentialSpec.IsEnabled.GetValue Then
 			For Each thresh As SpecThreshold In aoDifferentialSpec
 				Dim locsFData() As Double
 				ReDim locsFData(0 To locsPoints.Length - 1)
@@ -291,8 +291,8 @@ Public NotInheritable Class DifferentialReports
 					Dim res As AnalysisResults = aoSublotResults(tnp)
 					' A null result or null Differentials makes the comparison Nothing, which
 					' If treats as False, so that position becomes a hole.
-					If res?.Differentials?.CategoryKey.Value = thresh.Key Then
-						locsFData(tnp) = res.Differentials.DifferentialValue.Value
+					If res?.Differentials?.CategoryKey.GetValue = thresh.Key Then
+						locsFData(tnp) = res.Differentials.DifferentialValue.GetValue
 					Else
 						locsFData(tnp) = did
 					End If
@@ -300,7 +300,7 @@ Public NotInheritable Class DifferentialReports
 				Dim series As C1.Win.C1Chart.ChartDataSeries = aoChart.ChartGroups.Group0.ChartData.SeriesList.AddNewSeries()
 				series.X.CopyDataIn(locsPoints)
 				series.Y.CopyDataIn(locsFData)
-				series.LineStyle.Color = thresh.Color.Value
+				series.LineStyle.Color = thresh.Color.GetValue
 				series.SymbolStyle.Shape = SymbolShapeEnum.None
 			Next
 		End If
@@ -342,22 +342,22 @@ Public NotInheritable Class DataLotSpecificationStats
 	''' <summary>
 	''' The collections are created once and exposed read-only, so callers fill them in place.
 	''' </summary>
-	Private _CategoryNames As New Collections.ObjectModel.Collection(Of String)
-	Public ReadOnly Property CategoryNames() As Collections.ObjectModel.Collection(Of String)
+	Private _CategoryNames As New System.Collections.ObjectModel.Collection(Of String)
+	Public ReadOnly Property CategoryNames() As System.Collections.ObjectModel.Collection(Of String)
 		Get
 			Return _CategoryNames
 		End Get
 	End Property
 
-	Private _CategoryCounts As New Collections.ObjectModel.Collection(Of Integer)
-	Public ReadOnly Property CategoryCounts() As Collections.ObjectModel.Collection(Of Integer)
+	Private _CategoryCounts As New System.Collections.ObjectModel.Collection(Of Integer)
+	Public ReadOnly Property CategoryCounts() As System.Collections.ObjectModel.Collection(Of Integer)
 		Get
 			Return _CategoryCounts
 		End Get
 	End Property
 
-	Private _CategoryPercents As New Collections.ObjectModel.Collection(Of Single)
-	Public ReadOnly Property CategoryPercents() As Collections.ObjectModel.Collection(Of Single)
+	Private _CategoryPercents As New System.Collections.ObjectModel.Collection(Of Single)
+	Public ReadOnly Property CategoryPercents() As System.Collections.ObjectModel.Collection(Of Single)
 		Get
 			Return _CategoryPercents
 		End Get

@@ -60,7 +60,7 @@ Public NotInheritable Class DataLotReports
                     Dim loResults As AnalysisResultsCollection = Nothing
                     ' Only machine-coverage integrated-caliper results count. Sublots without
                     ' that analysis add nothing to the lot.
-                    If loSublot.TryGetAnalysis(eCoverageType.MachineCoverage, eDataSource.IntegratedCaliper, loResults) Then
+                    If loSublot.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, loResults) Then
                         ' SublotCount counts only results with a non-empty category key. It is
                         ' the denominator for every category percentage.
                         loSumStats.SublotCount += loResults.LongCount(Function(item) item.Differentials IsNot Nothing AndAlso item.Differentials.CategoryKey.Length > 0)
@@ -236,7 +236,7 @@ Public NotInheritable Class DataLotReports
                 If loFilterGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
                     For Each loSublot In loAnalysis.Sublots.Values
                         Dim loResults As AnalysisResultsCollection = Nothing
-                        If loSublot.TryGetAnalysis(eCoverageType.MachineCoverage, eDataSource.IntegratedCaliper, loResults) Then
+                        If loSublot.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, loResults) Then
                             For Each loResult In loResults
                                 ' With no Differentials, the null-conditional yields Nothing
                                 ' and If treats it as False. Such results count toward neither
@@ -292,7 +292,7 @@ Public NotInheritable Class DataLotReports
                 loSumStats.Name = loFilterGroup.Name
                 For Each loSublot In loAnalysis.Sublots.Values
                     Dim loResults As AnalysisResultsCollection = Nothing
-                    If loSublot.TryGetAnalysis(eCoverageType.MachineCoverage, eDataSource.IntegratedCaliper, loResults) Then
+                    If loSublot.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, loResults) Then
                         ' Only results with a non-empty TSI category key count toward the
                         ' denominator.
                         loSumStats.SublotCount += loResults.LongCount(Function(item) item.TransverseSemivariogram IsNot Nothing AndAlso item.TransverseSemivariogram.TsiCategoryKey.Length > 0)
@@ -515,12 +515,12 @@ Public NotInheritable Class DataLotReports
             .Caption = Strings.FilterGroupName
         End With
         With loDt.Columns.Add($"AvgTemperature", GetType(Single))
-            .Caption = $"Mean Temperature{UnitConversion.Units(aoDisplayUnits.Units(eDataSource.IntegratedCaliper)).ToString(UnitFormat.UnitNameOnlyAbbreviated)}"
+            .Caption = $"Mean Temperature{UnitConversion.Units(aoDisplayUnits.Units(eDataSource.ThermalProfileIndex)).ToString(UnitFormat.UnitNameOnlyAbbreviated)}"
             .ExtendedProperties.Add("format", "f0")
         End With
         ' The pass-count column is added only if at least one analysis has an overall
         ' pass-count result. loCol stays Nothing otherwise, and rows skip it.
-        If aoAnalyses.Any(Function(item) item.OverallResults.GetItem(eCoverageType.EntireRaw, eDataSource.PassCount) IsNot Nothing) Then
+        If aoAnalyses.Any(Function(item) item.OverallResults.GetItem(eCoverageType.PaverCoverage, eDataSource.PassCount) IsNot Nothing) Then
             loCol = loDt.Columns.Add($"AvgPassCount", GetType(Integer))
             loCol.Caption = "Mean Pass Count"
         End If
@@ -534,7 +534,7 @@ Public NotInheritable Class DataLotReports
             If loFilterGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
                 loRow = loDt.NewRow()
                 loRow("Name") = loFilterGroup.Name
-                If loAnalysis.OverallResults.TryGetValue(eCoverageType.EntireRaw, eDataSource.IntegratedCaliper, loOverallResults) Then
+                If loAnalysis.OverallResults.TryGetValue(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, loOverallResults) Then
                     loRow("AvgTemperature") = loOverallResults.Statistics.Mean.GetValue()
                 Else
                     ' NaN marks a lot with no overall caliper result, keeping the row but
@@ -543,7 +543,7 @@ Public NotInheritable Class DataLotReports
                 End If
                 If loCol IsNot Nothing Then
                     ' A pass-count result without Statistics is treated like a missing one.
-                    If loAnalysis.OverallResults.TryGetValue(eCoverageType.EntireRaw, eDataSource.PassCount, loOverallResults) AndAlso loOverallResults.Statistics IsNot Nothing Then
+                    If loAnalysis.OverallResults.TryGetValue(eCoverageType.PaverCoverage, eDataSource.PassCount, loOverallResults) AndAlso loOverallResults.Statistics IsNot Nothing Then
                         ' CInt rounds the mean pass count to the nearest integer, with halves
                         ' going to even: 2.5 becomes 2 and 3.5 becomes 4.
                         loRow(loCol) = CInt(loOverallResults.Statistics.Mean.GetValue())
@@ -572,13 +572,13 @@ Public NotInheritable Class DataLotReports
 
         Dim loList = New List(Of ChartCategorySeries)(2)
         ' The temperature series is skipped when no analysis has an overall caliper result.
-        If aoAnalyses.Any(Function(item) item.OverallResults.GetItem(eCoverageType.EntireRaw, eDataSource.IntegratedCaliper) IsNot Nothing) Then
+        If aoAnalyses.Any(Function(item) item.OverallResults.GetItem(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex) IsNot Nothing) Then
             loData = New List(Of ChartCategoryPoint)(aoAnalyses.Count)
             For Each loAnalysis In aoAnalyses
                 Dim loFilterGroup = aoFilterGroups(loAnalysis.SourceFilterGroupKey)
                 If loFilterGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
                     Dim loPoint As ChartCategoryPoint
-                    If loAnalysis.OverallResults.TryGetValue(eCoverageType.EntireRaw, eDataSource.IntegratedCaliper, loOverallResults) Then
+                    If loAnalysis.OverallResults.TryGetValue(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, loOverallResults) Then
                         loPoint = New ChartCategoryPoint(loFilterGroup.Name, loOverallResults.Statistics.Mean.GetValue)
                     Else
                         ' NaN keeps one point per reported lot even when that lot lacks
@@ -588,20 +588,20 @@ Public NotInheritable Class DataLotReports
                     loData.Add(loPoint)
                 End If
             Next
-            Dim lsChartTitle = $"Mean Temperature ({UnitConversion.Units(aoDisplayUnits.Units(eDataSource.IntegratedCaliper))})"
+            Dim lsChartTitle = $"Mean Temperature ({UnitConversion.Units(aoDisplayUnits.Units(eDataSource.ThermalProfileIndex))})"
             loSeries = New ChartCategorySeries(lsChartTitle, System.Windows.Media.Colors.Blue, loData)
             loList.Add(loSeries)
         End If
 
         ' The pass-count series is added independently of the temperature series, so it can be
         ' the only series.
-        If aoAnalyses.Any(Function(item) item.OverallResults.GetItem(eCoverageType.EntireRaw, eDataSource.PassCount) IsNot Nothing) Then
+        If aoAnalyses.Any(Function(item) item.OverallResults.GetItem(eCoverageType.PaverCoverage, eDataSource.PassCount) IsNot Nothing) Then
             loData = New List(Of ChartCategoryPoint)(aoAnalyses.Count)
             For Each loAnalysis In aoAnalyses
                 Dim loFilterGroup = aoFilterGroups(loAnalysis.SourceFilterGroupKey)
                 If loFilterGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
                     Dim loPoint As ChartCategoryPoint
-                    If loAnalysis.OverallResults.TryGetValue(eCoverageType.EntireRaw, eDataSource.PassCount, loOverallResults) AndAlso loOverallResults.Statistics IsNot Nothing Then
+                    If loAnalysis.OverallResults.TryGetValue(eCoverageType.PaverCoverage, eDataSource.PassCount, loOverallResults) AndAlso loOverallResults.Statistics IsNot Nothing Then
                         loPoint = New ChartCategoryPoint(loFilterGroup.Name, loOverallResults.Statistics.Mean.GetValue)
                     Else
                         ' NaN marks lots with no pass-count result or no statistics for it.

@@ -21,26 +21,28 @@ Public NotInheritable Class ExcelGenerator
     Private Shared Property TargetFolder As String
     Private Shared Property FileSuffix As String
     Private Shared Property ProjectFilename As String
+    ''' <summary>Set by SaveFile when a workbook could not be saved; Create then returns False.</summary>
+    Private Shared Property SaveFailed As Boolean
 #End Region
 
 #Region "Private Methods"
     ''' <summary>
     ''' A failed save is reported here and not rethrown. The remaining files are still attempted,
-    ''' and Create's result does not change.
+    ''' and Create returns False at the end.
     ''' </summary>
     Private Shared Sub SaveFile(ByVal aoWorkbook As C1XLBook, ByVal asFolder As String, ByVal asFilename As String)
         Try
             aoWorkbook.Save(Path.Combine(asFolder, asFilename & ".xlsx"), FileFormat.OpenXml)
         Catch ex As Exception
             ReportHelpers.HandleException(ex, GetType(ExcelGenerator))
+            SaveFailed = True
         End Try
     End Sub
 #End Region
 
 #Region "Public Methods"
     ''' <summary>
-    ''' Returns True when every step ran without an unhandled exception, even if a single SaveFile
-    ''' failed. Null arguments throw before any state is set. asFolder is not checked.
+    ''' Returns True when every step ran without an unhandled exception and every file was saved. Null arguments throw before any state is set. asFolder is not checked.
     ''' </summary>
     Public Shared Function Create(ByVal aoProject As Project, ByVal aoMachineProject As MachineProject, ByVal asFolder As String, ByVal aoReportSettings As ReportSettings) As Boolean
         If aoProject Is Nothing Then
@@ -56,6 +58,7 @@ Public NotInheritable Class ExcelGenerator
         SelectedProject = aoProject
         SelectedMachine = aoMachineProject
         TargetFolder = asFolder
+        SaveFailed = False
 
         Dim lbResult As Boolean
         Try
@@ -410,7 +413,7 @@ Public NotInheritable Class ExcelGenerator
                 End If
             End If
 
-            lbResult = True
+            lbResult = Not SaveFailed
         Catch ex As Exception
             ' Any exception stops the remaining files. Files already saved stay in the folder.
             ReportHelpers.HandleException(ex, GetType(ExcelGenerator))
@@ -668,7 +671,7 @@ Public NotInheritable Class ExcelGenerator
                             loSheet(lnRow, lnColumn).Value = loItem.Tsvi
                             lnColumn += 1
                             If lbSpecEnabled Then
-                                loSheet(lnRow, lnColumn).Value = loItem.TsiCategory
+                                loSheet(lnRow, lnColumn).Value = loItem.TsviCategory
                                 lnColumn += 1
                             End If
                             loSheet(lnRow, lnColumn).Value = loItem.Tsi

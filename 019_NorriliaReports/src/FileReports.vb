@@ -53,7 +53,7 @@ Public NotInheritable Class FileReports
 
         ' The index decides which points are reported and in what order; every column below is
         ' written in this order.
-        laValue = aoDataView.GetIndex
+        laValue = aoDataView.GetIndex(DataViewIndex.Filtered)
         ' Locations are requested for the same index and converted to aoDisplaySRS, so X(i)
         ' and Y(i) pair with row i.
         loLocations = aoDataView.GetLocations(laValue, aoDisplaySRS)
@@ -88,7 +88,7 @@ Public NotInheritable Class FileReports
                 loCol.Caption = Norrilia.Languages.Strings.FilterMachineID
             End If
 
-            If aoDataView.HasData(eDataSource.Design) Then
+            If aoDataView.HasData(eDataSource.DesignName) Then
                 loCol = loResultTable.Columns.Add("DesignName", GetType(String))
                 loCol.Caption = Norrilia.Languages.Strings.FilterDesignName
             End If
@@ -99,7 +99,7 @@ Public NotInheritable Class FileReports
             loResultTable.Columns.Add("Easting", GetType(Double))
 
 
-            If aoDataView.HasData(eDataSource.MachineDirection) Then
+            If aoDataView.HasData(eDataSource.DirectionOfTravel) Then
                 loResultTable.Columns.Add("Direction", GetType(String))
             End If
 
@@ -125,20 +125,20 @@ Public NotInheritable Class FileReports
             End If
 
             'ICMV
-            loICMVSources.Add(eDataSource.LiftSpeed)
+            loICMVSources.Add(eDataSource.Speed)
             loICMVSources.Add(eDataSource.Amplitude)
             loICMVSources.Add(eDataSource.PassCount)
             loICMVSources.Add(eDataSource.HSValue)
             loICMVSources.Add(eDataSource.CCValue)
             loICMVSources.AddRange(DataSourceType.IcmvSources)
             loICMVSources.AddRange(DataSourceType.IcmvPercentChangeSources)
-            loICMVSources.Add(eDataSource.MatTemperature)
+            loICMVSources.Add(eDataSource.MAT_TEMP)
             loICMVSources.Add(eDataSource.Sidepin)
             loICMVSources.Add(eDataSource.Bearings)
             loICMVSources.Add(eDataSource.BandwidthPercentage)
             loICMVSources.Add(eDataSource.HeadingCount)
             loICMVSources.Add(eDataSource.MachineValue)
-            loICMVSources.Add(eDataSource.AirVoidsPercentage)
+            loICMVSources.Add(eDataSource.AirVoids)
 
             ' Measurement columns are named by the enum's numeric value (the "d" format), not
             ' its name. PassCount is Int32 and every other source is Single. The fill loop
@@ -154,9 +154,10 @@ Public NotInheritable Class FileReports
             Next
 
             If laValue.Count <> 0 Then
-                ' 16 * 1024 * 1024 = 16,777,216 rows at most. Blank rows are added up front so
-                ' each column can be filled in its own pass by writing loRows(i) directly.
-                loResultTable.MinimumCapacity = Math.Min(aoDataView.DataLength, 1024 * 1024 * 16) 'limit initial capacity to around 16 million entries
+                ' 16 * 1024 * 1024 = 16,777,216 rows at most. One blank row per index entry is added
+                ' up front so each column can be filled in its own pass by writing loRows(i)
+                ' directly.
+                loResultTable.MinimumCapacity = Math.Min(laValue.Count, 1024 * 1024 * 16) 'limit initial capacity to around 16 million entries
                 ' Suspends notifications, index maintenance and constraint checks while the
                 ' cells are written.
                 loResultTable.BeginLoadData()
@@ -165,11 +166,11 @@ Public NotInheritable Class FileReports
                 Next
                 Dim loRows As DataRowCollection = loResultTable.Rows
 
-                loAggTable = aoMachineProject.LookupTables(eLookupTable.Source)
+                loAggTable = aoMachineProject.LookupTables(eLookupTable.File)
                 ' With an empty source lookup table, FileName stays DBNull in every row.
                 If loAggTable.Count > 0 Then
                     loCol = loResultTable.Columns("FileName")
-                    Dim laIDArray() As Integer = aoDataView.GetDataInt32(eDataSource.ImportedFileIndex)
+                    Dim laIDArray() As Integer = aoDataView.GetDataInt32(eDataSource.FileID)
 
                     For i As Integer = 0 To laValue.Count - 1
                         Dim lnFileID As Integer = laIDArray(laValue(i))
@@ -242,9 +243,9 @@ Public NotInheritable Class FileReports
                 End If
 
                 loCol = loResultTable.Columns("DesignName")
-                loAggTable = aoMachineProject.LookupTables(eLookupTable.Design)
+                loAggTable = aoMachineProject.LookupTables(eLookupTable.DesignName)
                 If loCol IsNot Nothing AndAlso loAggTable.Count > 0 Then
-                    Dim laDesign() As Integer = aoDataView.GetDataInt32(eDataSource.Design)
+                    Dim laDesign() As Integer = aoDataView.GetDataInt32(eDataSource.DesignName)
                     For i As Integer = 0 To laValue.Count - 1
                         If Not loAggTable.TryGetValue(laDesign(laValue(i)), lsDesign) Then
                             lsDesign = ""
@@ -266,9 +267,9 @@ Public NotInheritable Class FileReports
                     End If
                     loCol.ExtendedProperties.Add("format", lsFormat)
 
-                    loCol.Caption = MachineProject.MeasurementToString(eDataSource.AirVoidsPercentage) & " (%)"
+                    loCol.Caption = MachineProject.MeasurementToString(eDataSource.AirVoids) & " (%)"
 
-                    laAirVoids = aoDataView.GetDataSingle(eDataSource.AirVoidsPercentage)
+                    laAirVoids = aoDataView.GetDataSingle(eDataSource.AirVoids)
 
                     For j As Integer = 0 To laValue.Count - 1
                         loRows(j)(loCol) = laAirVoids.Item1(laValue(j))
@@ -322,7 +323,7 @@ Public NotInheritable Class FileReports
                 ' Direction
                 loCol = loResultTable.Columns("Direction")
                 If loCol IsNot Nothing Then
-                    laMachineDirection = aoDataView.GetDataBytes(eDataSource.MachineDirection)
+                    laMachineDirection = aoDataView.GetDataBytes(eDataSource.DirectionOfTravel)
                     For j As Integer = 0 To laValue.Count - 1
                         ' Direction and compaction mode bytes are written as text. The sensor
                         ' index below stays a raw byte.
@@ -350,7 +351,7 @@ Public NotInheritable Class FileReports
 
                 ' SensorID
                 loCol = loResultTable.Columns("SensorID")
-                loAggTable = aoMachineProject.LookupTables(eLookupTable.Sensor)
+                loAggTable = aoMachineProject.LookupTables(eLookupTable.SensorID)
                 ' Same ID-to-text lookup as Machine and DesignName: an unknown ID gives an
                 ' empty string, and an empty lookup table leaves the column DBNull.
                 If loCol IsNot Nothing AndAlso loAggTable.Count > 0 Then
@@ -424,18 +425,19 @@ Public NotInheritable Class FileReports
                 .Item(eImportedFilesColumn.Name).Caption = Norrilia.Languages.Strings.Name
                 .Item(eImportedFilesColumn.Source).Caption = "Source"
                 .Item(eImportedFilesColumn.Size).Caption = Norrilia.Languages.Strings.Size & " " & "(KB)"
-                ' The count columns share one NumberFormatInfo. TimeImported stores a
+                ' The count captions are the import messages with "#" for their count. The count
+                ' columns share one NumberFormatInfo. TimeImported stores a
                 ' date-time format string under the same key.
                 .Item(eImportedFilesColumn.Size).ExtendedProperties.Add(eFormatTypes.NumberFormat, loNumberFormat)
                 .Item(eImportedFilesColumn.TimeImported).Caption = Norrilia.Languages.Strings.TimeImported
                 .Item(eImportedFilesColumn.TimeImported).ExtendedProperties.Add(eFormatTypes.NumberFormat, Utils.CreateDateTimeFormatString())
-                .Item(eImportedFilesColumn.NumDataFound).Caption = Norrilia.Languages.Strings.NumDataFound
+                .Item(eImportedFilesColumn.NumDataFound).Caption = String.Format(CultureInfo.CurrentCulture, Norrilia.Languages.Strings.NumDataFound, "#")
                 .Item(eImportedFilesColumn.NumDataFound).ExtendedProperties.Add(eFormatTypes.NumberFormat, loNumberFormat)
-                .Item(eImportedFilesColumn.NumInvalidCoordinates).Caption = Norrilia.Languages.Strings.NumDataInvalidCoordinates
+                .Item(eImportedFilesColumn.NumInvalidCoordinates).Caption = String.Format(CultureInfo.CurrentCulture, Norrilia.Languages.Strings.NumDataInvalidCoordinates, "#")
                 .Item(eImportedFilesColumn.NumInvalidCoordinates).ExtendedProperties.Add(eFormatTypes.NumberFormat, loNumberFormat)
-                .Item(eImportedFilesColumn.NumDataDuplicates).Caption = Norrilia.Languages.Strings.NumDataDuplicates
+                .Item(eImportedFilesColumn.NumDataDuplicates).Caption = String.Format(CultureInfo.CurrentCulture, Norrilia.Languages.Strings.NumDataDuplicates, "#")
                 .Item(eImportedFilesColumn.NumDataDuplicates).ExtendedProperties.Add(eFormatTypes.NumberFormat, loNumberFormat)
-                .Item(eImportedFilesColumn.NumAdded).Caption = Norrilia.Languages.Strings.NumDataAdded
+                .Item(eImportedFilesColumn.NumAdded).Caption = String.Format(CultureInfo.CurrentCulture, Norrilia.Languages.Strings.NumDataAdded, "#")
                 .Item(eImportedFilesColumn.NumAdded).ExtendedProperties.Add(eFormatTypes.NumberFormat, loNumberFormat)
             End With
 
@@ -511,6 +513,14 @@ Public NotInheritable Class FileReports
 
         Return loResultTable
     End Function
+
+    ''' <summary>
+    ''' Column positions in the ProjectInfoToTable result.
+    ''' </summary>
+    Public Enum eProjectInfoColumn
+        Name = 0
+        Value = 1
+    End Enum
 
     ''' <summary>
     ''' Column positions in the ImportedFilesToTable result. Each value must equal the position

@@ -42,7 +42,7 @@ Public NotInheritable Class FilterGroupReportM
         Dim loOpFilter As OperationFilter = Nothing
         Dim loFilterSingle As FilterParameterSingle
         Dim loFilterInt32 As FilterParameterInt32
-        Dim loFilter As Filter
+        Dim loFilter As FilterBase
         Dim loTimeFilter As TimeFilter
         Dim loByte As FilterParameterByte
 
@@ -150,7 +150,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Pass Count
-                loFilterInt32 = CType(loDataFilter.ItemAsInt32(eFilterVariable.Pass), FilterParameterInt32)
+                loFilterInt32 = CType(loDataFilter.ItemAsInt32(eFilterVariable.PassCount), FilterParameterInt32)
                 If loFilterInt32 IsNot Nothing Then
                     If loFilterInt32.SelectAll.GetValue Then
                         'Set sPASS to ALL
@@ -220,7 +220,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Percent Air Voids
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.PercentAirVoids), FilterParameterSingle)
+                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.AirVoids), FilterParameterSingle)
                 ' A missing parameter and a None comparison both produce the None comparison text.
                 ' The comparison text appears only together with its value.
                 If loFilterSingle IsNot Nothing AndAlso loFilterSingle.MinComparison.GetValue <> eComparison.None Then
@@ -237,7 +237,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Dielectric Constant
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.DielectricConstant), FilterParameterSingle)
+                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.Dielectric), FilterParameterSingle)
                 If loFilterSingle IsNot Nothing AndAlso loFilterSingle.MinComparison.GetValue <> eComparison.None Then
                     _DielectricMin = loFilterSingle.MinComparison.ToString & " " & loFilterSingle.MinValue.ToString
                 Else
@@ -252,7 +252,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Density
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.Density), FilterParameterSingle)
+                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.DielectricDensity), FilterParameterSingle)
                 If loFilterSingle IsNot Nothing AndAlso loFilterSingle.MinComparison.GetValue <> eComparison.None Then
                     _DensityMin = loFilterSingle.MinComparison.ToString & " " & loFilterSingle.MinValue.ToString
                 Else
@@ -314,7 +314,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Impact Count
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.Impact), FilterParameterSingle)
+                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.ICImpacts), FilterParameterSingle)
                 If loFilterSingle Is Nothing Then
                     _ImpactsMin = Comparison.ToString(eComparison.None)
                     _ImpactsMax = Comparison.ToString(eComparison.None)
@@ -331,7 +331,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Temp Filter
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.Temperature), FilterParameterSingle)
+                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.SurfaceTemperature), FilterParameterSingle)
                 If loFilterSingle Is Nothing Then
                     Me._TempMin = Comparison.ToString(eComparison.None)
                     Me._TempMax = Comparison.ToString(eComparison.None)
@@ -386,8 +386,8 @@ Public NotInheritable Class FilterGroupReportM
 
                 'Files
                 Dim loLookupTable As DynamicTable
-                loLookupTable = aoMachine.LookupTables(eLookupTable.Files)
-                loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.File), FilterParameterInt32)
+                loLookupTable = aoMachine.LookupTables(eLookupTable.File)
+                loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.FileID), FilterParameterInt32)
                 ' Files are shown by imported file name, not by the lookup table text.
                 _Files = GetFileSelections(loLookupTable, loFilterInt32, aoMachine.ImportedFiles)
 
@@ -398,15 +398,15 @@ Public NotInheritable Class FilterGroupReportM
                 _Machines = GetLookupTableSelections(loLookupTable, loFilterInt32)
 
                 'Designs
-                loLookupTable = aoMachine.LookupTables(eLookupTable.Designs)
-                loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignID), FilterParameterInt32)
+                loLookupTable = aoMachine.LookupTables(eLookupTable.DesignName)
+                loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName), FilterParameterInt32)
                 _Designs = GetLookupTableSelections(loLookupTable, loFilterInt32)
 
                 'Time Inclusions
                 lsSeparator = String.Empty
                 For Each loTimeFilter In loOpFilter.TimeFilters
                     Select Case loTimeFilter.Source.GetValue
-                        Case eTimeFilterSource.DateRange, eTimeFilterSource.TimeRange
+                        Case eTimeFilterSource.SpecificDate, eTimeFilterSource.Range
                             ' Only DateRange and TimeRange sources count as inclusions. Each one
                             ' goes on its own line, because the separator becomes CRLF after the
                             ' first entry, so two ranges give "range1" CRLF "range2".
@@ -425,7 +425,7 @@ Public NotInheritable Class FilterGroupReportM
                 lsSeparator = String.Empty
                 For Each loTimeFilter In loOpFilter.TimeFilters
                     Select Case loTimeFilter.Source.GetValue
-                        Case eTimeFilterSource.DateRangeExclusion, eTimeFilterSource.TimeRangeExclusion
+                        Case eTimeFilterSource.ExcludeDate, eTimeFilterSource.ExcludeRange
                             ' Only the two exclusion sources are collected here, one per line,
                             ' using the same separator rule as the inclusions.
                             _TimeExclusions = TimeExclusions & lsSeparator & loTimeFilter.ToString
@@ -445,7 +445,7 @@ Public NotInheritable Class FilterGroupReportM
 
                 'Sensor Location and Offsets
                 '
-                If Me.MachineCategory = eMachineCategory.Agg Then
+                If Me.MachineCategory = eMachineCategory.DielectricProfiler Then
                     loByte = CType(loOpFilter.DataFilter.ItemAsByte(eFilterVariable.SensorLocation), FilterParameterByte)
                     'Set sMC string
                     Dim lbIsAllNotSelected As Boolean
@@ -482,7 +482,7 @@ Public NotInheritable Class FilterGroupReportM
                     End If
 
                     'Sensor ID
-                    loLookupTable = aoMachine.LookupTables(eLookupTable.SensorNames)
+                    loLookupTable = aoMachine.LookupTables(eLookupTable.SensorID)
                     ' Sensor IDs show SensorNames text. Values with no table entry are dropped
                     ' without notice, and if none match the result is an empty string.
                     loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.SensorID), FilterParameterInt32)
@@ -509,7 +509,7 @@ Public NotInheritable Class FilterGroupReportM
                     End If
 
                     'Sensor Offset
-                    loLookupTable = aoMachine.LookupTables(eLookupTable.SensorOffsets)
+                    loLookupTable = aoMachine.LookupTables(eLookupTable.SensorOffset)
                     ' Sensor offsets show SensorOffsets text, with the same dropping of values
                     ' that have no table entry.
                     loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.SensorOffset), FilterParameterInt32)
@@ -546,7 +546,7 @@ Public NotInheritable Class FilterGroupReportM
                         End If
 
                     End If
-                ElseIf Me.MachineCategory = eMachineCategory.Pnv Then
+                ElseIf Me.MachineCategory = eMachineCategory.PavingThermalProfiler Then
                     '-----------------------------------------------------------------
                     'Get Edge Filtering
                     '-----------------------------------------------------------------
@@ -587,7 +587,7 @@ Public NotInheritable Class FilterGroupReportM
                     '-----------------------------------------------------------------
                     'Get Edge Filtering
                     '-----------------------------------------------------------------
-                    loFilter = loOpFilter.DataFilter.Parameter(eFilterVariable.ColdEdgeFlag)
+                    loFilter = loOpFilter.DataFilter.Parameter(eFilterVariable.ColdEdgeAndBracket)
                     If loFilter Is Nothing Then
                         _EdgeFilter = Strings.None
                     Else
@@ -645,7 +645,7 @@ Public NotInheritable Class FilterGroupReportM
 
                 ' Custom shapes have no alignment, so northings and eastings show the literal text
                 ' "Custom".
-                If loLoc.Source.GetValue = eLocationFilterSource.CustomShape Then
+                If loLoc.Source.GetValue = eLocationFilterSource.Custom Then
                     _LocAlignmentFile = Strings.None
                     _LocAlignment = Strings.None
                     _LocLine = Strings.None
@@ -673,7 +673,7 @@ Public NotInheritable Class FilterGroupReportM
                         _LocLine = loLine.Name.GetValue
                     End If
 
-                    If loLoc.Source.GetValue = eLocationFilterSource.Trackline Then
+                    If loLoc.Source.GetValue = eLocationFilterSource.Offset Then
                         ' For a trackline, OffsetStart is shown as the far offset and OffsetStop
                         ' as the near offset.
                         _LocOffsetFar = loLoc.OffsetStart.ToString
@@ -766,10 +766,11 @@ Public NotInheritable Class FilterGroupReportM
 
             'Exclusions
             '
-            Dim loExcls As IEnumerable(Of LocationFilter) = loOpFilter.LocationFilters.Exclusions
+            ' A group without an operation filter has no exclusions (and keeps ExclusionName "No").
+            Dim loExcls As IEnumerable(Of LocationFilter) = If(loOpFilter?.LocationFilters.Exclusions, Enumerable.Empty(Of LocationFilter)())
             ' With no exclusions, every exclusion field shows None.
             If Not loExcls.Any Then
-                _ExclusionName = Strings.None
+                _ExclusionName = If(loOpFilter Is Nothing, lsNo, Strings.None)
                 _ExclusionSource = Strings.None
                 _ExclusionOffsetStartRegion = Strings.None
                 _ExclusionOffsetStartStation = Strings.None
@@ -795,7 +796,7 @@ Public NotInheritable Class FilterGroupReportM
                     _ExclusionName = ExclusionName & lsSeparator & loExcl.Name.GetValue
                     _ExclusionSource = ExclusionSource & lsSeparator & loExcl.Source.ToString
 
-                    If loExcl.Source.GetValue = eLocationFilterSource.CustomShape Then
+                    If loExcl.Source.GetValue = eLocationFilterSource.Custom Then
                         _ExclusionAlignmentFile = ExclusionAlignmentFile & lsSeparator & Strings.None
                         _ExclusionAlignment = ExclusionAlignment & lsSeparator & Strings.None
                         _ExclusionLine = ExclusionLine & lsSeparator & Strings.None
@@ -822,7 +823,7 @@ Public NotInheritable Class FilterGroupReportM
                             _ExclusionLine = ExclusionLine & lsSeparator & loLine.Name.GetValue
                         End If
 
-                        If loExcl.Source.GetValue = eLocationFilterSource.Trackline Then
+                        If loExcl.Source.GetValue = eLocationFilterSource.Offset Then
                             ' Same mapping as the inclusion: OffsetStart feeds the far offset and
                             ' OffsetStop the near offset.
                             _ExclusionOffsetFar = ExclusionOffsetFar & lsSeparator & loExcl.OffsetStart.ToString

@@ -238,13 +238,13 @@ Public NotInheritable Class FilterGroupSpreadsheetV
         ' unchanged.
         Select Case aoMachine.Category
 
-            Case eMachineCategory.IC
+            Case eMachineCategory.Compactor
                 FilterGroupSpreadsheetV.AddHeaderIC(aoSheet, aoProject, aoMachine)
 
-            Case eMachineCategory.Thermal
+            Case eMachineCategory.PavingThermalProfiler
                 FilterGroupSpreadsheetV.AddHeaderThermal(aoSheet, aoProject, aoMachine)
 
-            Case eMachineCategory.DPS
+            Case eMachineCategory.DielectricProfiler
                 FilterGroupSpreadsheetV.AddHeaderDps(aoSheet, aoProject, aoMachine)
         End Select
 
@@ -308,7 +308,7 @@ Public NotInheritable Class FilterGroupSpreadsheetV
         'Density
         lsUnit = If(loOperation Is Nothing,
                     String.Empty,
-                    loOperation.ItemAsSingle(eFilterVariable.DensityTI).MinValue.NumericInfo.Unit.ToString)
+                    loOperation.ItemAsSingle(eFilterVariable.DielectricDensity).MinValue.NumericInfo.Unit.ToString)
 
         lsType = DataSourceType.ToString(eDataSource.Density)
 
@@ -328,7 +328,7 @@ Public NotInheritable Class FilterGroupSpreadsheetV
         'Temperature
         lsUnit = If(loOperation Is Nothing,
                     String.Empty,
-                    loOperation.ItemAsSingle(eFilterVariable.MatTempRawInst).MinValue.NumericInfo.Unit.ToString)
+                    loOperation.ItemAsSingle(eFilterVariable.SurfaceTemperature).MinValue.NumericInfo.Unit.ToString)
 
         aoSheet(0, CInt(eColumnDps.TemperatureMin)).Value = $"Temperature Minimum{lsUnit}"
         aoSheet(0, CInt(eColumnDps.TemperatureMax)).Value = $"Temperature Maximum{lsUnit}"
@@ -465,7 +465,7 @@ Public NotInheritable Class FilterGroupSpreadsheetV
         'Frequency - min and max
         lsUnit = If(loOperation Is Nothing,
                     String.Empty,
-                    loOperation.ItemAsSingle(eFilterVariable.FrequencyTU).MinValue.NumericInfo.Unit.ToString)
+                    loOperation.ItemAsSingle(eFilterVariable.Frequency).MinValue.NumericInfo.Unit.ToString)
 
         aoSheet(0, CInt(eColumnIC.FreqMin)).Value = "Frequency Minimum" & lsUnit
         aoSheet(0, CInt(eColumnIC.FreqMax)).Value = "Frequency Maximum" & lsUnit
@@ -479,7 +479,7 @@ Public NotInheritable Class FilterGroupSpreadsheetV
             ' ICMV variables. TryCast yields Nothing when that filter is not a
             ' FilterParameterSingle, so only single-valued filters supply the name and unit.
             Dim loIcmvFilter = TryCast(loOperation.FirstOrDefault(
-                Function(item As Filter) item.IsApplicable.GetValue() AndAlso
+                Function(item As FilterBase) item.IsApplicable.GetValue() AndAlso
                                          CompactorFactory.IcmvFilters.Contains(item.Variable.GetValue())),
                 FilterParameterSingle)
 
@@ -523,7 +523,7 @@ Public NotInheritable Class FilterGroupSpreadsheetV
         'Temperature
         lsUnit = If(loOperation Is Nothing,
                     String.Empty,
-                    loOperation.ItemAsSingle(eFilterVariable.MatTempRawInst).MinValue.NumericInfo.Unit.ToString)
+                    loOperation.ItemAsSingle(eFilterVariable.SurfaceTemperature).MinValue.NumericInfo.Unit.ToString)
 
         aoSheet(0, CInt(eColumnIC.TempMin)).Value = "Temperature Minimum" & lsUnit
         aoSheet(0, CInt(eColumnIC.TempMax)).Value = "Temperature Maximum" & lsUnit
@@ -643,7 +643,7 @@ Public NotInheritable Class FilterGroupSpreadsheetV
         ' Temperature - Min
         lsUnit = If(loOperation Is Nothing,
                     String.Empty,
-                    loOperation.ItemAsSingle(eFilterVariable.MatTempRawInst).MinValue.NumericInfo.Unit.ToString)
+                    loOperation.ItemAsSingle(eFilterVariable.SurfaceTemperature).MinValue.NumericInfo.Unit.ToString)
 
         ' The maximum label below reuses this unit, so nothing may reassign lsUnit between the
         ' two writes.
@@ -752,11 +752,11 @@ Public NotInheritable Class FilterGroupSpreadsheetV
         ' AddHeader on this sheet, because each layout puts the same field in a different
         ' column.
         Select Case aoModel.MachineCategory
-            Case eMachineCategory.IC
+            Case eMachineCategory.Compactor
                 FilterGroupSpreadsheetV.AddRowIC(aoModel, aoSheet)
-            Case eMachineCategory.DPS
+            Case eMachineCategory.DielectricProfiler
                 FilterGroupSpreadsheetV.AddRowDps(aoModel, aoSheet)
-            Case eMachineCategory.Thermal
+            Case eMachineCategory.PavingThermalProfiler
                 FilterGroupSpreadsheetV.AddRowThermal(aoModel, aoSheet)
         End Select
 

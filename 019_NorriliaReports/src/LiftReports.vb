@@ -65,7 +65,7 @@ Public NotInheritable Class LiftReports
 
         For Each lobjSub In lobjA.Sublots.Values
           Dim rdaReader As AnalysisResultsCollection = Nothing
-          If lobjSub.TryGetAnalysis(eCoverageType.DRS, eDataSource.PMTP, rdaReader) Then
+          If lobjSub.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, rdaReader) Then
             ' SublotCount counts results that have a non-empty category key, not sublots. It is
             ' the denominator for every percentage. CInt throws OverflowException above
             ' Int32.MaxValue.
@@ -243,7 +243,7 @@ Public NotInheritable Class LiftReports
           ' for every slice of one analysis.
           For Each lobjSub In lobjA.Sublots.Values
             Dim rdaReader As AnalysisResultsCollection = Nothing
-            If lobjSub.TryGetAnalysis(eCoverageType.DRS, eDataSource.PMTP, rdaReader) Then
+            If lobjSub.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, rdaReader) Then
               For Each lobjR In rdaReader
                 If lobjR.Differentials IsNot Nothing AndAlso
                       lobjR.Differentials.CategoryKey.Length > 0 Then
@@ -308,7 +308,7 @@ Public NotInheritable Class LiftReports
 
         For Each lobjSub In lobjA.Sublots.Values
           Dim rdaReader As AnalysisResultsCollection = Nothing
-          If lobjSub.TryGetAnalysis(eCoverageType.DRS, eDataSource.PMTP, rdaReader) Then
+          If lobjSub.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, rdaReader) Then
             ' This counts results with a non-empty TSI category key; it is the denominator for the
             ' TSI percentages.
             row.SublotCount += CInt((From itm In rdaReader Where itm.TransverseSemivariogram IsNot Nothing AndAlso itm.TransverseSemivariogram.TsiCategoryKey.Length > 0).LongCount)
@@ -463,7 +463,7 @@ Public NotInheritable Class LiftReports
           Dim totalCount As Integer = 0
           For Each lobjSub In lobjA.Sublots.Values
             Dim rdaReader As AnalysisResultsCollection = Nothing
-            If lobjSub.TryGetAnalysis(eCoverageType.DRS, eDataSource.PMTP, rdaReader) Then
+            If lobjSub.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, rdaReader) Then
               For Each lobjR In rdaReader
                 ' If TransverseSemivariogram is Nothing, the comparison yields Nothing, which If
                 ' treats as False, so that result is skipped.

@@ -326,7 +326,7 @@ Public NotInheritable Class PDFGenerator
                     ' continues on the header's page. Every later data type resets it to 0 and
                     ' starts its own page.
                     Dim liDataTypesImported As Integer
-                    If loAnalysis.OverallResults.ContainsCoverageType(eCoverageType.Final) OrElse loAnalysis.OverallResults.ContainsCoverageType(eCoverageType.AllCompaction) Then
+                    If loAnalysis.OverallResults.ContainsCoverageType(eCoverageType.FinalCoverage) OrElse loAnalysis.OverallResults.ContainsCoverageType(eCoverageType.AllPasses) Then
                         'ADD OVERALL HEADER
                         moPDF.AddPage()
                         moPDF.AddParagraph(Strings.OverallResults, eStyle.Title, True)
@@ -365,7 +365,7 @@ Public NotInheritable Class PDFGenerator
                                 'Add sub-heading
                                 If loResults.CoverageType = eCoverageType.AllPasses Then
                                     moPDF.AddParagraph(Strings.AllPasses, eStyle.Bullet, False)
-                                ElseIf loResults.CoverageType = eCoverageType.Final Then
+                                ElseIf loResults.CoverageType = eCoverageType.FinalCoverage Then
                                     moPDF.AddParagraph(Strings.FinalCoverage, eStyle.Bullet, False)
                                 ElseIf loResults.CoverageType = eCoverageType.Pass Then
                                     moPDF.AddParagraph(Strings.Pass & " " & loResults.Tag, eStyle.Bullet, False)
@@ -668,7 +668,7 @@ Public NotInheritable Class PDFGenerator
     Private Sub AddSublotsQualityControl(aSublots As Sublots)
         Dim loResults As AnalysisResultsCollection
         For Each loResults In aSublots.Analyses.Values
-            If loResults.FirstOrDefault(Function(item) item.Measurement = eDataSource.Thermal OrElse item.Measurement = eDataSource.IR) IsNot Nothing Then
+            If loResults.FirstOrDefault(Function(item) item.Measurement = eDataSource.SurfaceTemperature OrElse item.Measurement = eDataSource.TemperatureIR) IsNot Nothing Then
                 moPDF.AddPage()
                 moPDF.AddParagraph(Strings.QualityControl, eStyle.Bullet, False)
 
@@ -807,8 +807,8 @@ Public NotInheritable Class PDFGenerator
 
                             For Each liTempType As eDataSource In CurrentMachineProject.AnalysisSettings.Measurements
                                 ' Final coverage is preferred; AllCompaction is the fallback.
-                                If Not loSublots.Value.TryGetAnalysis(eCoverageType.Final, liTempType, loOverall) Then
-                                    loSublots.Value.TryGetAnalysis(eCoverageType.AllCompaction, liTempType, loOverall)
+                                If Not loSublots.Value.TryGetAnalysis(eCoverageType.FinalCoverage, liTempType, loOverall) Then
+                                    loSublots.Value.TryGetAnalysis(eCoverageType.AllPasses, liTempType, loOverall)
                                 End If
 
                                 'Add data summary table
@@ -882,9 +882,9 @@ Public NotInheritable Class PDFGenerator
                 moPDF.MoveDown()
                 moPDF.AddParagraph(MachineProject.MeasurementToString(liTempType), eStyle.Bullet, False)
 
-                aSublots.TryGetAnalysis(eCoverageType.Final, liTempType, loResults)
+                aSublots.TryGetAnalysis(eCoverageType.FinalCoverage, liTempType, loResults)
 
-                If loResults Is Nothing Then aSublots.TryGetAnalysis(eCoverageType.AllCompaction, liTempType, loResults)
+                If loResults Is Nothing Then aSublots.TryGetAnalysis(eCoverageType.AllPasses, liTempType, loResults)
 
                 If loResults IsNot Nothing Then
                     Dim loResults2 As AnalysisResults
@@ -1022,7 +1022,7 @@ Public NotInheritable Class PDFGenerator
                     loThread.SetApartmentState(ApartmentState.STA)
                     loThread.Start(loResults.HistoricalCurve)
                     loThread.Join()
-                ElseIf loResults.Measurement = eDataSource.Thermal Then
+                ElseIf loResults.Measurement = eDataSource.SurfaceTemperature Then
                     Dim loThread As New Thread(AddressOf AddCompactionCurveTemperature)
                     loThread.SetApartmentState(ApartmentState.STA)
                     loThread.Start(loResults.HistoricalCurve)
@@ -1072,7 +1072,7 @@ Public NotInheritable Class PDFGenerator
                     Using loChart As New DXChartEx
                         loChart.AppearanceName = csChartAppearance
                         loChart.SetSize(7.25, 5.0)
-                        CoverageReports.DrawPieChart(loChart, loCoverageResults, CurrentMachineProject.DataLegends.ItemByType(eDataSource.Coverage), lsFilterName)
+                        CoverageReports.DrawPieChart(loChart, loCoverageResults, CurrentMachineProject.DataLegends.ItemByType(eDataSource.PassCount), lsFilterName)
                         loImg = loChart.ExportToImage()
                         DisposableObjects.Add(loImg)
                     End Using
@@ -1581,7 +1581,7 @@ Public NotInheritable Class PDFGenerator
         Next
 
         ' The view is built for AllCompaction coverage on the analysis's modified filter group.
-        loView = CurrentMachineProject.ObtainDataView(eCoverageType.AllCompaction, loAnalysis.ModifiedFilterGroup, False, True)
+        loView = CurrentMachineProject.ObtainDataView(eCoverageType.AllPasses, loAnalysis.ModifiedFilterGroup, False, True)
         If loResults IsNot Nothing AndAlso loView IsNot Nothing Then
             'Render thermal profile
             Using loChart As New C1Chart
@@ -1595,7 +1595,7 @@ Public NotInheritable Class PDFGenerator
 
                 ThermalProfileReports.InitializeThermalProfileChart(loChart)
                 ThermalProfileReports.DrawChart(loChart, loView, loResults, CurrentProject.DisplaySRS.PrimarySRS, CurrentMachineProject.CurrentUnits)
-                ThermalProfileReports.DrawThermalProfile(loChart, loView, CurrentMachineProject.DataLegends.ItemByType(eDataSource.Thermal))
+                ThermalProfileReports.DrawThermalProfile(loChart, loView, CurrentMachineProject.DataLegends.ItemByType(eDataSource.ThermalProfile))
 
                 ' Flushes pending dispatcher work so the series drawn above are rendered before
                 ' the chart is captured.
@@ -1615,26 +1615,26 @@ Public NotInheritable Class PDFGenerator
 #Region "Sublot QC Thermal Profile"
 
     ''' <summary>
-    ''' Thermal charts prefer Final coverage and fall back to AllCompaction. MeasurementByPass is
-    ''' always drawn for thermal data. Station and cumulative differential charts need passes or
-    ''' differentials to exist. IR data adds only the by-sublot chart.
+    ''' Thermal charts prefer Final coverage and fall back to AllCompaction. The temperature,
+    ''' differential and segregation (TSI) charts need passes, differentials or transverse
+    ''' semivariograms to exist. IR data adds only the temperature chart.
     ''' </summary>
     Private Sub AddQCCharts(aoSublots As Object)
         Dim loSublots As Sublots = DirectCast(aoSublots, Sublots)
         Dim loCreator As New QualityControlCharts(CurrentMachineProject.AnalysisSettings, loSublots)
         Dim loOverall As AnalysisResultsCollection = Nothing
 
-        If Not loSublots.TryGetAnalysis(eCoverageType.Final, eDataSource.Thermal, loOverall) Then loSublots.TryGetAnalysis(eCoverageType.AllCompaction, eDataSource.Thermal, loOverall)
+        If Not loSublots.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.SurfaceTemperature, loOverall) Then loSublots.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.SurfaceTemperature, loOverall)
 
         If loOverall IsNot Nothing Then
-            If loOverall.Any(Function(item) item.HistoricalCurve?.NumPasses <> 0) Then DrawQCChart(loCreator, eQualityControlChart.MeasurementByStation)
-            If loOverall.Any(Function(item) item.Differentials IsNot Nothing) Then DrawQCChart(loCreator, eQualityControlChart.CumulativeDifferential)
-            DrawQCChart(loCreator, eQualityControlChart.MeasurementByPass)
+            If loOverall.Any(Function(item) item.HistoricalCurve?.NumPasses <> 0) Then DrawQCChart(loCreator, eQualityControlChart.Temperature)
+            If loOverall.Any(Function(item) item.Differentials IsNot Nothing) Then DrawQCChart(loCreator, eQualityControlChart.Differential)
+            If loOverall.Any(Function(item) item.TransverseSemivariogram IsNot Nothing) Then DrawQCChart(loCreator, eQualityControlChart.Segregation)
         End If
 
-        If Not loSublots.TryGetAnalysis(eCoverageType.Final, eDataSource.IR, loOverall) Then loSublots.TryGetAnalysis(eCoverageType.AllCompaction, eDataSource.IR, loOverall)
+        If Not loSublots.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.TemperatureIR, loOverall) Then loSublots.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.TemperatureIR, loOverall)
         If loOverall IsNot Nothing Then
-            DrawQCChart(loCreator, eQualityControlChart.MeasurementBySublot)
+            DrawQCChart(loCreator, eQualityControlChart.Temperature)
         End If
     End Sub
 
@@ -1668,11 +1668,9 @@ Public NotInheritable Class PDFGenerator
             moPDF.MoveDown()
             moPDF.Move(0, 12) 'extra move down
 
-            ' This waits on the dispatcher of Application.Current, not on this worker's own
-            ' dispatcher. It therefore needs a WPF Application object, and it returns only after
-            ' that dispatcher's thread reaches ContextIdle. That thread must not be blocked
-            ' waiting on this one.
-            System.Windows.Application.Current.Dispatcher.Invoke(Function() True, DispatcherPriority.ContextIdle)
+            ' Waits on this worker's own dispatcher (the chart's) until it reaches ContextIdle, so
+            ' the chart is laid out before the capture; the WinForms host has no WPF Application.
+            loC1Chart.Dispatcher.Invoke(Function() True, DispatcherPriority.ContextIdle)
 
             loBMP = ReportUtils.SaveToImage(loC1Chart)
             DisposableObjects.Add(loBMP)

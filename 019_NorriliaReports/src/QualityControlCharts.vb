@@ -94,21 +94,21 @@ Public NotInheritable Class QualityControlCharts
         If aiChart = eQualityControlChart.eSpeed Then
 
             Dim loSpeedSpec As DataSpec = Nothing
-            AnalysisSettings.Specification.TryGetValue(eDataSource.eWork, loSpeedSpec)
+            AnalysisSettings.Specification.TryGetValue(eDataSource.Speed, loSpeedSpec)
             ' The unit shown is the unit of the overall minimum in the work specification.
             aoView.AxisY.Title = CreateAxisTitle(Strings.Mean & " " & Strings.MapRollerSpeed & " " & loSpeedSpec.Overall.MinValue.NumericInfo.Unit.ToString(LORDATIX.Units.UnitFormat.Symbol), System.Windows.HorizontalAlignment.Center)
 
         ElseIf aiChart = eQualityControlChart.eTemperature Then
 
             Dim loTemperatureSpec As DataSpec = Nothing
-            AnalysisSettings.Specification.TryGetValue(eDataSource.eTemperature, loTemperatureSpec)
+            AnalysisSettings.Specification.TryGetValue(eDataSource.SurfaceTemperature, loTemperatureSpec)
             ' The unit shown is the unit of the overall minimum in the temperature specification.
             aoView.AxisY.Title = CreateAxisTitle(Strings.Mean & " " & Strings.MapSurfaceTemperature & " " & loTemperatureSpec.Overall.MinValue.NumericInfo.Unit.ToString(LORDATIX.Units.UnitFormat.Symbol), System.Windows.HorizontalAlignment.Center)
 
         ElseIf aiChart = eQualityControlChart.eDifferential Then
 
             Dim loSpec As DataSpecTemperature = Nothing
-            AnalysisSettings.Specification.TryGetValue(eDataSource.eTemperature, loSpec)
+            AnalysisSettings.Specification.TryGetValue(eDataSource.SurfaceTemperature, loSpec)
 
             ' The unit is taken from the first differential threshold, so the specification is
             ' expected to hold at least one threshold.
@@ -136,7 +136,7 @@ Public NotInheritable Class QualityControlCharts
             ' The pass-count pane is added only when some analysis holds vibration data. AddData
             ' checks the same condition before it adds the series that names axis "y2", so the two
             ' checks must stay in step.
-            If Results.Analyses.Any(Function(item) item.Value.ContainsDataType(eDataSource.eVibration)) Then
+            If Results.Analyses.Any(Function(item) item.Value.ContainsDataType(eDataSource.PassCount)) Then
 
                 ' Row 1 is a fixed 20-unit spacer with no stroke. The two 0.5-star panes on either
                 ' side split the remaining height equally.
@@ -209,8 +209,8 @@ Public NotInheritable Class QualityControlCharts
 
             ' Results for the entire coverage are preferred. Device coverage is used only when no
             ' entire analysis exists.
-            If Not Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.eTemperature, loSourceAnalysisResults) Then
-                Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.eTemperature, loSourceAnalysisResults)
+            If Not Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.SurfaceTemperature, loSourceAnalysisResults) Then
+                Me.Results.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
             End If
 
             liCount = loSourceAnalysisResults.Count
@@ -246,7 +246,7 @@ Public NotInheritable Class QualityControlCharts
                 ' Differential limits are drawn only when quality control is active in the
                 ' temperature specification. The other charts rely on the flags that AddThresholds
                 ' checks itself.
-                If Me.AnalysisSettings.Specification.TryGetValue(eDataSource.eTemperature, loSpec) AndAlso loSpec.QualityControl.IsActive Then
+                If Me.AnalysisSettings.Specification.TryGetValue(eDataSource.SurfaceTemperature, loSpec) AndAlso loSpec.QualityControl.IsActive Then
 
                     ' The limit lines run from the first to the last plotted midpoint, not across
                     ' the whole axis. The two-point collection is frozen because AddThreshold
@@ -264,8 +264,8 @@ Public NotInheritable Class QualityControlCharts
 
             Dim loSpec As DataSpecTemperature = Nothing
 
-            If Not Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.eTemperature, loSourceAnalysisResults) Then
-                Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.eTemperature, loSourceAnalysisResults)
+            If Not Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.SurfaceTemperature, loSourceAnalysisResults) Then
+                Me.Results.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
             End If
 
             liCount = loSourceAnalysisResults.Count
@@ -293,7 +293,7 @@ Public NotInheritable Class QualityControlCharts
 
                 aoData.Children.Add(New C1.WPF.C1Chart.XYDataSeries With {.XValues = loXValues, .Values = loYValues})
 
-                If Me.AnalysisSettings.Specification.TryGetValue(eDataSource.eTemperature, loSpec) Then
+                If Me.AnalysisSettings.Specification.TryGetValue(eDataSource.SurfaceTemperature, loSpec) Then
 
                     loXValues = New System.Windows.Media.DoubleCollection({loXValues.First, loXValues.Last})
                     loXValues.Freeze()
@@ -308,8 +308,8 @@ Public NotInheritable Class QualityControlCharts
 
             Dim loSpec As DataSpec = Nothing
 
-            If Not Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.eWork, loSourceAnalysisResults) Then
-                Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.eWork, loSourceAnalysisResults)
+            If Not Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.Speed, loSourceAnalysisResults) Then
+                Me.Results.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.Speed, loSourceAnalysisResults)
             End If
 
             liCount = loSourceAnalysisResults.Count
@@ -337,7 +337,7 @@ Public NotInheritable Class QualityControlCharts
 
                 aoData.Children.Add(New C1.WPF.C1Chart.XYDataSeries With {.XValues = loXValues, .Values = loYValues})
 
-                If Me.AnalysisSettings.Specification.TryGetValue(eDataSource.eWork, loSpec) Then
+                If Me.AnalysisSettings.Specification.TryGetValue(eDataSource.Speed, loSpec) Then
 
                     loXValues = New System.Windows.Media.DoubleCollection({loXValues.First, loXValues.Last})
                     loXValues.Freeze()
@@ -352,8 +352,8 @@ Public NotInheritable Class QualityControlCharts
 
             Dim loSpec As DataSpec = Nothing
 
-            If Not Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.eTemperature, loSourceAnalysisResults) Then
-                Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.eTemperature, loSourceAnalysisResults)
+            If Not Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.SurfaceTemperature, loSourceAnalysisResults) Then
+                Me.Results.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
             End If
 
             liCount = loSourceAnalysisResults.Count
@@ -381,7 +381,7 @@ Public NotInheritable Class QualityControlCharts
 
                 aoData.Children.Add(New C1.WPF.C1Chart.XYDataSeries With {.XValues = loXValues, .Values = loYValues})
 
-                If Me.AnalysisSettings.Specification.TryGetValue(eDataSource.eTemperature, loSpec) Then
+                If Me.AnalysisSettings.Specification.TryGetValue(eDataSource.SurfaceTemperature, loSpec) Then
 
                     loXValues = New System.Windows.Media.DoubleCollection({loXValues.First, loXValues.Last})
                     loXValues.Freeze()
@@ -396,10 +396,10 @@ Public NotInheritable Class QualityControlCharts
 
         If aiChart = eQualityControlChart.eSpeed OrElse aiChart = eQualityControlChart.eTemperature Then
 
-            If Me.Results.Analyses.Any(Function(item) item.Value.ContainsDataType(eDataSource.eVibration)) Then
+            If Me.Results.Analyses.Any(Function(item) item.Value.ContainsDataType(eDataSource.PassCount)) Then
 
                 ' Pass count reads only the entire coverage, with no device fallback.
-                Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.eVibration, loSourceAnalysisResults)
+                Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.PassCount, loSourceAnalysisResults)
 
                 liCount = loSourceAnalysisResults.Count
 
@@ -451,13 +451,13 @@ Public NotInheritable Class QualityControlCharts
 
         End If
 
-        If aoTarget.MinComparison.GetValue <> eComparison.eNone Then
+        If aoTarget.MinComparison.GetValue <> eComparison.None Then
 
             AddThreshold(aoData, aoTarget.MinValue.GetValue, aoXValues)
 
         End If
 
-        If aoTarget.MaxComparison.GetValue <> eComparison.eNone Then
+        If aoTarget.MaxComparison.GetValue <> eComparison.None Then
 
             AddThreshold(aoData, aoTarget.MaxValue.GetValue, aoXValues)
 

@@ -225,8 +225,9 @@ Public NotInheritable Class Semivariogram
 
             loChartTitle = New ChartTitle()
             ' The title is formatted with the current culture, and the index and standard
-            ' deviation are formatted by their own types.
-            loChartTitle.Text = String.Format(CultureInfo.CurrentCulture, Strings.TransverseSVChartTitle,
+            ' deviation are formatted by their own types. The title text holds only the index
+            ' ({0}), so the standard deviation and its unit are appended as {1} {2}.
+            loChartTitle.Text = String.Format(CultureInfo.CurrentCulture, Strings.TransverseSVChartTitle & " " & Strings.StandardDeviation & " {1} {2}",
                                               aoResults.Tsvi.ToString(), aoResults.SampleStandardDeviation.ToString(),
                                               aoResults.SampleStandardDeviation.NumericInfo.Unit.ToString(UnitFormat.Abbreviation))
 

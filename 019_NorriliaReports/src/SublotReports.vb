@@ -19,6 +19,15 @@ Public NotInheritable Class SublotReports
     End Sub
 
     ''' <summary>
+    ''' Keys of the extended properties of the tables built here: a measurement column carries its
+    ''' eDataSource under eDataSource, the same Integer key as ExtendedPropertyName.ColumnMeasurement
+    ''' (kept an Integer, not an Enum, so that both names find the same Hashtable entry).
+    ''' </summary>
+    Public NotInheritable Class eKey
+        Public Const eDataSource As Integer = ExtendedPropertyName.ColumnMeasurement
+    End Class
+
+    ''' <summary>
     ''' Builds one row of acceptance percentage per sublot with results, in eAcceptanceTableColumn
     ''' order. The caller owns the returned table.
     ''' </summary>
@@ -344,8 +353,8 @@ Public NotInheritable Class SublotReports
                 For Each leMeasurement In [Enum].GetValues(GetType(eDataSource))
                     ' Normal coverage results are preferred; SpotCoverage is used only when Normal
                     ' gives no analysis for this measurement. loResult holds whichever succeeded.
-                    If aoSublots.TryGetAnalysis(eCoverageType.Normal, leMeasurement, loResult) OrElse
-                       aoSublots.TryGetAnalysis(eCoverageType.SpotCoverage, leMeasurement, loResult) Then
+                    If aoSublots.TryGetAnalysis(eCoverageType.FinalCoverage, leMeasurement, loResult) OrElse
+                       aoSublots.TryGetAnalysis(eCoverageType.RawData, leMeasurement, loResult) Then
                         ' With an active overall spec the measurement gets a Passed/Failed text
                         ' column. Otherwise it gets a numeric column holding the mean.
                         If aoMachine.AnalysisSettings.Specification.TryGetValue(leMeasurement, loSpec) AndAlso loSpec.Overall.IsActive Then
@@ -444,8 +453,8 @@ Public NotInheritable Class SublotReports
                     lnCurrent = liSublotRows
                     leMeasurement = loColumn.ExtendedProperties(ExtendedPropertyName.ColumnMeasurement)
 
-                    If aoSublots.TryGetAnalysis(eCoverageType.Normal, leMeasurement, loResult) OrElse
-                       aoSublots.TryGetAnalysis(eCoverageType.SpotCoverage, leMeasurement, loResult) Then
+                    If aoSublots.TryGetAnalysis(eCoverageType.FinalCoverage, leMeasurement, loResult) OrElse
+                       aoSublots.TryGetAnalysis(eCoverageType.RawData, leMeasurement, loResult) Then
 
                         For Each loSublot As Sublot In aoSublots.Definitions
                             loAnalysis = loResult.GetItem(loSublot.Key.GetValue)

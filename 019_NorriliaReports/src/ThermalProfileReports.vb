@@ -41,12 +41,12 @@ Public NotInheritable Class ThermalProfileReports
         'find boundaries of profile
         Dim fSnappedStart As Double = (fSegmentWidth * Math.Floor(afDistanceStart / fSegmentWidth))
         Dim fSnappedStop As Double = (fSegmentWidth * Math.Ceiling(afDistanceStop / fSegmentWidth))
-        Dim oIndices As ArraySegment(Of Integer) = aoView.GetIndex(DataViewIndex.InsideMachine)
+        Dim oIndices As ArraySegment(Of Integer) = aoView.GetIndex(DataViewIndex.Filtered)
         Dim oTemperature As (Single(), LORDATIX.Units.eUnit) = aoView.GetDataSingle(eDataSource.ThermalProfile)
         Dim oSensorIndices() As Byte = aoView.GetDataBytes(eDataSource.SensorIndex)
         Dim oDistances As (Single(), LORDATIX.Units.eUnit) = aoView.GetDataSingle(eDataSource.Distance)
 
-        For X As Integer = 0 To oDistances.Item1.Length - 1
+        For X As Integer = 0 To oIndices.Count - 1
             Dim iValueIndex As Integer = oIndices(X)
             Dim oDistance As Single = oDistances.Item1(iValueIndex)
             If oDistance >= fSnappedStart AndAlso oDistance < fSnappedStop Then
@@ -252,7 +252,7 @@ Public NotInheritable Class ThermalProfileReports
             Dim oDistanceColumn As DataColumn = oTable.Columns.Add(NameOf(eSpeedTableColumn.Distance), GetType(Single))
             oTable.Columns(eSpeedTableColumn.Distance).Caption = String.Concat(Strings.Distance, LORDATIX.Units.UnitConversion.Units(oDistance.Item2).ToString(LORDATIX.Units.UnitFormat.SpaceAndUnit))
 
-            Dim oSpeeds() As Single = aoView.GetDataSingle(eDataSource.MapRollerSpeed, aoSpeedUnit)
+            Dim oSpeeds() As Single = aoView.GetDataSingle(eDataSource.Speed, aoSpeedUnit)
             Dim oSpeedColumn As DataColumn = oTable.Columns.Add(NameOf(eSpeedTableColumn.Speed), GetType(Single))
             oTable.Columns(eSpeedTableColumn.Speed).Caption = String.Concat(Strings.MapRollerSpeed, vbNewLine, LORDATIX.Units.UnitConversion.Units(aoSpeedUnit).ToString(LORDATIX.Units.UnitFormat.UnitOnly))
 
@@ -399,7 +399,7 @@ Public NotInheritable Class ThermalProfileReports
         aoChart.BeginUpdate()
         ' Clearing first keeps series from accumulating across redraws.
         aoChart.Data.Children.Clear()
-        DrawSpeed(aoChart, aoView, aoResults, aoUnits.Units(eDataSource.MapRollerSpeed))
+        DrawSpeed(aoChart, aoView, aoResults, aoUnits.Units(eDataSource.Speed))
         DrawPaverStops(aoChart, aoResults.PaverStops, aoResults.SpatialReference, aoTargetSRS, aoUnits)
         aoChart.EndUpdate()
         ' DrawThermalProfile sizes its bitmap from PlotRect, which reflects the new data only
@@ -409,7 +409,7 @@ Public NotInheritable Class ThermalProfileReports
 
     Private Shared Function CountUniqueDistances(ByVal aoView As Norrilia.Common.MachineDataView, ByVal afDistanceMin As Double, ByVal afDistanceMax As Double) As Integer
         'get the index that corresponds to the inside of the machine
-        Dim oIndices As ArraySegment(Of Integer) = aoView.GetIndex(DataViewIndex.InsideMachine)
+        Dim oIndices As ArraySegment(Of Integer) = aoView.GetIndex(DataViewIndex.Filtered)
         If oIndices.Count = 0 Then
             Return 0
         End If
@@ -496,7 +496,7 @@ Public NotInheritable Class ThermalProfileReports
             Dim oProfile As ThermalProfile = CreateProfile(CSng(afDistanceMin), CSng(afDistanceMax), iLocations, aoView, aoLegend)
 
             'create the image
-            Dim oImage As System.Windows.Media.Imaging.WriteableBitmap = System.Windows.Media.Imaging.BitmapFactory.New(CInt(aoChart.View.PlotRect.Width), iImageHeight)
+            Dim oImage As System.Windows.Media.Imaging.WriteableBitmap = System.Windows.Media.Imaging.BitmapFactory.[New](CInt(aoChart.View.PlotRect.Width), iImageHeight)
             Using oContext As System.Windows.Media.Imaging.BitmapContext = oImage.GetBitmapContext()
                 For X As Integer = 0 To oProfile.Length - 1
                     Dim iLocation As Integer = oProfile.DistanceIndex(X) * iLocationWidth

@@ -17,4 +17,12 @@ Public Enum eQualityControlChart
 	Segregation
 	Differential
 
+	' Names the callers use for the same charts: QualityControlCharts (e...) and 021 QCSublotsVM.
+	eTemperature = Temperature
+	eSpeed = Speed
+	eSemivariogram = Segregation
+	TSI = Segregation
+	eDifferential = Differential
+	DifferentialSegregation = Differential
+
 End Enum
