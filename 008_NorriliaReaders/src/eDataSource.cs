@@ -166,31 +166,28 @@ namespace Norrilia.Readers
         OriginalRoadWidth = 75,
 
         // Names Norrilia.Common uses: measurements of its own (legends, specs, units), numbered from 100.
-        Accel_TotalRMS = 100, AccumulatedTemperature = 101, Ai = 102, AllPass100PercentCoveredArea = 103, AllPassAverageCoverage = 104, AllPassesPassCount = 105,
+        Accel_TotalRMS = 100, AccumulatedTemperature = 101, Ai = 102, AllPass100PercentCoveredArea = 103, AllPassAverageCoverage = 104,
         AmplitudeObermayer = 106, AmplitudeObermayerBand1 = 107, AmplitudeObermayerBand2 = 108, AmplitudeObermayerBand3 = 109, Average_SpatialDepth_dZ1 = 110, Bool1 = 111,
-        Bv = 112, CANNetworkID = 113, CCVBench = 114, CCVCompaction = 115, CMV = 116, COMP_TEMP_STDDEV = 117,
+        Bv = 112, CANNetworkID = 113, CCVBench = 114, CCVCompaction = 115, COMP_TEMP_STDDEV = 117,
         Calculated = 118, CaliforniaBearingRatio = 119, CaliforniaBearingRatioPercentChange = 120, CmvValidity = 121, ColdEdgeAndMatSegments = 122, CompactionEnergy = 123,
         ConstantCategory1 = 124, ConstantCategory2 = 125, ConstantCategory3 = 126, Dcp = 127, DcpPercentChange = 128, DeltaTemperature = 129,
         Density = 130, DielectricAverage = 131, DielectricDensityPercentChange = 132, DielectricInterval = 133, DielectricMce = 134, DielectricPermittivity = 135,
-        DielectricTemperature = 136, DielectricTemperaturePercentChange = 137, EVS1 = 138, EVS2 = 139, EVS3 = 140, EVS4 = 141,
-        EVS5 = 142, EVS6 = 143, EVS_Modulus_2 = 144, ElectricalConductivity = 145, Elevation = 146, ElnoxDepth = 147,
+        DielectricTemperature = 136, DielectricTemperaturePercentChange = 137,
+        ElectricalConductivity = 145, Elevation = 146, ElnoxDepth = 147,
         EvenPasses = 148, ExternalTemperature = 149, ExternalTemperature1 = 150, ExternalTemperature1PercentChange = 151, ExternalTemperaturePercentChange = 152, GapSpeedVariationIcmv = 153,
         GpsX = 154, GpsXSection = 155, GpsY = 156, GpsYSection = 157, GpsZ = 158, HammerFrequency = 159,
         HingeLeftRight = 160, HingeLeftRightPercentChange = 161, IcmvMDPAncona = 162, IcmvMDPCCV = 163, IcmvMDPCaterpillar = 164, IcmvMDPCombination = 165,
         IcmvMDPCombination2 = 166, IcmvMDPLeica = 167, IcmvMDPTopcon = 168, IcmvMDPTrimble = 169, IcmvMDPVolvo = 170, IncrementalCmv = 171,
-        IncrementalCmv1PercentChange = 172, IncrementalCmv2PercentChange = 173, InternalTemperature = 174, InternalTemperaturePercentChange = 175, KBI = 176, Ks = 177,
-        Latitude = 178, LiftThickness = 179, LmvFFT = 180, LmvSpectrogram = 181, LmvTimeSeries = 182, Longitude = 183,
+        IncrementalCmv1PercentChange = 172, IncrementalCmv2PercentChange = 173, InternalTemperature = 174, InternalTemperaturePercentChange = 175,
+        LiftThickness = 179, LmvFFT = 180, LmvSpectrogram = 181, LmvTimeSeries = 182,
         MAT_TEMP = 184, MachineTemp = 185, MoMo = 186, MoMoA0CalibrationPercentChange = 187, Moisture = 188, MovingObjects = 189,
-        Omega = 190, OmegadPOT = 191, OverburdenThickness = 192, PTF = 193, PathLength = 194, PavementTemperature = 195,
-        PaverX = 196, PctCcv = 197, PctCmv = 198, PctEVS1 = 199, PctEVS2 = 200, PctEVS3 = 201,
-        PctEVS4 = 202, PctEVS5 = 203, PctEVS6 = 204, PctEVS_Modulus_2 = 205, PctEvib = 206, PctKbi = 207,
-        PctKs = 208, PctMdp = 209, PctOmega = 210, PctPtf = 211, PctRollerFrequency = 212, PctSpotDensity = 213,
+        OmegadPOT = 191, OverburdenThickness = 192, PathLength = 194,
         PlaneA = 214, PlaneAPercentChange = 215, PlaneB = 216, RangeCalibrationOffset = 217, RangeCalibrationOffsetPercentChange = 218, RangeCalibrationSlope = 219,
         RangeCalibrationSlopePercentChange = 220, RawData = 221, Rdv = 222, RmvFour = 223, RmvGPSChange = 224, RmvMAS = 225,
         RmvPass = 226, Roller = 227, RotationCount = 228, RoundsNbValidityRatio = 229,
-        Settlement = 233, SettlementPercentChange = 234, SpatialAirVoid = 235, SpatialDepthSingleLine = 236, SpotDensity = 237,
-        SpotDensityWithOffset = 238, SpotSprayFlag = 239, Strain = 240, SwathSpacing = 241, TargetSpeedCmdSec = 242, Temperature = 243,
-        TemperatureDifferential = 244, TemperatureIR = 245, ThermalProfile = 246, ThermalProfileIndex = 247, TimestampTicks = 248, TotalRoundsPerPosition = 249,
+        Settlement = 233, SettlementPercentChange = 234, SpatialAirVoid = 235, SpatialDepthSingleLine = 236,
+        SpotDensityWithOffset = 238, SpotSprayFlag = 239, Strain = 240, SwathSpacing = 241, TargetSpeedCmdSec = 242,
+        TemperatureDifferential = 244, TemperatureIR = 245, ThermalProfile = 246, TotalRoundsPerPosition = 249,
         ValueFromReference = 250, Vibration = 251, Vibration1 = 252, Vibration1PercentChange = 253, VibrationPercentChange = 254, VibrationRMVBand1 = 255,
         VibrationRMVBand2 = 256, VibrationRMVBand3 = 257, VibrationRMVRAW = 258, Voltage = 259, WeightLift1 = 260, Yield = 261,
         dZ1OverburdenThickness = 262, dZ1WaterContent = 263, dZ2OverburdenThickness = 264, dZ2WaterContent = 265,
@@ -201,8 +198,22 @@ namespace Norrilia.Readers
         Undefined = None, NoData = None, PassCNT = PassCount, Pass = PassCount, DES_NAME = DesignName, SNSR_AMU_ID =
         SensorID, SNSR_OFFSET = SensorOffset, Height = DielectricHeight, ModelQuality = DielectricQuality, VehicleID =
         MachineID, Time = Timestamp, IcmvTrimbleCMV = IcmvBrimetoCMV, CoordinateX = Easting, CoordinateY = Northing,
-        TSen = SurfaceTemperature, CCV = IcmvCCV, MDP = IcmvMDP, Evib = IcmvEVIB, RollerFrequency = Frequency,
+        TSen = SurfaceTemperature, CCV = IcmvCCV, MDP = IcmvMDP, Evib = IcmvEVIB,
         LiftThick = LiftThickness,
+        // The compactor's ICMV specs (CompactorProject), one per reader ICMV source, in the order of both lists.
+        EVS2 = BomagIcmv, EVS1 = CatIcmv, EVS3 = DynapacIcmv, EVS4 = DynapacEvib1Icmv, EVS5 = DynapacEvib2Icmv, EVS6 = EconomizerIcmv,
+        EVS_Modulus_2 = EdvIcmv, PTF = HmvIcmv, CMV = LeicaIcmv, KBI = MciIcmv, SpotDensity = TopconIcmv, RollerFrequency = TrimbleIcmv,
+        Ks = VolkelIcmv, Omega = VolvoIcmv, PctEVS2 = BomagIcmvChange, PctEVS1 = CatIcmvChange, PctEVS3 = DynapacIcmvChange,
+        PctEVS4 = DynapacEvib1IcmvChange, PctEVS5 = DynapacEvib2IcmvChange, PctEVS6 = EconomizerIcmvChange, PctEVS_Modulus_2 = EdvIcmvChange,
+        PctPtf = HmvIcmvChange, PctCmv = LeicaIcmvChange, PctKbi = MciIcmvChange, PctSpotDensity = TopconIcmvChange,
+        PctRollerFrequency = TrimbleIcmvChange, PctKs = VolkelIcmvChange, PctOmega = VolvoIcmvChange, PctCcv = CcvIcmvChange,
+        PctMdp = MdpIcmvChange, PctEvib = EvibIcmvChange,
+        // The measured surface (mat) temperature: specs, filters, units and the paver's index; the paver's distance along its rows.
+        Temperature = SurfaceTemperature, PavementTemperature = SurfaceTemperature, ThermalProfileIndex = SurfaceTemperature, PaverX = PathLength,
+        // A record's position and time as the views read them.
+        Latitude = Northing, Longitude = Easting, TimestampTicks = Timestamp,
+        // The pass count of all-passes data.
+        AllPassesPassCount = PassCount,
         // A multi-point record's row: its raw record index and that record's recorded position.
         RowId = OriginalIndex, RowCoordinateX = RecordedEasting, RowCoordinateY = RecordedNorthing
     }

@@ -119,17 +119,17 @@ Public NotInheritable Class CoverageResults
 
     With Me.Properties
       .AllowNotifications = False
-      .Add(CUShort(eProperty.BinPercentage), eProperty.BinPercentage.ToString, eDataType.Single)
-      .Add(CUShort(eProperty.BinCompactionArea), eProperty.BinCompactionArea.ToString, eDataType.Single)
+      .Add(CUShort(eProperty.BinPercentage), eProperty.BinPercentage.ToString, eDataType.SingleArray)
+      .Add(CUShort(eProperty.BinCompactionArea), eProperty.BinCompactionArea.ToString, eDataType.SingleArray)
 
-      .Add(CUShort(eProperty.BinLowerPassCount), eProperty.BinLowerPassCount.ToString, eDataType.Int32)
-      .Add(CUShort(eProperty.BinUpperPassCount), eProperty.BinUpperPassCount.ToString, eDataType.Int32)
+      .Add(CUShort(eProperty.BinLowerPassCount), eProperty.BinLowerPassCount.ToString, eDataType.Int32Array)
+      .Add(CUShort(eProperty.BinUpperPassCount), eProperty.BinUpperPassCount.ToString, eDataType.Int32Array)
 
-      .Add(CUShort(eProperty.SelectionArea), eProperty.SelectionArea.ToString, eDataType.Double)
-      .Add(CUShort(eProperty.SelectionAreaCovered), eProperty.SelectionAreaCovered.ToString, eDataType.Double)
-      .Add(CUShort(eProperty.SelectionPercentCovered), eProperty.SelectionPercentCovered.ToString, eDataType.Double)
+      .Add(CUShort(eProperty.SelectionArea), eProperty.SelectionArea.ToString, eDataType.Single)
+      .Add(CUShort(eProperty.SelectionAreaCovered), eProperty.SelectionAreaCovered.ToString, eDataType.Single)
+      .Add(CUShort(eProperty.SelectionPercentCovered), eProperty.SelectionPercentCovered.ToString, eDataType.Single)
 
-      .Add(CUShort(eProperty.Length), eProperty.Length.ToString, eDataType.Double)
+      .Add(CUShort(eProperty.Length), eProperty.Length.ToString, eDataType.Single)
       .Add(Me.CategoryKey)
       .Add(Me.ContainsExclusion)
     End With

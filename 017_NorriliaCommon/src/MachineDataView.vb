@@ -934,7 +934,7 @@ Public Class MachineDataView
 
         Dim larrValues As TGSingleArray = Nothing
         ' Fewer than two matches give no segment to measure.
-        If MachineCategory = eMachineCategory.Compactor AndAlso aoTargetMatches.Count >= 2 Then
+        If (MachineCategory = eMachineCategory.Compactor OrElse MachineCategory = eMachineCategory.MultiSensor) AndAlso aoTargetMatches.Count >= 2 Then
 
             Dim laFullEasting As Double() = New Double(UnfilteredRowCount - 1) {}
             GetData(eDataSource.RowCoordinateX, laFullEasting)
@@ -1446,7 +1446,7 @@ Public Class MachineDataView
 
                 CalculateChangesBetweenPasses(laPassCount)
 
-            ElseIf MachineCategory = eMachineCategory.Compactor Then
+            ElseIf MachineCategory = eMachineCategory.Compactor OrElse MachineCategory = eMachineCategory.MultiSensor Then
                 CalculateDistances(lFilteredMatches.AsSegment)
 
             ElseIf MachineCategory = eMachineCategory.MillingMachine Then

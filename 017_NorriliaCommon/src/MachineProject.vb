@@ -179,6 +179,12 @@ Public MustInherit Class MachineProject
       Dim loView As MachineDataView = Nothing
       If mViews.TryGetValue(aiCoverage, loView) Then Return loView
       Dim loFiles = ProcessedFiles.Where(Function(item) item.CoverageType.GetValue = aiCoverage).OrderBy(Function(item) item.MinTimestamp.GetValue).ToList()
+      ' Without files of its own, the final coverage is made from the all-passes view.
+      If loFiles.Count = 0 AndAlso aiCoverage = eCoverageType.FinalCoverage Then
+        Dim loAll = ObtainDataView(eCoverageType.AllPasses)
+        If loAll IsNot Nothing Then mViews.Add(aiCoverage, New FinalCoverageView(loAll))
+        Return If(loAll Is Nothing, Nothing, mViews(aiCoverage))
+      End If
       If loFiles.Count = 0 Then Return Nothing
       ' The view needs a collection of its own; this one only lists files the project owns and is
       ' never cleared, so it disposes none of them.
@@ -201,6 +207,7 @@ Public MustInherit Class MachineProject
     Dim loBase = ObtainDataView(aiCoverage)
     If loBase Is Nothing Then Return Nothing
     If aoGroup Is Nothing Then Return loBase
+    If TypeOf loBase Is FinalCoverageView Then Return New FinalCoverageView(DirectCast(loBase, FinalCoverageView), aoGroup, loBase.Inputs)
     Return New MachineDataView(loBase, aoGroup, abFilterOnly)
   End Function
 
@@ -242,6 +249,13 @@ Public MustInherit Class MachineProject
       Return
     End If
     ProcessedFiles.Add(loFile)
+    ' The result carries the file's coordinate system to the project (its display SRS) and AddFilesVM.
+    aoResult.SpatialReference = loFile.SpatialReference
+    ' A compactor's raw trace is gridded into all passes, which its coverage views read.
+    If Category = eMachineCategory.Compactor AndAlso loFile.CoverageType.GetValue = eCoverageType.RawData Then
+      Dim loPasses = New FileProcessor(Microsoft.Extensions.Logging.LoggerFactoryExtensions.CreateLogger(Of FileProcessor)(ReaderUtils.LoggerFactory)).CreatePasses(loFile, ProcessedFilesPath)
+      If loPasses IsNot Nothing Then ProcessedFiles.Add(loPasses)
+    End If
     UpdateFileVersions(aoReader)
 
     Dim loImported As New ImportedFile(aoSource, aoSource.ID, Category)

@@ -66,7 +66,7 @@ Public NotInheritable Class UnitInformation
         Me.Units.Add(eDataSource.Strain, eUnit.Undefined)
         Me.Units.Add(eDataSource.CompactionEnergy, eUnit.Undefined)
         Me.Units.Add(eDataSource.AccumulatedTemperature, eUnit.StampsMinute)
-        Me.Units.Add(eDataSource.SurfaceTemperature, eUnit.Undefined)
+        Me.Units(eDataSource.SurfaceTemperature) = eUnit.Undefined
         Me.Units.Add(eDataSource.Amplitude, eUnit.StampsMinute)
 
         ' Only Temperature has a digit count here, 2. Reading any other source through the

@@ -56,6 +56,66 @@ Public Class AnalysisTests
     Assert.Equal(100.0F, oResults.Histograms.Cumulative.GetValues().Last(), 3)
   End Sub
 
+  ''' <summary>
+  ''' roller.csvr is a raw trace of three samples 0.2 m apart heading north (EVIB 80, 82, 84). With a
+  ''' 0.6 m drum it is gridded on import into 0.3048 m cells: two columns of five cells, each passed
+  ''' once, four of them first reached by the sample with EVIB 80 and one by the sample with 84.
+  ''' Its final coverage and placement-date views give the same ten cells.
+  ''' </summary>
+  <Fact>
+  Public Sub RawRollerTraceIsGriddedIntoPassesAndAnalysed()
+    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
+    Dim oProject = mWorkspace.Project
+    Using oManager As New FileSourceManagerDataFile({Sample("roller.csvr")}, Workspace.TempPath, oProject.Servers)
+      oManager.DetermineFileTypes()
+      Dim oInit = DirectCast(oManager.CreateReader(0), DataFileReaderBase).CreateImportSettings(oManager, oManager.FileSources(0))
+      oInit.DrumWidth.SetValue(0.6F, LORDATIX.Units.eUnit.Meter)
+      Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, oInit, CancellationToken.None).Single().Result)
+    End Using
+    Dim oRoller = oProject.MachineProjects(eMachineCategory.Compactor)
+    Assert.Equal(10, oRoller.ProcessedFiles.Single(Function(f) f.CoverageType.GetValue = eCoverageType.AllPasses).Timestamp.Length)
+    oRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.FullCoverage, eCoverageType.PlacementDate})
+    oRoller.AnalysisSettings.Measurements.SetValues({eDataSource.AllPassesPassCount, eDataSource.BomagIcmv})
+    oProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+    oProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Compactor)})
+
+    Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(oProject, CancellationToken.None).Status)
+
+    Dim oResults = Assert.Single(oRoller.Analyses.Values).OverallResults
+    For Each iCoverage In {eCoverageType.FullCoverage, eCoverageType.PlacementDate}
+      Dim oPasses = oResults.Single(Function(r) r.CoverageType = iCoverage AndAlso r.Measurement = eDataSource.Pass).Statistics
+      Assert.Equal({10.0F, 1.0F, 1.0F}, {oPasses.SampleSize.GetValue(), oPasses.Min.GetValue(), oPasses.Max.GetValue()})
+      Dim oEvib = oResults.Single(Function(r) r.CoverageType = iCoverage AndAlso r.Measurement = eDataSource.BomagIcmv).Statistics
+      Assert.Equal(80.8F, oEvib.Mean.GetValue(), 3)
+    Next
+  End Sub
+
+  ''' <summary>
+  ''' paver.csv: three mat temperatures 150, 148, 146 along one line. The thermal profiler's default
+  ''' measurements give their statistics, a coverage and the paver-stop profile.
+  ''' </summary>
+  <Fact>
+  Public Sub PaverAnalysisGivesTemperatureStatistics()
+    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
+    Dim oProject = mWorkspace.Project
+    Using oManager As New FileSourceManagerDataFile({Sample("paver.csv")}, Workspace.TempPath, oProject.Servers)
+      Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, Nothing, CancellationToken.None).Single().Result)
+    End Using
+    Dim oPaver = oProject.MachineProjects(eMachineCategory.Paver)
+    oProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+    oProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Paver)})
+
+    Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(oProject, CancellationToken.None).Status)
+
+    Dim oResults = Assert.Single(Assert.Single(oPaver.Analyses.Values).OverallResults)
+    Assert.Equal(eDataSource.ThermalProfileIndex, oResults.Measurement)
+    With oResults.Statistics
+      Assert.Equal({3.0F, 148.0F, 146.0F, 150.0F}, {.SampleSize.GetValue(), .Mean.GetValue(), .Min.GetValue(), .Max.GetValue()})
+    End With
+    Assert.Single(oResults.Coverage)
+    Assert.NotNull(oResults.ThermalProfile)
+  End Sub
+
   ''' <summary>LandXML gives its line; a .pln file its construction area polyline.</summary>
   <Theory>
   <InlineData("road.xml", 100.0)>
