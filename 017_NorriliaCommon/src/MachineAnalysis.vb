@@ -90,14 +90,14 @@ Public NotInheritable Class MachineAnalysis
     Return state
   End Function
   ''' <summary>
-  ''' This uses the same lookup as HasCoverageResults. A non-Nothing Differentials on any result is
+  ''' This looks up the paver's sublot results (PaverCoverage, ThermalProfileIndex) that the lift, data lot and sublot reports read. A non-Nothing Differentials on any result is
   ''' enough.
   ''' </summary>
   Public Function HasDrsResults() As Boolean
     Dim state As Boolean
     For Each oSublots In Sublots.Values
       Dim oSublotAnalysisResults As AnalysisResultsCollection = Nothing
-      If oSublots.TryGetAnalysis(eCoverageType.CoveragePoly, eDataSource.Calculated, oSublotAnalysisResults) Then
+      If oSublots.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, oSublotAnalysisResults) Then
         If oSublotAnalysisResults.Any(Function(item) item.Differentials IsNot Nothing) Then
           state = True : Exit For
         End If
@@ -106,14 +106,14 @@ Public NotInheritable Class MachineAnalysis
     Return state
   End Function
   ''' <summary>
-  ''' This uses the same lookup as HasCoverageResults. A non-Nothing TransverseSemivariogram on any
+  ''' This looks up the paver's sublot results (PaverCoverage, ThermalProfileIndex) that the lift, data lot and sublot reports read. A non-Nothing TransverseSemivariogram on any
   ''' result is enough.
   ''' </summary>
   Public Function HasTsiResults() As Boolean
     Dim state As Boolean
     For Each oSublots In Sublots.Values
       Dim oSublotAnalysisResults As AnalysisResultsCollection = Nothing
-      If oSublots.TryGetAnalysis(eCoverageType.CoveragePoly, eDataSource.Calculated, oSublotAnalysisResults) Then
+      If oSublots.TryGetAnalysis(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex, oSublotAnalysisResults) Then
         If oSublotAnalysisResults.Any(Function(item) item.TransverseSemivariogram IsNot Nothing) Then
           state = True : Exit For
         End If
