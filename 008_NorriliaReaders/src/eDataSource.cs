@@ -175,7 +175,7 @@ namespace Norrilia.Readers
         DielectricTemperature = 136, DielectricTemperaturePercentChange = 137,
         ElectricalConductivity = 145, Elevation = 146, ElnoxDepth = 147,
         EvenPasses = 148, ExternalTemperature = 149, ExternalTemperature1 = 150, ExternalTemperature1PercentChange = 151, ExternalTemperaturePercentChange = 152, GapSpeedVariationIcmv = 153,
-        GpsX = 154, GpsXSection = 155, GpsY = 156, GpsYSection = 157, GpsZ = 158, HammerFrequency = 159,
+        GpsX = 154, GpsXSection = 155, GpsY = PassCount /* the compactor legend of levels 1 to 8 passes */, GpsYSection = 157, GpsZ = 158, HammerFrequency = 159,
         HingeLeftRight = 160, HingeLeftRightPercentChange = 161, IcmvMDPAncona = 162, IcmvMDPCCV = 163, IcmvMDPCaterpillar = 164, IcmvMDPCombination = 165,
         IcmvMDPCombination2 = 166, IcmvMDPLeica = 167, IcmvMDPTopcon = 168, IcmvMDPTrimble = 169, IcmvMDPVolvo = 170, IncrementalCmv = 171,
         IncrementalCmv1PercentChange = 172, IncrementalCmv2PercentChange = 173, InternalTemperature = 174, InternalTemperaturePercentChange = 175,

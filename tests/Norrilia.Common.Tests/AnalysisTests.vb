@@ -64,14 +64,7 @@ Public Class AnalysisTests
   ''' </summary>
   <Fact>
   Public Sub RawRollerTraceIsGriddedIntoPassesAndAnalysed()
-    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
-    Dim oProject = mWorkspace.Project
-    Using oManager As New FileSourceManagerDataFile({Sample("roller.csvr")}, Workspace.TempPath, oProject.Servers)
-      oManager.DetermineFileTypes()
-      Dim oInit = DirectCast(oManager.CreateReader(0), DataFileReaderBase).CreateImportSettings(oManager, oManager.FileSources(0))
-      oInit.DrumWidth.SetValue(0.6F, LORDATIX.Units.eUnit.Meter)
-      Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, oInit, CancellationToken.None).Single().Result)
-    End Using
+    Dim oProject = ImportRawRoller()
     Dim oRoller = oProject.MachineProjects(eMachineCategory.Compactor)
     Assert.Equal(10, oRoller.ProcessedFiles.Single(Function(f) f.CoverageType.GetValue = eCoverageType.AllPasses).Timestamp.Length)
     oRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.FullCoverage, eCoverageType.PlacementDate})
@@ -87,6 +80,66 @@ Public Class AnalysisTests
       Assert.Equal({10.0F, 1.0F, 1.0F}, {oPasses.SampleSize.GetValue(), oPasses.Min.GetValue(), oPasses.Max.GetValue()})
       Dim oEvib = oResults.Single(Function(r) r.CoverageType = iCoverage AndAlso r.Measurement = eDataSource.BomagIcmv).Statistics
       Assert.Equal(80.8F, oEvib.Mean.GetValue(), 3)
+    Next
+  End Sub
+
+  Private Function ImportRawRoller() As Project
+    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
+    Dim oProject = mWorkspace.Project
+    Using oManager As New FileSourceManagerDataFile({Sample("roller.csvr")}, Workspace.TempPath, oProject.Servers)
+      oManager.DetermineFileTypes()
+      Dim oInit = DirectCast(oManager.CreateReader(0), DataFileReaderBase).CreateImportSettings(oManager, oManager.FileSources(0))
+      oInit.DrumWidth.SetValue(0.6F, LORDATIX.Units.eUnit.Meter)
+      Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, oInit, CancellationToken.None).Single().Result)
+    End Using
+    Return oProject
+  End Function
+
+  ''' <summary>
+  ''' Coverage runs for an operation filter whose inclusion area has a source. roller.csvr's cells are
+  ''' 0.3048 m squares centred at E 512345.4828 and .7876, N 5400000.0204 + k * 0.3048 (k = 0..4),
+  ''' each passed once. An area drawn from their lower left corner, four cell widths by three cell
+  ''' rows, holds six of them: 6 * 0.3048^2 = 0.5574 m2 passed once of the 1.2192 * 0.9144 = 1.1148
+  ''' m2 required, 50 % covered and 50 % left. The pass legend (levels 8 down to 1) gives the bins
+  ''' 8+, 7, 6 ... 2 and 1, then the slot of the uncovered area.
+  ''' </summary>
+  <Fact>
+  Public Sub LocationFilterGivesPassCountCoverage()
+    Dim oProject = ImportRawRoller()
+    Dim oRoller = oProject.MachineProjects(eMachineCategory.Compactor)
+    ' As FiltersVM adds an operation filter, ticks it in the selected group and its area is drawn.
+    Dim oFilter As New OperationFilter
+    ProjectFactory.InitializeFilter(oFilter, oProject)
+    oFilter.Name.SetValue("Lane 1")
+    oFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True) ' its design list ticked "All"
+    Dim oFilters As New FilterLibraryCollection(oProject.FilterLibrary)
+    For Each oMachine In oProject.MachineProjects
+      oFilters.Add(oMachine.Category, oMachine.FilterLibrary)
+    Next
+    oFilters.AddFilter(oFilter, oProject.MachineProjects)
+    oProject.SelectedFilterGroup.OperationFilterKeys.Append(oFilter.Key)
+    Dim oArea = oFilter.LocationFilters.Inclusion()
+    oArea.Source.SetValue(eLocationFilterSource.Custom)
+    Dim oUtm = KnownSpatialReferences.FromUTMZoneID(32, eHemisphere.North)
+    For Each aCorner In {({0, 0}), ({4, 0}), ({4, 3}), ({0, 3})}
+      oArea.AddLocation(512345.3304 + aCorner(0) * 0.3048, 5399999.868 + aCorner(1) * 0.3048, oUtm)
+    Next
+    oRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.FullCoverage})
+    oRoller.AnalysisSettings.Measurements.SetValues({eDataSource.AllPassesPassCount})
+    oProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+    oProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Compactor)})
+
+    Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(oProject, CancellationToken.None).Status)
+
+    Dim oCoverage = Assert.Single(Assert.Single(oRoller.Analyses.Values).OverallResults, Function(r) r.Coverage.Count > 0).Coverage
+    Assert.Equal({oFilter.Key, String.Empty}.OrderBy(Function(k) k), oCoverage.Keys.OrderBy(Function(k) k))
+    For Each oResults In oCoverage.Values
+      Assert.Equal(1.1148F, oResults.SelectionArea.GetValue(), 4)
+      Assert.Equal(0.5574F, oResults.SelectionAreaCovered.GetValue(), 4)
+      Assert.Equal(50.0F, oResults.SelectionPercentCovered.GetValue(), 2)
+      Assert.Equal({8, 7, 6, 5, 4, 3, 2, 1, 0}, oResults.BinLowerPassCount.GetValues())
+      Assert.Equal({0, 0, 0, 0, 0, 0, 0, 0.5574F, 0.5574F}, oResults.BinCompactionArea.GetValues().Select(Function(f) CSng(Math.Round(f, 4))))
+      Assert.Equal({0, 0, 0, 0, 0, 0, 0, 50.0F, 50.0F}, oResults.BinPercentage.GetValues().Select(Function(f) CSng(Math.Round(f, 2))))
     Next
   End Sub
 

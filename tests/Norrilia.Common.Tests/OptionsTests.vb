@@ -1,3 +1,6 @@
+Imports System.Drawing
+Imports System.IO
+Imports System.Threading
 Imports Norrilia.Common
 Imports Norrilia.Readers
 Imports Xunit
@@ -5,7 +8,10 @@ Imports Xunit
 <Collection("Workspace")>
 Public Class OptionsTests
 
+  Private ReadOnly mWorkspace As Workspace
+
   Public Sub New(aoFixture As WorkspaceFixture)
+    mWorkspace = aoFixture.Workspace
   End Sub
 
   ''' <summary>Options.xml and "Filter Defaults.xml" give back what was saved, recent projects included.</summary>
@@ -28,5 +34,56 @@ Public Class OptionsTests
     Assert.Equal(oDefaults.Filters.Keys.OrderBy(Function(k) k), oReadDefaults.Filters.Keys.OrderBy(Function(k) k))
     Assert.Equal(oDefaults.Filters(eMachineCategory.Compactor).Count, oReadDefaults.Filters(eMachineCategory.Compactor).Count)
   End Sub
+
+  ''' <summary>
+  ''' A compactor's pass legend, customised as LegendV applies the dialog, comes back from the saved
+  ''' project, from a legend file imported as LegendDefaultsVM does, and, saved as the default
+  ''' Legends.xml, in the next project's compactor.
+  ''' </summary>
+  <Fact>
+  Public Sub CustomisedLegendsAreReadBack()
+    Dim sDefaults = Path.Combine(Workspace.LocalAppDataPath, "Legends.xml"), sFile = Path.Combine(WorkspaceFixture.Root, "legends.xml")
+    Dim sProject = Path.Combine(WorkspaceFixture.Root, "legends.vetaproj")
+    Dim sExpected = "FFFFFFFF 6:FF008000 3:FFFFFF00 1:FFFF0000" ' white; green, yellow, red
+    Try
+      Dim oLegend = PassLegend()
+      Assert.Equal(8, oLegend.Levels.Count)
+      oLegend.BackgroundColor.SetValue(Color.White)
+      oLegend.BeginUpdate()
+      For Each oLevel In {(1, Color.Red), (3, Color.Yellow), (6, Color.Green)}
+        oLegend.AddLevel(oLevel.Item1, oLevel.Item2)
+      Next
+      oLegend.EndUpdate()
+      Assert.Equal(SaveResult.Success, mWorkspace.Project.Save(sProject))
+      mWorkspace.Project.SaveLegends(sFile)
+      mWorkspace.Project.SaveLegends(sDefaults)
+      mWorkspace.CloseProject()
+
+      Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject(sProject))
+      Assert.Equal(sExpected, Describe(mWorkspace.Project.MachineProjects(eMachineCategory.Compactor).DataLegends(eDataSource.PassCount)))
+      mWorkspace.CloseProject()
+      Dim oImported As New DataLegendCollection(eMachineCategory.Compactor)
+      Assert.True(oImported.LoadFromFile(sFile))
+      Assert.Equal(sExpected, Describe(oImported(eDataSource.PassCount)))
+      Assert.Equal(sExpected, Describe(PassLegend()))
+    Finally
+      mWorkspace.CloseProject()
+      File.Delete(sDefaults)
+    End Try
+  End Sub
+
+  ''' <summary>The pass legend of a new project's compactor (grid.csv).</summary>
+  Private Function PassLegend() As DataLegend
+    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
+    Dim oProject = mWorkspace.Project
+    Using oManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "grid.csv")}, Workspace.TempPath, oProject.Servers)
+      Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, Nothing, CancellationToken.None).Single().Result)
+    End Using
+    Return oProject.MachineProjects(eMachineCategory.Compactor).DataLegends(eDataSource.PassCount)
+  End Function
+
+  Private Shared Function Describe(aoLegend As DataLegend) As String
+    Return Hex(aoLegend.BackgroundColor.GetValue().ToArgb()) & " " & String.Join(" ", aoLegend.Levels.Select(Function(l) l.LowerBound.GetValue() & ":" & Hex(l.Color.GetValue().ToArgb())))
+  End Function
 
 End Class
