@@ -167,30 +167,50 @@ namespace Norrilia.Readers
 
         // Names Norrilia.Common uses: measurements of its own (legends, specs, units), numbered from 100.
         Accel_TotalRMS = 100, AccumulatedTemperature = 101, Ai = 102, AllPass100PercentCoveredArea = 103, AllPassAverageCoverage = 104,
-        AmplitudeObermayer = 106, AmplitudeObermayerBand1 = 107, AmplitudeObermayerBand2 = 108, AmplitudeObermayerBand3 = 109, Average_SpatialDepth_dZ1 = 110, Bool1 = 111,
-        Bv = 112, CANNetworkID = 113, CCVBench = 114, CCVCompaction = 115, COMP_TEMP_STDDEV = 117,
+        AmplitudeObermayer = 106, Average_SpatialDepth_dZ1 = 110, Bool1 = 111,
+        Bv = 112, CANNetworkID = 113, CCVBench = 114, COMP_TEMP_STDDEV = 117,
         Calculated = 118, CaliforniaBearingRatio = 119, CaliforniaBearingRatioPercentChange = 120, CmvValidity = 121, ColdEdgeAndMatSegments = 122, CompactionEnergy = 123,
-        ConstantCategory1 = 124, ConstantCategory2 = 125, ConstantCategory3 = 126, Dcp = 127, DcpPercentChange = 128, DeltaTemperature = 129,
+        Dcp = 127, DcpPercentChange = 128, DeltaTemperature = 129,
         Density = 130, DielectricAverage = 131, DielectricDensityPercentChange = 132, DielectricInterval = 133, DielectricMce = 134, DielectricPermittivity = 135,
         DielectricTemperature = 136, DielectricTemperaturePercentChange = 137,
         ElectricalConductivity = 145, Elevation = 146, ElnoxDepth = 147,
-        EvenPasses = 148, ExternalTemperature = 149, ExternalTemperature1 = 150, ExternalTemperature1PercentChange = 151, ExternalTemperaturePercentChange = 152, GapSpeedVariationIcmv = 153,
-        GpsX = 154, GpsXSection = 155, GpsY = PassCount /* the compactor legend of levels 1 to 8 passes */, GpsYSection = 157, GpsZ = 158, HammerFrequency = 159,
-        HingeLeftRight = 160, HingeLeftRightPercentChange = 161, IcmvMDPAncona = 162, IcmvMDPCCV = 163, IcmvMDPCaterpillar = 164, IcmvMDPCombination = 165,
-        IcmvMDPCombination2 = 166, IcmvMDPLeica = 167, IcmvMDPTopcon = 168, IcmvMDPTrimble = 169, IcmvMDPVolvo = 170, IncrementalCmv = 171,
+        ExternalTemperature = 149, ExternalTemperature1 = 150, ExternalTemperature1PercentChange = 151, ExternalTemperaturePercentChange = 152,
+        GpsX = 154, GpsY = PassCount /* the compactor legend of levels 1 to 8 passes */, GpsYSection = 157,
+        HingeLeftRight = 160, HingeLeftRightPercentChange = 161,
+        IncrementalCmv = 171,
         IncrementalCmv1PercentChange = 172, IncrementalCmv2PercentChange = 173, InternalTemperature = 174, InternalTemperaturePercentChange = 175,
-        LiftThickness = 179, LmvFFT = 180, LmvSpectrogram = 181, LmvTimeSeries = 182,
-        MAT_TEMP = 184, MachineTemp = 185, MoMo = 186, MoMoA0CalibrationPercentChange = 187, Moisture = 188, MovingObjects = 189,
+        LiftThickness = 179,
+        MAT_TEMP = 184, MachineTemp = 185, MoMo = 186, MoMoA0CalibrationPercentChange = 187, Moisture = 188,
         OmegadPOT = 191, OverburdenThickness = 192, PathLength = 194,
         PlaneA = 214, PlaneAPercentChange = 215, PlaneB = 216, RangeCalibrationOffset = 217, RangeCalibrationOffsetPercentChange = 218, RangeCalibrationSlope = 219,
-        RangeCalibrationSlopePercentChange = 220, RawData = 221, Rdv = 222, RmvFour = 223, RmvGPSChange = 224, RmvMAS = 225,
-        RmvPass = 226, Roller = 227, RotationCount = 228, RoundsNbValidityRatio = 229,
+        RangeCalibrationSlopePercentChange = 220, RawData = 221,
+        Roller = 227, RotationCount = 228,
         Settlement = 233, SettlementPercentChange = 234, SpatialAirVoid = 235, SpatialDepthSingleLine = 236,
         SpotDensityWithOffset = 238, SpotSprayFlag = 239, Strain = 240, SwathSpacing = 241, TargetSpeedCmdSec = 242,
         TemperatureDifferential = 244, TemperatureIR = 245, ThermalProfile = 246, TotalRoundsPerPosition = 249,
-        ValueFromReference = 250, Vibration = 251, Vibration1 = 252, Vibration1PercentChange = 253, VibrationPercentChange = 254, VibrationRMVBand1 = 255,
-        VibrationRMVBand2 = 256, VibrationRMVBand3 = 257, VibrationRMVRAW = 258, Voltage = 259, WeightLift1 = 260, Yield = 261,
+        ValueFromReference = 250, Vibration = 251, Vibration1 = 252, Vibration1PercentChange = 253, VibrationPercentChange = 254,
+        Voltage = 259, WeightLift1 = 260, Yield = 261,
         dZ1OverburdenThickness = 262, dZ1WaterContent = 263, dZ2OverburdenThickness = 264, dZ2WaterContent = 265,
+        // Legend names of DataLegendCollection for the readers' sources. ICMV: the version-4 keys "1|6|<display name>"
+        // that Read moves onto them (DataSourceType.ToString gives the same names).
+        VibrationRMVBand1 = EvibIcmv, ConstantCategory1 = CcvIcmv, RmvMAS = CatIcmv, VibrationRMVBand3 = LeicaIcmv,
+        AmplitudeObermayerBand2 = TopconIcmv, AmplitudeObermayerBand3 = TrimbleIcmv, MovingObjects = VolvoIcmv,
+        ConstantCategory2 = DynapacIcmv, ConstantCategory3 = DynapacEvib1Icmv, GapSpeedVariationIcmv = DynapacEvib2Icmv,
+        VibrationRMVRAW = EdvIcmv, VibrationRMVBand2 = HmvIcmv, AmplitudeObermayerBand1 = MciIcmv,
+        // The 17 compactor legends with no styling of their own, styled as IcmvPercentChangeSources, one per ICMV change
+        // (the version-6 reader needs a compactor legend for each); all get the same default, the pairing past the
+        // maker names is in list order.
+        IcmvMDPCaterpillar = CatIcmvChange, IcmvMDPLeica = LeicaIcmvChange, IcmvMDPTopcon = TopconIcmvChange,
+        IcmvMDPTrimble = TrimbleIcmvChange, IcmvMDPCCV = CcvIcmvChange, IcmvMDPVolvo = VolvoIcmvChange,
+        RmvFour = BomagIcmvChange, IcmvMDPAncona = DynapacIcmvChange, IcmvMDPCombination = DynapacEvib1IcmvChange,
+        IcmvMDPCombination2 = DynapacEvib2IcmvChange, CCVCompaction = EconomizerIcmvChange, LmvFFT = EdvIcmvChange,
+        RmvGPSChange = EvibIcmvChange, LmvSpectrogram = HmvIcmvChange, LmvTimeSeries = MciIcmvChange,
+        HammerFrequency = VolkelIcmvChange,
+        // The 150-350 (deg F) legend all three machines share; the roller's vibration frequency (0-3500 per minute)
+        // and amplitude (0-3, two decimals); the dielectric profiler's dielectric (4-6), density (% of Gmm, 100 down
+        // to 85) and air voids (0-15 %, the same colours mirrored: 100 - density).
+        Rdv = SurfaceTemperature, GpsZ = Frequency, RmvPass = Amplitude,
+        GpsXSection = Dielectric, RoundsNbValidityRatio = DensityVsGmm, EvenPasses = AirVoids,
         // Names Norrilia.Reports uses that nothing else defines.
         ExperimentalPoints = 266, PCI_Elevation = 267, Sidepin = 268, Bearings = 269, BandwidthPercentage = 270, HeadingCount = 271,
         MachineValue = 272, HSValue = 273, CCValue = 274,

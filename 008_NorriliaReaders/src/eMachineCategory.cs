@@ -32,7 +32,8 @@ namespace Norrilia.Readers
         Paver = PavingThermalProfiler, C532 = PavingThermalProfiler, Pmtp = PavingThermalProfiler,
         Norrilia = PavingThermalProfiler, Mat = PavingThermalProfiler, Control = PavingThermalProfiler,
         MultiSensor = PavingThermalProfiler, Dielectric = DielectricProfiler, MillingMachine = DielectricProfiler,
-        /// <summary>Legend sets: the compactor's (DataLegendCollection reads version-4 compactor keys "1|..." into it), and two of machines no reader produces</summary>
-        Barrel = Compactor, RegularBreaker = 101, RipRap = 102
+        /// <summary>Legend sets: the compactor's (DataLegendCollection reads version-4 compactor keys "1|..." into it), the paver's
+        /// (the two of ThermalProfilerProject: temperature and one more) and the dielectric profiler's (dielectric, density, air voids)</summary>
+        Barrel = Compactor, RegularBreaker = PavingThermalProfiler, RipRap = DielectricProfiler
     }
 }

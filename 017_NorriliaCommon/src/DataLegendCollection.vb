@@ -134,7 +134,7 @@ Public NotInheritable Class DataLegendCollection
             legendKey = CreateLegendKey(aiMachine, eDataSource.LmvTimeSeries)
             AddLegend(CreateDefaultLegend(asKey:=legendKey))
 
-            legendKey = CreateLegendKey(aiMachine, eDataSource.CCV)
+            legendKey = CreateLegendKey(aiMachine, eDataSource.MdpIcmvChange)
             AddLegend(CreateDefaultLegend(asKey:=legendKey))
 
             legendKey = CreateLegendKey(aiMachine, eDataSource.HammerFrequency)

@@ -386,6 +386,8 @@ Public MustInherit Class MachineProject
 
   ''' <summary>Display name of a measurement, from the language resources where one is given.</summary>
   Public Shared Function MeasurementToString(aiMeasurement As eDataSource) As String
+    ' The readers' display name first: a value with several enum names prints as any of them.
+    If DataSourceType.ToString(aiMeasurement) <> "Other" Then Return DataSourceType.ToString(aiMeasurement)
     Dim lsName = Languages.Strings.ResourceManager.GetString(aiMeasurement.ToString(), Languages.Strings.Culture)
     Return If(String.IsNullOrEmpty(lsName), aiMeasurement.ToString(), lsName)
   End Function

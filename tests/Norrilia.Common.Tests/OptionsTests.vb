@@ -72,6 +72,26 @@ Public Class OptionsTests
     End Try
   End Sub
 
+  ''' <summary>A version-4 legends file names a compactor ICMV legend by its display name ("1|6|CCV"); it lands on the readers' CCV.</summary>
+  <Fact>
+  Public Sub Version4IcmvLegendLandsOnReaderSource()
+    Dim oLegend = DataLegendCollection.LoadSystemDefaults(eMachineCategory.Compactor)(eDataSource.IcmvCCV)
+    oLegend.BeginUpdate()
+    oLegend.AddLevel(7, Color.Red)
+    Dim sFile As String = Path.GetTempFileName()
+    Using oWriter = Xml.XmlWriter.Create(sFile)
+      oWriter.WriteStartElement("Legends")
+      oWriter.WriteAttributeString("Version", "4")
+      oLegend.Write(oWriter)
+      oWriter.WriteEndElement()
+    End Using
+    File.WriteAllText(sFile, File.ReadAllText(sFile).Replace("""" & oLegend.Key & """", """1|6|CCV"""))
+    Dim oImported As New DataLegendCollection(eMachineCategory.Compactor)
+    Assert.True(oImported.LoadFromFile(sFile))
+    Assert.Equal(Describe(oLegend), Describe(oImported(eDataSource.IcmvCCV)))
+    File.Delete(sFile)
+  End Sub
+
   ''' <summary>The pass legend of a new project's compactor (grid.csv).</summary>
   Private Function PassLegend() As DataLegend
     Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())

@@ -104,7 +104,7 @@ Public Class ReportJobTests
     End Sub
 
     ''' <summary>As MachineReportVM.CreateReport for text: the view of the checked source, one tab-separated line per point.</summary>
-    <Fact(Skip:="The compactor has no data legends here, so FileToDataTable cannot caption its measurement columns (see the report).")>
+    <Fact>
     Public Sub TextWritesRawPoints()
         Dim lsFile As String = Path.Combine(NewFolder(), "points.txt")
         Dim loView = P.Machine.ObtainDataView(eCoverageType.PlacementDate, P.Project.FilterLibrary.CreateCombinedGroup(P.Machine, P.Project.SelectedFilterGroup), False, True)
