@@ -173,7 +173,7 @@ namespace LORDATIX.Units
 		/// <summary>Converts the values in place. False (values unchanged) when the units do not convert into each other.</summary>
 		public static bool ConvertArray(double[] aoValues, eUnit aiFrom, eUnit aiTo)
 		{
-			if (aiFrom == aiTo || aoValues == null) return true;
+			if (aiFrom == aiTo || aoValues == null || aiTo == eUnit.None) return true; // no unit asked for: values stay as they are
 			UnitCategory loCategory = Route(aiFrom, aiTo, out eUnit liFrom, out eUnit liTo);
 			if (liFrom == liTo) return true;
 			return loCategory != null && loCategory.Convert(aoValues, 0, aoValues.Length, liFrom, liTo);
@@ -181,7 +181,7 @@ namespace LORDATIX.Units
 
 		public static bool ConvertArray(float[] aoValues, eUnit aiFrom, eUnit aiTo)
 		{
-			if (aiFrom == aiTo || aoValues == null) return true;
+			if (aiFrom == aiTo || aoValues == null || aiTo == eUnit.None) return true; // no unit asked for: values stay as they are
 			UnitCategory loCategory = Route(aiFrom, aiTo, out eUnit liFrom, out eUnit liTo);
 			if (liFrom == liTo) return true;
 			return loCategory != null && loCategory.Convert(aoValues, 0, aoValues.Length, liFrom, liTo);
