@@ -19,5 +19,7 @@ namespace Norrilia.Readers
         GreaterThanOrEqualTo = GreaterThanOrEqual, GreaterThanEqualTo = GreaterThanOrEqual, EqGt = GreaterThanOrEqual, GreaterOrEquals = GreaterThanOrEqual,
         LessThanOrEqualTo = LessThanOrEqual, LessThanEqualTo = LessThanOrEqual, EqLt = LessThanOrEqual, LessOrEquals = LessThanOrEqual,
         Gt = GreaterThan, Greater = GreaterThan, Lt = LessThan, Less = LessThan, LessThen = LessThan,
+        // Ranges (the WPF spec editors).
+        Between = 200, NotBetween = 201
     }
 }

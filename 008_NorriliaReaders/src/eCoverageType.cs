@@ -26,6 +26,8 @@ namespace Norrilia.Readers
         /// <summary>Analysis key of compaction (historical) curves</summary>
         HistoricalCurve = 7,
         /// <summary>Analysis key of coverage polygons</summary>
-        CoveragePoly = 8
+        CoveragePoly = 8,
+        // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
+        Gridding = 200, Grid = 201, Autocalibration = 202, Project = 203, Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, C_SUMMARY = 208, C_PASSANDCOUNT = 209, C_MDP = 210, Combined = 211, Computed = 212
     }
 }

@@ -235,6 +235,8 @@ namespace Norrilia.Readers
         // The pass count of all-passes data.
         AllPassesPassCount = PassCount,
         // A multi-point record's row: its raw record index and that record's recorded position.
-        RowId = OriginalIndex, RowCoordinateX = RecordedEasting, RowCoordinateY = RecordedNorthing
+        RowId = OriginalIndex, RowCoordinateX = RecordedEasting, RowCoordinateY = RecordedNorthing,
+        // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
+        All = 900, CMVETR = 901, CMVOTMR = 902, C_GPS = 903, CollectorCoverage = 904, Machine = 905, PassingEvents = 906, PaverCoverage = 907, RawVibe = 908, SpeedCodeCoverage = 909, TelvorixBigMeter = 910, TemperatureProbe = 911
     }
 }

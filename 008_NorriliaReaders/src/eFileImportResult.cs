@@ -27,6 +27,8 @@ namespace Norrilia.Readers
         FailedUnhandledException = Failed, DataSourceNotExisting = Failed, ProjectCreationExtentsTooLarge = Failed,
 
         // Alignment import states (Norrilia.Common): read but not yet taken, coordinates rejected, not readable.
-        None = Undefined, Read = 100, Converted = 101, UnableToRead = 102
+        None = Undefined, Read = 100, Converted = 101, UnableToRead = 102,
+        // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
+        FileExists = 200, ProjectCreated = 201
     }
 }

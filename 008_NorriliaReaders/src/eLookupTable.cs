@@ -15,6 +15,8 @@ namespace Norrilia.Readers
         // Names the readers use.
         Machines = Machine, MachineIDs = Machine, Equipment = Machine, MachineProfileShort = Machine,
         DesignNames = DesignName, Layers = DesignName, Workflow = DesignName,
-        ImportedFile = File, MachineIDLookupTable = Machine, DesignIDLookupTable = DesignName, Datalot = DesignName
+        ImportedFile = File, MachineIDLookupTable = Machine, DesignIDLookupTable = DesignName, Datalot = DesignName,
+        // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
+        CB1 = 200, CB2 = 201, ContractNumber = 202, DataGroupingGroup = 203, DataGroupingTitle = 204
     }
 }

@@ -34,6 +34,8 @@ namespace Norrilia.Readers
         MultiSensor = PavingThermalProfiler, Dielectric = DielectricProfiler, MillingMachine = DielectricProfiler,
         /// <summary>Legend sets: the compactor's (DataLegendCollection reads version-4 compactor keys "1|..." into it), the paver's
         /// (the two of ThermalProfilerProject: temperature and one more) and the dielectric profiler's (dielectric, density, air voids)</summary>
-        Barrel = Compactor, RegularBreaker = PavingThermalProfiler, RipRap = DielectricProfiler
+        Barrel = Compactor, RegularBreaker = PavingThermalProfiler, RipRap = DielectricProfiler,
+        // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
+        C_MDP = 200, C_METRICS = 201, Collector = 202, Common = 203, CrewPacker = 204, CrewVibe = 205, Pressure = 206
     }
 }

@@ -8,4 +8,9 @@ Public Enum ExclusionTypeValue
   <Readers.EnumDescription("System Failure")> SystemFailure
   <Readers.EnumDescription("Taper")> Taper
   <Readers.EnumDescription("Waived")> Waived
+    <Readers.EnumDescription("Machine")> Machine = 100
+    <Readers.EnumDescription("Task")> Task = 101
+    <Readers.EnumDescription("Product")> Product = 102
+    <Readers.EnumDescription("Fertilizer")> Fertilizer = 103
+    <Readers.EnumDescription("Contaminant")> Contaminant = 104
 End Enum

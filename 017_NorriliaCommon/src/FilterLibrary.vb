@@ -733,7 +733,7 @@ Public Class FilterLibrary
       ' folder is not among the source folders moves to the root. If the target has no such
       ' folder yet, the source ID is kept.
       If aoSource.GroupFolders.TryGetValue(loSrcGroup.FolderID.GetValue, loSourceParentFolder) Then
-        loTargetParentFolder = aoTarget.GroupFolders.Item(loSourceParentFolder.Name.GetValue)
+        loTargetParentFolder = aoTarget.GroupFolders.ItemByName(loSourceParentFolder.Name.GetValue)
         If Not (loTargetParentFolder Is Nothing) Then
           loSrcGroup.FolderID.SetValue(loTargetParentFolder.Key)
         End If
@@ -775,7 +775,7 @@ Public Class FilterLibrary
     ' Removing a folder also removes every target group filed under it, through
     ' GroupFolders_CollectionChanged.
     For Each loTempFolder In aoTarget.GroupFolders.Reverse
-      loSourceF = aoSource.GroupFolders.Item(loTempFolder.Name.GetValue)
+      loSourceF = aoSource.GroupFolders.ItemByName(loTempFolder.Name.GetValue)
       If (loSourceF Is Nothing) Then aoTarget.GroupFolders.Remove(loTempFolder)
     Next
 
@@ -784,7 +784,7 @@ Public Class FilterLibrary
     ' Built-in source folders are never added.
     For Each loSourceF In (From aoItem In aoSource.GroupFolders
                            Where Not aoItem.IsBuiltIn)
-      loTargetF = aoTarget.GroupFolders.Item(loSourceF.Name.GetValue)
+      loTargetF = aoTarget.GroupFolders.ItemByName(loSourceF.Name.GetValue)
       If (loTargetF Is Nothing) Then
         'Brand new directory
         aoTarget.GroupFolders.Add(loSourceF)

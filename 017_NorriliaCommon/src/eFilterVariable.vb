@@ -60,4 +60,12 @@ Public Enum eFilterVariable
   IcmvEconomizer = 47
   IcmvBomagCmv = 48
   PassType = 49
+    Calibration = 100
+    ContractNumber = 101
+    CustomBlock1 = 102
+    CustomBlock2 = 103
+    CustomLayerField1 = 104
+    DataGroupingGroup = 105
+    DataGroupingTitle = 106
+    NumberOfRollers = 107
 End Enum

@@ -10,4 +10,7 @@ Public Enum eLocationFilterSource
   AlignmentDrawingCopy
   AlignmentDrawingPortion
   Offset
+    GagePoints = 100
+    CustomPoints = 101
+    PavementBoundariesCustomPoints = 102
 End Enum

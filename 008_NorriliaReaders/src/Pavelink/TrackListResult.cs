@@ -15,7 +15,9 @@ namespace Norrilia.Readers.Pavelink
         NotFound,
         ServerError,
         Canceled,
-        Timeout
+        Timeout,
+        // A sign-in that failed with an exception.
+        UnauthorizedException = 200
     }
 
     /// <summary>

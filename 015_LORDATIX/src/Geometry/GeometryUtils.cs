@@ -58,6 +58,9 @@ namespace LORDATIX.Geometry
 		public PointD Point { get; set; } = PointD.Invalid;
 
 		public int SegmentIndex { get; set; } = -1;
+
+		/// <summary>Direction of the path's segment at the point, in radians from the X axis.</summary>
+		public double Angle { get; set; }
 	}
 
 	/// <summary>The point of a segment closest to a given point.</summary>
@@ -170,6 +173,7 @@ namespace LORDATIX.Geometry
 				if (liCount == 1 && afDistance > afTolerance) return loResult;
 				loResult.Point = new PointD(aoPath.GetX(0), aoPath.GetY(0));
 				loResult.SegmentIndex = 0;
+				if (liCount > 1) loResult.Angle = System.Math.Atan2(aoPath.GetY(1) - aoPath.GetY(0), aoPath.GetX(1) - aoPath.GetX(0));
 				return loResult;
 			}
 			double lfWalked = 0.0;
@@ -182,6 +186,7 @@ namespace LORDATIX.Geometry
 					double lfT = (afDistance - lfWalked) / lfSegment;
 					loResult.Point = new PointD(lfX0 + (lfX1 - lfX0) * lfT, lfY0 + (lfY1 - lfY0) * lfT);
 					loResult.SegmentIndex = i - 1;
+					loResult.Angle = System.Math.Atan2(lfY1 - lfY0, lfX1 - lfX0);
 					return loResult;
 				}
 				lfWalked += lfSegment;
@@ -190,6 +195,7 @@ namespace LORDATIX.Geometry
 			{
 				loResult.Point = new PointD(aoPath.GetX(liCount - 1), aoPath.GetY(liCount - 1));
 				loResult.SegmentIndex = liCount - 2;
+				loResult.Angle = System.Math.Atan2(aoPath.GetY(liCount - 1) - aoPath.GetY(liCount - 2), aoPath.GetX(liCount - 1) - aoPath.GetX(liCount - 2));
 			}
 			return loResult;
 		}
