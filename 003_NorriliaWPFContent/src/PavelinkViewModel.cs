@@ -390,7 +390,7 @@ namespace Norrilia.WPFContent
 		{
 			switch (code)
 			{
-				case TrackListResultCode.Success:
+				case TrackListResultCode.Ok:
 					Status = "";
 					break;
 				case TrackListResultCode.Unauthorized:
@@ -406,7 +406,7 @@ namespace Norrilia.WPFContent
 					Status = "These credentials do not have access to PMTP data.";
 					break;
 				// An unknown exception clears the status the same way success does.
-				case TrackListResultCode.UnknownException:
+				case TrackListResultCode.Unknown:
 					Status = "";
 					break;
 				case TrackListResultCode.ServerError:

@@ -3,7 +3,6 @@ using System.IO;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
-using TelemetryHelpers;
 using Norrilia.Common;
 
 namespace Norrilia.WPFContent
@@ -63,7 +62,7 @@ namespace Norrilia.WPFContent
         /// </summary>
         private void Import_Click(object sender, RoutedEventArgs e)
         {
-            using var activity = Instrumentation.StartActivity($"{csName}.Import_Click");
+            using var activity = TelemetryHelpers.Instrumentation.StartActivity($"{csName}.Import_Click");
 
             var dlg = new OpenFileDialog();
             dlg.DefaultExt = ".xml";
@@ -78,7 +77,7 @@ namespace Norrilia.WPFContent
 
         private void ExportAll_Click(object sender, RoutedEventArgs e)
         {
-            using var activity = Instrumentation.StartActivity($"{csName}.ExportAll_Click");
+            using var activity = TelemetryHelpers.Instrumentation.StartActivity($"{csName}.ExportAll_Click");
 
             var dlg = new SaveFileDialog();
             dlg.DefaultExt = ".xml";
@@ -93,7 +92,7 @@ namespace Norrilia.WPFContent
 
         private void ExportSelected_Click(object sender, RoutedEventArgs e)
         {
-            using var activity = Instrumentation.StartActivity($"{csName}.ExportSelected_Click");
+            using var activity = TelemetryHelpers.Instrumentation.StartActivity($"{csName}.ExportSelected_Click");
 
             var dlg = new SaveFileDialog();
             dlg.DefaultExt = ".xml";

@@ -239,7 +239,7 @@ Public NotInheritable Class AlignmentMapSource
 
         Dim loThisRegion As StationRegion
         Dim lafPoints As New ArrayCoordinateSequenceDouble(afEastings, afNorthings)
-        Dim loCollectAllRegions As Collections.ObjectModel.Collection(Of StationRegion) = aoAlignment.CollectAllRegions()
+        Dim loCollectAllRegions As System.Collections.ObjectModel.Collection(Of StationRegion) = aoAlignment.CollectAllRegions()
         Dim leStationUnit As Units.eUnit = aoStationInterval.NumericInfo.Unit.ID
         Dim liStationInterval As Integer = CType(aoStationInterval.GetValue(), Integer)
         ' The first region's internal station is the zero point for distance along the path.

@@ -157,7 +157,7 @@ Public NotInheritable Class AnalysisMachineSetupVM
 
       _SelectedMachineProject = aoMachineProject
       ' aoMachineProject must not be Nothing; it is dereferenced here.
-      _IsThermalProfiling = SelectedMachineProject.Category = eMachineCategory.ThermalProfiling
+      _IsThermalProfiling = SelectedMachineProject.Category = eMachineCategory.PavingThermalProfiler
       _AnalysisSettings = SelectedMachineProject.AnalysisSettings
 
       AllowSemivariogram = AnalysisSettings.IncludeSVG.GetValue()
@@ -169,23 +169,23 @@ Public NotInheritable Class AnalysisMachineSetupVM
       Dim liDefaultCoverage As eCoverageType
       ' Gridding projects offer Layers, Standards and Gridded; all others offer Full only.
       If SelectedMachineProject.GriddingAllowed Then
-         liDefaultCoverage = eCoverageType.Layers
+         liDefaultCoverage = eCoverageType.PlacementDate
          Dim loItem = New CheckedListItem(Of eCoverageType)(CoverageType.ToString(liDefaultCoverage), liDefaultCoverage) With {.Checked = AnalysisSettings.Coverages.Contains(liDefaultCoverage)}
          loDataList.Add(loItem)
 
-         liDefaultCoverage = eCoverageType.Standards
+         liDefaultCoverage = eCoverageType.FullCoverage
          loItem = New CheckedListItem(Of eCoverageType)(CoverageType.ToString(liDefaultCoverage), liDefaultCoverage) With {.Checked = AnalysisSettings.Coverages.Contains(liDefaultCoverage)}
          loDataList.Add(loItem)
 
-         liDefaultCoverage = eCoverageType.Gridded
+         liDefaultCoverage = eCoverageType.Spatial
          loItem = New CheckedListItem(Of eCoverageType)(CoverageType.ToString(liDefaultCoverage), liDefaultCoverage) With {.Checked = AnalysisSettings.Coverages.Contains(liDefaultCoverage)}
          loDataList.Add(loItem)
 
          ' Measurements are always taken from the Standards view when gridding is allowed,
          ' whichever coverage was added last.
-         liDefaultCoverage = eCoverageType.Standards
+         liDefaultCoverage = eCoverageType.FullCoverage
       Else
-         liDefaultCoverage = eCoverageType.Full
+         liDefaultCoverage = eCoverageType.FullCoverage
          Dim loItem = New CheckedListItem(Of eCoverageType)(CoverageType.ToString(liDefaultCoverage), liDefaultCoverage) With {.Checked = AnalysisSettings.Coverages.Contains(liDefaultCoverage)}
          loDataList.Add(loItem)
       End If

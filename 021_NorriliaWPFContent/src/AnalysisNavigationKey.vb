@@ -6,7 +6,7 @@ Imports Norrilia.Readers
 ''' </summary>
 Public NotInheritable Class AnalysisNavigationKey
    Public ReadOnly Property NavigationLevel As AnalysisNavigationLevel = AnalysisNavigationLevel.None
-   Public ReadOnly Property MachineType As eMachineCategory = eMachineCategory.Undefined
+   Public ReadOnly Property MachineType As eMachineCategory = eMachineCategory.Unknown
    Public ReadOnly Property Measurement As eDataSource = eDataSource.None
    Public ReadOnly Property AnalysisKey As String = String.Empty
    Public ReadOnly Property SublotsKey As String = String.Empty

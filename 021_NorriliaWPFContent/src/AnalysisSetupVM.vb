@@ -313,14 +313,14 @@ Public NotInheritable Class AnalysisSetupVM
         Next
 
         For Each lItem As FilterGroupFolder In CurrentProject.FilterLibrary.GroupFolders
-            Dim lFolderVM As TreeNodeVMBase = Navigation.SingleOrDefault(Function(item) item.Key = lItem.ID)
+            Dim lFolderVM As TreeNodeVMBase = Navigation.SingleOrDefault(Function(item) item.Key = lItem.Key)
             Dim lMainNode As TreeNodeVMBase
 
             If lFolderVM Is Nothing Then
                 lFolderVM = New TreeNodeVMBase()
                 lFolderVM.CheckboxIsEnabled = True
                 lFolderVM.CheckboxVisibility = Visibility.Visible
-                lFolderVM.Key = lItem.ID
+                lFolderVM.Key = lItem.Key
                 lFolderVM.Text = lItem.Name.GetValue
                 Navigation.Add(lFolderVM)
                 ' Subscribed only when the folder node is created, so each folder's children
@@ -342,7 +342,7 @@ Public NotInheritable Class AnalysisSetupVM
                 ' A group whose FolderID now names another folder is removed here and added
                 ' under that folder. Existing nodes only get their text refreshed, so the
                 ' user's ticks stay as they are.
-                If lGroup.FolderID.GetValue = lItem.ID Then
+                If lGroup.FolderID.GetValue = lItem.Key Then
                     If lMainNode Is Nothing Then
                         lMainNode = New TreeNodeVMBase()
                         lMainNode.CheckboxIsEnabled = True

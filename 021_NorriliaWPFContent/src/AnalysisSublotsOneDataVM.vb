@@ -271,9 +271,9 @@ Public NotInheritable Class AnalysisSublotsOneDataVM
         End If
 
         '//set the analysis
-        If Not Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.FinalDrivenData, Me.Measurement, Me.SelectedResults) Then
-            If Not Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.PassData, Me.Measurement, Me.SelectedResults) Then
-                Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.ProductionData, Me.Measurement, Me.SelectedResults)
+        If Not Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.FinalCoverage, Me.Measurement, Me.SelectedResults) Then
+            If Not Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.IndividualPass, Me.Measurement, Me.SelectedResults) Then
+                Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.AllPasses, Me.Measurement, Me.SelectedResults)
             End If
         End If
 

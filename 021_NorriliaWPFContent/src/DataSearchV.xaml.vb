@@ -32,7 +32,7 @@ Partial Public NotInheritable Class DataSearchV
     If ViewModel Is Nothing Then Return
     e.Column.Header = ViewModel.Columns(e.PropertyName).Caption
     Dim format As String = CStr(ViewModel.Columns(e.PropertyName).ExtendedProperties("format"))
-    If IsNotEmpty(format) Then
+    If format.IsNotEmpty Then
       Dim dgTextColumn = TryCast(e.Column, DataGridTextColumn)
       If dgTextColumn IsNot Nothing Then
         dgTextColumn.Binding.StringFormat = format

@@ -131,8 +131,16 @@ Public NotInheritable Class FileManagerVM
 			' the map.
 			If [Set](mSelectionCount, value) Then
 				SetDataSource()
+				RaisePropertyChanged(NameOf(CanExport))
 			End If
 		End Set
+	End Property
+
+	' The context menu's Export needs at least one selected file.
+	Public ReadOnly Property CanExport As Boolean
+		Get
+			Return SelectionCount > 0
+		End Get
 	End Property
 
 	Private mCanRemoveFile As Boolean
@@ -256,7 +264,7 @@ Public NotInheritable Class FileManagerVM
 			Next
 
 			If lsImportedFileNames.Count > 0 Then
-				loMachineProject.ImportedFiles.Remove(lsImportedFileNames.ToArray())
+				lsImportedFileNames.ForEach(Sub(lsName) loMachineProject.ImportedFiles.Remove(lsName))
 			End If
 		Next
 	End Sub
@@ -288,7 +296,7 @@ Public NotInheritable Class FileManagerVM
 
 				' Raw files use processed individual-pass data when it exists. Otherwise they use
 				' the category's raw source. Other categories keep the default source.
-				Case eCoverageType.Raw
+				Case eCoverageType.RawData
 					If CurrentMachineProject.ProcessedFiles.Contains(eCoverageType.IndividualPass) Then
 						loCoverageType = eCoverageType.IndividualPass
 						leSource = eDataSource.SpeedCodeCoverage
@@ -317,7 +325,7 @@ Public NotInheritable Class FileManagerVM
 			loFilter.SelectedValues.SetValues(lsValue)
 
 			Dim loFilterGroup As New CombinedFilterGroup
-			loFilterGroup.DataFilter.Add(eFilterVariable.ImportedFile, loFilter)
+			loFilterGroup.DataFilter.Add(eFilterVariable.FileID, loFilter)
 
 			loDataView = CurrentMachineProject.ObtainDataView(loCoverageType, loFilterGroup, False, True)
 
@@ -440,7 +448,7 @@ Public NotInheritable Class FileManagerVM
 
 			If lsImportedFileNames.Count > 0 Then
 				' After the first await the loop may continue off the UI thread.
-				Await loMachineProject.ExportImportedFiles(lsImportedFileNames, CurrentProject.Servers, asTargetPath, aoCancelToken).ConfigureAwait(False)
+				Await loMachineProject.ExportImportedFiles(lsImportedFileNames.ToArray(), CurrentProject.Servers, asTargetPath, aoCancelToken).ConfigureAwait(False)
 			End If
 		Next
 

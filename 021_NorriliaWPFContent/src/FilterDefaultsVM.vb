@@ -431,7 +431,7 @@ Public NotInheritable Class FilterDefaultsVM
                 loNodeCategories.Text = MachineCategory.ToString(loCategoryKVP.Key)
             End If
 
-            For Each loFilter As Filter In loCategoryKVP.Value
+            For Each loFilter As FilterBase In loCategoryKVP.Value
                 loNodeFilters = New TreeNodeVMBase(loNodeCategories)
                 loNodeFilters.Key = loNodeCategories.Key & ":" & loFilter.Key.ToString
                 loNodeFilters.Text = loFilter.Variable.ToString
@@ -480,7 +480,7 @@ Public NotInheritable Class FilterDefaultsVM
                 ContentVM = New FilterDefaultsSummaryVM(loDefault)
             Case 3
                 Dim leCategory As eMachineCategory
-                Dim loFilter As Filter
+                Dim loFilter As FilterBase
 
                 ' The category part was written with the enum's ToString, so it parses back to
                 ' the same value.

@@ -180,7 +180,7 @@ Public NotInheritable Class FilterGroupListVM
         If SelectedItem.ItemType = FilterListItem.eItemType.Group Then
             ' Disabled when the target folder already holds a group with this name, which keeps
             ' names unique within a folder.
-            Return Not Library.Groups.Contains(SelectedItem.Text, loFolder.ID)
+            Return Not Library.Groups.Contains(SelectedItem.Text, loFolder.Key)
         End If
         Return False
     End Function
@@ -192,8 +192,8 @@ Public NotInheritable Class FilterGroupListVM
         Items.SingleOrDefault(Function(i) i.Key = loGroup.FolderID.GetValue).Children.Remove(loItem)
 
         Dim loFolder = TryCast(aoParameter, FilterGroupFolder)
-        loGroup.FolderID.SetValue(loFolder.ID)
-        Items.SingleOrDefault(Function(i) i.Key = loFolder.ID).Children.Add(loItem)
+        loGroup.FolderID.SetValue(loFolder.Key)
+        Items.SingleOrDefault(Function(i) i.Key = loFolder.Key).Children.Add(loItem)
         SelectedItem = loItem
     End Sub
 
@@ -253,7 +253,7 @@ Public NotInheritable Class FilterGroupListVM
 
         Dim loList As New List(Of FilterListItem)(Library.GroupFolders.Count), loOld As FilterListItem
         For Each loFolder In Library.GroupFolders
-            Dim loFolderItem = AddFolder(loList, loFolder), lsFolderID = loFolder.ID
+            Dim loFolderItem = AddFolder(loList, loFolder), lsFolderID = loFolder.Key
             If Items IsNot Nothing Then
                 loOld = Items.SingleOrDefault(Function(i) i.Key = lsFolderID)
                 If loOld IsNot Nothing Then
@@ -262,7 +262,7 @@ Public NotInheritable Class FilterGroupListVM
                 End If
             End If
             ' The null filter group is always listed first, in the folder whose ID is empty.
-            If loFolder.ID = "" Then AddGroup(loFolderItem, Library.NullFilterGroup)
+            If loFolder.Key = "" Then AddGroup(loFolderItem, Library.NullFilterGroup)
             For Each loGroup In Library.Groups
                 If loGroup.FolderID.GetValue = lsFolderID Then
                     AddGroup(loFolderItem, loGroup)
@@ -278,7 +278,7 @@ Public NotInheritable Class FilterGroupListVM
         ' Built-in and generated folders cannot be deleted.
         Dim loItem = New FilterListItem(Not aFolder.IsBuiltIn AndAlso Not aFolder.IsGenerated)
         loItem.IsDeletable = Not aFolder.IsBuiltIn AndAlso Not aFolder.IsGenerated
-        loItem.Key = aFolder.ID
+        loItem.Key = aFolder.Key
         loItem.Text = aFolder.Name.GetValue
         loItem.ItemType = FilterListItem.eItemType.Folder
         loItem.ItemCommands.Add(New MenuItemVM With {.DisplayName = "Delete",

@@ -222,7 +222,7 @@ Public NotInheritable Class FilterGroupManagerVM
     Public Sub AddFolder_Execute()
         Dim loFolder As FilterGroupFolder = Me.ProjectLibraryChanges.GroupFolders.AddNew()
         Me.GroupListVM.AddFolder(Me.GroupListVM.Items, loFolder)
-        Me.GroupListVM.SelectFolder(loFolder.ID)
+        Me.GroupListVM.SelectFolder(loFolder.Key)
     End Sub
 
     Public ReadOnly Property Accept As New GalaSoft.MvvmLight.CommandWpf.RelayCommand(AddressOf Accept_Execute, AddressOf Accept_CanExecute)

@@ -353,7 +353,7 @@ Public NotInheritable Class FilterNameTemplateAashtoVM
 		' Setup the data lot definitions list
 		Dim loDefinitions As New Collection(Of ListItem(Of String))
 		For Each loModel As FilterNameList In Workspace.Options.DefinitionsModel
-			loDefinitions.Add(New ListItem(Of String)(loModel.Name, loModel.Key))
+			loDefinitions.Add(New ListItem(Of String)(loModel.Name.GetValue(), loModel.Key))
 		Next
 
 		_DefinitionsList = New ReadOnlyCollection(Of ListItem(Of String))(loDefinitions.OrderBy(Function(item) item.Text).ToList())
@@ -386,8 +386,8 @@ Public NotInheritable Class FilterNameTemplateAashtoVM
 		MinDate = Date.MaxValue
 		MaxDate = Date.MinValue
 		For Each m As MachineProject In Project.MachineProjects
-			If MinDate > m.MinTimestamp Then MinDate = m.MinTimestamp
-			If MaxDate < m.MaxTimestamp Then MaxDate = m.MaxTimestamp
+			If MinDate > m.MinTimestamp.GetValue() Then MinDate = m.MinTimestamp.GetValue()
+			If MaxDate < m.MaxTimestamp.GetValue() Then MaxDate = m.MaxTimestamp.GetValue()
 		Next
 
 		Dim ldRecentDate As Date = Generator.RecentGroupSettings.SelectedDate
@@ -444,7 +444,7 @@ Public NotInheritable Class FilterNameTemplateAashtoVM
 	Friend Overrides Sub CommitChanges()
 		' Generator state is copied to the live generator with the same ID before any groups are
 		' merged.
-		Generator.CopyTo(Project.FilterLibrary.GroupGenerators.Item(Generator.ID))
+		Generator.CopyTo(Project.FilterLibrary.GroupGenerators.Item(Generator.Key))
 
 		' first merge the filters for each machine category
 		For Each loKvp As KeyValuePair(Of eMachineCategory, FilterLibrary) In LibraryChanges
@@ -486,8 +486,8 @@ Public NotInheritable Class FilterNameTemplateAashtoVM
 	End Sub
 
 	Private Sub UpdateLiftsForGroup()
-		Dim laoGroups As IEnumerable(Of FilterGroup) = LibraryChanges.ProjectLibrary.Groups.Where(Function(item) CStr(item.FolderID) = "1649ECBF6950445BB3F1F50C257E270C" AndAlso
-																														CStr(item.GeneratorID) = Generator.ID)
+		Dim laoGroups As IEnumerable(Of FilterGroup) = LibraryChanges.ProjectLibrary.Groups.Where(Function(item) item.FolderID.GetValue() = "1649ECBF6950445BB3F1F50C257E270C" AndAlso
+																														item.GeneratorID.GetValue() = Generator.Key)
 
 		' First remove any lifts that are no longer needed
 		For Each loLift As ListItem(Of String) In DataLotLiftsSource.Reverse()
@@ -507,8 +507,8 @@ Public NotInheritable Class FilterNameTemplateAashtoVM
 	End Sub
 
 	Private Sub UpdateOffsetsForGroup()
-		Dim laoGroups As IEnumerable(Of FilterGroup) = LibraryChanges.ProjectLibrary.Groups.Where(Function(item) CStr(item.FolderID) = "541595462CCC47D89DE39A9E2B5EDAB5" AndAlso
-																														CStr(item.GeneratorID) = Generator.ID)
+		Dim laoGroups As IEnumerable(Of FilterGroup) = LibraryChanges.ProjectLibrary.Groups.Where(Function(item) item.FolderID.GetValue() = "541595462CCC47D89DE39A9E2B5EDAB5" AndAlso
+																														item.GeneratorID.GetValue() = Generator.Key)
 
 		' First remove any offsets that are no longer needed
 		For Each loOffset As ListItem(Of String) In DataLotOffsetsSource.Reverse()
@@ -555,7 +555,7 @@ Public NotInheritable Class FilterNameTemplateAashtoVM
 	Friend Overrides Sub EditGroup(ByVal asGroupKey As String)
 		Dim loGroup As FilterGroup = Nothing
 		If LibraryChanges.ProjectLibrary.Groups.TryGetValue(asGroupKey, loGroup) Then
-			If loGroup.FolderID = "541595462CCC47D89DE39A9E2B5EDAB5" Then
+			If loGroup.FolderID.GetValue() = "541595462CCC47D89DE39A9E2B5EDAB5" Then
 				' this is a data lot group
 				PreviousDataLotName = loGroup.Name
 				' PreviousDataLotInfo and DataLotInfo are separate objects, so the setters below,
@@ -582,7 +582,7 @@ Public NotInheritable Class FilterNameTemplateAashtoVM
 					SelectedTravelDirection = TravelDirections.SingleOrDefault(Function(item) item.Text = DataLotInfo.TravelDirection)
 				End If
 
-			ElseIf loGroup.FolderID = "3363BC5ED724437287C205E58D10A277" Then
+			ElseIf loGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
 				' this is a daily filter group
 				PreviousFilterGroupName = loGroup.Name
 				FilterGroupInfo = New AashtoFilterGroupInfo(CType(loGroup.GeneratorSettings, AashtoFilterGroupInfo))

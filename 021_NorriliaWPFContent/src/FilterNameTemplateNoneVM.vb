@@ -99,22 +99,22 @@ Public NotInheritable Class FilterNameTemplateNoneVM
         Me._NewSettings = New FilterGroupCustomName
         Me._OldSettings = New FilterGroupCustomName
 
-        Me.ID = Me.Generator.ID
+        Me.ID = Me.Generator.Key
         Me.Project = aoProject
 
         ' Loads the generator state stored in the project under this generator's ID, including the
         ' recent folder used below.
-        aoProject.FilterLibrary.GroupGenerators.Item(Me.Generator.ID).CopyTo(Me.Generator)
+        aoProject.FilterLibrary.GroupGenerators.Item(Me.Generator.Key).CopyTo(Me.Generator)
 
 
         Dim loFolders As New List(Of ListItem(Of String))(aoProject.FilterLibrary.GroupFolders.Count)
         Dim loFolderItem As ListItem(Of String)
         For Each loItem As FilterGroupFolder In aoProject.FilterLibrary.GroupFolders
-            loFolderItem = New ListItem(Of String)(loItem.Name.GetValue(), loItem.ID)
+            loFolderItem = New ListItem(Of String)(loItem.Name.GetValue(), loItem.Key)
             loFolders.Add(loFolderItem)
             ' Preselects the most recently used folder. The setter also copies its ID into
             ' NewSettings.
-            If loItem.ID = Me.Generator.RecentSettings.FolderID Then Me.SelectedFolder = loFolderItem
+            If loItem.Key = Me.Generator.RecentSettings.FolderID Then Me.SelectedFolder = loFolderItem
         Next loItem
         ' Sorting reorders the list but keeps the same item objects, so the selection set above
         ' still points into it.
@@ -158,7 +158,7 @@ Public NotInheritable Class FilterNameTemplateNoneVM
     Friend Overrides Sub CommitChanges()
         ' Writes the generator state back first, then merges the edited library into the project
         ' library.
-        Me.Generator.CopyTo(Me.Project.FilterLibrary.GroupGenerators.Item(Me.Generator.ID))
+        Me.Generator.CopyTo(Me.Project.FilterLibrary.GroupGenerators.Item(Me.Generator.Key))
         FilterLibrary.MergeFromGenerator(Me.LibraryChanges.ProjectLibrary, Me.Project.FilterLibrary)
     End Sub
 

@@ -203,7 +203,7 @@ Public NotInheritable Class FiltersV
             Select Case ldFilter.SelectedFilter.Source.GetValue()
                 Case eLocationFilterSource.CustomPoints, eLocationFilterSource.PavementBoundariesCustomPoints
                     lbCanSetCenterline = True
-                Case eLocationFilterSource.CustomPass, eLocationFilterSource.GagePoints
+                Case eLocationFilterSource.Custom, eLocationFilterSource.GagePoints
                     ' Add Location is offered only when the menu is still empty and the click was
                     ' on empty map.
                     If aoItems.Count = 0 AndAlso TypeOf aoSender Is Location Then
@@ -217,7 +217,7 @@ Public NotInheritable Class FiltersV
                     If ldFilter.SelectedFilter.Source.GetValue = eLocationFilterSource.GagePoints Then
                         lbCanSetCenterline = True
                     End If
-                Case eLocationFilterSource.CustomCenterlineSubsections
+                Case eLocationFilterSource.AlignmentDrawingPortion
                     Me.MapMenuSetStart.Parameter = aoSender
                     aoItems.Add(Me.MapMenuSetStart)
                     Me.MapMenuSetStop.Parameter = aoSender

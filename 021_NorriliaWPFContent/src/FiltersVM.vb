@@ -1019,7 +1019,7 @@ Public NotInheritable Class FiltersVM
       End If
     Next
     'Add applicable child nodes
-    For Each loFilter As Norrilia.Common.Filter In aoFilter.ApplicableItems
+    For Each loFilter As Norrilia.Common.FilterBase In aoFilter.ApplicableItems
       ' SingleOrDefault throws if two children share a key, so child keys must stay unique.
       If aoParentNode.Children.SingleOrDefault(Function(item) item.Key = loFilter.Key) Is Nothing Then
         Dim loFilterNode As New FilterNode(aoParentNode, loFilter)

@@ -165,7 +165,7 @@ Public NotInheritable Class ListFilterByteVM
     If Not Items Is Nothing Then
 
       Select Case FilterModel.Variable.GetValue()
-        Case eFilterVariable.Sensor
+        Case eFilterVariable.SensorID
           ' Convert.ToByte throws OverflowException for a count outside 0 to 255; a count of 0
           ' adds no entries.
           Dim lc = Convert.ToByte(CurrentMachine.MaxSensorCount)

@@ -765,7 +765,7 @@ Public NotInheritable Class LocationFilterVM
     Private Function TableAddLocation_CanExecute() As Boolean
         ' Points can be added only for Partial, Custom and Offset sources. Link and None show
         ' no editable table.
-        If SelectedFilter?.Source.GetValue() = eLocationFilterSource.Partial OrElse SelectedFilter.Source.GetValue() = eLocationFilterSource.Custom OrElse SelectedFilter.Source.GetValue() = eLocationFilterSource.Offset Then
+        If SelectedFilter?.Source.GetValue() = eLocationFilterSource.AlignmentDrawingPortion OrElse SelectedFilter.Source.GetValue() = eLocationFilterSource.Custom OrElse SelectedFilter.Source.GetValue() = eLocationFilterSource.Offset Then
             Return True
         End If
         Return False
@@ -818,7 +818,7 @@ Public NotInheritable Class LocationFilterVM
     Private Function TablePaste_CanExecute() As Boolean
         If SelectedFilter Is Nothing Then Return False
         ' A linked filter shows a read-only table, so pasting is blocked for it.
-        If SelectedFilter.Source.GetValue = eLocationFilterSource.Link Then Return False
+        If SelectedFilter.Source.GetValue = eLocationFilterSource.AlignmentDrawingCopy Then Return False
         Return Clipboard.ContainsText
     End Function
 
@@ -1056,14 +1056,14 @@ Public NotInheritable Class LocationFilterVM
         ' Per source: Link shows a read-only table and Partial and Custom an editable one.
         ' None shows nothing, and Offset shows the offset fields instead of the table.
         Select Case SelectedFilter.Source.GetValue
-            Case eLocationFilterSource.Link
+            Case eLocationFilterSource.AlignmentDrawingCopy
                 SourceStatus = Languages.Strings.LocationFilterFullLinkHint
                 OffsetVisibility = Visibility.Collapsed
                 OffsetCoordinatesVisibility = Visibility.Collapsed
                 OffsetStationsVisibility = Visibility.Collapsed
                 TableVisibility = Visibility.Visible
                 TableReadOnly = True
-            Case eLocationFilterSource.Partial
+            Case eLocationFilterSource.AlignmentDrawingPortion
                 SourceStatus = Languages.Strings.LocationFilterPartialLinkHint
                 OffsetVisibility = Visibility.Collapsed
                 OffsetCoordinatesVisibility = Visibility.Collapsed
@@ -1530,7 +1530,7 @@ Public NotInheritable Class LocationFilterVM
 
             ' Only Partial and Custom get draggable vertex handles. Other sources are drawn as
             ' outlines only.
-            If SelectedFilter.Source.GetValue = eLocationFilterSource.Partial OrElse SelectedFilter.Source.GetValue = eLocationFilterSource.Custom Then
+            If SelectedFilter.Source.GetValue = eLocationFilterSource.AlignmentDrawingPortion OrElse SelectedFilter.Source.GetValue = eLocationFilterSource.Custom Then
                 ' Add the vertices as editable points
                 oArrayCoordinates = Projection.ArrayConversion(SelectedFilter.DefinitionEastings.GetValues, SelectedFilter.DefinitionNorthings.GetValues, SelectedFilter.SpatialReference, oMap)
                 If oArrayCoordinates.Result = eConversionResult.Success Then

@@ -123,7 +123,7 @@ Public NotInheritable Class MachineAnalysisVM
         Dim loKey As New AnalysisNavigationKey(AnalysisNavigationLevel.Results, Me.SelectedMachineProject.Category)
         Dim loMachineNode As New AnalysisNavigationNode
         loMachineNode.Text = MachineCategory.ToString(Me.SelectedMachineProject.Category)
-        If Me.SelectedMachineProject.Category = eMachineCategory.RollerIntegrated Then
+        If Me.SelectedMachineProject.Category = eMachineCategory.Compactor Then
             If Me.SelectedMachineProject.Analyses.Values.Any(Function(item) item.OverallResults.GetItem(eCoverageType.Combined, eDataSource.Temperature) IsNot Nothing) Then
                 'Check to make sure that lot must be displayed
                 If Me.SelectedMachineProject.Analyses.Values.Any(Function(item) Me.ProjectFilterLibrary.GetFilterGroup(item.SourceFilterGroupKey)?.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277") Then
@@ -191,7 +191,7 @@ machine:
             Dim loResultsNode As New AnalysisNavigationNode(loKey)
             loResultsNode.Text = loGroup.Name
 
-            If Me.SelectedMachineProject.Category = eMachineCategory.RollerIntegrated AndAlso
+            If Me.SelectedMachineProject.Category = eMachineCategory.Compactor AndAlso
                loItem.OverallResults.Any(Function(item) item.HistoricalCurve.NumPasses > 0) Then
                 loKey = New AnalysisNavigationKey(AnalysisNavigationLevel.CompactionCurves, Me.SelectedMachineProject.Category, loItem.Key)
                 Dim loCurvesNode As New AnalysisNavigationNode(loKey)
@@ -386,7 +386,7 @@ machine:
             Case AnalysisNavigationLevel.CompactionCurves
                 loContent = Me.CompactionCurves
             Case AnalysisNavigationLevel.FilterReview
-                If aoKey.MachineType = eMachineCategory.Undefined Then
+                If aoKey.MachineType = eMachineCategory.Unknown Then
                     loContent = Nothing
                 Else
                     loContent = FilterReview
@@ -396,7 +396,7 @@ machine:
                     ' Rollers get the lot view with no temperature spec. Pavers need a
                     ' temperature spec, and without one, or for any other category, the result
                     ' is Nothing.
-                    If SelectedMachineProject.Category = eMachineCategory.RollerIntegrated Then
+                    If SelectedMachineProject.Category = eMachineCategory.Compactor Then
                         loContent = New AnalysisDataLotTemperatureVM(ProjectFilterLibrary.Groups, Nothing, SelectedMachineProject.Analyses.Values, SelectedMachineProject.CurrentUnits)
                     ElseIf SelectedMachineProject.Category = eMachineCategory.Paver Then
                         Dim spec As DataSpecTemperature = Nothing

@@ -909,7 +909,7 @@ Public NotInheritable Class MapChildVM
         ' IsKnownSRS is true for any display SRS other than Web Mercator. In that case the map
         ' works in GRS80. If PrimarySRS is Nothing, the previous value is kept.
         If Not CurrentProject.DisplaySRS.PrimarySRS Is Nothing Then
-            IsKnownSRS = (CurrentProject.DisplaySRS.PrimarySRS.Matches(LORDATIX.GeoFramework.KnownSpatialReferences.WebMercator) = False)
+            IsKnownSRS = (CurrentProject.DisplaySRS.PrimarySRS.Matches(LORDATIX.GeoFramework.KnownSpatialReferences.WebMercator, False) = False)
         End If
 
         ' The provider is created only on the first Update. Later changes to IsKnownSRS do not
@@ -949,7 +949,7 @@ Public NotInheritable Class MapChildVM
                     Case eSource.Raw
                         ' Raw is offered only when gridding is not allowed, so Raw and
                         ' FinalCoverage are never visible together.
-                        If CurrentMachineProject.ProcessedFiles.Contains(eCoverageType.Raw) AndAlso CurrentMachineProject.GriddingAllowed = False Then
+                        If CurrentMachineProject.ProcessedFiles.Contains(eCoverageType.RawData) AndAlso CurrentMachineProject.GriddingAllowed = False Then
                             oSource.Visibility = Visibility.Visible
                         Else
                             oSource.Visibility = Visibility.Collapsed
@@ -1063,10 +1063,10 @@ Public NotInheritable Class MapChildVM
             Select Case Me.SelectedDataSource.Value
 
                 Case eSource.Raw
-                    DataView = cProject.ObtainDataView(eCoverageType.Raw, oCombinedGroup, False, True)
+                    DataView = cProject.ObtainDataView(eCoverageType.RawData, oCombinedGroup, False, True)
 
                 Case eSource.FinalCoverage
-                    DataView = cProject.ObtainDataView(eCoverageType.GriddedGroundSpeed, oCombinedGroup, False, True)
+                    DataView = cProject.ObtainDataView(eCoverageType.FinalCoverage, oCombinedGroup, False, True)
 
                 Case eSource.IndividualPasses
                     Dim nPasses As New Collection(Of Integer)
@@ -1084,7 +1084,7 @@ Public NotInheritable Class MapChildVM
                         oSelectedPasses.IsSelected.SetValue(True)
                         oSelectedPasses.SelectAll.SetValue(False)
 
-                        Dim oPasses As Norrilia.Common.FilterParameterInt32 = oCombinedGroup.DataFilter.ItemAsInt32(eFilterVariable.Passes)
+                        Dim oPasses As Norrilia.Common.FilterParameterInt32 = oCombinedGroup.DataFilter.ItemAsInt32(eFilterVariable.PassCount)
 
                         If Not oPasses Is Nothing AndAlso oPasses.IsConfigured Then
 
@@ -1106,7 +1106,7 @@ Public NotInheritable Class MapChildVM
 
                         oOverrideFilter = New Common.OverrideFilter
 
-                        oOverrideFilter.DataFilter.Add(eFilterVariable.Passes, oSelectedPasses)
+                        oOverrideFilter.DataFilter.Add(eFilterVariable.PassCount, oSelectedPasses)
 
                         Dim oCombinedAndOverrideGroup As CombinedFilterGroup = oCombinedGroup.DeepCopy
 
@@ -1241,7 +1241,7 @@ Public NotInheritable Class MapChildVM
 
             ' The target SRS follows the same rule as MapSRS, so the filter polygons line up with
             ' the coverage tiles.
-            If CurrentProject.DisplaySRS.PrimarySRS.Matches(LORDATIX.GeoFramework.KnownSpatialReferences.WebMercator) Then
+            If CurrentProject.DisplaySRS.PrimarySRS.Matches(LORDATIX.GeoFramework.KnownSpatialReferences.WebMercator, False) Then
                 oSRS = LORDATIX.GeoFramework.KnownSpatialReferences.WebMercator
             Else
                 oSRS = LORDATIX.GeoFramework.KnownSpatialReferences.GRS80
@@ -1428,13 +1428,13 @@ Public NotInheritable Class MapChildVM
     Friend Sub ApplyLegendChanges(aoLegend As CustomizeLegendVM)
         Dim cl As DataLegend = Me.CurrentProject.MachineProjects(Me.SelectedLegendVM.MachineProjectKey).DataLegends.Items(Me.SelectedLegendVM.Key)
 
-        cl.BackgroundColor.SetValue(System.Drawing.Color.FromArgb(Extensions.ToARGB(aoLegend.SelectedBackground.Brush.Color)))
+        cl.BackgroundColor.SetValue(System.Drawing.Color.FromArgb(LORDATIX.UI.Win.Extensions.ToARGB(aoLegend.SelectedBackground.Brush.Color)))
 
         ' Levels are added between BeginUpdate and EndUpdate, so the legend is changed as one
         ' batch. SelectedLegendVM must be set.
         cl.BeginUpdate()
         For Each item As CustomizeLegendItemVM In aoLegend.SortedLegendItems.View
-            cl.AddLevel(item.Level, ColorUtils.GetKnownColor(Extensions.ToARGB(item.BrushInfo.Brush.Color)))
+            cl.AddLevel(item.Level, ColorUtils.GetKnownColor(LORDATIX.UI.Win.Extensions.ToARGB(item.BrushInfo.Brush.Color)))
         Next
         cl.EndUpdate()
         SelectedLegendVM.Update(cl)

@@ -791,7 +791,7 @@ Public NotInheritable Class MapParentVM
 
 			For Each listItem In Alignments
 				If listItem.Value = changedAlignmentFile.Key Then
-					listItem.Text = changedAlignmentFile.Name.Value
+					listItem.Text = changedAlignmentFile.Name.GetValue()
 				End If
 			Next
 		End If
@@ -867,7 +867,7 @@ Public NotInheritable Class MapParentVM
 			Case Project.eProperty.SelectedFilterGroupApplied
 				' An applied filter marks every map current. Otherwise each map is flagged as
 				' showing outdated filter results.
-				If CurrentProject.SelectedFilterGroupApplied.Value Then
+				If CurrentProject.SelectedFilterGroupApplied.GetValue() Then
 					For Each loMapChildVM In MapViewModels
 						loMapChildVM.MapState = eMapState.Success
 					Next
@@ -1033,7 +1033,7 @@ Public NotInheritable Class MapParentVM
 				End If
 			Next
 			If isIn = False Then
-				Me.Alignments.Add(New CheckedListItem(Of String)(onKey.Name.Value, onKey.Key))
+				Me.Alignments.Add(New CheckedListItem(Of String)(onKey.Name.GetValue(), onKey.Key))
 			End If
 		Next
 
@@ -1120,7 +1120,7 @@ Public NotInheritable Class MapParentVM
 			Case "Bing"
 				lsUrl = $"https://www.bing.com/maps?cp={latString}~{lonString}&lvl={zoomString}"
 			Case NameOf(Strings.GoogleEarth)
-				Dim lsProjectName As String = Me.CurrentProject.ProjectName.Value
+				Dim lsProjectName As String = Me.CurrentProject.ProjectName.GetValue()
 				Dim lsFilePath As String = Path.Combine(Path.GetTempPath(), "NorriliaTemp.kml")
 				Dim sri = Application.GetResourceStream(New Uri("pack://application:,,,/Norrilia.WPFContent;component/src/Resources/GoogleEarth.kml", UriKind.Absolute))
 				Dim lsEarthData As String
@@ -1298,24 +1298,24 @@ Public NotInheritable Class MapParentVM
 			loNewVM = New MapView()
 			loNewVM.Read(aoOldVM)
 
-			If Double.IsNaN(loNewVM.CenterY.Value) OrElse Double.IsNaN(loNewVM.CenterX.Value) Then
+			If Double.IsNaN(loNewVM.CenterY.GetValue()) OrElse Double.IsNaN(loNewVM.CenterX.GetValue()) Then
 				Me.Center = Location.Empty
 			Else
 				' CenterY is the latitude and CenterX the longitude.
-				Me.Center = New Location(loNewVM.CenterY.Value, loNewVM.CenterX.Value)
+				Me.Center = New Location(loNewVM.CenterY.GetValue(), loNewVM.CenterX.GetValue())
 			End If
-			Me.ViewFilteredDataOnly = loNewVM.FilteredDataOnly.Value
-			Me.ZoomLevel = loNewVM.ZoomLevel.Value
+			Me.ViewFilteredDataOnly = loNewVM.FilteredDataOnly.GetValue()
+			Me.ZoomLevel = loNewVM.ZoomLevel.GetValue()
 
 			For Each loAlignment In Me.Alignments
-				loAlignment.Checked = (loAlignment.Value = loNewVM.SelectedAlignmentFileKey.Value)
+				loAlignment.Checked = (loAlignment.Value = loNewVM.SelectedAlignmentFileKey.GetValue())
 			Next
 
 			For Each lmapVM In MapViewModels
-				Select Case loNewVM.MapViewSource.Value
-					Case eCoverageType.PassData
+				Select Case loNewVM.MapViewSource.GetValue()
+					Case eCoverageType.IndividualPass
 						lmapVM.SelectedDataSource = lmapVM.DataSourceList.SingleOrDefault(Function(item As CheckableItemWPF(Of MapChildVM.eSource)) item.Value = MapChildVM.eSource.IndividualPasses)
-					Case eCoverageType.FinalData_Auto
+					Case eCoverageType.FinalCoverage
 						lmapVM.SelectedDataSource = lmapVM.DataSourceList.SingleOrDefault(Function(item As CheckableItemWPF(Of MapChildVM.eSource)) item.Value = MapChildVM.eSource.FinalCoverage)
 					Case eCoverageType.None
 						lmapVM.SelectedDataSource = Nothing
@@ -1325,18 +1325,18 @@ Public NotInheritable Class MapParentVM
 
 				' No early exit, so the last matching legend in view order wins.
 				For Each loLegend As LegendVM In LegendsView
-					If loLegend.Measurement = loNewVM.SelectedMeasurement.Value Then
+					If loLegend.Measurement = loNewVM.SelectedMeasurement.GetValue() Then
 						lmapVM.SelectedLegendVM = loLegend
 					End If
 				Next
 
-				lmapVM.LegendExpanded = loNewVM.ShowLegend.Value
+				lmapVM.LegendExpanded = loNewVM.ShowLegend.GetValue()
 
 				For Each loPass In lmapVM.PassesList
 					loPass.Checked = loNewVM.SelectedPasses.Contains(loPass.Value)
 				Next
 
-				Dim lobBasemapiProviderType As AzureMapProviderType = ImportProviderKey(loNewVM.ProviderKey.Value)
+				Dim lobBasemapiProviderType As AzureMapProviderType = ImportProviderKey(loNewVM.ProviderKey.GetValue())
 
 				' Inside the per-map loop, the same provider is checked once for each map.
 				Me.BaseMapProviders.Single(Function(item As CheckedListItem(Of AzureMapProviderType)) item.Value = lobBasemapiProviderType).Checked = True
@@ -1369,7 +1369,7 @@ Public NotInheritable Class MapParentVM
 				loProviderType = AzureMapProviderType.AzureBaseDarkGrey
 
 			Case Else
-				loProviderType = AzureMapProviderType.NoProvider
+				loProviderType = AzureMapProviderType.None
 
 		End Select
 
@@ -1380,7 +1380,7 @@ Public NotInheritable Class MapParentVM
 	Friend Sub SetAttribution(aGeoBounds As LocationRect)
 		Dim loSelectedProvider As CheckedListItem(Of AzureMapProviderType) = BaseMapProviders.SingleOrDefault(Function(item As CheckedListItem(Of AzureMapProviderType)) item.Checked)
 		Dim attributionText As String
-		If loSelectedProvider Is Nothing OrElse loSelectedProvider.Value = AzureMapProviderType.NoProvider OrElse MapViewModels(0).BasemapProviders Is Nothing Then
+		If loSelectedProvider Is Nothing OrElse loSelectedProvider.Value = AzureMapProviderType.None OrElse MapViewModels(0).BasemapProviders Is Nothing Then
 			attributionText = String.Empty
 		Else
 			' Only map 0's providers are queried, using the first supported source of each.
@@ -1411,7 +1411,7 @@ Public NotInheritable Class MapParentVM
 	Private Sub UpdateBasemapList()
 		' Entry 0 is always "Hide base map".
 		If Me.BaseMapProviders.Count = 0 Then
-			Me.BaseMapProviders.Add(New CheckedListItem(Of AzureMapProviderType)("Hide base map", AzureMapProviderType.NoProvider))
+			Me.BaseMapProviders.Add(New CheckedListItem(Of AzureMapProviderType)("Hide base map", AzureMapProviderType.None))
 		End If
 
 		If Me.IsKnownSRS Then

@@ -425,7 +425,7 @@ Public NotInheritable Class McaServerVM
         Model.Server.SetValue(Server)
         Try
             ' The code resumes on the UI thread because Projects is bound to the view.
-            Dim result = Await Downloader.RetrieveProjects().ConfigureAwait(True)
+            Dim result = Await Downloader.RetrieveProjects(CancellationToken.None).ConfigureAwait(True)
 
             If (result) Then
                 IsOwner = Downloader.IsOwner
@@ -476,7 +476,7 @@ Public NotInheritable Class McaServerVM
         ' is included. For example, a stop date of the 5th at 00:00 becomes the 5th at
         ' 23:59:59.
         Model.StopDate.SetValue(StopDate.Add(New TimeSpan(23, 59, 59)))
-        Dim result = Await Downloader.RetrieveSessions().ConfigureAwait(True)
+        Dim result = Await Downloader.RetrieveSessions(CancellationToken.None).ConfigureAwait(True)
 
         If (result) Then
             Sessions.Clear()

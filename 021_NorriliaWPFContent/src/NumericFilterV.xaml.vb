@@ -146,11 +146,11 @@ Public NotInheritable Class NumericFilterVM
         ' only.
         Me._MaxComparisons = New ObjectModel.Collection(Of UI.Win.ListItem(Of Readers.eComparison))
         Me.MaxComparisons.Add(New UI.Win.ListItem(Of Readers.eComparison)(Common.Comparison.ToString(Readers.eComparison.None), Readers.eComparison.None))
-        Me.MaxComparisons.Add(New UI.Win.ListItem(Of Readers.eComparison)(Common.Comparison.ToString(Readers.eComparison.Le), Readers.eComparison.Le))
+        Me.MaxComparisons.Add(New UI.Win.ListItem(Of Readers.eComparison)(Common.Comparison.ToString(Readers.eComparison.LessThanOrEqual), Readers.eComparison.LessThanOrEqual))
         Me.MaxComparisons.Add(New UI.Win.ListItem(Of Readers.eComparison)(Common.Comparison.ToString(Readers.eComparison.Lt), Readers.eComparison.Lt))
         Me._MinComparisons = New ObjectModel.Collection(Of UI.Win.ListItem(Of Readers.eComparison))
         Me.MinComparisons.Add(New UI.Win.ListItem(Of Readers.eComparison)(Common.Comparison.ToString(Readers.eComparison.None), Readers.eComparison.None))
-        Me.MinComparisons.Add(New UI.Win.ListItem(Of Readers.eComparison)(Common.Comparison.ToString(Readers.eComparison.Ge), Readers.eComparison.Ge))
+        Me.MinComparisons.Add(New UI.Win.ListItem(Of Readers.eComparison)(Common.Comparison.ToString(Readers.eComparison.GreaterThanOrEqual), Readers.eComparison.GreaterThanOrEqual))
         Me.MinComparisons.Add(New UI.Win.ListItem(Of Readers.eComparison)(Common.Comparison.ToString(Readers.eComparison.Gt), Readers.eComparison.Gt))
         ' Refresh must run last because it reads FilterModel and both comparison lists, which are
         ' assigned above.

@@ -153,10 +153,10 @@ Public NotInheritable Class SpecPricingVM
 
     Dim moList As Collection(Of ListItem(Of eComparison))
     moList = New Collection(Of ListItem(Of eComparison))
-    moList.Add(New ListItem(Of eComparison)(Comparison.ToString(eComparison.EqualOrAbove), eComparison.EqualOrAbove))
-    moList.Add(New ListItem(Of eComparison)(Comparison.ToString(eComparison.Above), eComparison.Above))
-    moList.Add(New ListItem(Of eComparison)(Comparison.ToString(eComparison.Below), eComparison.Below))
-    moList.Add(New ListItem(Of eComparison)(Comparison.ToString(eComparison.EqualOrBelow), eComparison.EqualOrBelow))
+    moList.Add(New ListItem(Of eComparison)(Comparison.ToString(eComparison.GreaterThanOrEqual), eComparison.GreaterThanOrEqual))
+    moList.Add(New ListItem(Of eComparison)(Comparison.ToString(eComparison.GreaterThan), eComparison.GreaterThan))
+    moList.Add(New ListItem(Of eComparison)(Comparison.ToString(eComparison.LessThan), eComparison.LessThan))
+    moList.Add(New ListItem(Of eComparison)(Comparison.ToString(eComparison.LessThanOrEqual), eComparison.LessThanOrEqual))
 
     Comparisons = New ReadOnlyCollection(Of ListItem(Of eComparison))(moList)
 

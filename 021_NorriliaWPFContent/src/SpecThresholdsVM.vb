@@ -161,8 +161,8 @@ Public Class SpecThresholdsVM
         Me._AllColors = WpfUtils.AllColors
 
         Dim loComparisons = New Collection(Of ListItem(Of Norrilia.Readers.eComparison))
-        loComparisons.Add(New ListItem(Of Norrilia.Readers.eComparison)(Norrilia.Common.Comparison.ToString(Norrilia.Readers.eComparison.LessOrEqualThan), Norrilia.Readers.eComparison.LessOrEqualThan))
-        loComparisons.Add(New ListItem(Of Norrilia.Readers.eComparison)(Norrilia.Common.Comparison.ToString(Norrilia.Readers.eComparison.GreaterOrEqualThan), Norrilia.Readers.eComparison.GreaterOrEqualThan))
+        loComparisons.Add(New ListItem(Of Norrilia.Readers.eComparison)(Norrilia.Common.Comparison.ToString(Norrilia.Readers.eComparison.LessThanOrEqual), Norrilia.Readers.eComparison.LessThanOrEqual))
+        loComparisons.Add(New ListItem(Of Norrilia.Readers.eComparison)(Norrilia.Common.Comparison.ToString(Norrilia.Readers.eComparison.GreaterThanOrEqual), Norrilia.Readers.eComparison.GreaterThanOrEqual))
         loComparisons.Add(New ListItem(Of Norrilia.Readers.eComparison)(Norrilia.Common.Comparison.ToString(Norrilia.Readers.eComparison.Between), Norrilia.Readers.eComparison.Between))
         loComparisons.Add(New ListItem(Of Norrilia.Readers.eComparison)(Norrilia.Common.Comparison.ToString(Norrilia.Readers.eComparison.NotBetween), Norrilia.Readers.eComparison.NotBetween))
         Me._Comparisons = New ReadOnlyCollection(Of ListItem(Of Norrilia.Readers.eComparison))(loComparisons)

@@ -697,7 +697,7 @@ Public NotInheritable Class SpotTestsVM
             Dim loMachineProjectLocal As MachineProject = loMachineProject
             If Not Groups.Any(Function(item) item.MachineType = loMachineProjectLocal.Category) Then
                 ' Categories other than these three get no group.
-                If loMachineProject.Category = eMachineCategory.Thermal Then
+                If loMachineProject.Category = eMachineCategory.PavingThermalProfiler Then
                     loGroupVM = New SpotTestGroupVM("DD47A52B-FABA-4089-8B1E-69C3D25C23D0", loMachineProject.Category, Strings.SpotTestGroupThermal, Visibility.Collapsed, False)
                     Groups.Add(loGroupVM)
                 ElseIf loMachineProject.Category = eMachineCategory.Compactor Then
@@ -744,19 +744,19 @@ Public NotInheritable Class SpotTestsVM
             For Each lsHeader As String In lsaLine
                 Select Case lsHeader.Trim.ToUpperInvariant
                     Case Strings.ID.ToUpperInvariant
-                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.ID)
+                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Name)
                     ' Latitude and Longitude headers come from the geographic captions and fill
                     ' the Northing and Easting columns.
                     Case Strings.Latitude.ToUpperInvariant
-                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Northing)
+                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Latitude)
                     Case Strings.Longitude.ToUpperInvariant
-                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Easting)
+                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Longitude)
                     Case Strings.Pass.ToUpperInvariant
                         laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Pass)
                     Case Strings.DateValue.ToUpperInvariant
-                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.DateValue)
+                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.TestDate)
                     Case Strings.TestType.ToUpperInvariant
-                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.TestType)
+                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Type)
                     Case Strings.Value.ToUpperInvariant
                         laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Value)
                     Case Strings.AlignmentFile.ToUpperInvariant
@@ -764,25 +764,25 @@ Public NotInheritable Class SpotTestsVM
                     Case Strings.Alignment.ToUpperInvariant
                         laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Alignment)
                     Case Strings.Line.ToUpperInvariant
-                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Line)
+                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.AlignmentLine)
                     Case Strings.StationAlignmentFile.ToUpperInvariant
-                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.StationAlignmentFile)
+                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.StationFile)
                     Case Strings.StationAlignment.ToUpperInvariant
                         laColumnIndex.Add(Reports.SpotTests.eColumnIndex.StationAlignment)
                     Case Strings.Region.ToUpperInvariant
-                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Region)
+                        laColumnIndex.Add(Reports.SpotTests.eColumnIndex.StationRegion)
                     Case Else
                         ' Grid captions for these four columns carry a unit suffix, because
                         ' Refresh builds them as the name plus the unit text. Headers copied from
                         ' the grid therefore match by prefix, not by equality.
                         If lsHeader.StartsWith(Strings.Northing, StringComparison.CurrentCultureIgnoreCase) Then
-                            laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Northing)
+                            laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Latitude)
                         ElseIf lsHeader.StartsWith(Strings.Easting, StringComparison.CurrentCultureIgnoreCase) Then
-                            laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Easting)
+                            laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Longitude)
                         ElseIf lsHeader.StartsWith(Strings.Offset, StringComparison.CurrentCultureIgnoreCase) Then
-                            laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Offset)
+                            laColumnIndex.Add(Reports.SpotTests.eColumnIndex.StationOffset)
                         ElseIf lsHeader.StartsWith(Strings.Station, StringComparison.CurrentCultureIgnoreCase) Then
-                            laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Station)
+                            laColumnIndex.Add(Reports.SpotTests.eColumnIndex.StationLocation)
                         Else
                             ' An unrecognised header still takes a slot, as -1, so laColumnIndex
                             ' stays aligned with the cell positions of each row. No Case matches
@@ -812,18 +812,18 @@ Public NotInheritable Class SpotTestsVM
 
                     For liHeaderIndex As Integer = 0 To laColumnIndex.Count - 1
                         Select Case laColumnIndex(liHeaderIndex)
-                            Case Reports.SpotTests.eColumnIndex.Northing
+                            Case Reports.SpotTests.eColumnIndex.Latitude
                                 ' Unparseable coordinates become NaN, which sends the row to
                                 ' station placement instead.
                                 If Not Double.TryParse(lsaLine(liHeaderIndex), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.CurrentCulture, lfNorthing) Then lfNorthing = Double.NaN
 
-                            Case Reports.SpotTests.eColumnIndex.Easting
+                            Case Reports.SpotTests.eColumnIndex.Longitude
                                 If Not Double.TryParse(lsaLine(liHeaderIndex), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.CurrentCulture, lfEasting) Then lfEasting = Double.NaN
 
 
-                            Case Reports.SpotTests.eColumnIndex.ID
+                            Case Reports.SpotTests.eColumnIndex.Name
                                 loNewSpotTest.Name.SetValue(lsaLine(liHeaderIndex))
-                            Case Reports.SpotTests.eColumnIndex.DateValue
+                            Case Reports.SpotTests.eColumnIndex.TestDate
                                 ' Date.Parse throws on text it cannot read, which ends the paste.
                                 loNewSpotTest.Timestamp.SetValue(Date.Parse(lsaLine(liHeaderIndex), Globalization.CultureInfo.CurrentCulture))
                             Case Reports.SpotTests.eColumnIndex.Pass
@@ -837,7 +837,7 @@ Public NotInheritable Class SpotTestsVM
                                 If liValue > 0 AndAlso liValue <= 20 Then
                                     loNewSpotTest.PassNumber.SetValue(liValue)
                                 End If
-                            Case Reports.SpotTests.eColumnIndex.TestType
+                            Case Reports.SpotTests.eColumnIndex.Type
                                 ' An unknown test type name stores a Nothing key, which
                                 ' FindTestType later maps to no type.
                                 Dim loTestType As SpotTestType = CurrentProject.SpotTestTypes.FindName(lsaLine(liHeaderIndex))
@@ -870,7 +870,7 @@ Public NotInheritable Class SpotTestsVM
                                         End If
                                     Next
                                 End If
-                            Case Reports.SpotTests.eColumnIndex.Line
+                            Case Reports.SpotTests.eColumnIndex.AlignmentLine
                                 If loAlignment IsNot Nothing Then
                                     For Each loLine As Line In loAlignment.GeometryCollection.Values
                                         If loLine.Name.GetValue().Equals(lsaLine(liHeaderIndex), StringComparison.Ordinal) Then
@@ -879,7 +879,7 @@ Public NotInheritable Class SpotTestsVM
                                         End If
                                     Next
                                 End If
-                            Case Reports.SpotTests.eColumnIndex.StationAlignmentFile
+                            Case Reports.SpotTests.eColumnIndex.StationFile
                                 For Each lvmAlignmentFile As AlignmentFileVM In AlignmentFiles
                                     If lvmAlignmentFile.Text.Equals(lsaLine(liHeaderIndex), StringComparison.OrdinalIgnoreCase) Then
                                         loNewSpotTest.StationFileKey.SetValue(lvmAlignmentFile.Value)
@@ -899,7 +899,7 @@ Public NotInheritable Class SpotTestsVM
                                     Next
                                 End If
 
-                            Case Reports.SpotTests.eColumnIndex.Region
+                            Case Reports.SpotTests.eColumnIndex.StationRegion
                                 If loAlignmentStation IsNot Nothing Then
                                     For Each loStationRegion As StationRegion In loAlignmentStation.StationRegions
                                         If loStationRegion.Name.GetValue.Equals(lsaLine(liHeaderIndex), StringComparison.OrdinalIgnoreCase) Then
@@ -909,7 +909,7 @@ Public NotInheritable Class SpotTestsVM
                                     Next
                                 End If
 
-                            Case Reports.SpotTests.eColumnIndex.Station
+                            Case Reports.SpotTests.eColumnIndex.StationLocation
                                 ' Station text is parsed with the project station interval.
                                 ' Unparseable text gives NaN and the station stays unset.
                                 lfStation = Reports.ReportUtils.FromStationString(lsaLine(liHeaderIndex), StationInterval)
@@ -917,7 +917,7 @@ Public NotInheritable Class SpotTestsVM
                                     loNewSpotTest.Station.SetValue(lfStation, CurrentProject.CurrentUnits.LocationUnit)
                                 End If
 
-                            Case Reports.SpotTests.eColumnIndex.Offset
+                            Case Reports.SpotTests.eColumnIndex.StationOffset
                                 ' Offset reuses lfStation as scratch. NumberStyles.Integer accepts
                                 ' only whole numbers with optional sign and white space, so other
                                 ' text leaves the offset unset.
@@ -1055,7 +1055,7 @@ Public NotInheritable Class SpotTestsVM
             ' A missing or unknown test type draws as a black square.
             If (aoSpotTestVM.TestType IsNot Nothing) AndAlso
                     CurrentProject.SpotTestTypes.Items.TryGetValue(aoSpotTestVM.TestType.Value, loTestType) Then
-                Dim loColor As Drawing.Color = loTestType.TranslateValueToColor(aoSpotTestVM.Value)
+                Dim loColor As System.Drawing.Color = loTestType.TranslateValueToColor(aoSpotTestVM.Value)
                 ' FromRgb makes the brush opaque, so any alpha in the type's colours is dropped.
                 loSpotTestMap.FillBrush = New SolidColorBrush(Windows.Media.Color.FromRgb(loColor.R, loColor.G, loColor.B))
                 loSpotTestMap.OutlineBrush = New SolidColorBrush(Windows.Media.Color.FromRgb(loTestType.BorderColor.R, loTestType.BorderColor.G, loTestType.BorderColor.B))

@@ -157,7 +157,7 @@ Public NotInheritable Class StationSelectionVM
             If Units.UnitConversion.ConvertScalar(ldStation,
                                                   ldStation,
                                                   StationInterval.NumericInfo.Unit.ID,
-                                                  Common.Units.stationing) Then
+                                                  SelectedRegion.CurrentStation.NumericInfo.Unit.ID) Then
                 Coordinates = SelectedAlignment.FindCoordinates(SelectedRegion, ldStation)
             End If
         End If

@@ -205,7 +205,7 @@ Public NotInheritable Class TccServerVM
       If SelectedCoordinateSystem.Value IsNot Nothing Then finit.PrimarySRS = SelectedCoordinateSystem.Value
       CurrentProject.ServerKey.SetValue(Model.Key)
       Server.SelectSources(lFiles)
-      UpdateStatus("Downloading files...")
+      Utils.UpdateStatus("Downloading files...")
       Try
         ' AddFiles runs on a pool thread. Resuming on the captured context lets the callback and
         ' Status touch bound UI state.

@@ -395,7 +395,6 @@ Public NotInheritable Class TelvorixServerVM
 			' Value, the project ID, goes in as serverKey. Text, the Pave_ name, goes in as
 			' projectKey.
 			laServers.Add((item.Value, item.Text))
-			Server.AddFiles(laServers)
 		Next
 
 		Server.AddFiles(laServers)

@@ -29,15 +29,15 @@ Public NotInheritable Class TimeFilterVM
                 ' Range and TimeStudy use the start and stop inputs. SpecificDate and TestVersion
                 ' use the single date input. Never hides both.
                 Select Case Me.SelectedFilterType.Value
-                    Case Common.eTimeFilterSource.Never
+                    Case Common.eTimeFilterSource.None
                         Me.SpecificDateVisibility = Visibility.Collapsed
                         Me.RangeVisibility = Visibility.Collapsed
                     Case Common.eTimeFilterSource.Range,
-                         Common.eTimeFilterSource.TimeStudy
+                         Common.eTimeFilterSource.ExcludeRange
                         Me.SpecificDateVisibility = Visibility.Collapsed
                         Me.RangeVisibility = Visibility.Visible
                     Case Common.eTimeFilterSource.SpecificDate,
-                         Common.eTimeFilterSource.TestVersion
+                         Common.eTimeFilterSource.ExcludeDate
                         Me.SpecificDateVisibility = Visibility.Visible
                         Me.RangeVisibility = Visibility.Collapsed
                 End Select
@@ -218,11 +218,11 @@ Public NotInheritable Class TimeFilterVM
         Me._FilterModel = DirectCast(aoFilter, Common.TimeFilter)
         Me._TimeFilterTypes = New ObjectModel.Collection(Of UI.Win.CheckableItemWPF(Of Common.eTimeFilterSource))
 
-        Me.TimeFilterTypes.Add(New UI.Win.CheckableItemWPF(Of Common.eTimeFilterSource)(Common.TimeFilterSource.ToString(Common.eTimeFilterSource.Never), Common.eTimeFilterSource.Never))
+        Me.TimeFilterTypes.Add(New UI.Win.CheckableItemWPF(Of Common.eTimeFilterSource)(Common.TimeFilterSource.ToString(Common.eTimeFilterSource.None), Common.eTimeFilterSource.None))
         Me.TimeFilterTypes.Add(New UI.Win.CheckableItemWPF(Of Common.eTimeFilterSource)(Common.TimeFilterSource.ToString(Common.eTimeFilterSource.SpecificDate), Common.eTimeFilterSource.SpecificDate))
         Me.TimeFilterTypes.Add(New UI.Win.CheckableItemWPF(Of Common.eTimeFilterSource)(Common.TimeFilterSource.ToString(Common.eTimeFilterSource.Range), Common.eTimeFilterSource.Range))
-        Me.TimeFilterTypes.Add(New UI.Win.CheckableItemWPF(Of Common.eTimeFilterSource)(Common.TimeFilterSource.ToString(Common.eTimeFilterSource.TestVersion), Common.eTimeFilterSource.TestVersion))
-        Me.TimeFilterTypes.Add(New UI.Win.CheckableItemWPF(Of Common.eTimeFilterSource)(Common.TimeFilterSource.ToString(Common.eTimeFilterSource.TimeStudy), Common.eTimeFilterSource.TimeStudy))
+        Me.TimeFilterTypes.Add(New UI.Win.CheckableItemWPF(Of Common.eTimeFilterSource)(Common.TimeFilterSource.ToString(Common.eTimeFilterSource.ExcludeDate), Common.eTimeFilterSource.ExcludeDate))
+        Me.TimeFilterTypes.Add(New UI.Win.CheckableItemWPF(Of Common.eTimeFilterSource)(Common.TimeFilterSource.ToString(Common.eTimeFilterSource.ExcludeRange), Common.eTimeFilterSource.ExcludeRange))
 
         ' Machine must be assigned before Refresh, which reads its timestamps.
         Me._Machine = aoMachine

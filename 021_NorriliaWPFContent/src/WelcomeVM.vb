@@ -9,7 +9,7 @@ Imports Norrilia.Common
 ''' View model of the welcome dialog
 ''' </summary>
 Public NotInheritable Class WelcomeVM
-    Inherits ObservableObject
+    Inherits LORDATIX.ObservableObject
 
 #Region "Constants"
 

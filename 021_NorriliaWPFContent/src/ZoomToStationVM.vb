@@ -12,7 +12,7 @@ Imports Norrilia.Common
 ''' the map SRS.
 ''' </summary>
 Public NotInheritable Class ZoomToStationVM
-    Inherits ObservableObject
+    Inherits LORDATIX.ObservableObject
 
 #Region "Constants"
 

@@ -172,8 +172,8 @@ Public Class SpecTargetSingleQCVM
 
       Me._MinComparisons = New Collection(Of LORDATIX.UI.Win.ListItem(Of Norrilia.Readers.eComparison))()
       Me.MinComparisons.Add(New LORDATIX.UI.Win.ListItem(Of Norrilia.Readers.eComparison)(Norrilia.Common.Comparison.ToString(Norrilia.Readers.eComparison.None), Norrilia.Readers.eComparison.None))
-      Me.MinComparisons.Add(New LORDATIX.UI.Win.ListItem(Of Norrilia.Readers.eComparison)(Comparison.ToString(Norrilia.Readers.eComparison.GreatorThanOrEqualTo), Norrilia.Readers.eComparison.GreatorThanOrEqualTo))
-      Me.MinComparisons.Add(New LORDATIX.UI.Win.ListItem(Of Norrilia.Readers.eComparison)(Comparison.ToString(Norrilia.Readers.eComparison.GreatorThan), Norrilia.Readers.eComparison.GreatorThan))
+      Me.MinComparisons.Add(New LORDATIX.UI.Win.ListItem(Of Norrilia.Readers.eComparison)(Comparison.ToString(Norrilia.Readers.eComparison.GreaterThanOrEqual), Norrilia.Readers.eComparison.GreaterThanOrEqual))
+      Me.MinComparisons.Add(New LORDATIX.UI.Win.ListItem(Of Norrilia.Readers.eComparison)(Comparison.ToString(Norrilia.Readers.eComparison.GreaterThan), Norrilia.Readers.eComparison.GreaterThan))
 
       Me._MaxComparisons = New Collection(Of LORDATIX.UI.Win.ListItem(Of Norrilia.Readers.eComparison))()
       Me.MaxComparisons.Add(New LORDATIX.UI.Win.ListItem(Of Norrilia.Readers.eComparison)(Comparison.ToString(Norrilia.Readers.eComparison.None), Norrilia.Readers.eComparison.None))
