@@ -19,7 +19,10 @@ using Norrilia.Languages;
 
 public static class WpfUtils
 {
-   public static IReadOnlyCollection<ColorVM> AllColors { get; } = GetAllColors();
+   // Made on first use, so that the class's plain helpers (SaveDataTableToStream) work where WPF's
+   // colours cannot load (the WinForms chart toolbars under Mono).
+   public static IReadOnlyCollection<ColorVM> AllColors => _allColors ??= GetAllColors();
+   private static IReadOnlyCollection<ColorVM> _allColors;
 
    private static List<ColorVM> GetAllColors()
    {

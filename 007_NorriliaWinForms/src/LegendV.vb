@@ -42,7 +42,7 @@ Friend NotInheritable Class LegendV
         ' and SelectedMeasurement.
         Dim oLegend As DataLegend = Me.GetLegend()
         Dim sCaption As String = MachineProject.MeasurementToString(Me.SelectedMeasurement)
-        Dim oLegendVM As New Norrilia.WPFContent.LegendVM(oLegend, sCaption, Norrilia.Readers.eMachineCategory.Resource, Me.CurrentProject.Key)
+        Dim oLegendVM As New Norrilia.WPFContent.LegendVM(oLegend, sCaption, Me.CurrentProject.Category, Me.CurrentProject.Key)
         Dim oVm As New Norrilia.WPFContent.CustomizeLegendVM(oLegendVM)
 
         Dim window As New Norrilia.WPFContent.CustomizeLegend With {

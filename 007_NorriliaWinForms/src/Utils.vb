@@ -14,31 +14,37 @@ Namespace Norrilia.WinForms
     ''' reused, never recreated.
     ''' </summary>
     Friend NotInheritable Class Utils
-        Private Shared Property StatusVM As StatusVM
-        Private Shared Property StatusV As StatusV
+        ''' <summary>
+        ''' The WPF status window and its view model stand in a class of their own, so that Utils
+        ''' loads (and LoadResource works) where WPF is missing, as under Mono.
+        ''' </summary>
+        Private NotInheritable Class Status
+            Friend Shared Property VM As StatusVM
+            Friend Shared Property V As StatusV
+        End Class
 
         Friend Shared Sub HideStatus()
-            StatusV?.HideForm()
+            Status.V?.HideForm()
         End Sub
 
         Private Shared Sub ShowStatusWrapper(aoOwner As Form, asMessage As String)
             ' The owner is fixed at first creation; later calls with a different owner still use
             ' the first one.
-            If StatusV Is Nothing Then
-                StatusVM = New StatusVM
-                StatusV = New StatusV
-                StatusV.OwnerForm = aoOwner
-                StatusV.DataContext = StatusVM
+            If Status.V Is Nothing Then
+                Status.VM = New StatusVM
+                Status.V = New StatusV
+                Status.V.OwnerForm = aoOwner
+                Status.V.DataContext = Status.VM
             End If
-            StatusVM.Message = asMessage
+            Status.VM.Message = asMessage
             ' Show and Activate run only when the window is not already visible, so repeated calls
             ' just change the message.
-            If StatusV.Visibility <> Windows.Visibility.Visible Then
+            If Status.V.Visibility <> Windows.Visibility.Visible Then
                 ' Reset to Normal so a window that was minimized before hiding does not reappear
                 ' minimized.
-                StatusV.WindowState = Windows.WindowState.Normal
-                StatusV.Show()
-                StatusV.Activate()
+                Status.V.WindowState = Windows.WindowState.Normal
+                Status.V.Show()
+                Status.V.Activate()
             End If
         End Sub
 
@@ -61,8 +67,8 @@ Namespace Norrilia.WinForms
         ''' Does nothing until a status window has been created, and never shows a hidden one.
         ''' </summary>
         Friend Shared Sub UpdateStatus(asMessage As String)
-            If StatusVM IsNot Nothing Then
-                StatusVM.Message = asMessage
+            If Status.VM IsNot Nothing Then
+                Status.VM.Message = asMessage
             End If
         End Sub
 

@@ -1,5 +1,5 @@
 Namespace Norrilia.WinForms
-Friend NotInheritable Class frmSplashScreen
+Public NotInheritable Class frmSplashScreen
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
@@ -22,7 +22,7 @@ Friend NotInheritable Class frmSplashScreen
 
     End Function
 
-    Friend Function IsForeground() As Boolean
+    Public Function IsForeground() As Boolean
 
         Return CheckIfForeground()
 

@@ -63,7 +63,11 @@ Public NotInheritable Class Options
     End Set
   End Property
 
-  Public Property AllowAnalytics As Boolean = True
+  ''' <summary>
+  ''' Off until the user turns analytics on (the welcome dialog offers it), as the start expects:
+  ''' analytics stay off unless explicitly enabled.
+  ''' </summary>
+  Public Property AllowAnalytics As Boolean
 
   Private msDefaultProjectPath As String = String.Empty
   Public Property DefaultProjectPath As String

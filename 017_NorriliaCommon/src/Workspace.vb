@@ -223,6 +223,37 @@ Public NotInheritable Class Workspace
 
 #End Region
 
+  ''' <summary>
+  ''' The program's event log, "Event Log.xml" in the app data folder, made on first use.
+  ''' </summary>
+  Public Shared ReadOnly Property EventLog As LORDATIX.EventLogger
+    Get
+      If mEventLog Is Nothing Then mEventLog = New LORDATIX.EventLogger(IO.Path.Combine(LocalAppDataPath, "Event Log.xml"))
+      Return mEventLog
+    End Get
+  End Property
+  Private Shared mEventLog As LORDATIX.EventLogger
+
+  ''' <summary>
+  ''' Writes the logs of the app data folder (event log, options, filter defaults: those that
+  ''' exist) into the zip file asFile; False when it cannot be written.
+  ''' </summary>
+  Public Shared Function SaveLogs(asFile As String) As Boolean
+    Try
+      Using loZip = ICSharpCode.SharpZipLib.Zip.ZipFile.Create(asFile)
+        loZip.BeginUpdate()
+        For Each lsName In {"Event Log.xml", "Options.xml", "Filter Defaults.xml"}
+          Dim lsPath = IO.Path.Combine(LocalAppDataPath, lsName)
+          If IO.File.Exists(lsPath) Then loZip.Add(lsPath, lsName)
+        Next
+        loZip.CommitUpdate()
+      End Using
+      Return True
+    Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+      Return False
+    End Try
+  End Function
+
 #Region "Public Shared Members "
 
   Public ReadOnly Property Project As Project

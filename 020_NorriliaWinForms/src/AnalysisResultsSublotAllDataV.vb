@@ -280,13 +280,13 @@ Friend NotInheritable Class AnalysisResultsSublotAllDataV
             ' point results for the measurement with point temperature results, and the
             ' temperature results may be Nothing.
             If ViewModel.IcmvAvailable.Contains(ViewModel.Measurement) Then
-                ViewModel.SublotResults.TryGetAnalysis(eCoverageType.Point, ViewModel.Measurement, resultsCollection)
+                ViewModel.SublotResults.TryGetAnalysis(eCoverageType.HistoricalCurve, ViewModel.Measurement, resultsCollection)
                 If resultsCollection IsNot Nothing Then
-                    resultsPass = resultsCollection.GetItem(eCoverageType.Point, ViewModel.Measurement, sublotKey)
+                    resultsPass = resultsCollection.GetItem(eCoverageType.HistoricalCurve, ViewModel.Measurement, sublotKey)
                 End If
-                ViewModel.SublotResults.TryGetAnalysis(eCoverageType.Point, eDataSource.Temperature, resultsCollection)
+                ViewModel.SublotResults.TryGetAnalysis(eCoverageType.HistoricalCurve, eDataSource.Temperature, resultsCollection)
                 If resultsCollection IsNot Nothing Then
-                    resultsTemp = resultsCollection.GetItem(eCoverageType.Point, eDataSource.Temperature, sublotKey)
+                    resultsTemp = resultsCollection.GetItem(eCoverageType.HistoricalCurve, eDataSource.Temperature, sublotKey)
                 End If
                 If resultsPass IsNot Nothing Then
                     Dim compactionCurvesVM = New AnalysisCompactionCurvesVM()
@@ -319,14 +319,14 @@ Friend NotInheritable Class AnalysisResultsSublotAllDataV
             ' Creates a Temporal results
             Dim eData As eCoverageType
             ' Location-on-part results are preferred; pass results are the fallback.
-            ViewModel.SublotResults.TryGetAnalysis(eCoverageType.LocationOnPart, ViewModel.Measurement, resultsCollection)
+            ViewModel.SublotResults.TryGetAnalysis(eCoverageType.FinalCoverage, ViewModel.Measurement, resultsCollection)
             If resultsCollection Is Nothing Then
                 ViewModel.SublotResults.TryGetAnalysis(eCoverageType.Pass, ViewModel.Measurement, resultsCollection)
                 If resultsCollection IsNot Nothing Then
                     eData = eCoverageType.Pass
                 End If
             Else
-                eData = eCoverageType.LocationOnPart
+                eData = eCoverageType.FinalCoverage
             End If
             ' When no collection was found, the null-conditional call yields Nothing, which If
             ' treats as False, so the else branch hides the pages.

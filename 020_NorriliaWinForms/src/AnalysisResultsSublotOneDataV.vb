@@ -208,7 +208,7 @@ Friend NotInheritable Class AnalysisResultsSublotOneDataV
         ViewModel.CreateMapShapes()
     End Sub
 
-    Friend Sub ClearData()
+    Friend Overrides Sub ClearData()
         MapV.DataContext = Nothing
         chartAcceptance.Clear()
         chartMean.Clear()
@@ -218,7 +218,7 @@ Friend NotInheritable Class AnalysisResultsSublotOneDataV
         SelectedSublotKey = String.Empty
     End Sub
 
-    Friend Shadows Sub Hide()
+    Friend Overrides Sub Hide()
         ' The check keeps HideProviders from running again on a control that is already hidden.
         If Me.Visible Then
             Me.Visible = False
@@ -226,7 +226,7 @@ Friend NotInheritable Class AnalysisResultsSublotOneDataV
         End If
     End Sub
 
-    Friend Shadows Sub Show()
+    Friend Overrides Sub Show()
         Me.Visible = True
         MapV.ShowProviders()
         ' Showing the panel always rebuilds the map shapes.

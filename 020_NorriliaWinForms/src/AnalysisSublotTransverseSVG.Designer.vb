@@ -24,7 +24,7 @@ Partial Class AnalysisSublotTransverseSVG
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(AnalysisSublotTransverseSVG))
-        Me.chartResults = New LORDATIX.UI.Win.ucChart()
+        Me.chartResults = New Norrilia.WinForms.ucChart()
         Me.grdResults = New LORDATIX.UI.Win.GridEx()
         CType(Me.grdResults, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
@@ -71,6 +71,6 @@ Partial Class AnalysisSublotTransverseSVG
 
     End Sub
 
-    Private WithEvents chartResults As LORDATIX.UI.Win.ucChart
+    Private WithEvents chartResults As Norrilia.WinForms.ucChart
     Private WithEvents grdResults As LORDATIX.UI.Win.GridEx
 End Class

@@ -39,7 +39,7 @@ Friend NotInheritable Class SpotTestsV : Inherits Norrilia.WinForms.IContentCont
     Private Sub tbbPasteLocations_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbPasteLocations.ItemClick
 
         ' The activity covers the whole paste and ends when the Using block exits.
-        Using operation = Instrumentation.StartActivity($"{csName}.{NameOf(tbbPasteLocations_ItemClick)}")
+        Using operation = TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(tbbPasteLocations_ItemClick)}")
 
             ContentV.PasteLocations_Click()
 

@@ -161,7 +161,7 @@ Friend NotInheritable Class ucAlignment
 
         lsMessage = String.Format(CultureInfo.CurrentCulture, "Remove '{0}'?", tvAlignment.SelectedNode.Text)
         If LORDATIX.UI.Win.WindowsUtils.ShowMessageBox(ParentForm, lsMessage, Strings.AppName, MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.Yes Then
-            Using Instrumentation.StartActivity($"{csName}.{NameOf(mnuAlignmentRemove_ItemClick)}")
+            Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuAlignmentRemove_ItemClick)}")
                 ' The key is read before the selection is cleared, because it is needed afterwards
                 ' to remove the file and its node.
                 Dim lsKey = SelectedAlignmentFile.Key
@@ -179,13 +179,13 @@ Friend NotInheritable Class ucAlignment
     End Sub
 
     Private Sub mnuAlignmentRename_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles mnuAlignmentRename.ItemClick
-        Using Instrumentation.StartActivity($"{csName}.{NameOf(mnuAlignmentRename_ItemClick)}")
+        Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuAlignmentRename_ItemClick)}")
             tvAlignment.SelectedNode.BeginEdit()
         End Using
     End Sub
 
     Private Sub mnuAlignmentExport_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles mnuAlignmentExport.ItemClick
-        Using Instrumentation.StartActivity($"{csName}.{NameOf(mnuAlignmentExport_ItemClick)}")
+        Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuAlignmentExport_ItemClick)}")
             Dim loFile = CurrentProject.ImportedAlignments(SelectedAlignmentFile.ImportedFileKey.GetValue)
             Dim lsExtension = Path.GetExtension(loFile.Name.GetValue)
 
@@ -218,7 +218,7 @@ Friend NotInheritable Class ucAlignment
 
         lsMessage = String.Format(CultureInfo.CurrentCulture, "Remove '{0}'?", tvAlignment.SelectedNode.Text)
         If LORDATIX.UI.Win.WindowsUtils.ShowMessageBox(ParentForm, lsMessage, Strings.AppName, MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.Yes Then
-            Using Instrumentation.StartActivity($"{csName}.{NameOf(mnuDrawingRemove_ItemClick)}")
+            Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuDrawingRemove_ItemClick)}")
                 Dim lsKey As String = SelectedAlignment.Key
                 SelectedAlignment = Nothing
                 SelectedAlignmentFile.Alignments.Remove(lsKey)
@@ -229,7 +229,7 @@ Friend NotInheritable Class ucAlignment
     End Sub
 
     Private Sub mnuDrawingRename_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles mnuDrawingRename.ItemClick
-        Using Instrumentation.StartActivity($"{csName}.{NameOf(mnuDrawingRename_ItemClick)}")
+        Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuDrawingRename_ItemClick)}")
             tvAlignment.SelectedNode.BeginEdit()
         End Using
     End Sub
@@ -248,7 +248,7 @@ Friend NotInheritable Class ucAlignment
 
         lsMessage = String.Format(CultureInfo.CurrentCulture, "Remove '{0}'?", tvAlignment.SelectedNode.Text)
         If LORDATIX.UI.Win.WindowsUtils.ShowMessageBox(ParentForm, lsMessage, Strings.AppName, MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.Yes Then
-            Using Instrumentation.StartActivity($"{csName}.{NameOf(mnuObjectRemove_ItemClick)}")
+            Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuObjectRemove_ItemClick)}")
                 lsKey = SelectedLine.Key
                 SelectedLine = Nothing
                 SelectedAlignment.GeometryCollection.Remove(lsKey)
@@ -259,7 +259,7 @@ Friend NotInheritable Class ucAlignment
     End Sub
 
     Private Sub mnuObjectRename_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles mnuObjectRename.ItemClick
-        Using Instrumentation.StartActivity($"{csName}.{NameOf(mnuObjectRename_ItemClick)}")
+        Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuObjectRename_ItemClick)}")
             tvAlignment.SelectedNode.BeginEdit()
         End Using
     End Sub
@@ -346,7 +346,7 @@ Friend NotInheritable Class ucAlignment
         End If
     End Sub
     Private Sub lvRegions_AfterLabelEdit(ByVal sender As Object, ByVal e As System.Windows.Forms.LabelEditEventArgs) Handles lvRegions.AfterLabelEdit
-        Using Instrumentation.StartActivity($"{csName}.{NameOf(lvRegions_AfterLabelEdit)}")
+        Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(lvRegions_AfterLabelEdit)}")
             If String.IsNullOrWhiteSpace(e.Label) Then
                 e.CancelEdit = True
             Else

@@ -195,14 +195,15 @@ Partial Friend NotInheritable Class ucAnalysis
 
     Public Overrides Sub Hide()
         RibbonPageGroup.Visible = False
-        Me.Visible = False
         ' The loop casts each control to IAnalysisContent, so every control placed in pnlContent
-        ' must derive from it.
+        ' must derive from it. It runs before this control is hidden, while the shown page still
+        ' reports Visible.
         For Each loForm As IAnalysisContent In Me.pnlContent.Controls
             If loForm.Visible Then
                 loForm.Hide()
             End If
         Next
+        Me.Visible = False
     End Sub
 
     Public Overrides Sub Show(ByVal aoRibbon As DevExpress.XtraBars.Ribbon.RibbonControl)
@@ -272,7 +273,7 @@ Partial Friend NotInheritable Class ucAnalysis
             ' name a machine type, since the analysis is looked up on that machine.
             Dim loTag As AnalysisNavigationKey = ViewModel.SelectedNavigation.Tag
             Dim loAnalysis As MachineAnalysis = Nothing
-            If loTag.MachineType <> eMachineCategory.Unspecified Then
+            If loTag.MachineType <> eMachineCategory.Unknown Then
                 loMachine = Me.ViewModel.MachineAnalyses(loTag.MachineType).SelectedMachineProject
             End If
             If Not String.IsNullOrEmpty(loTag.AnalysisKey) Then

@@ -84,13 +84,13 @@ Friend NotInheritable Class ucAnalysisCoverage
     End Sub
 
     Private Sub mnuGridCopy_Click(sender As Object, e As EventArgs) Handles mnuGridCopy.Click
-        Using activity = Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopy_Click)}")
+        Using activity = WPFContent.TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopy_Click)}")
             grdSummary.CopyToClipboard(True)
         End Using
     End Sub
 
     Private Sub mnuGridCopyDataOnly_Click(sender As Object, e As EventArgs) Handles mnuGridCopyDataOnly.Click
-        Using activity = Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopyDataOnly_Click)}")
+        Using activity = WPFContent.TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopyDataOnly_Click)}")
             ' The filter keeps the per-filter rows and drops the empty-key summary row.
             Using loDataView As New DataView(SummaryTable, "Key <> ''", String.Empty, DataViewRowState.CurrentRows)
                 grdSummary.CopyToClipboard(False, loDataView)
@@ -99,13 +99,13 @@ Friend NotInheritable Class ucAnalysisCoverage
     End Sub
 
     Private Sub mnuGridCopyNoHeaders_Click(sender As Object, e As EventArgs) Handles mnuGridCopyNoHeaders.Click
-        Using activity = Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopyNoHeaders_Click)}")
+        Using activity = WPFContent.TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopyNoHeaders_Click)}")
             grdSummary.CopyToClipboard(False)
         End Using
     End Sub
 
     Private Sub mnuGridCopyNoSummary_Click(sender As Object, e As EventArgs) Handles mnuGridCopyNoSummary.Click
-        Using activity = Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopyNoSummary_Click)}")
+        Using activity = WPFContent.TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopyNoSummary_Click)}")
             Using loDataView As DataView = New DataView(SummaryTable, "Key <> ''", String.Empty, DataViewRowState.CurrentRows)
                 grdSummary.CopyToClipboard(True, loDataView)
             End Using
@@ -113,7 +113,7 @@ Friend NotInheritable Class ucAnalysisCoverage
     End Sub
 
     Private Sub mnuGridCopySummary_Click(sender As Object, e As EventArgs) Handles mnuGridCopySummary.Click
-        Using activity = Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopySummary_Click)}")
+        Using activity = WPFContent.TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopySummary_Click)}")
             ' Only the summary row has an empty key.
             Using loDataView As DataView = New DataView(SummaryTable, "Key = ''", String.Empty, DataViewRowState.CurrentRows)
                 grdSummary.CopyToClipboard(True, loDataView)
@@ -122,7 +122,7 @@ Friend NotInheritable Class ucAnalysisCoverage
     End Sub
 
     Private Sub mnuGridCopySummaryNoHeaders_Click(sender As Object, e As EventArgs) Handles mnuGridCopySummaryNoHeaders.Click
-        Using activity = Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopySummaryNoHeaders_Click)}")
+        Using activity = WPFContent.TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(mnuGridCopySummaryNoHeaders_Click)}")
             Using loDataView As DataView = New DataView(SummaryTable, "Key = ''", String.Empty, DataViewRowState.CurrentRows)
                 grdSummary.CopyToClipboard(False, loDataView)
             End Using
@@ -174,7 +174,7 @@ Friend NotInheritable Class ucAnalysisCoverage
         BinPercentStartIndex = 1 + SummaryTable.Columns.IndexOf("BinPercent0")
 
         ' AllowCharts must be set before the draw calls below, which check it.
-        AllowCharts = (SelectedAnalysisResults.CoverageType <> eCoverageType.AllTileData) AndAlso loFilterGroup.OperationFilterKeys.Length > 0
+        AllowCharts = (SelectedAnalysisResults.CoverageType <> eCoverageType.AllPasses) AndAlso loFilterGroup.OperationFilterKeys.Length > 0
 
         pnlCharts.Visible = AllowCharts
         DrawSummaryChart()
@@ -206,7 +206,7 @@ Friend NotInheritable Class ucAnalysisCoverage
                 chartDetails.Clear(String.Empty)
             Else
                 Dim lsDesc As String = String.Format(CultureInfo.CurrentCulture, Strings.FilterCombination & ": {0}" & vbCrLf & Strings.OperationFilter & ":{1}", FilterGroupName, CurrentProject.FilterLibrary.OperationFilters.Item(lsOperationFilterKey).Name.GetValue())
-                CoverageReports.DrawPieChart(chartDetails.Chart, SelectedAnalysisResults.Coverage.Item(lsOperationFilterKey), CurrentMachineProject.DataLegends.ItemByType(eDataSource.WorkProd), lsDesc)
+                CoverageReports.DrawPieChart(chartDetails.Chart, SelectedAnalysisResults.Coverage.Item(lsOperationFilterKey), CurrentMachineProject.DataLegends.ItemByType(eDataSource.PassCount), lsDesc)
             End If
         End If
     End Sub
@@ -215,7 +215,7 @@ Friend NotInheritable Class ucAnalysisCoverage
         If AllowCharts Then
             Dim lsDesc As String = String.Format(CultureInfo.CurrentCulture, Strings.FilterCombination & ": {0}" & vbCrLf & Strings.OverallResults, FilterGroupName)
             ' The overall coverage is stored under an empty key.
-            CoverageReports.DrawPieChart(chartSummary.Chart, SelectedAnalysisResults.Coverage.Item(String.Empty), CurrentMachineProject.DataLegends.ItemByType(eDataSource.WorkProd), lsDesc)
+            CoverageReports.DrawPieChart(chartSummary.Chart, SelectedAnalysisResults.Coverage.Item(String.Empty), CurrentMachineProject.DataLegends.ItemByType(eDataSource.PassCount), lsDesc)
         End If
     End Sub
 End Class

@@ -86,7 +86,7 @@ Friend NotInheritable Class ucAnalysisOverall
         liPos = ddCoverage.Items.Add(New ListItem(Of String)(Strings.FinalCoverage, loResults.Key))
       ElseIf loResults.CoverageType = eCoverageType.AllPasses Then
         liPos = ddCoverage.Items.Add(New ListItem(Of String)(Strings.AllPasses, loResults.Key))
-      ElseIf loResults.CoverageType = eCoverageType.SinglePass Then
+      ElseIf loResults.CoverageType = eCoverageType.IndividualPass Then
         liPos = ddCoverage.Items.Add(New ListItem(Of String)(Strings.Pass & " " & loResults.Tag, loResults.Key))
       ElseIf loResults.CoverageType = eCoverageType.RawData Then
         liPos = ddCoverage.Items.Add(New ListItem(Of String)(Strings.RawData, loResults.Key))

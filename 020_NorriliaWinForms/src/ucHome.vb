@@ -100,7 +100,7 @@ Friend NotInheritable Class ucHome
 			CurrentWorkspace.Project.ProjectName.SetValue(IO.Path.GetFileNameWithoutExtension(sFile))
 			Utils.ShowStatusSync(Me.ParentForm, Languages.Strings.SavingProject)
 			' The save runs on the UI thread here. NotifyLoad still runs if saving failed.
-			Dim eRes As Boolean = CBool(CurrentWorkspace.Project.Save(sFile))
+			Dim eRes As Boolean = CurrentWorkspace.Project.Save(sFile) = Common.SaveResult.Success
 			Utils.UpdateStatus(Languages.Strings.CreatingMaps)
 			CurrentWorkspace.NotifyLoad()
 			Utils.HideStatus()
@@ -205,9 +205,9 @@ Friend NotInheritable Class ucHome
 	End Sub
 
 	Public Overrides Sub UpdateData(ByVal aoProject As Common.Project)
-		' The list is rebuilt only while visible. aoProject is not read, since the data comes
-		' from the options.
-		If Me.Visible = False Then Exit Sub
+		' The list is rebuilt only while hidden (Show rebuilds it just before showing). aoProject
+		' is not read, since the data comes from the options.
+		If Me.Visible Then Exit Sub
 		'Update the list of recently opened projects from the options.
 		Dim oLbCtrl As LinkLabel = Nothing
 
@@ -344,7 +344,7 @@ Friend NotInheritable Class ucHome
 			Utils.ShowStatusSync(Me.ParentForm, Languages.Strings.SavingProject)
 			' Saving runs off the UI thread. ConfigureAwait(True) returns to it for the status
 			' and NotifyLoad calls.
-			Dim eRes As Boolean = CBool(Await Task.Run(Function() CurrentWorkspace.Project.Save(asFileName)).ConfigureAwait(True))
+			Dim eRes As Boolean = (Await Task.Run(Function() CurrentWorkspace.Project.Save(asFileName)).ConfigureAwait(True)) = Common.SaveResult.Success
 			Utils.UpdateStatus(Languages.Strings.CreatingMaps)
 			CurrentWorkspace.NotifyLoad()
 			Utils.HideStatus()

@@ -23,7 +23,6 @@ using OpenTelemetry.Trace;
 using PrisaviaGroup.Maps.Azure.Render;
 
 using Norrilia.Common;
-using Norrilia.Extensions;
 using Norrilia.Readers;
 using Norrilia.WinForms;
 using Norrilia.WPFContent;
@@ -45,6 +44,9 @@ namespace Norrilia
         static TracerProvider _tracerProvider;
         static frmSplashScreen _splashForm;
         static HttpClient _azureMapClient;
+        // Set once the splash is shown on its own thread; until then CloseSplash would find no
+        // form (or no handle) to close.
+        static readonly ManualResetEvent _splashShown = new ManualResetEvent(false);
 
         #endregion
 
@@ -117,12 +119,16 @@ namespace Norrilia
                 // Asynchronously open Splash Window
                 Thread splashThread = new Thread(() => {
                     _splashForm = new frmSplashScreen();
+                    _splashForm.Shown += (s, e) => _splashShown.Set();
                     Application.Run(_splashForm);
                 });
                 // WinForms forms need an STA thread; the splash has its own message loop so it
                 // stays responsive while the main form is built.
                 splashThread.SetApartmentState(ApartmentState.STA);
                 splashThread.Start();
+                // The main form is built once the splash is up, not while both threads draw their
+                // first text (libgdiplus under Mono does not bear that).
+                _splashShown.WaitOne(TimeSpan.FromSeconds(10));
 
                 // Configure Default Tooltip Setting
                 ToolTipController.DefaultController.Rounded = true;
@@ -242,6 +248,9 @@ namespace Norrilia
 
         private static void CloseSplash()
         {
+            // The main form may load before the splash thread has shown it: wait for that first
+            // (bounded, in case the splash failed).
+            _splashShown.WaitOne(TimeSpan.FromSeconds(10));
             // The splash runs on its own thread, so closing it must be marshalled through Invoke.
             // The catch absorbs the race where the form closes or its handle goes away between
             // this check and the call.
