@@ -103,7 +103,8 @@ Public NotInheritable Class FinalCoverageView
     Private Sub Process(aoFilterInputs As FilterInputs)
 
 
-        Dim r = BaseView.GetIndex(DataViewIndex.Filtered)
+        ' The base is the unfiltered final coverage (one record per location); the passes are those of its all-passes view.
+        Dim r = DirectCast(BaseView, FinalCoverageView).BaseView.GetIndex(DataViewIndex.Filtered)
         Dim allPassMatches As New FixedList(Of Integer)(r.Array, True)
 
 
@@ -274,21 +275,24 @@ Public NotInheritable Class FinalCoverageView
             'LocationTimeIndexMap and Size are set in the constructor so the coverage is set here:
             Me.IndexSorted.SetValues(coverageSeg)
 
+            Dim passPropertyArray As New TGInt32Array(Workspace.TempPath)
+            passPropertyArray.SetValues(passCount)
+            Calculations(eDataSource.PassCount) = passPropertyArray
+            ' Set, not added: Process makes the coverage again after the constructor did. The percent
+            ' change and swath spacing layers are set empty.
+            For Each sourceType In DataSourceType.IcmvPercentChangeSources
+                Calculations(sourceType) = New TGSingleArray()
+            Next
+            Calculations(eDataSource.SwathSpacing) = New TGSingleArray()
+
+            ' Last: they are write-once, so when Process makes the coverage again they throw here, after
+            ' the layers above are replaced, and the Catch returns False.
             'The Earliest and Latest index will be set to the first and last of the coverage,
             'respectively.
             'These are necessary to display the data in the view.
             EarliestIndex.SetValue(BaseView.EarliestIndex.GetValue())
             ' Earliest and latest come from the base view, not from the kept records.
             LatestIndex.SetValue(BaseView.LatestIndex.GetValue())
-
-            Dim passPropertyArray As New TGInt32Array(Workspace.TempPath)
-            passPropertyArray.SetValues(passCount)
-            Calculations.Add(eDataSource.PassCount, passPropertyArray)
-            ' The percent change and swath spacing layers are added empty.
-            For Each sourceType In DataSourceType.IcmvPercentChangeSources
-                Calculations.Add(sourceType, New TGSingleArray())
-            Next
-            Calculations.Add(eDataSource.SwathSpacing, New TGSingleArray())
 
         Catch ex As Exception
             ' Any exception returns False, and the layers set before it stay set.

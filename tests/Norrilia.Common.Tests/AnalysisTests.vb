@@ -64,7 +64,7 @@ Public Class AnalysisTests
   ''' </summary>
   <Fact>
   Public Sub RawRollerTraceIsGriddedIntoPassesAndAnalysed()
-    Dim oProject = ImportRawRoller()
+    Dim oProject = ImportRawRoller("roller.csvr")
     Dim oRoller = oProject.MachineProjects(eMachineCategory.Compactor)
     Assert.Equal(10, oRoller.ProcessedFiles.Single(Function(f) f.CoverageType.GetValue = eCoverageType.AllPasses).Timestamp.Length)
     oRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.FullCoverage, eCoverageType.PlacementDate})
@@ -83,10 +83,10 @@ Public Class AnalysisTests
     Next
   End Sub
 
-  Private Function ImportRawRoller() As Project
+  Private Function ImportRawRoller(asFile As String) As Project
     Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
     Dim oProject = mWorkspace.Project
-    Using oManager As New FileSourceManagerDataFile({Sample("roller.csvr")}, Workspace.TempPath, oProject.Servers)
+    Using oManager As New FileSourceManagerDataFile({Sample(asFile)}, Workspace.TempPath, oProject.Servers)
       oManager.DetermineFileTypes()
       Dim oInit = DirectCast(oManager.CreateReader(0), DataFileReaderBase).CreateImportSettings(oManager, oManager.FileSources(0))
       oInit.DrumWidth.SetValue(0.6F, LORDATIX.Units.eUnit.Meter)
@@ -96,16 +96,21 @@ Public Class AnalysisTests
   End Function
 
   ''' <summary>
-  ''' Coverage runs for an operation filter whose inclusion area has a source. roller.csvr's cells are
-  ''' 0.3048 m squares centred at E 512345.4828 and .7876, N 5400000.0204 + k * 0.3048 (k = 0..4),
-  ''' each passed once. An area drawn from their lower left corner, four cell widths by three cell
-  ''' rows, holds six of them: 6 * 0.3048^2 = 0.5574 m2 passed once of the 1.2192 * 0.9144 = 1.1148
-  ''' m2 required, 50 % covered and 50 % left. The pass legend (levels 8 down to 1) gives the bins
-  ''' 8+, 7, 6 ... 2 and 1, then the slot of the uncovered area.
+  ''' Coverage runs for an operation filter whose inclusion area has a source. roller3.csvr holds
+  ''' three runs of the roller.csvr trace, a minute apart: A as there, B one cell (0.3048 m) east,
+  ''' C as B but two cells north. The 0.3048 m cells are centred at E 512345.4828 + i * 0.3048, N
+  ''' 5400000.0204 + k * 0.3048; A covers columns 0-1 and rows 0-4, B columns 1-2 and rows 0-4, C
+  ''' columns 1-2 and rows 2-6. An area drawn from the lower left corner of cell (0, 0), four cell
+  ''' widths by three cell rows (12 cells, 1.1148 m2), holds: column 0 passed once (A, 3 cells),
+  ''' column 1 twice in rows 0-1 (A, B) and three times in row 2 (A, B, C), column 2 once in rows
+  ''' 0-1 (B) and twice in row 2 (B, C), column 3 not at all. So 1 cell (0.0929 m2, 8.33 %) has 3
+  ''' passes, 3 cells (0.2787 m2, 25 %) 2, 5 cells (0.4645 m2, 41.67 %) 1, and 3 cells (25 %) are
+  ''' left: 0.8361 m2 or 75 % covered. The pass legend (levels 8 down to 1) gives the bins 8+, 7,
+  ''' 6 ... 2 and 1, then the slot of the uncovered area.
   ''' </summary>
   <Fact>
   Public Sub LocationFilterGivesPassCountCoverage()
-    Dim oProject = ImportRawRoller()
+    Dim oProject = ImportRawRoller("roller3.csvr")
     Dim oRoller = oProject.MachineProjects(eMachineCategory.Compactor)
     ' As FiltersVM adds an operation filter, ticks it in the selected group and its area is drawn.
     Dim oFilter As New OperationFilter
@@ -135,11 +140,11 @@ Public Class AnalysisTests
     Assert.Equal({oFilter.Key, String.Empty}.OrderBy(Function(k) k), oCoverage.Keys.OrderBy(Function(k) k))
     For Each oResults In oCoverage.Values
       Assert.Equal(1.1148F, oResults.SelectionArea.GetValue(), 4)
-      Assert.Equal(0.5574F, oResults.SelectionAreaCovered.GetValue(), 4)
-      Assert.Equal(50.0F, oResults.SelectionPercentCovered.GetValue(), 2)
+      Assert.Equal(0.8361F, oResults.SelectionAreaCovered.GetValue(), 4)
+      Assert.Equal(75.0F, oResults.SelectionPercentCovered.GetValue(), 2)
       Assert.Equal({8, 7, 6, 5, 4, 3, 2, 1, 0}, oResults.BinLowerPassCount.GetValues())
-      Assert.Equal({0, 0, 0, 0, 0, 0, 0, 0.5574F, 0.5574F}, oResults.BinCompactionArea.GetValues().Select(Function(f) CSng(Math.Round(f, 4))))
-      Assert.Equal({0, 0, 0, 0, 0, 0, 0, 50.0F, 50.0F}, oResults.BinPercentage.GetValues().Select(Function(f) CSng(Math.Round(f, 2))))
+      Assert.Equal({0, 0, 0, 0, 0, 0.0929F, 0.2787F, 0.4645F, 0.2787F}, oResults.BinCompactionArea.GetValues().Select(Function(f) CSng(Math.Round(f, 4))))
+      Assert.Equal({0, 0, 0, 0, 0, 8.33F, 25.0F, 41.67F, 25.0F}, oResults.BinPercentage.GetValues().Select(Function(f) CSng(Math.Round(f, 2))))
     Next
   End Sub
 
