@@ -105,7 +105,8 @@ Public Class AnalysisTests
   ''' column 1 twice in rows 0-1 (A, B) and three times in row 2 (A, B, C), column 2 once in rows
   ''' 0-1 (B) and twice in row 2 (B, C), column 3 not at all. So 1 cell (0.0929 m2, 8.33 %) has 3
   ''' passes, 3 cells (0.2787 m2, 25 %) 2, 5 cells (0.4645 m2, 41.67 %) 1, and 3 cells (25 %) are
-  ''' left: 0.8361 m2 or 75 % covered. The pass legend (levels 8 down to 1) gives the bins 8+, 7,
+  ''' left: 0.8361 m2 or 75 % covered. A new project shows US units, so the areas read 12, 9, 1, 3, 5 and 3 ft2
+  ''' (one 0.3048 m cell is one square foot). The pass legend (levels 8 down to 1) gives the bins 8+, 7,
   ''' 6 ... 2 and 1, then the slot of the uncovered area.
   ''' </summary>
   <Fact>
@@ -139,11 +140,11 @@ Public Class AnalysisTests
     Dim oCoverage = Assert.Single(Assert.Single(oRoller.Analyses.Values).OverallResults, Function(r) r.Coverage.Count > 0).Coverage
     Assert.Equal({oFilter.Key, String.Empty}.OrderBy(Function(k) k), oCoverage.Keys.OrderBy(Function(k) k))
     For Each oResults In oCoverage.Values
-      Assert.Equal(1.1148F, oResults.SelectionArea.GetValue(), 4)
-      Assert.Equal(0.8361F, oResults.SelectionAreaCovered.GetValue(), 4)
+      Assert.Equal(12.0F, oResults.SelectionArea.GetValue(), 2)
+      Assert.Equal(9.0F, oResults.SelectionAreaCovered.GetValue(), 2)
       Assert.Equal(75.0F, oResults.SelectionPercentCovered.GetValue(), 2)
       Assert.Equal({8, 7, 6, 5, 4, 3, 2, 1, 0}, oResults.BinLowerPassCount.GetValues())
-      Assert.Equal({0, 0, 0, 0, 0, 0.0929F, 0.2787F, 0.4645F, 0.2787F}, oResults.BinCompactionArea.GetValues().Select(Function(f) CSng(Math.Round(f, 4))))
+      Assert.Equal({0, 0, 0, 0, 0, 1.0F, 3.0F, 5.0F, 3.0F}, oResults.BinCompactionArea.GetValues().Select(Function(f) CSng(Math.Round(f, 2))))
       Assert.Equal({0, 0, 0, 0, 0, 8.33F, 25.0F, 41.67F, 25.0F}, oResults.BinPercentage.GetValues().Select(Function(f) CSng(Math.Round(f, 2))))
     Next
   End Sub

@@ -52,10 +52,10 @@ Public Class ReportJobTests
     End Sub
 
     ''' <summary>As MachineReportVM.UpdateModel: the checked data source (all passes) and measurement (CCV).</summary>
-    Private Function Settings(aiType As eReportType) As ReportSettings
-        Dim loSettings = P.Project.ReportSettings.First(Function(item) item.Key = aiType)
-        loSettings.Coverages.SetValues({eCoverageType.PlacementDate})
-        loSettings.Measurements.SetValues({eDataSource.CCV})
+    Private Function Settings(aiType As eReportType, Optional aoProject As Project = Nothing, Optional aiCoverage As eCoverageType = eCoverageType.PlacementDate, Optional aiMeasurement As eDataSource = eDataSource.CCV) As ReportSettings
+        Dim loSettings = If(aoProject, P.Project).ReportSettings.First(Function(item) item.Key = aiType)
+        loSettings.Coverages.SetValues({aiCoverage})
+        loSettings.Measurements.SetValues({aiMeasurement})
         loSettings.IncludeOverall.SetValue(True)
         loSettings.ImportedFiles.SetValue(True)
         Return loSettings
@@ -100,6 +100,64 @@ Public Class ReportJobTests
             Assert.Equal(Norrilia.Languages.Strings.Statistic, loSheet.GetRow(0).GetCell(0).StringCellValue)
             Assert.StartsWith(Norrilia.Languages.Strings.Mean, loSheet.GetRow(1).GetCell(0).StringCellValue)
             Assert.Equal(Results.Statistics.Mean.ToString(), loSheet.GetRow(1).GetCell(1).StringCellValue)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' roller3.csvr analysed as in AnalysisTests.LocationFilterGivesPassCountCoverage (operation filter
+    ''' "Lane 1" with a 12-cell inclusion area: 3 passes 8.33 %, 2 passes 25 %, 1 pass 41.67 %): the PDF
+    ''' shows the coverage tables and the coverage workbook holds them (percent and area per bin).
+    ''' </summary>
+    <Fact>
+    Public Sub CoverageGoesToPdfAndWorkbook()
+        Using loProject As New Project()
+            Assert.Equal(OpenProjectResult.Success, loProject.Open(String.Empty))
+            Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "roller3.csvr")}, Workspace.TempPath, loProject.Servers)
+                loManager.DetermineFileTypes()
+                Dim loInit = DirectCast(loManager.CreateReader(0), DataFileReaderBase).CreateImportSettings(loManager, loManager.FileSources(0))
+                loInit.DrumWidth.SetValue(0.6F, LORDATIX.Units.eUnit.Meter)
+                Assert.Equal(eFileImportResult.Success, loProject.AddFiles(loManager, loInit, CancellationToken.None).Single().Result)
+            End Using
+            Dim loRoller = loProject.MachineProjects(eMachineCategory.Compactor)
+            Dim loFilter As New OperationFilter
+            ProjectFactory.InitializeFilter(loFilter, loProject)
+            loFilter.Name.SetValue("Lane 1")
+            loFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True)
+            Dim loFilters As New FilterLibraryCollection(loProject.FilterLibrary)
+            For Each loMachine In loProject.MachineProjects
+                loFilters.Add(loMachine.Category, loMachine.FilterLibrary)
+            Next
+            loFilters.AddFilter(loFilter, loProject.MachineProjects)
+            loProject.SelectedFilterGroup.OperationFilterKeys.Append(loFilter.Key)
+            Dim loArea = loFilter.LocationFilters.Inclusion()
+            loArea.Source.SetValue(eLocationFilterSource.Custom)
+            Dim loUtm = LORDATIX.GeoFramework.KnownSpatialReferences.FromUTMZoneID(32, LORDATIX.GeoFramework.eHemisphere.North)
+            For Each laCorner In {({0, 0}), ({4, 0}), ({4, 3}), ({0, 3})}
+                loArea.AddLocation(512345.3304 + laCorner(0) * 0.3048, 5399999.868 + laCorner(1) * 0.3048, loUtm)
+            Next
+            loRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.FullCoverage})
+            loRoller.AnalysisSettings.Measurements.SetValues({eDataSource.AllPassesPassCount})
+            loProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+            loProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Compactor)})
+            Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(loProject, CancellationToken.None).Status)
+
+            Dim lsFolder As String = NewFolder()
+            Using loGenerator As New PDFGenerator()
+                Assert.True(loGenerator.Create(loProject, loRoller, lsFolder, Settings(eReportType.PDF, loProject, eCoverageType.FullCoverage, eDataSource.AllPassesPassCount)))
+            End Using
+            Dim lsText As String = PdfText(Directory.GetFiles(lsFolder, "* - Compactor - *.pdf").Single())
+            Dim lsPercent As String = " (%) "
+            Assert.Contains(Norrilia.Languages.Strings.Coverage & " " & Norrilia.Languages.Strings.Name & " Covered" & lsPercent, lsText)
+            Assert.Contains("3 " & Norrilia.Languages.Strings.Passes & lsPercent, lsText)
+            Assert.Contains(String.Format("Lane 1 {0:F1} {1:F1} {1:F1} {1:F1} {1:F1} {1:F1} {2:F1} {3:F1} {4:F1} ", 75, 0, 8.33, 25, 41.67), lsText)
+            Assert.True(ExcelGenerator.Create(loProject, loRoller, lsFolder, Settings(eReportType.Excel, loProject, eCoverageType.FullCoverage, eDataSource.AllPassesPassCount)))
+            Using loStream = File.OpenRead(Directory.GetFiles(lsFolder, "* - " & Norrilia.Languages.Strings.Coverage & " - *.xlsx").Single())
+                Dim loSheet = New XSSFWorkbook(loStream).GetSheet(Norrilia.Languages.Strings.Coverage)
+                ' Name, covered area and percent, filter area, then nine bin areas and nine bin percents (8+ ... 1, none).
+                Assert.Equal("3 " & Norrilia.Languages.Strings.Passes & " (%)", loSheet.GetRow(0).GetCell(18).StringCellValue)
+                Assert.Equal("Lane 1", loSheet.GetRow(1).GetCell(0).StringCellValue)
+                Assert.Equal(8.33, loSheet.GetRow(1).GetCell(18).NumericCellValue, 2)
+            End Using
         End Using
     End Sub
 

@@ -55,7 +55,7 @@ namespace LORDATIX.Units
 			Add(eUnit.eSmallInches, loDistance, false, 3, "in", "Inches", eUnit.Inches);
 			Add(eUnit.SquareMeter, loArea, true, 0, "m²", "Square Meters");
 			Add(eUnit.SquareFeet, loArea, false, 0, "ft²", "Square Feet");
-			Add(eUnit.AcresMetric, null, true, 2, "ha", "Hectares");
+			Add(eUnit.AcresMetric, loArea, true, 2, "m²", "Square Meters", eUnit.SquareMeter); // the coverage areas, measured on metric coordinates
 			Add(eUnit.MetersPerHour, loVelocity, true, 0, "m/h", "Meters per Hour");
 			Add(eUnit.KilometerPerHour, loVelocity, true, 1, "km/h", "Kilometers per Hour");
 			Add(eUnit.MilePerHour, loVelocity, false, 1, "mph", "Miles per Hour");
