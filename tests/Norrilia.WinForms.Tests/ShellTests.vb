@@ -4,6 +4,7 @@ Imports DevExpress.XtraBars
 Imports Microsoft.Extensions.Logging.Abstractions
 Imports Norrilia.Common
 Imports Norrilia.Languages
+Imports Norrilia.Readers
 Imports Norrilia.WPFContent
 Imports Norrilia.WPFContent.Map
 Imports PrisaviaGroup.Maps.Azure.Render
@@ -115,6 +116,49 @@ Public Class ShellTests
             Using loImage As New Bitmap(lsFile)
                 Assert.True(loImage.Width > 1)
             End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' grid.csv analysed gives four equal CCV bins (25 % each): the histogram saved from the toolbar shows
+    ''' the four touching bars, all of one height.
+    ''' </summary>
+    <Fact>
+    Public Sub Histogram_OfTheAnalysedCells_IsSavedAsImage()
+        Dim lsFile = Path.Combine(Path.GetTempPath(), "norrilia-histogram.png")
+        File.Delete(lsFile)
+        Using loWorkspace As New Workspace, loForm As New Form With {.ClientSize = New Size(700, 500)}, loView As New Norrilia.WinForms.ucAnalysisDistribution2 With {.Dock = DockStyle.Fill}
+            Assert.Equal(OpenProjectResult.Success, loWorkspace.CreateProject())
+            Dim loProject = loWorkspace.Project
+            Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "grid.csv")}, Workspace.TempPath, loProject.Servers)
+                Assert.Equal(eFileImportResult.Success, loProject.AddFiles(loManager, Nothing, Threading.CancellationToken.None).Single().Result)
+            End Using
+            Dim loRoller = loProject.MachineProjects(eMachineCategory.Compactor)
+            loRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.PlacementDate})
+            loRoller.AnalysisSettings.Measurements.SetValues({eDataSource.CCV})
+            loProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+            loProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Compactor)})
+            Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(loProject, Threading.CancellationToken.None).Status)
+            loForm.Controls.Add(loView)
+            loForm.Show()
+            loView.UpdateData(loRoller.Analyses.Values.Single().OverallResults.Single(), "CCV")
+
+            AnswerSaveDialog(lsFile)
+            AllControls(loView).OfType(Of ToolStrip)().Single().Items("tsbImageToFile").PerformClick()
+            Dim loChart = AllControls(loView).OfType(Of LORDATIX.UI.Win.ChartEx)().Single()
+            Using loImage As New Bitmap(lsFile)
+                Assert.Equal(loChart.Size, loImage.Size)
+                Dim liBlue = Color.DeepSkyBlue.ToArgb()
+                Dim loBars = (From x In Enumerable.Range(0, loImage.Width) From y In Enumerable.Range(0, loImage.Height)
+                              Where loImage.GetPixel(x, y).ToArgb() = liBlue Group y By x Into Top = Min(), Bottom = Max()).ToList()
+                ' A row just above the X axis crosses four bars parted by their outlines, and the bars
+                ' (the columns of each crossing) reach one height: the bins are equal.
+                Dim liRow = loBars.Max(Function(g) g.Bottom) - 2
+                Dim loStarts = Enumerable.Range(1, loImage.Width - 1).Where(Function(x) loImage.GetPixel(x, liRow).ToArgb() = liBlue AndAlso loImage.GetPixel(x - 1, liRow).ToArgb() <> liBlue).ToList()
+                Assert.Equal(4, loStarts.Count)
+                Assert.Single(loStarts.Select(Function(x0) loBars.Where(Function(g) g.x >= x0 AndAlso g.x < x0 + loImage.Width \ 20).Min(Function(g) g.Top)).Distinct())
+            End Using
+            loWorkspace.CloseProject()
         End Using
     End Sub
 
