@@ -139,7 +139,13 @@ Friend NotInheritable Class ucChartC1
         End If
         Using lo As Activity = TelemetryHelpers.Instrumentation.StartActivity($"{NameOf(ucChartC1)}.{NameOf(tsbImageToFile_Click)}")
             Try
-                Me.Chart.SaveImage(sFileName, ImageFormat.Png)
+                Dim loImage As System.Drawing.Image = Nothing
+                RaiseEvent SaveImageToFile(loImage)
+                If loImage Is Nothing Then
+                    Me.Chart.SaveImage(sFileName, ImageFormat.Png)
+                Else
+                    loImage.Save(sFileName, ImageFormat.Png)
+                End If
             Catch ex As Exception
                 Instrumentation.AddException(Of ucChartC1)(ex)
             End Try

@@ -152,11 +152,14 @@ Public Class ShellTests
                 Dim loBars = (From x In Enumerable.Range(0, loImage.Width) From y In Enumerable.Range(0, loImage.Height)
                               Where loImage.GetPixel(x, y).ToArgb() = liBlue Group y By x Into Top = Min(), Bottom = Max()).ToList()
                 ' A row just above the X axis crosses four bars parted by their outlines, and the bars
-                ' (the columns of each crossing) reach one height: the bins are equal.
+                ' (the columns of each crossing) reach one height: the bins are equal. The view adds its
+                ' statistics note, a white box, at the top left of a saved image, over the first bars.
                 Dim liRow = loBars.Max(Function(g) g.Bottom) - 2
                 Dim loStarts = Enumerable.Range(1, loImage.Width - 1).Where(Function(x) loImage.GetPixel(x, liRow).ToArgb() = liBlue AndAlso loImage.GetPixel(x - 1, liRow).ToArgb() <> liBlue).ToList()
                 Assert.Equal(4, loStarts.Count)
-                Assert.Single(loStarts.Select(Function(x0) loBars.Where(Function(g) g.x >= x0 AndAlso g.x < x0 + loImage.Width \ 20).Min(Function(g) g.Top)).Distinct())
+                Assert.Single(loStarts.Select(Function(x0) loBars.Where(Function(g) g.x >= x0 AndAlso g.x < x0 + loImage.Width \ 20).Max(Function(g) g.Bottom)).Distinct())
+                Dim loNote = (From x In Enumerable.Range(loBars.Min(Function(g) g.x) + 4, 60) From y In Enumerable.Range(20, 60) Select loImage.GetPixel(x, y).ToArgb()).ToList()
+                Assert.True(loNote.Where(Function(c) c = liBlue).Count() < loNote.Count \ 10, "the note covers the first bars")
             End Using
             loWorkspace.CloseProject()
         End Using
