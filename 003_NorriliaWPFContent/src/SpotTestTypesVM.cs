@@ -1,6 +1,7 @@
 using System.Collections.ObjectModel;
 using System.IO;
 using System.Linq;
+using System.Xml;
 using System.Xml.Serialization;
 using LORDATIX;
 using Norrilia.Common;
@@ -75,10 +76,7 @@ public class SpotTestTypesVM : ObservableObject
     /// </summary>
     public void Import_Execute(string asFile)
     {
-        SpotTestTypeManager loImported;
-        using (var loStream = File.OpenRead(asFile))
-            loImported = (SpotTestTypeManager)new XmlSerializer(typeof(SpotTestTypeManager)).Deserialize(loStream);
-        foreach (var loSet in loImported)
+        foreach (var loSet in Read(asFile))
         {
             if (Working.TryGetValue(loSet.Key, out var loExisting))
                 loExisting.SyncFrom(loSet);
@@ -109,10 +107,21 @@ public class SpotTestTypesVM : ObservableObject
         Changed = false;
     }
 
-    private static void Write(SpotTestTypeManager aoManager, string asFile)
+    internal static void Write(SpotTestTypeManager aoManager, string asFile)
     {
         using var loStream = File.Create(asFile);
         new XmlSerializer(typeof(SpotTestTypeManager)).Serialize(loStream, aoManager);
+    }
+
+    /// <summary>
+    /// Read through an XmlReader, which keeps the whitespace between elements that
+    /// SpotTestTypeManager.ReadXml steps over; the serializer's own stream reader drops it.
+    /// </summary>
+    internal static SpotTestTypeManager Read(string asFile)
+    {
+        using var loStream = File.OpenRead(asFile);
+        using var loReader = XmlReader.Create(loStream);
+        return (SpotTestTypeManager)new XmlSerializer(typeof(SpotTestTypeManager)).Deserialize(loReader);
     }
 
     private void BuildNodes()

@@ -84,9 +84,12 @@ Public NotInheritable Class PlnAlignmentReader
     End Try
   End Sub
 
+  ''' <summary>
+  ''' A .pln file gives its construction area as bare coordinates, naming neither their coordinate
+  ''' system nor their unit: both are left to the user, who must choose the unit.
+  ''' </summary>
   Public Overrides Function ParseHeaders(aFileSourceManager As FileSourceManager, aFileSource As FileSource) As AlignmentImportParameters
-    ' Header parsing is not available for PLN files, and callers always get this exception.
-    Throw New NotImplementedException()
+    Return New AlignmentImportParameters With {.DistanceUnitRequired = True}
   End Function
 
 #End Region

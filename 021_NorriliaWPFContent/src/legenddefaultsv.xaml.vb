@@ -31,10 +31,10 @@ Public NotInheritable Class LegendDefaultsV : Inherits LORDATIX.UI.Win.WPFDialog
     End Sub
 
     ''' <summary>
-    ''' Closing does not apply anything. Imported or reset legends reach the project only through
-    ''' the view model's UpdateModel.
+    ''' Imported or reset legends reach the project here, through the view model's UpdateModel.
     ''' </summary>
     Private Sub btnOK_Click(sender As Object, e As System.Windows.RoutedEventArgs)
+        Me.ViewModel.UpdateModel()
         Me.Close()
     End Sub
 
