@@ -16,6 +16,7 @@ namespace Telerik.Windows.Controls
 
         public object SelectedItem { get => GetValue(SelectedItemProperty); set => SetValue(SelectedItemProperty, value); }
         public bool IsEditable { get; set; }
+        public DataTemplate ItemEditTemplate { get; set; }
         public bool IsDragTooltipEnabled { get; set; }
         public bool ShowLines { get; set; }
         public SelectionMode SelectionMode { get; set; }
@@ -64,6 +65,8 @@ namespace Telerik.Windows.Controls
             DependencyProperty.Register(nameof(IsSelected), typeof(bool), typeof(RadTreeViewItem), new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault));
         public static readonly DependencyProperty IsExpandedProperty =
             DependencyProperty.Register(nameof(IsExpanded), typeof(bool), typeof(RadTreeViewItem), new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault));
+        public static readonly DependencyProperty IsInEditModeProperty =
+            DependencyProperty.Register(nameof(IsInEditMode), typeof(bool), typeof(RadTreeViewItem), new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault));
 
         private RadTreeView _owner;
 
@@ -71,7 +74,7 @@ namespace Telerik.Windows.Controls
         public bool IsExpanded { get => (bool)GetValue(IsExpandedProperty); set => SetValue(IsExpandedProperty, value); }
         /// <summary>The data item this container shows.</summary>
         public object Item { get; private set; }
-        public bool IsInEditMode { get; private set; }
+        public bool IsInEditMode { get => (bool)GetValue(IsInEditModeProperty); set => SetValue(IsInEditModeProperty, value); }
 
         public void BeginEdit() => IsInEditMode = true;
         public void CancelEdit() => IsInEditMode = false;
