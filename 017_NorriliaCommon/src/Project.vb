@@ -462,7 +462,14 @@ Public NotInheritable Class Project
       Return
     End If
     Dim loInit = If(DataFileReaderBase.ReadImportSettings(aoSource), aoInit)
-    If loInit Is Nothing Then loInit = loProbe.CreateImportSettings(aoManager, aoSource)
+    If loInit Is Nothing OrElse loInit.PrimarySRS Is Nothing Then
+      ' "Automatically detect" leaves PrimarySRS Nothing: the file is read in the system its reader
+      ' detects, with the distance unit and width the user did set.
+      Dim loDetected = loProbe.CreateImportSettings(aoManager, aoSource)
+      If loInit?.DistanceUnit <> eUnit.None Then loDetected.DistanceUnit = loInit.DistanceUnit
+      If loInit?.DrumWidth.GetValue <> 0 Then loDetected.DrumWidth.SetValue(loInit.DrumWidth.GetValue, loInit.DrumWidth.NumericInfo.Unit.ID)
+      loInit = loDetected
+    End If
 
     ' The reader writes the file's arrays into the manager's mapping path, so the machine is
     ' chosen first: the one this reader type filled before, else a new one, which is dropped again

@@ -127,6 +127,17 @@ Public MustInherit Class CsvColumnReader
                 If MeasurementColumn IsNot Nothing Then .DataSourceAsSingle(Measurement).SetValues(oValues.ToArray())
                 .MachineID.SetValues(Arrays.Repeat(.Timestamp.Length, LookupTables(eLookupTable.Machine).Add(Norrilia.Languages.Strings.NoneItem)))
                 .DesignName.SetValues(Arrays.Repeat(.Timestamp.Length, LookupTables(eLookupTable.DesignName).Add(Norrilia.Languages.Strings.NoneItem)))
+                If Category = eMachineCategory.PavingThermalProfiler Then
+                    ' As the other paver readers give them: a row ID and row position per line, and a
+                    ' footprint, which the file tells only by the mean distance between its rows.
+                    Dim aX() As Double = .Easting.GetValues(), aY() As Double = .Northing.GetValues()
+                    .OriginalIndex.SetValues(Arrays.CreateSequentialArrayInt32(0, aX.Length))
+                    .RecordedEasting.SetValues(aX)
+                    .RecordedNorthing.SetValues(aY)
+                    Dim fRow As Single = CSng(Enumerable.Range(1, aX.Length - 1).Sum(Function(i) LORDATIX.Geometry.GeometryUtils.LineLength(aX(i - 1), aY(i - 1), aX(i), aY(i))) / Math.Max(1, aX.Length - 1))
+                    .SampleLength.SetValue(fRow, eUnit.Meter)
+                    .SampleWidth.SetValue(fRow, eUnit.Meter)
+                End If
             End With
             If CreateMachineSpecificData(oFile) AndAlso Process(oFile) Then
                 aoResult.NumImported = oFile.Timestamp.Length

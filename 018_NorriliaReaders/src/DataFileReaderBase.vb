@@ -945,7 +945,7 @@ Public MustInherit Class DataFileReaderBase
       End If
       If bTrySpeed Then
         If aFile.OriginalIndex.Length = 0 Then
-          aFile.Speed.SetValues(speedArr, eUnit.InchPerSecond)
+          aFile.Speed.SetValues(speedArr, eUnit.MetersPerSecond)
         Else
           Dim singPassSpeedArr(aFile.OriginalIndex.Length - 1) As Single
           Dim iOrigIndexes() As Integer = aFile.OriginalIndex.GetValues()
@@ -953,7 +953,7 @@ Public MustInherit Class DataFileReaderBase
             singPassSpeedArr(DO1) = speedArr(iOrigIndexes(DO1))
           Next
 
-          aFile.Speed.SetValues(singPassSpeedArr, eUnit.InchPerSecond)
+          aFile.Speed.SetValues(singPassSpeedArr, eUnit.MetersPerSecond)
         End If
       End If
 

@@ -70,7 +70,8 @@ Public NotInheritable Class FileSourceGZip
   End Function 'OpenStream
 
   Public Overrides Function OpenStream(ByVal asPath As String) As Stream
-    Throw New NotSupportedException
+    ' The single file opens by its name; any other name gives Nothing.
+    Return If(String.Equals(asPath, Paths(0), StringComparison.OrdinalIgnoreCase), OpenStream(), Nothing)
 
   End Function 'OpenStream
 

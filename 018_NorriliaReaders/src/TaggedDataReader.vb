@@ -258,7 +258,6 @@ Public NotInheritable Class TaggedDataReader
         Dim oTime As ImportedDataBlockArray = aoData.GatherArrayData("timestamp")
         If oTime Is Nothing OrElse oTime.ValuesInt64.Count = 0 Then Return eFileImportResult.NoData
         Dim iRecords As Integer = oTime.ValuesInt64.Count
-        aoResult.NumDataFound = iRecords
 
         Dim oX As ImportedDataBlockArray = aoData.GatherArrayData("longitude")
         Dim oY As ImportedDataBlockArray = aoData.GatherArrayData("latitude")
@@ -274,6 +273,8 @@ Public NotInheritable Class TaggedDataReader
         aoData.GatherArrayData("temperature", oSensors, oSensorBlocks)
         Dim iSensors As Integer = Math.Max(1, oSensorBlocks.Count)
         Dim bBar As Boolean = oSensorBlocks.Count > 1
+        ' Found counts as imported does: one point per record and sensor.
+        aoResult.NumDataFound = iRecords * iSensors
 
         With aoFile
             .Name.SetValue(If(aoHeaders("machine-name")?.ValueString, String.Empty))

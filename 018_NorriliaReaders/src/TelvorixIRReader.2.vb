@@ -29,13 +29,18 @@ Partial Public NotInheritable Class TelvorixIRReader
                 If loRow.Spots IsNot Nothing Then liSpots = Math.Max(liSpots, loRow.Spots.Length)
             Next
             Dim loData As New DataStorage(loRows.Count, liSpots)
+            Dim loOff = If(TryCast(loLog, ILogfileV5)?.SensorsOffMat, New List(Of ISensorOffMat))
             For Each loRow As ISampleRow In loRows
+                ' What the log leaves out is no data: readings of -100 °C and below (failed sensors,
+                ' as in its own minimum) and the sensors it lists as switched off.
+                Dim laSpots = If(loRow.Spots, Array.Empty(Of ISampleSpot)()).Where(Function(s) s.IRValue > -100 AndAlso Not loOff.Any(Function(o) o.Index = s.Index)).ToArray()
+                moResult.NumDataFound += laSpots.Length
                 ' Rows without a GPS fix (0 on either axis, as in ParseHeaders_LogfileLoaded) cannot be placed.
-                If loRow.GPSLatitude = 0 OrElse loRow.GPSLongitude = 0 OrElse loRow.Spots Is Nothing Then Continue For
+                If loRow.GPSLatitude = 0 OrElse loRow.GPSLongitude = 0 OrElse laSpots.Length = 0 Then Continue For
                 Dim liOriginal As Integer = loData.Latitude.Count
                 loData.Latitude.Add(loRow.GPSLatitude)
                 loData.Longitude.Add(loRow.GPSLongitude)
-                For Each loSpot As ISampleSpot In loRow.Spots
+                For Each loSpot As ISampleSpot In laSpots
                     loData.Timestamp.Add(loRow.UtcDateTime.Ticks)
                     loData.Temperature.Add(loSpot.IRValue)
                     loData.Speed.Add(CSng(loRow.Speed))
@@ -43,7 +48,6 @@ Partial Public NotInheritable Class TelvorixIRReader
                     loData.OriginalIndex.Add(liOriginal)
                 Next
             Next
-            moResult.NumDataFound = loRows.Count
             If loData.Latitude.Count = 0 Then
                 moResult.Result = eFileImportResult.NoData
                 Return
