@@ -56,7 +56,7 @@ Public MustInherit Class ArrayPropertyBase
     ''' <remarks>
     ''' The stream is opened when the mapping is created.
     ''' </remarks>
-    Protected Property MappedFile As FileStream
+    Protected Friend Property MappedFile As FileStream
         Get
             Return mMappedFile
         End Get

@@ -61,9 +61,11 @@ Public NotInheritable Class PropertiesXmlWriter
                 .WriteAttributeString("Unit", Convert.ToString(CType(loNumeric.NumericInfo.Unit.ID, Int32), CultureInfo.InvariantCulture))
             End If
 
-            ' A mapped array stores only the file name. The element is closed here and the
-            ' method returns, so no values are written inline.
+            ' A mapped array stores only the file name, so its buffered writes are flushed into
+            ' that file. The element is closed here and the method returns, so no values are
+            ' written inline.
             If (loArrayProperty IsNot Nothing) AndAlso (loArrayProperty.IsMapped) Then
+                loArrayProperty.MappedFile.Flush()
                 .WriteAttributeString("MappedFilename", loArrayProperty.DataFilename)
                 .WriteEndElement()
                 Exit Sub

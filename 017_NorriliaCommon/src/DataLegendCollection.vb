@@ -319,6 +319,7 @@ Public NotInheritable Class DataLegendCollection
             ElseIf measurement = eDataSource.Speed Then
                 leg.BackgroundColor.SetValue(Color.Linen)
                 leg.ForegroundColor.SetValue(Color.Black)
+                leg.SetUnitSystem(LORDATIX.Units.eUnit.KilometerPerHour)
 
                 leg.AddLevel(0, Color.Red)
                 leg.AddLevel(10, Color.Green)

@@ -352,7 +352,8 @@ Public Class FilterLibrary
       Dim loDataFilter As DataFilter = Nothing
       lsKey = loChild.SelectSingleNode("@Key").Value
       If Not Me.DataFilters.TryGetValue(lsKey, loDataFilter) Then
-        loDataFilter = New DataFilter
+        ' DataFilter.Read fills only the parameters a filter already holds: those of the machine.
+        loDataFilter = MachineFactory.CreateDataFilter(aoMachine, lsKey)
       End If
       loDataFilter.Read(loChild, True, True)
       If Not Me.DataFilters.Contains(loDataFilter) Then

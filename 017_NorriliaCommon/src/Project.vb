@@ -277,6 +277,7 @@ Public NotInheritable Class Project
     If loPart IsNot Nothing Then LookupTables.Read(loPart, True)
     loPart = loNav.SelectSingleNode("FileInitialization")
     If loPart IsNot Nothing Then DisplaySRS.Read(loPart, AvailableSRS)
+    If DisplaySRS.PrimarySRS IsNot Nothing Then SpotTests.SpatialReference = New SpatialReferenceSystem(DisplaySRS.PrimarySRS, eUnit.Meter)
     loPart = loNav.SelectSingleNode("Servers")
     If loPart IsNot Nothing Then Servers.Read(loPart)
     ProjectAnalysisSettings.Read(loNav.SelectSingleNode("Analysis"))
@@ -379,6 +380,10 @@ Public NotInheritable Class Project
     FilterLibrary.Write(XmlWriter.Create(Path.Combine(mWorkingPath, csLibraryFile), loSettings))
     For Each loMachine In MachineProjects
       loMachine.FilterLibrary.Write(XmlWriter.Create(Path.Combine(loMachine.WorkingPath, MachineProject.csLibraryFile), loSettings))
+      ' Writing a processed file flushes its arrays into the files it names.
+      For Each loFile In loMachine.ProcessedFiles
+        loFile.Write()
+      Next
     Next
     Using loStream As New FileStream(Path.Combine(mWorkingPath, csSpotTestsFile), FileMode.Create)
       SpotTests.Write(loStream)
@@ -446,6 +451,8 @@ Public NotInheritable Class Project
           loFilter.RefreshApplicability(loMachine)
         Next
       Next
+      ' The working folder is what Recover opens, so it gets the files added since the last save.
+      WriteParts()
     End If
     Return loResults
   End Function
@@ -493,6 +500,7 @@ Public NotInheritable Class Project
       loMachine = MachineProjects(liCategory)
       If loMachine Is Nothing Then
         loMachine = CreateMachineProject(liCategory, lsNewKey)
+        loMachine.SetUnitSystem(CurrentUnits)
         ' The machine adopts the lookup tables its first file was read with.
         loMachine.LookupTables.Read(ToNavigator(aoManager.LookupTables), False)
         MachineProjects.Add(loMachine)
@@ -510,6 +518,8 @@ Public NotInheritable Class Project
     End If
     loMachine.AddImportedFile(aoSource, loReader, loInit, aoResult)
     If aoResult.Result = eFileImportResult.Success AndAlso DisplaySRS.PrimarySRS Is Nothing Then DisplaySRS.PrimarySRS = aoResult.SpatialReference
+    ' Spot tests keep their locations in the project's coordinate system, in meters as the data.
+    If SpotTests.SpatialReference Is Nothing Then SpotTests.SpatialReference = aoResult.SpatialReference
   End Sub
 
   Private Shared Sub CopyResult(aoFrom As FileImportResult, aoTo As FileImportResult)

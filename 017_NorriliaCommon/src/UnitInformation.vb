@@ -68,6 +68,7 @@ Public NotInheritable Class UnitInformation
         Me.Units.Add(eDataSource.AccumulatedTemperature, eUnit.StampsMinute)
         Me.Units(eDataSource.SurfaceTemperature) = eUnit.Undefined
         Me.Units.Add(eDataSource.Amplitude, eUnit.StampsMinute)
+        Me.Units.Add(eDataSource.Speed, eUnit.Undefined)
 
         ' Only Temperature has a digit count here, 2. Reading any other source through the
         ' indexer throws KeyNotFoundException unless it is added first.
@@ -91,6 +92,7 @@ Public NotInheritable Class UnitInformation
             Units(eDataSource.DielectricPermittivity) = eUnit.FaradPerMeter
             Units(eDataSource.Strain) = eUnit.MillimeterPerMeter
             Units(eDataSource.CompactionEnergy) = eUnit.KiloJoules
+            Units(eDataSource.Speed) = eUnit.KilometerPerHour
         Else
             Units(eDataSource.SurfaceTemperature) = eUnit.Fahrenheit
             Units(eDataSource.Temperature) = eUnit.Fahrenheit
@@ -99,6 +101,7 @@ Public NotInheritable Class UnitInformation
             Units(eDataSource.DielectricPermittivity) = eUnit.FaradPerFeet
             Units(eDataSource.Strain) = eUnit.InchPerInch
             Units(eDataSource.CompactionEnergy) = eUnit.kFlbs
+            Units(eDataSource.Speed) = eUnit.MilePerHour
         End If
         If aiDistanceUnit = eUnit.Feet Then
             Area = eUnit.SqrtFeet
