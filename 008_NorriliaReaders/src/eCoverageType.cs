@@ -27,7 +27,10 @@ namespace Norrilia.Readers
         HistoricalCurve = 7,
         /// <summary>Analysis key of coverage polygons</summary>
         CoveragePoly = 8,
+        // The report screen's data sources (MachineReportVM): a compactor's all passes, final coverage and
+        // individual passes (not offered for text), and the raw trace of any other machine.
+        Gridding = AllPasses, Grid = FinalCoverage, Autocalibration = IndividualPass, Project = RawData,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        Gridding = 200, Grid = 201, Autocalibration = 202, Project = 203, Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, C_SUMMARY = 208, C_PASSANDCOUNT = 209, C_MDP = 210, Combined = 211, Computed = 212
+        Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, C_SUMMARY = 208, C_PASSANDCOUNT = 209, C_MDP = 210, Combined = 211, Computed = 212
     }
 }

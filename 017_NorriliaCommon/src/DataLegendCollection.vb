@@ -203,6 +203,9 @@ Public NotInheritable Class DataLegendCollection
 
             legendKey = CreateLegendKey(aiMachine, eDataSource.Rdv)
             AddLegend(CreateDefaultLegend(asKey:=legendKey))
+
+            legendKey = CreateLegendKey(aiMachine, eDataSource.Speed)
+            AddLegend(CreateDefaultLegend(asKey:=legendKey))
         ElseIf aiMachine = eMachineCategory.RipRap Then
             legendKey = CreateLegendKey(aiMachine, eDataSource.GpsXSection)
             AddLegend(CreateDefaultLegend(asKey:=legendKey))

@@ -90,7 +90,7 @@ Public NotInheritable Class DifferentialResults
     With CType(Me.DifferentialValue, TGSingle).NumericInfo
       .EnforcePrecision = True
       .NumberDecimalDigits = 1
-      .InitializeUnits(aoProperty.Unit.Metric, eUnit.PSIG, eUnit.kPa)
+      .InitializeUnits(aoProperty.Unit.Metric, eUnit.FahrenheitDelta, eUnit.CelsiusDelta)
     End With
 
   End Sub

@@ -170,7 +170,7 @@ Public MustInherit Class GeometryBase
 End Class
 
 ''' <summary>
-''' Line of points stored in kilometres, saved as a "Line" element with a lowercase "key" attribute.
+''' Line of points stored in metres, saved as a "Line" element with a lowercase "key" attribute.
 ''' </summary>
 Public NotInheritable Class Line
     Inherits GeometryBase
@@ -224,8 +224,8 @@ Public NotInheritable Class Line
         Me.Properties.Add(eProperty.Eastings, eProperty.Eastings.ToString, eDataType.TGDoubleArray)
         Me.Properties.Add(eProperty.Northings, eProperty.Northings.ToString, eDataType.TGDoubleArray)
         Me.Properties.Add(eProperty.Name, eProperty.Name.ToString, eDataType.TGString)
-        Me.ActualEastings.NumericInfo.InitializeUnits(eUnit.Kilometers)
-        Me.ActualNorthings.NumericInfo.InitializeUnits(eUnit.Kilometers)
+        Me.ActualEastings.NumericInfo.InitializeUnits(eUnit.Meter)
+        Me.ActualNorthings.NumericInfo.InitializeUnits(eUnit.Meter)
 
         AddHandler Me.Properties.PropertyChanged, AddressOf Me.Properties_PropertyChanged
     End Sub

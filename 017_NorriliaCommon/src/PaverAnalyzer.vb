@@ -209,8 +209,8 @@ Friend NotInheritable Class PaverAnalyzer
                     Next loTest
                     ' A test type needs at least three tests to be correlated.
                     If loKeys.Count > 2 Then
-                        ' The radius is read in feet.
-                        Dim lfCoverageRadius As Single = CurrentMachineProject.AnalysisSettings.Radius.GetValue(eUnit.Distance_ft)
+                        ' The radius is read in meters, as the data locations are.
+                        Dim lfCoverageRadius As Single = CurrentMachineProject.AnalysisSettings.Radius.GetValue(eUnit.Distance_m)
                         Dim loCorrelation As New CorrelationResults
 
                         StatusInfo.Analysis = Strings.Correlation
@@ -256,7 +256,7 @@ Friend NotInheritable Class PaverAnalyzer
                     ' statistics and, for the index, coverage with no data.
                     If loSetup.SublotsDistribution OrElse loSetup.SublotsSemivariogram Then
 
-                        Dim lfLinearLength As Single = CurrentMachineProject.AnalysisSettings.SublotLength.GetValue(eUnit.Distance_ft)
+                        Dim lfLinearLength As Single = CurrentMachineProject.AnalysisSettings.SublotLength.GetValue(eUnit.Distance_m)
 
                         ' One Sublots set is built per operation filter and stored in
                         ' aoAnalysis.Sublots, so later measurements reuse the same sublots and
@@ -926,12 +926,12 @@ Friend NotInheritable Class PaverAnalyzer
             ' This is set only when at least one clipped exclusion overlapped the sublot.
             loResult.ContainsExclusion.SetValue(liIndex > 1)
             loResult.Length.SetValue(lfLength, laDistance.Item2)
-            loResult.SelectionAreaCovered.SetValue(Math.Min(laOutputPassData(0).RequiredArea, laOutputPassData(0).AreaCovered), eUnit.Area_ft2)
+            loResult.SelectionAreaCovered.SetValue(Math.Min(laOutputPassData(0).RequiredArea, laOutputPassData(0).AreaCovered), eUnit.Area_m2)
 
             ' Estimated sublots get only length and covered area. Required area, percent, category
             ' and price are left unset.
             If abIsRequiredArea Then
-                loResult.SelectionArea.SetValue(laOutputPassData(0).RequiredArea, eUnit.Area_ft2)
+                loResult.SelectionArea.SetValue(laOutputPassData(0).RequiredArea, eUnit.Area_m2)
                 ' Areas under 0.001 give 0% rather than dividing by a near-zero area.
                 If loResult.SelectionArea.GetValue() < 0.001 OrElse loResult.SelectionAreaCovered.GetValue() < 0.001 Then
                     lfPercent = 0.0F
@@ -981,9 +981,9 @@ Friend NotInheritable Class PaverAnalyzer
             Dim laOrderedDistance() As Single
             Dim lfSampleLength As Single
 
-            ' The sample length is converted from feet to the distance column's unit. If that
+            ' The sample length is converted from meters to the distance column's unit. If that
             ' conversion fails, the length is 0.
-            If UnitConversion.ConvertScalar(aSampleLength, lfSampleLength, eUnit.Distance_ft, aoDistances.Item2) = False Then
+            If UnitConversion.ConvertScalar(aSampleLength, lfSampleLength, eUnit.Distance_m, aoDistances.Item2) = False Then
                 lfReturnVal = 0.0F
             Else
                 ReDim laOrderedDistance(aoMatches.Count - 1)

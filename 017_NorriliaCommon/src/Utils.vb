@@ -118,7 +118,7 @@ Public NotInheritable Class Utils
     If msoList.Count = 0 Then
       ' Values come in Enum.GetValues order, which is ascending underlying value, and only
       ' NoData is left out.
-      For Each leSource As eDataSource In [Enum].GetValues(GetType(eDataSource))
+      For Each leSource As eDataSource In [Enum].GetValues(GetType(eDataSource)).Cast(Of eDataSource)().Distinct()
         If leSource <> eDataSource.NoData Then
           msoList.Add(leSource)
         End If

@@ -206,6 +206,8 @@ Public NotInheritable Class CoverageReports
     aoChart.ClearData()
     aoChart.Titles.Clear()
     Using loTable As DataTable = CreateViewForChart(aoResults)
+      ' The chart keeps its own copy as its data, which the chart toolbar copies or saves.
+      aoChart.DataSource = loTable.Copy()
       Dim loSeries As New DevExpress.XtraCharts.Series(Strings.Coverage, DevExpress.XtraCharts.ViewType.Pie)
       For liBin As Integer = 0 To loTable.Rows.Count - 1
         Dim loPoint As New DevExpress.XtraCharts.SeriesPoint(CStr(loTable.Rows(liBin)(eCoverageDetailsTableColumn.BinName)), CDbl(loTable.Rows(liBin)(eCoverageDetailsTableColumn.Percentage)))

@@ -350,7 +350,7 @@ Public NotInheritable Class SublotReports
 
                 ' Every eDataSource value is tried; a measurement without analysis gets no
                 ' columns.
-                For Each leMeasurement In [Enum].GetValues(GetType(eDataSource))
+                For Each leMeasurement In [Enum].GetValues(GetType(eDataSource)).Cast(Of eDataSource)().Distinct()
                     ' Normal coverage results are preferred; SpotCoverage is used only when Normal
                     ' gives no analysis for this measurement. loResult holds whichever succeeded.
                     If aoSublots.TryGetAnalysis(eCoverageType.FinalCoverage, leMeasurement, loResult) OrElse

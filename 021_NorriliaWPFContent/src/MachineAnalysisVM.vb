@@ -230,7 +230,7 @@ machine:
             loOverall.Text = Strings.OverallResults
             ' Walks every eDataSource value in declaration order, so the Overall children
             ' follow enum order.
-            For Each loD As eDataSource In System.Enum.GetValues(GetType(eDataSource))
+            For Each loD As eDataSource In System.Enum.GetValues(GetType(eDataSource)).Cast(Of eDataSource)().Distinct()
                 If loItem.OverallResults.ContainsDataType(loD) Then
                     loKey = New AnalysisNavigationKey(AnalysisNavigationLevel.Overall, Me.SelectedMachineProject.Category, loD, loItem.Key)
                     Dim loDataNode As New AnalysisNavigationNode(loKey)

@@ -86,7 +86,7 @@ Public NotInheritable Class LegendDefaultsVM
         Dim loLegends As DataLegendCollection
         Dim leCategory As eMachineCategory
 
-        For Each leCategory In [Enum].GetValues(GetType(eMachineCategory))
+        For Each leCategory In [Enum].GetValues(GetType(eMachineCategory)).Cast(Of eMachineCategory)().Distinct()
             loLegends = New DataLegendCollection(leCategory)
             lbResult = loLegends.LoadFromFile(asSourceFile)
             If Not lbResult Then Exit For

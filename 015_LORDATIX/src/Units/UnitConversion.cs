@@ -131,7 +131,7 @@ namespace LORDATIX.Units
 			Add(eUnit.DeltaTemperature, loDelta, false, 1, "°F", "Degrees Fahrenheit", eUnit.FahrenheitDelta);
 			Add(eUnit.Frequency, loFrequency, false, 0, "vpm", "Vibrations per Minute", eUnit.VibrationsPerMinute);
 			Add(eUnit.DistancePerTime, loVelocity, false, 1, "ft/min", "Feet per Minute", eUnit.FeetPerMinute);
-			foreach (eUnit liQuantity in new[] { eUnit.VelocityQuantity, eUnit.DistancePerFrequency, eUnit.DEFAULT_VELOCITY, eUnit.Level })
+			foreach (eUnit liQuantity in new[] { eUnit.VelocityQuantity, eUnit.DistancePerFrequency, eUnit.Level })
 			{
 				Add(liQuantity, null, true, 2, "", liQuantity.ToString());
 			}

@@ -113,7 +113,7 @@ namespace LORDATIX.Units
 		// Quantities whose unit is carried by the data
 		Location = 200, CoordinateQuantity = 201, DistanceQuantity = 202, HeightQuantity = 203,
 		SeparationHeightQuantity = 204, SampleAreaQuantity = 205, VelocityQuantity = 206,
-		DistancePerTime = 207, DistancePerFrequency = 208, DEFAULT_VELOCITY = 209,
+		DistancePerTime = 207, DistancePerFrequency = 208, DEFAULT_VELOCITY = DeltaTemperature /* the semivariogram's standard deviation thresholds */,
 		Temperature = 210, DeltaTemperature = 211, Frequency = 212, Level = 213
 	}
 
