@@ -82,7 +82,7 @@ Public NotInheritable Class UnitInformation
     Friend Sub Update(abUsingMetric As Boolean, aiDistanceUnit As eUnit)
         Me.UsingMetric = abUsingMetric
         Me.LocationUnit = aiDistanceUnit
-        ' Each branch sets the same seven sources, so switching systems replaces them all.
+        ' Each branch sets the same eight sources, so switching systems replaces them all.
         ' Sources not listed keep their current units.
         If abUsingMetric Then
             Units(eDataSource.SurfaceTemperature) = eUnit.Celsius
