@@ -6,23 +6,7 @@ Imports Norrilia.Common
 Imports Norrilia.Readers
 Imports Xunit
 
-<Collection("Workspace")>
-Public Class AnalysisJobTests2
-  Implements IDisposable
-
-  Private ReadOnly mWorkspace As Workspace
-
-  Public Sub New(aoFixture As WorkspaceFixture)
-    mWorkspace = aoFixture.Workspace
-  End Sub
-
-  Public Sub Dispose() Implements IDisposable.Dispose
-    mWorkspace.CloseProject()
-  End Sub
-
-  Private Shared Function Sample(asName As String) As String
-    Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", asName)
-  End Function
+Partial Public Class AnalysisTests
 
   ''' <summary>
   ''' thermal.log: a profiler log of six rows 1.112 m apart heading north (1 m samples), each with

@@ -9,28 +9,10 @@ Imports TaggedDataStorage
 Imports Xunit
 
 ''' <summary>New files added to a new project through Project.AddFiles, as the import and download views do.</summary>
-<Collection("Workspace")>
-Public Class ImportJobTests
-  Implements IDisposable
-
-  Private ReadOnly mWorkspace As Workspace
-  Private ReadOnly mTemp As String = Path.Combine(WorkspaceFixture.Root, Guid.NewGuid().ToString("N"))
-
-  Public Sub New(aoFixture As WorkspaceFixture)
-    mWorkspace = aoFixture.Workspace
-    Directory.CreateDirectory(mTemp)
-    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
-  End Sub
-
-  Public Sub Dispose() Implements IDisposable.Dispose
-    mWorkspace.CloseProject()
-  End Sub
-
-  Private Shared Function Sample(asName As String) As String
-    Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", asName)
-  End Function
+Partial Public Class ProjectTests
 
   Private Function AddFile(asPath As String, aoInit As FileInitialization) As FileImportResult
+    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
     Using oManager As New FileSourceManagerDataFile({asPath}, Workspace.TempPath, mWorkspace.Project.Servers)
       Dim oResult = mWorkspace.Project.AddFiles(oManager, aoInit, CancellationToken.None).Single()
       Assert.True(oResult.Result = eFileImportResult.Success, oResult.Result.ToString() & " " & oResult.ErrorDetails & oResult.Exception?.Message)

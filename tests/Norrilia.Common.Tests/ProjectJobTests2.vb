@@ -10,21 +10,7 @@ Imports Xunit
 ''' data filter, a temperature spec on a new paver. grid.csv holds four roller cells with CCV 20, 30,
 ''' 40 and 50 at 3.5 speed; paver.csv three mat temperatures 150, 148 and 146 C.
 ''' </summary>
-<Collection("Workspace")>
-Public Class ProjectJobTests2
-  Implements IDisposable
-
-  Private ReadOnly mWorkspace As Workspace
-  Private ReadOnly mTemp As String = Path.Combine(WorkspaceFixture.Root, Guid.NewGuid().ToString("N"))
-
-  Public Sub New(aoFixture As WorkspaceFixture)
-    mWorkspace = aoFixture.Workspace
-    Directory.CreateDirectory(mTemp)
-  End Sub
-
-  Public Sub Dispose() Implements IDisposable.Dispose
-    mWorkspace.CloseProject()
-  End Sub
+Partial Public Class ProjectTests
 
   ''' <summary>New Project, then Add Files, as ucHome and AddFilesVM do.</summary>
   Private Function NewProjectWith(asFile As String) As Project
