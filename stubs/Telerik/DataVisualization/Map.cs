@@ -1,6 +1,6 @@
-// Stand-in for Telerik UI for WPF, RadMap (Telerik.Windows.Controls.Map): the map control, its
-// visualization layer, shapes with extended data, clustering and items virtualization, as the callers
-// use them. Compile-only (WPF does not run here): no tiles are drawn.
+// Stand-in for Telerik UI for WPF, RadMap (Telerik.Windows.Controls.Map): the map control, its mini
+// map, its visualization layer, shapes with extended data and their template views, clustering and
+// items virtualization, as the callers use them. Compile-only (WPF does not run here): no tiles are drawn.
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -22,7 +22,28 @@ namespace Telerik.Windows.Controls.Map
         public static readonly DependencyProperty MouseWheelModeProperty = DependencyProperty.Register(nameof(MouseWheelMode),
             typeof(MouseWheelBehavior), typeof(RadMap), new PropertyMetadata(MouseWheelBehavior.ZoomToPoint));
 
+        public static readonly DependencyProperty CenterProperty = DependencyProperty.Register(nameof(Center),
+            typeof(Location), typeof(RadMap), new PropertyMetadata(Location.Empty));
+        public static readonly DependencyProperty ZoomLevelProperty = DependencyProperty.Register(nameof(ZoomLevel),
+            typeof(int), typeof(RadMap), new PropertyMetadata(1));
+        public static readonly DependencyProperty MinZoomLevelProperty = DependencyProperty.Register(nameof(MinZoomLevel),
+            typeof(int), typeof(RadMap), new PropertyMetadata(1));
+        public static readonly DependencyProperty MaxZoomLevelProperty = DependencyProperty.Register(nameof(MaxZoomLevel),
+            typeof(int), typeof(RadMap), new PropertyMetadata(20));
+        public static readonly DependencyProperty ProviderProperty = DependencyProperty.Register(nameof(Provider),
+            typeof(MapProviderBase), typeof(RadMap), new PropertyMetadata(null));
+        public static readonly DependencyProperty MiniMapExpanderVisibilityProperty = DependencyProperty.Register(nameof(MiniMapExpanderVisibility),
+            typeof(Visibility), typeof(RadMap), new PropertyMetadata(Visibility.Visible));
+
         public MouseWheelBehavior MouseWheelMode { get => (MouseWheelBehavior)GetValue(MouseWheelModeProperty); set => SetValue(MouseWheelModeProperty, value); }
+        public Location Center { get => (Location)GetValue(CenterProperty); set => SetValue(CenterProperty, value); }
+        public int ZoomLevel { get => (int)GetValue(ZoomLevelProperty); set => SetValue(ZoomLevelProperty, value); }
+        public int MinZoomLevel { get => (int)GetValue(MinZoomLevelProperty); set => SetValue(MinZoomLevelProperty, value); }
+        public int MaxZoomLevel { get => (int)GetValue(MaxZoomLevelProperty); set => SetValue(MaxZoomLevelProperty, value); }
+        /// <summary>The single provider (the mini map's).</summary>
+        public MapProviderBase Provider { get => (MapProviderBase)GetValue(ProviderProperty); set => SetValue(ProviderProperty, value); }
+        /// <summary>Whether the built-in mini map and its expander show.</summary>
+        public Visibility MiniMapExpanderVisibility { get => (Visibility)GetValue(MiniMapExpanderVisibilityProperty); set => SetValue(MiniMapExpanderVisibilityProperty, value); }
         public ObservableCollection<MapProviderBase> Providers { get; } = new ObservableCollection<MapProviderBase>();
         /// <summary>The area the control shows.</summary>
         public LocationRect LocationRect { get; set; }
@@ -34,6 +55,40 @@ namespace Telerik.Windows.Controls.Map
                 layer.MapControl = this;
         }
     }
+
+    /// <summary>A small map that follows the view of another map control.</summary>
+    public class MiniMap : RadMap
+    {
+        public static readonly DependencyProperty MapControlProperty = DependencyProperty.Register(nameof(MapControl),
+            typeof(RadMap), typeof(MiniMap), new PropertyMetadata(null));
+
+        public RadMap MapControl { get => (RadMap)GetValue(MapControlProperty); set => SetValue(MapControlProperty, value); }
+    }
+
+    /// <summary>Places an element of a layer's item template at its geographic location.</summary>
+    public class MapLayer
+    {
+        public static readonly DependencyProperty LocationProperty = DependencyProperty.RegisterAttached("Location",
+            typeof(Location), typeof(MapLayer), new PropertyMetadata(Location.Empty));
+
+        public static Location GetLocation(DependencyObject element) => (Location)element.GetValue(LocationProperty);
+        public static void SetLocation(DependencyObject element, Location value) => element.SetValue(LocationProperty, value);
+    }
+
+    /// <summary>A polyline of an item template, drawn through its points with its shape fill.</summary>
+    public class MapPolylineView : FrameworkElement
+    {
+        public static readonly DependencyProperty PointsProperty = DependencyProperty.Register(nameof(Points),
+            typeof(LocationCollection), typeof(MapPolylineView), new PropertyMetadata(null));
+        public static readonly DependencyProperty ShapeFillProperty = DependencyProperty.Register(nameof(ShapeFill),
+            typeof(MapShapeFill), typeof(MapPolylineView), new PropertyMetadata(null));
+
+        public LocationCollection Points { get => (LocationCollection)GetValue(PointsProperty); set => SetValue(PointsProperty, value); }
+        public MapShapeFill ShapeFill { get => (MapShapeFill)GetValue(ShapeFillProperty); set => SetValue(ShapeFillProperty, value); }
+    }
+
+    /// <summary>A closed polygon of an item template.</summary>
+    public class MapPolygonView : MapPolylineView { }
 
     public class VisualizationLayer : ItemsControl
     {
