@@ -10,7 +10,7 @@ Partial Public NotInheritable Class LotChart
 
 
     ''' <summary>
-    ''' The XAML declares only an empty RadCartesianChart named chart.
+    ''' The XAML declares the chart: the IC bars and, when there are passes, the pass line on its own axis.
     ''' </summary>
     Public Sub New()
 

@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF, assembly Telerik.Windows.Controls: the base event args, RadButton,
-// RadBusyIndicator and the image export the views call. Compile-only (WPF does not run here).
+// RadBusyIndicator, RadLegend and the image export the views call. Compile-only (WPF does not run here).
 using System.IO;
 using System.Windows;
 using System.Windows.Controls;
@@ -34,6 +34,15 @@ namespace Telerik.Windows.Controls
         public object BusyContent { get => GetValue(BusyContentProperty); set => SetValue(BusyContentProperty, value); }
         /// <summary>Name of the busy animation (the views give it as text).</summary>
         public string AnimationStyle { get; set; }
+    }
+
+    /// <summary>Lists the legend items a chart gives (bound to the chart's LegendItems).</summary>
+    public class RadLegend : Control
+    {
+        public static readonly DependencyProperty ItemsProperty =
+            DependencyProperty.Register(nameof(Items), typeof(System.Collections.IEnumerable), typeof(RadLegend), new PropertyMetadata(null));
+
+        public System.Collections.IEnumerable Items { get => (System.Collections.IEnumerable)GetValue(ItemsProperty); set => SetValue(ItemsProperty, value); }
     }
 }
 
