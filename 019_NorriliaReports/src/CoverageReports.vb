@@ -212,7 +212,7 @@ Public NotInheritable Class CoverageReports
       For liBin As Integer = 0 To loTable.Rows.Count - 1
         Dim loPoint As New DevExpress.XtraCharts.SeriesPoint(CStr(loTable.Rows(liBin)(eCoverageDetailsTableColumn.BinName)), CDbl(loTable.Rows(liBin)(eCoverageDetailsTableColumn.Percentage)))
         If aoLegend IsNot Nothing Then
-          Dim loLevel As DataLegendLevel = aoLegend.Levels.LastOrDefault(Function(item) item.LowerBound.GetValue() <= aoResults.BinLowerPassCount.GetValue(liBin))
+          Dim loLevel As DataLegendLevel = aoLegend.Levels.FirstOrDefault(Function(item) item.LowerBound.GetValue() <= aoResults.BinLowerPassCount.GetValue(liBin))
           If loLevel IsNot Nothing Then loPoint.Color = loLevel.Color.GetValue()
         End If
         loSeries.Points.Add(loPoint)

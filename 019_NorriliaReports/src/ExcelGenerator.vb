@@ -505,7 +505,7 @@ Public NotInheritable Class ExcelGenerator
             ' A file is made only when some analysis comes from a group in the folder with this ID
             ' and a temperature spec exists. All analyses are still passed to the report builders;
             ' the folder check only decides whether the file is made.
-            If Not SelectedMachine.Analyses.Values.None(Function(item) SelectedProject.FilterLibrary.Groups(item.SourceFilterGroupKey).FolderID.GetValue() = "1649ECBF6950445BB3F1F50C257E270C") AndAlso SelectedMachine.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec) Then
+            If Not SelectedMachine.Analyses.Values.None(Function(item) SelectedProject.FilterLibrary.GetFilterGroup(item.SourceFilterGroupKey).FolderID.GetValue() = "1649ECBF6950445BB3F1F50C257E270C") AndAlso SelectedMachine.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec) Then
                 Using loBook As New C1XLBook()
                     loBook.Sheets.Clear()
 
@@ -541,7 +541,7 @@ Public NotInheritable Class ExcelGenerator
 
         If Not SelectedMachine.Analyses.Values.None(Function(item) item.HasDrsResults() OrElse item.HasTsiResults()) Then
             ' This is the same data lot folder ID used for the Data Lots workbook in Create.
-            If Not SelectedMachine.Analyses.Values.None(Function(item) SelectedProject.FilterLibrary.Groups(item.SourceFilterGroupKey).FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277") AndAlso SelectedMachine.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec) Then
+            If Not SelectedMachine.Analyses.Values.None(Function(item) SelectedProject.FilterLibrary.GetFilterGroup(item.SourceFilterGroupKey).FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277") AndAlso SelectedMachine.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec) Then
                 Using loBook As New C1XLBook()
                     loBook.Sheets.Clear()
 
@@ -581,7 +581,7 @@ Public NotInheritable Class ExcelGenerator
         Dim loSpec As DataSpecTemperature = Nothing
 
         If Not SelectedMachine.Analyses.Values.None(Function(item) item.HasDrsResults() OrElse item.HasTsiResults()) Then
-            If Not SelectedMachine.Analyses.Values.None(Function(item) SelectedProject.FilterLibrary.Groups(item.SourceFilterGroupKey).FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277") AndAlso SelectedMachine.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec) Then
+            If Not SelectedMachine.Analyses.Values.None(Function(item) SelectedProject.FilterLibrary.GetFilterGroup(item.SourceFilterGroupKey).FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277") AndAlso SelectedMachine.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec) Then
                 Using loBook As New C1XLBook()
                     loBook.Sheets.Clear()
 

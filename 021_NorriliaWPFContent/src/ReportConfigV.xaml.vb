@@ -154,7 +154,7 @@ Public NotInheritable Class ReportConfigVM
 		Status = Norrilia.Languages.Strings.CreatingReport
 
 		If SelectedMachineProjectVM.CreateReport(asPath, CreateFilePrefix()) = True Then
-			Status = Norrilia.Languages.Strings.ReportFinished
+			Status = String.Format(Norrilia.Languages.Strings.ReportFinished, CreateFilePrefix())
 		Else
 			Status = Norrilia.Languages.Strings.ErrorReport
 		End If

@@ -1,0 +1,92 @@
+Imports System.Drawing
+Imports System.IO
+Imports System.Threading
+Imports Norrilia.Common
+Imports Norrilia.Readers
+Imports Norrilia.Reports
+Imports Xunit
+
+''' <summary>Report jobs on the unsaved working group of a new project, the "(Empty group)" with key "".</summary>
+Partial Public Class ReportJobTests
+
+    ''' <summary>
+    ''' Imports the sample into a new project, puts an operation filter over all designs into the
+    ''' working group as the filter screens do, lets aoSetup set the machine's analysis and analyses it.
+    ''' </summary>
+    Private Shared Function AnalyseEmptyGroup(asFile As String, aiCategory As eMachineCategory, aoSetup As Action(Of MachineProject, OperationFilter), Optional afDrumWidth As Single = 0) As Project
+        Dim loProject As New Project()
+        Assert.Equal(OpenProjectResult.Success, loProject.Open(String.Empty))
+        Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", asFile)}, Workspace.TempPath, loProject.Servers)
+            Dim loInit As FileInitialization = Nothing
+            If afDrumWidth > 0 Then
+                loManager.DetermineFileTypes()
+                loInit = DirectCast(loManager.CreateReader(0), DataFileReaderBase).CreateImportSettings(loManager, loManager.FileSources(0))
+                loInit.DrumWidth.SetValue(afDrumWidth, LORDATIX.Units.eUnit.Meter)
+            End If
+            Assert.Equal(eFileImportResult.Success, loProject.AddFiles(loManager, loInit, CancellationToken.None).Single().Result)
+        End Using
+        Dim loFilter As New OperationFilter
+        ProjectFactory.InitializeFilter(loFilter, loProject)
+        loFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True)
+        Dim loFilters As New FilterLibraryCollection(loProject.FilterLibrary)
+        For Each loMachine In loProject.MachineProjects
+            loFilters.Add(loMachine.Category, loMachine.FilterLibrary)
+        Next
+        loFilters.AddFilter(loFilter, loProject.MachineProjects)
+        loProject.SelectedFilterGroup.OperationFilterKeys.Append(loFilter.Key)
+        aoSetup(loProject.MachineProjects(aiCategory), loFilter)
+        loProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+        loProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(aiCategory)})
+        Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(loProject, CancellationToken.None).Status)
+        Return loProject
+    End Function
+
+    ''' <summary>
+    ''' thermal.log with sublots, differential alerts and the semivariogram on gives DRS and TSI
+    ''' results; the Excel report with sublot details then looks the analysis's group up for the
+    ''' lift and data lot workbooks (none is made for the empty group) and completes.
+    ''' </summary>
+    <Fact>
+    Public Sub ExcelDrsTsiOfEmptyGroup()
+        Using loProject = AnalyseEmptyGroup("thermal.log", eMachineCategory.Paver,
+                Sub(aoPaver, aoFilter)
+                    Dim loSpec As DataSpecTemperature = Nothing
+                    aoPaver.AnalysisSettings.IncludeSublots.SetValue(True)
+                    aoPaver.AnalysisSettings.IncludeSVG.SetValue(True)
+                    Assert.True(aoPaver.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec))
+                    loSpec.DifferentialThresholds.IsEnabled.SetValue(True)
+                End Sub)
+            Dim loPaver = loProject.MachineProjects(eMachineCategory.Paver)
+            Assert.True(loPaver.Analyses.Values.Single().HasDrsResults() AndAlso loPaver.Analyses.Values.Single().HasTsiResults())
+            Dim loSettings = Settings(eReportType.Excel, loProject, eCoverageType.Project, eDataSource.Temperature)
+            loSettings.IncludeSublotDetails.SetValue(True)
+            Assert.True(ExcelGenerator.Create(loProject, loPaver, NewFolder(), loSettings))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' roller3.csvr with a 12-cell inclusion area, as CoverageGoesToPdfAndWorkbook: the coverage pie of the
+    ''' pass count legend (levels 8 down to 1 pass, purple to red) colours each pass bin by the level its
+    ''' pass count falls in; the no-pass bin has no level.
+    ''' </summary>
+    <Fact>
+    Public Sub CoveragePieSlicesTakeTheirLevelsColours()
+        Using loProject = AnalyseEmptyGroup("roller3.csvr", eMachineCategory.Compactor,
+                Sub(aoRoller, aoFilter)
+                    Dim loArea = aoFilter.LocationFilters.Inclusion()
+                    loArea.Source.SetValue(eLocationFilterSource.Custom)
+                    For Each laCorner In {({512345.3304, 5399999.868}), ({512346.5496, 5399999.868}), ({512346.5496, 5400000.7824}), ({512345.3304, 5400000.7824})}
+                        loArea.AddLocation(laCorner(0), laCorner(1), LORDATIX.GeoFramework.KnownSpatialReferences.FromUTMZoneID(32, LORDATIX.GeoFramework.eHemisphere.North))
+                    Next
+                    aoRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.FullCoverage})
+                    aoRoller.AnalysisSettings.Measurements.SetValues({eDataSource.AllPassesPassCount})
+                End Sub, 0.6F)
+            Dim loRoller = loProject.MachineProjects(eMachineCategory.Compactor)
+            Using loChart As New DXChartEx()
+                CoverageReports.DrawPieChart(loChart, loRoller.Analyses.Values.Single().OverallResults.Single().Coverage(String.Empty), loRoller.DataLegends.ItemByType(eDataSource.PassCount), String.Empty)
+                Assert.Equal({Color.Purple, Color.Blue, Color.CornflowerBlue, Color.LightBlue, Color.Green, Color.Yellow, Color.Orange, Color.Red, Color.Empty}.Select(Function(c) c.ToArgb()), loChart.Series(0).Points.Select(Function(p) p.Color.ToArgb()))
+            End Using
+        End Using
+    End Sub
+
+End Class
