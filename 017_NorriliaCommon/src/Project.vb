@@ -34,6 +34,7 @@ Public NotInheritable Class Project
     StationInterval
     ServerKey
     SelectedReportType
+    UseMetric
   End Enum
 
   Private Const ciVersion As Integer = 1
@@ -68,10 +69,12 @@ Public NotInheritable Class Project
     Properties.Add(eProperty.StationInterval, "StationInterval", eDataType.Single)
     Properties.Add(eProperty.ServerKey, "ServerKey", eDataType.String)
     Properties.Add(New ReportType(eProperty.SelectedReportType, "SelectedReportType"))
+    Properties.Add(eProperty.UseMetric, "UseMetric", eDataType.Boolean)
     StationInterval.NumericInfo.InitializeUnits(Workspace.Options.UseMetric, eUnit.Feet, eUnit.Meter)
     StationInterval.SetValue(100.0F, If(Workspace.Options.UseMetric, eUnit.Meter, eUnit.Feet))
     SelectedReportType.SetValue(eReportType.PDF)
     CultureName.SetValue(Workspace.Options.CultureName)
+    UseMetric.SetValue(Workspace.Options.UseMetric)
     AddHandler Properties.PropertyChanged, AddressOf Properties_PropertyChanged
 
     For Each liType In {eReportType.PDF, eReportType.Excel, eReportType.Text}
@@ -161,6 +164,13 @@ Public NotInheritable Class Project
     End Get
   End Property
 
+  ''' <summary>The project's unit system; the Options' units are the default for a new project only.</summary>
+  Public ReadOnly Property UseMetric As TGBoolean
+    Get
+      Return Properties.ItemAsBoolean(eProperty.UseMetric)
+    End Get
+  End Property
+
   Public ReadOnly Property SelectedFilterGroup As FilterGroup
     Get
       Return FilterLibrary.GetFilterGroup(SelectedFilterGroupKey.GetValue)
@@ -233,6 +243,8 @@ Public NotInheritable Class Project
           liResult = Read(loReader, Path.DirectorySeparatorChar)
         End Using
         If liResult = OpenProjectResult.Success Then Workspace.Options.ProjectList.PromoteItem(Filename, mWorkingPath)
+        ' Recovered work counts as unsaved until the user saves it.
+        IsDirty = True
         Return liResult
       End If
 
@@ -277,7 +289,10 @@ Public NotInheritable Class Project
     If loPart IsNot Nothing Then LookupTables.Read(loPart, True)
     loPart = loNav.SelectSingleNode("FileInitialization")
     If loPart IsNot Nothing Then DisplaySRS.Read(loPart, AvailableSRS)
+    ' The spot tests keep the system their locations were entered in, whatever system the project
+    ' shows; a project saved without it gives them the display system.
     If DisplaySRS.PrimarySRS IsNot Nothing Then SpotTests.SpatialReference = New SpatialReferenceSystem(DisplaySRS.PrimarySRS, eUnit.Meter)
+    ReaderUtils.ReadSRS(loNav, "SpotTestsSRS", SpotTests.SpatialReference)
     loPart = loNav.SelectSingleNode("Servers")
     If loPart IsNot Nothing Then Servers.Read(loPart)
     ProjectAnalysisSettings.Read(loNav.SelectSingleNode("Analysis"))
@@ -310,7 +325,7 @@ Public NotInheritable Class Project
     Using loStream = aoReader.OpenStream(csSpotTestTypesFile)
       If loStream IsNot Nothing Then _SpotTestTypes = DirectCast(New Serialization.XmlSerializer(GetType(SpotTestTypeCollection)).Deserialize(XmlReader.Create(loStream)), SpotTestTypeCollection)
     End Using
-    SetUnitSystem(Workspace.Options.UseMetric, Workspace.Options.LocationUnit)
+    SetUnitSystem(UseMetric.GetValue, DisplaySRS.DistanceUnit)
     IsDirty = False
     Return OpenProjectResult.Success
   End Function
@@ -359,6 +374,7 @@ Public NotInheritable Class Project
       loWriter.WriteEndElement()
       LookupTables.Write(loWriter, True, False)
       DisplaySRS.Write(loWriter)
+      ReaderUtils.WriteSRS(loWriter, "SpotTestsSRS", SpotTests.SpatialReference)
       Servers.Write(loWriter)
       ProjectAnalysisSettings.Write(loWriter)
       loWriter.WriteEndElement() ' Analysis, which ProjectAnalysisSettings.Write leaves open
@@ -465,7 +481,7 @@ Public NotInheritable Class Project
     End If
     Dim loProbe = TryCast(aoManager.CreateReader(aoSource), DataFileReaderBase)
     If loProbe Is Nothing Then
-      aoResult.Result = eFileImportResult.Incompatible
+      aoResult.Result = eFileImportResult.FileNotDetected
       Return
     End If
     Dim loInit = If(DataFileReaderBase.ReadImportSettings(aoSource), aoInit)
@@ -588,6 +604,7 @@ Public NotInheritable Class Project
   End Sub
 
   Public Sub SetUnitSystem(abUseMetric As Boolean, aiLocationUnit As eUnit)
+    UseMetric.SetValue(abUseMetric)
     CurrentUnits.Update(abUseMetric, aiLocationUnit)
     DisplaySRS.DistanceUnit = aiLocationUnit
     StationInterval.SetUnitSystem(abUseMetric)
