@@ -229,7 +229,7 @@ namespace Norrilia.Readers
         PctRollerFrequency = TrimbleIcmvChange, PctKs = VolkelIcmvChange, PctOmega = VolvoIcmvChange, PctCcv = CcvIcmvChange,
         PctMdp = MdpIcmvChange, PctEvib = EvibIcmvChange,
         // The measured surface (mat) temperature: specs, filters, units and the paver's index; the paver's distance along its rows.
-        Temperature = SurfaceTemperature, PavementTemperature = SurfaceTemperature, ThermalProfileIndex = SurfaceTemperature, PaverX = PathLength,
+        Temperature = SurfaceTemperature, PavementTemperature = SurfaceTemperature, MatTemperature = SurfaceTemperature, ThermalProfileIndex = SurfaceTemperature, PaverX = PathLength,
         // A record's position and time as the views read them.
         Latitude = Northing, Longitude = Easting, TimestampTicks = Timestamp,
         // The pass count of all-passes data.

@@ -81,6 +81,11 @@ Public NotInheritable Class Statistics
         Throw New ArgumentException("Unsupported temperature unit.", "aDataUnit")
       End If
       Me._StandardDeviationDataSource = eDataSource.COMP_TEMP_STDDEV
+    ElseIf dataUnit = eUnit.Temperature Then
+      ' The readers store temperatures (SurfaceTemperature) in the Temperature quantity: their
+      ' spread is a difference too.
+      standardDeviationUnit = eUnit.DeltaTemperature
+      Me._StandardDeviationDataSource = eDataSource.DeltaTemperature
     Else
       standardDeviationUnit = dataUnit
       Me._StandardDeviationDataSource = aDataSource

@@ -69,7 +69,8 @@ Partial Public NotInheritable Class TelvorixIRReader
                 If loV4 IsNot Nothing AndAlso loV4.SampleRate > 0 Then .SampleLength.SetValue(CSng(loV4.SampleRate / 100.0), eUnit.Meter)
                 .Timestamp.SetValues(laOrder.Select(Function(i) loData.Timestamp(i)).ToArray())
                 .SurfaceTemperature.SetValues(laOrder.Select(Function(i) loData.Temperature(i)).ToArray(), eUnit.Celsius)
-                .Speed.SetValues(laOrder.Select(Function(i) loData.Speed(i)).ToArray(), eUnit.KilometerPerHour)
+                ' The logs give speeds in m/s; the text logs give none, so theirs is derived from the positions.
+                If Not TypeOf loLog Is LogfileV4Text Then .Speed.SetValues(laOrder.Select(Function(i) loData.Speed(i)).ToArray(), eUnit.MetersPerSecond)
                 .SensorIndex.SetValues(laOrder.Select(Function(i) loData.SensorIndex(i)).ToArray())
                 .OriginalIndex.SetValues(laOrder.Select(Function(i) loData.OriginalIndex(i)).ToArray())
             End With

@@ -132,7 +132,7 @@ Public NotInheritable Class FileReports
             loICMVSources.Add(eDataSource.CCValue)
             loICMVSources.AddRange(DataSourceType.IcmvSources)
             loICMVSources.AddRange(DataSourceType.IcmvPercentChangeSources)
-            loICMVSources.Add(eDataSource.MAT_TEMP)
+            loICMVSources.Add(eDataSource.MatTemperature)
             loICMVSources.Add(eDataSource.Sidepin)
             loICMVSources.Add(eDataSource.Bearings)
             loICMVSources.Add(eDataSource.BandwidthPercentage)

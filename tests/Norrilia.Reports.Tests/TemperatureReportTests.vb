@@ -1,0 +1,31 @@
+Imports System.IO
+Imports System.Threading
+Imports Norrilia.Common
+Imports Norrilia.Readers
+Imports Norrilia.Reports
+Imports Xunit
+
+Partial Public Class ReportJobTests
+
+    ''' <summary>
+    ''' The text export of a thermal profiler (thermal.log: six rows of three sensors reading 150,
+    ''' 150.5 and 151 C) holds a temperature column with the readings.
+    ''' </summary>
+    <Fact>
+    Public Sub ThermalExportHoldsTemperatures()
+        Using loProject As New Project()
+            Assert.Equal(OpenProjectResult.Success, loProject.Open(String.Empty))
+            Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "thermal.log")}, Workspace.TempPath, loProject.Servers)
+                loProject.AddFiles(loManager, Nothing, CancellationToken.None)
+            End Using
+            Dim loPaver = loProject.MachineProjects(eMachineCategory.Paver)
+            Dim lsFile As String = Path.Combine(NewFolder(), "points.txt")
+            Dim loView = loPaver.ObtainDataView(eCoverageType.Project, loProject.FilterLibrary.CreateCombinedGroup(loPaver, loProject.SelectedFilterGroup), False, True)
+            Assert.True(TextGenerator.Create(loProject, loPaver, loView, lsFile))
+            Dim lasLines As String() = File.ReadAllLines(lsFile)
+            Dim liColumn As Integer = Array.FindIndex(lasLines(0).Split(ControlChars.Tab), Function(s) s.StartsWith(MachineProject.MeasurementToString(eDataSource.MatTemperature)))
+            Assert.Equal({"150.00", "150.50", "151.00"}, lasLines.Skip(1).Take(3).Select(Function(l) l.Split(ControlChars.Tab)(liColumn)))
+        End Using
+    End Sub
+
+End Class
