@@ -19,6 +19,8 @@ namespace Norrilia.Readers
         // dielectric profiler's data are their raw traces.
         All = AllPasses, PlacementDate = AllPasses, ExistingDataCoverage = AllPasses, FullCoverage = FinalCoverage,
         Pass = IndividualPass, PaverCoverage = RawData, CMV = RawData, Standard = RawData,
+        // The analysis setup's one source for machines that are not gridded (pavers, dielectric profilers).
+        Full = RawData,
         /// <summary>Area totals (always compatible with a compactor's files)</summary>
         AreaTotal = 5,
         /// <summary>Spatial coverage analysis</summary>

@@ -806,9 +806,9 @@ Public NotInheritable Class PDFGenerator
                             If CurrentReportSettings.QualityControlCharts.GetValue Then AddSublotsQualityControl(loSublots.Value)
 
                             For Each liTempType As eDataSource In CurrentMachineProject.AnalysisSettings.Measurements
-                                ' Final coverage is preferred; AllCompaction is the fallback.
+                                ' Final coverage is preferred; AllCompaction, then a paver's raw data, are the fallbacks.
                                 If Not loSublots.Value.TryGetAnalysis(eCoverageType.FinalCoverage, liTempType, loOverall) Then
-                                    loSublots.Value.TryGetAnalysis(eCoverageType.AllPasses, liTempType, loOverall)
+                                    If Not loSublots.Value.TryGetAnalysis(eCoverageType.AllPasses, liTempType, loOverall) Then loSublots.Value.TryGetAnalysis(eCoverageType.RawData, liTempType, loOverall)
                                 End If
 
                                 'Add data summary table
@@ -885,6 +885,7 @@ Public NotInheritable Class PDFGenerator
                 aSublots.TryGetAnalysis(eCoverageType.FinalCoverage, liTempType, loResults)
 
                 If loResults Is Nothing Then aSublots.TryGetAnalysis(eCoverageType.AllPasses, liTempType, loResults)
+                If loResults Is Nothing Then aSublots.TryGetAnalysis(eCoverageType.RawData, liTempType, loResults)
 
                 If loResults IsNot Nothing Then
                     Dim loResults2 As AnalysisResults
@@ -1580,8 +1581,8 @@ Public NotInheritable Class PDFGenerator
             End If
         Next
 
-        ' The view is built for AllCompaction coverage on the analysis's modified filter group.
-        loView = CurrentMachineProject.ObtainDataView(eCoverageType.AllPasses, loAnalysis.ModifiedFilterGroup, False, True)
+        ' The view is the paver's, as its analysis built it, on the analysis's modified filter group.
+        loView = CurrentMachineProject.ObtainDataView(eCoverageType.PaverCoverage, loAnalysis.ModifiedFilterGroup, False, True)
         If loResults IsNot Nothing AndAlso loView IsNot Nothing Then
             'Render thermal profile
             Using loChart As New C1Chart
@@ -1615,16 +1616,16 @@ Public NotInheritable Class PDFGenerator
 #Region "Sublot QC Thermal Profile"
 
     ''' <summary>
-    ''' Thermal charts prefer Final coverage and fall back to AllCompaction. The temperature,
-    ''' differential and segregation (TSI) charts need passes, differentials or transverse
-    ''' semivariograms to exist. IR data adds only the temperature chart.
+    ''' Thermal charts prefer Final coverage and fall back to AllCompaction, then to a paver's raw
+    ''' data. The temperature, differential and segregation (TSI) charts need passes, differentials
+    ''' or transverse semivariograms to exist. IR data adds only the temperature chart.
     ''' </summary>
     Private Sub AddQCCharts(aoSublots As Object)
         Dim loSublots As Sublots = DirectCast(aoSublots, Sublots)
         Dim loCreator As New QualityControlCharts(CurrentMachineProject.AnalysisSettings, loSublots)
         Dim loOverall As AnalysisResultsCollection = Nothing
 
-        If Not loSublots.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.SurfaceTemperature, loOverall) Then loSublots.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.SurfaceTemperature, loOverall)
+        If Not loSublots.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.SurfaceTemperature, loOverall) AndAlso Not loSublots.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.SurfaceTemperature, loOverall) Then loSublots.TryGetAnalysis(eCoverageType.RawData, eDataSource.SurfaceTemperature, loOverall)
 
         If loOverall IsNot Nothing Then
             If loOverall.Any(Function(item) item.HistoricalCurve?.NumPasses <> 0) Then DrawQCChart(loCreator, eQualityControlChart.Temperature)
@@ -1632,7 +1633,7 @@ Public NotInheritable Class PDFGenerator
             If loOverall.Any(Function(item) item.TransverseSemivariogram IsNot Nothing) Then DrawQCChart(loCreator, eQualityControlChart.Segregation)
         End If
 
-        If Not loSublots.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.TemperatureIR, loOverall) Then loSublots.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.TemperatureIR, loOverall)
+        If Not loSublots.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.TemperatureIR, loOverall) AndAlso Not loSublots.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.TemperatureIR, loOverall) Then loSublots.TryGetAnalysis(eCoverageType.RawData, eDataSource.TemperatureIR, loOverall)
         If loOverall IsNot Nothing Then
             DrawQCChart(loCreator, eQualityControlChart.Temperature)
         End If

@@ -185,7 +185,7 @@ Public NotInheritable Class AnalysisMachineSetupVM
          ' whichever coverage was added last.
          liDefaultCoverage = eCoverageType.FullCoverage
       Else
-         liDefaultCoverage = eCoverageType.FullCoverage
+         liDefaultCoverage = eCoverageType.Full
          Dim loItem = New CheckedListItem(Of eCoverageType)(CoverageType.ToString(liDefaultCoverage), liDefaultCoverage) With {.Checked = AnalysisSettings.Coverages.Contains(liDefaultCoverage)}
          loDataList.Add(loItem)
       End If

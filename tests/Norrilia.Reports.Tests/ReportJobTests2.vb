@@ -40,24 +40,9 @@ Partial Public Class ReportJobTests
     ''' </summary>
     <Fact>
     Public Sub ThermalProfilerReportsRun()
-        Using loProject As New Project()
-            Assert.Equal(OpenProjectResult.Success, loProject.Open(String.Empty))
-            Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "thermal.log")}, Workspace.TempPath, loProject.Servers)
-                Assert.Equal(eFileImportResult.Success, loProject.AddFiles(loManager, Nothing, CancellationToken.None).Single().Result)
-            End Using
+        Using loProject As Project = NewThermalProject()
             Dim loPaver = loProject.MachineProjects(eMachineCategory.Paver)
-            Dim loFilter As New OperationFilter
-            ProjectFactory.InitializeFilter(loFilter, loProject)
-            loFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True)
-            Dim loFilters As New FilterLibraryCollection(loProject.FilterLibrary)
-            For Each loMachine In loProject.MachineProjects
-                loFilters.Add(loMachine.Category, loMachine.FilterLibrary)
-            Next
-            loFilters.AddFilter(loFilter, loProject.MachineProjects)
-            loProject.SelectedFilterGroup.OperationFilterKeys.Append(loFilter.Key)
             loPaver.AnalysisSettings.IncludeSublots.SetValue(True)
-            loProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
-            loProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Paver)})
             Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(loProject, CancellationToken.None).Status)
 
             Dim lsFile As String = Path.Combine(NewFolder(), "points.txt")
@@ -73,5 +58,29 @@ Partial Public Class ReportJobTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A new project holding thermal.log, with one operation filter (every design) in its selected
+    ''' filter group; its analysis is of the paver.
+    ''' </summary>
+    Private Shared Function NewThermalProject() As Project
+        Dim loProject As New Project()
+        Assert.Equal(OpenProjectResult.Success, loProject.Open(String.Empty))
+        Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "thermal.log")}, Workspace.TempPath, loProject.Servers)
+            Assert.Equal(eFileImportResult.Success, loProject.AddFiles(loManager, Nothing, CancellationToken.None).Single().Result)
+        End Using
+        Dim loFilter As New OperationFilter
+        ProjectFactory.InitializeFilter(loFilter, loProject)
+        loFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True)
+        Dim loFilters As New FilterLibraryCollection(loProject.FilterLibrary)
+        For Each loMachine In loProject.MachineProjects
+            loFilters.Add(loMachine.Category, loMachine.FilterLibrary)
+        Next
+        loFilters.AddFilter(loFilter, loProject.MachineProjects)
+        loProject.SelectedFilterGroup.OperationFilterKeys.Append(loFilter.Key)
+        loProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+        loProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Paver)})
+        Return loProject
+    End Function
 
 End Class
