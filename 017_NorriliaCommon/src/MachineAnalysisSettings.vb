@@ -147,6 +147,8 @@ Public NotInheritable Class MachineAnalysisSettings
     ' Lengths start in the unit system of the options; SetUnitSystem moves them to the project's location unit.
     SublotLength.NumericInfo.InitializeUnits(Workspace.Options.UseMetric, LORDATIX.Units.eUnit.Feet, LORDATIX.Units.eUnit.Meter)
     Radius.NumericInfo.InitializeUnits(Workspace.Options.UseMetric, LORDATIX.Units.eUnit.Feet, LORDATIX.Units.eUnit.Meter)
+    ' Paver stops of a minute or more, the lowest the analysis setup offers (1 to 60).
+    MinPaverStop.SetValue(1)
     _Specification = New Specification()
     Properties.AllowNotifications = True
     Validate()

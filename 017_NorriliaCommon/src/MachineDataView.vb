@@ -1402,7 +1402,7 @@ Public Class MachineDataView
                         DirectCast(loRangeFields, Collection(Of IFilter)).Add(loFilter)
 
                     Case eFilterVariable.SurfaceTemperature
-                        If MachineCategory <> eMachineCategory.Compactor Then
+                        If MachineCategory <> eMachineCategory.Compactor OrElse CombinedGroup.OperationFilters.Count = 0 Then
                             llSharedDataFilterApplies = loFilter.Filter(Me, lFilteredMatches, Inputs)
                             If Not llSharedDataFilterApplies Then Exit For
 
