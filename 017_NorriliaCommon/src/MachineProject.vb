@@ -82,6 +82,8 @@ Public MustInherit Class MachineProject
     AddHandler ProcessedFiles.CollectionChanged, AddressOf ProcessedFiles_CollectionChanged
     ImportedFiles = New ImportedFileCollection
     AnalysisSettings = New MachineAnalysisSettings
+    ' A machine that is not gridded has one coverage, its raw trace; the setup screen hides that one choice.
+    If Not GriddingAllowed Then AnalysisSettings.Coverages.SetValues({CInt(eCoverageType.RawData)})
     FilterLibrary = New FilterLibrary
     FilterReview = New FilterReview
     Analyses = New MachineAnalysisCollection

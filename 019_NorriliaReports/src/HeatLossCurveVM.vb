@@ -21,7 +21,7 @@ Public NotInheritable Class HeatLossCurveVM
         ' A Nothing curve leaves the bounds at 0, the title empty and both point collections
         ' Nothing.
         If aoCurve Is Nothing = False Then
-            _YAxisTitle = DataSourceType.ToString(eDataSource.MAT_TEMP) & aoCurve.ActualTemperature.Unit.ToString(UnitFormat.Short)
+            _YAxisTitle = DataSourceType.ToString(eDataSource.MatTemperature) & aoCurve.ActualTemperature.Unit.ToString(UnitFormat.Short)
             Dim laTemperatures() As Single
             Dim laElapsedTimes() As Single
             Dim loPoints As List(Of ChartPoint)

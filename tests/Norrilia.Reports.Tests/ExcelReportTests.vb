@@ -25,15 +25,7 @@ Partial Public Class ReportJobTests
             End If
             Assert.Equal(eFileImportResult.Success, loProject.AddFiles(loManager, loInit, CancellationToken.None).Single().Result)
         End Using
-        Dim loFilter As New OperationFilter
-        ProjectFactory.InitializeFilter(loFilter, loProject)
-        loFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True)
-        Dim loFilters As New FilterLibraryCollection(loProject.FilterLibrary)
-        For Each loMachine In loProject.MachineProjects
-            loFilters.Add(loMachine.Category, loMachine.FilterLibrary)
-        Next
-        loFilters.AddFilter(loFilter, loProject.MachineProjects)
-        loProject.SelectedFilterGroup.OperationFilterKeys.Append(loFilter.Key)
+        Dim loFilter = AddDesignsFilter(loProject)
         aoSetup(loProject.MachineProjects(aiCategory), loFilter)
         loProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
         loProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(aiCategory)})

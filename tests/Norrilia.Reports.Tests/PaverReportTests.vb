@@ -12,7 +12,7 @@ Partial Public Class ReportJobTests
     ''' <summary>
     ''' thermal.log (six rows of three sensors reading 150, 150.5 and 151 C) in a new project with one
     ''' operation filter. As ucAnalysisSetup does through AnalysisMachineSetupVM: sublots on, the
-    ''' paver's one source ticked and applied; the settings keep their measurements and are valid, the
+    ''' paver's one source (hidden there) already ticked, applied; the settings keep their measurements and are valid, the
     ''' analysis runs, and the PDF's sublot details give the sublot's temperature statistics.
     ''' </summary>
     <Fact>
@@ -22,7 +22,7 @@ Partial Public Class ReportJobTests
 
             Dim loSetup As New AnalysisMachineSetupVM(loPaver) With {.AllowSublots = True}
             Assert.Contains(loSetup.MeasurementList, Function(item) item.Value = eDataSource.PavementTemperature AndAlso item.Checked)
-            Assert.Single(loSetup.DataSourceList).Checked = True
+            Assert.True(Assert.Single(loSetup.DataSourceList).Checked)
             loSetup.UpdateModel()
             Assert.True(loPaver.AnalysisSettings.Measurements.Contains(eDataSource.PavementTemperature))
             Assert.True(loPaver.AnalysisSettings.IsValid.GetValue())

@@ -69,18 +69,24 @@ Partial Public Class ReportJobTests
         Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "thermal.log")}, Workspace.TempPath, loProject.Servers)
             Assert.Equal(eFileImportResult.Success, loProject.AddFiles(loManager, Nothing, CancellationToken.None).Single().Result)
         End Using
-        Dim loFilter As New OperationFilter
-        ProjectFactory.InitializeFilter(loFilter, loProject)
-        loFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True)
-        Dim loFilters As New FilterLibraryCollection(loProject.FilterLibrary)
-        For Each loMachine In loProject.MachineProjects
-            loFilters.Add(loMachine.Category, loMachine.FilterLibrary)
-        Next
-        loFilters.AddFilter(loFilter, loProject.MachineProjects)
-        loProject.SelectedFilterGroup.OperationFilterKeys.Append(loFilter.Key)
+        AddDesignsFilter(loProject)
         loProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
         loProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Paver)})
         Return loProject
+    End Function
+
+    ''' <summary>An operation filter over every design, in the project's filter libraries and its selected filter group.</summary>
+    Private Shared Function AddDesignsFilter(aoProject As Project) As OperationFilter
+        Dim loFilter As New OperationFilter
+        ProjectFactory.InitializeFilter(loFilter, aoProject)
+        loFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True)
+        Dim loFilters As New FilterLibraryCollection(aoProject.FilterLibrary)
+        For Each loMachine In aoProject.MachineProjects
+            loFilters.Add(loMachine.Category, loMachine.FilterLibrary)
+        Next
+        loFilters.AddFilter(loFilter, aoProject.MachineProjects)
+        aoProject.SelectedFilterGroup.OperationFilterKeys.Append(loFilter.Key)
+        Return loFilter
     End Function
 
 End Class
