@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Threading
 Imports Norrilia.Common
 Imports Norrilia.Readers
 Imports Norrilia.Reports
@@ -13,11 +12,7 @@ Partial Public Class ReportJobTests
     ''' </summary>
     <Fact>
     Public Sub ThermalExportHoldsTemperatures()
-        Using loProject As New Project()
-            Assert.Equal(OpenProjectResult.Success, loProject.Open(String.Empty))
-            Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "thermal.log")}, Workspace.TempPath, loProject.Servers)
-                loProject.AddFiles(loManager, Nothing, CancellationToken.None)
-            End Using
+        Using loProject As Project = NewThermalProject()
             Dim loPaver = loProject.MachineProjects(eMachineCategory.Paver)
             Dim lsFile As String = Path.Combine(NewFolder(), "points.txt")
             Dim loView = loPaver.ObtainDataView(eCoverageType.Project, loProject.FilterLibrary.CreateCombinedGroup(loPaver, loProject.SelectedFilterGroup), False, True)
