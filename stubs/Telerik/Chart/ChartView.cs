@@ -77,6 +77,16 @@ namespace Telerik.Windows.Controls.ChartView
                 ActualMajorStepChanged?.Invoke(this, EventArgs.Empty);
             }
         }
+
+        public static readonly DependencyProperty MinimumProperty =
+            DependencyProperty.Register(nameof(Minimum), typeof(double), typeof(LinearAxis), new PropertyMetadata(double.NegativeInfinity));
+        public static readonly DependencyProperty MaximumProperty =
+            DependencyProperty.Register(nameof(Maximum), typeof(double), typeof(LinearAxis), new PropertyMetadata(double.PositiveInfinity));
+
+        /// <summary>The fixed lower end of the axis range.</summary>
+        public double Minimum { get => (double)GetValue(MinimumProperty); set => SetValue(MinimumProperty, value); }
+        /// <summary>The fixed upper end of the axis range.</summary>
+        public double Maximum { get => (double)GetValue(MaximumProperty); set => SetValue(MaximumProperty, value); }
     }
 
     public abstract class ChartSeries : Control

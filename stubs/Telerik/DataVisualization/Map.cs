@@ -54,6 +54,12 @@ namespace Telerik.Windows.Controls.Map
             foreach (var layer in Items.OfType<VisualizationLayer>())
                 layer.MapControl = this;
         }
+
+        public static readonly DependencyProperty DistanceUnitProperty = DependencyProperty.Register(nameof(DistanceUnit),
+            typeof(DistanceUnit), typeof(RadMap), new PropertyMetadata(DistanceUnit.Kilometer));
+
+        /// <summary>The unit of the scale.</summary>
+        public DistanceUnit DistanceUnit { get => (DistanceUnit)GetValue(DistanceUnitProperty); set => SetValue(DistanceUnitProperty, value); }
     }
 
     /// <summary>A small map that follows the view of another map control.</summary>
@@ -114,6 +120,24 @@ namespace Telerik.Windows.Controls.Map
                 foreach (var provider in e.NewItems.OfType<ExtendedDataProvider>())
                     provider.Layer = this;
         }
+
+        public static readonly DependencyProperty VirtualizationSourceProperty = DependencyProperty.Register(nameof(VirtualizationSource),
+            typeof(IMapItemsVirtualizationSource), typeof(VisualizationLayer), new PropertyMetadata(null));
+        public static readonly DependencyProperty ShapeFillProperty = DependencyProperty.Register(nameof(ShapeFill),
+            typeof(MapShapeFill), typeof(VisualizationLayer), new PropertyMetadata(null));
+        public static readonly DependencyProperty ClusteringEnabledProperty = DependencyProperty.Register(nameof(ClusteringEnabled),
+            typeof(bool), typeof(VisualizationLayer), new PropertyMetadata(false));
+        public static readonly DependencyProperty ClusterGeneratorProperty = DependencyProperty.Register(nameof(ClusterGenerator),
+            typeof(IClusterGenerator), typeof(VisualizationLayer), new PropertyMetadata(null));
+
+        /// <summary>With ZoomLevelGridList, asks this source for the items of each visible region in place of ItemsSource.</summary>
+        public IMapItemsVirtualizationSource VirtualizationSource { get => (IMapItemsVirtualizationSource)GetValue(VirtualizationSourceProperty); set => SetValue(VirtualizationSourceProperty, value); }
+        /// <summary>The map's division for virtualization: one grid from each MinZoom up to the next.</summary>
+        public ZoomLevelGridCollection ZoomLevelGridList { get; } = new ZoomLevelGridCollection();
+        /// <summary>The fill and stroke of the shape data that has no shape fill of its own.</summary>
+        public MapShapeFill ShapeFill { get => (MapShapeFill)GetValue(ShapeFillProperty); set => SetValue(ShapeFillProperty, value); }
+        public bool ClusteringEnabled { get => (bool)GetValue(ClusteringEnabledProperty); set => SetValue(ClusteringEnabledProperty, value); }
+        public IClusterGenerator ClusterGenerator { get => (IClusterGenerator)GetValue(ClusterGeneratorProperty); set => SetValue(ClusterGeneratorProperty, value); }
     }
 
     public class MapShapeFill
@@ -259,4 +283,12 @@ namespace Telerik.Windows.Controls.Map
 
         public void CompleteItemsRequest(IEnumerable<object> items) => Items = items;
     }
+
+    /// <summary>One division of the map for items virtualization, from its minimum zoom level.</summary>
+    public class ZoomLevelGrid : DependencyObject
+    {
+        public int MinZoom { get; set; }
+    }
+
+    public class ZoomLevelGridCollection : ObservableCollection<ZoomLevelGrid> { }
 }
