@@ -95,6 +95,10 @@ namespace Telerik.Windows.Controls
             if (_owner != null)
                 ((RadTreeViewItem)element).Prepare(_owner, item);
         }
+
+        public static readonly DependencyProperty IsEditableProperty =
+            DependencyProperty.Register(nameof(IsEditable), typeof(bool), typeof(RadTreeViewItem), new FrameworkPropertyMetadata(true));
+        public bool IsEditable { get => (bool)GetValue(IsEditableProperty); set => SetValue(IsEditableProperty, value); }
     }
 
     public class RadTreeViewItemEditedEventArgs : RadRoutedEventArgs
