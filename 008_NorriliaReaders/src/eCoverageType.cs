@@ -32,7 +32,10 @@ namespace Norrilia.Readers
         // The report screen's data sources (MachineReportVM): a compactor's all passes, final coverage and
         // individual passes (not offered for text), and the raw trace of any other machine.
         Gridding = AllPasses, Grid = FinalCoverage, Autocalibration = IndividualPass, Project = RawData,
+        // The map search's views (DataSearchVM): a compactor's all passes (pass counts for the heat-loss curve) and
+        // final coverage, and any other machine's raw trace.
+        C_PASSANDCOUNT = AllPasses, C_MDP = FinalCoverage, C_SUMMARY = RawData,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, C_SUMMARY = 208, C_PASSANDCOUNT = 209, C_MDP = 210, Combined = 211, Computed = 212
+        Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, Combined = 211, Computed = 212
     }
 }

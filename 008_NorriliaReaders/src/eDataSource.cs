@@ -236,7 +236,9 @@ namespace Norrilia.Readers
         AllPassesPassCount = PassCount,
         // A multi-point record's row: its raw record index and that record's recorded position.
         RowId = OriginalIndex, RowCoordinateX = RecordedEasting, RowCoordinateY = RecordedNorthing,
+        // The unit of the map search's heat-loss curve (DataSearchVM): the mat temperature's.
+        C_GPS = SurfaceTemperature,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        All = 900, CMVETR = 901, CMVOTMR = 902, C_GPS = 903, CollectorCoverage = 904, Machine = 905, PassingEvents = 906, PaverCoverage = 907, RawVibe = 908, SpeedCodeCoverage = 909, TelvorixBigMeter = 910, TemperatureProbe = 911
+        All = 900, CMVETR = 901, CMVOTMR = 902, CollectorCoverage = 904, Machine = 905, PassingEvents = 906, PaverCoverage = 907, RawVibe = 908, SpeedCodeCoverage = 909, TelvorixBigMeter = 910, TemperatureProbe = 911
     }
 }

@@ -35,7 +35,9 @@ namespace Norrilia.Readers
         /// <summary>Legend sets: the compactor's (DataLegendCollection reads version-4 compactor keys "1|..." into it), the paver's
         /// (the two of ThermalProfilerProject: temperature and one more) and the dielectric profiler's (dielectric, density, air voids)</summary>
         Barrel = Compactor, RegularBreaker = PavingThermalProfiler, RipRap = DielectricProfiler,
+        // The map search's heat-loss machines (DataSearchVM): the compactor, searched in two views, and the paver.
+        C_MDP = Compactor, C_METRICS = PavingThermalProfiler,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        C_MDP = 200, C_METRICS = 201, Collector = 202, Common = 203, CrewPacker = 204, CrewVibe = 205, Pressure = 206
+        Collector = 202, Common = 203, CrewPacker = 204, CrewVibe = 205, Pressure = 206
     }
 }

@@ -630,6 +630,14 @@ Public NotInheritable Class Project
 
   Private Sub Properties_PropertyChanged(sender As PropertyBase, e As ComponentModel.PropertyChangedEventArgs)
     IsDirty = True
+    ' The selected group and override are the ones the maps, the data search and the reports process.
+    Select Case CType(sender.ID, eProperty)
+      Case eProperty.SelectedFilterGroupKey
+        ProcessedFilterGroupKey.SetValue(SelectedFilterGroupKey.GetValue)
+        SelectedFilterGroupApplied.SetValue(True)
+      Case eProperty.SelectedOverrideFilterKey
+        ProcessedOverrideFilterKey.SetValue(SelectedOverrideFilterKey.GetValue)
+    End Select
     RaiseEvent PropertyChanged(CType(sender.ID, eProperty))
   End Sub
 
