@@ -724,7 +724,7 @@ Public NotInheritable Class FilterNameTemplateAASHTO
         aoLibraryChanges.AddFilter(loFilter, aoMachines)
 
         If aoLibraryChanges.TryGetValue(eMachineCategory.Control, loLibrary) Then
-          With loLibrary.DataFilters(loFilter.Key).ItemAsSingle(eFilterVariable.SurfaceTemperature)
+          With loLibrary.DataFilters.Item(loFilter.Key).ItemAsSingle(eFilterVariable.SurfaceTemperature)
             .MinComparison.SetValue(eComparison.GreaterThanOrEqualTo)
             .MinValue.SetValue(180.0F, eUnit.Temperature)
           End With

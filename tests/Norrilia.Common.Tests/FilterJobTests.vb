@@ -35,4 +35,22 @@ Partial Public Class ProjectTests
     End With
   End Sub
 
+  ''' <summary>
+  ''' The AASHTO page's first "Add daily filter" in a project with paver data (thermal.log): the
+  ''' data-lot group is added, and the paver's copy of its data filter holds the 180 F limit.
+  ''' </summary>
+  <Fact>
+  Public Sub FirstAashtoDailyFilterGivesThePaverItsTemperatureLimit()
+    Dim oProject = NewProjectWith("thermal.log")
+    Dim oFilters As New FilterLibraryCollection(oProject.FilterLibrary)
+    For Each oMachine In oProject.MachineProjects
+      oFilters.Add(oMachine.Category, oMachine.FilterLibrary)
+    Next
+    Dim oTemplate = DirectCast(oProject.FilterLibrary.GroupGenerators.Item("2"), FilterNameTemplateAASHTO)
+    Dim sKey = oTemplate.CreateGroups(oProject, oFilters, New AashtoFilterGroupInfo With {.Number = "7", .Lift = "2", .CenterlineOffset = "R"})
+    Dim sFilterKey = oProject.FilterLibrary.Groups(sKey).DataFilterKey.GetValue()
+    Dim oLimit = oProject.MachineProjects(eMachineCategory.Paver).FilterLibrary.DataFilters(sFilterKey).ItemAsSingle(eFilterVariable.SurfaceTemperature)
+    Assert.Equal(180.0F, oLimit.MinValue.GetValue(eUnit.Fahrenheit))
+  End Sub
+
 End Class
