@@ -297,7 +297,7 @@ Public NotInheritable Class AllSublotsDrs
 		loItems = New List(Of SublotDrs)(liRecordCount)
 
 		For Each loMachineAnalysis As MachineAnalysis In aoFilterGroupAnalyses
-			Dim loFilterGroup As FilterGroup = aoFilterLibrary.Groups(loMachineAnalysis.SourceFilterGroupKey)
+			Dim loFilterGroup As FilterGroup = aoFilterLibrary.GetFilterGroup(loMachineAnalysis.SourceFilterGroupKey)
 			Dim lsFilterTag As String = loFilterGroup.FolderID.GetValue
 
 			' Only analyses whose filter group lies in this one folder produce rows. All others
@@ -407,7 +407,7 @@ Public NotInheritable Class AllSublotsTsi
 		loItems = New List(Of SublotTsi)(liRecordCount)
 
 		For Each loMachineAnalysis As MachineAnalysis In aoFilterGroupAnalyses
-			Dim loFilterGroup As FilterGroup = aoFilterLibrary.Groups(loMachineAnalysis.SourceFilterGroupKey)
+			Dim loFilterGroup As FilterGroup = aoFilterLibrary.GetFilterGroup(loMachineAnalysis.SourceFilterGroupKey)
 			Dim lsFilterTag As String = loFilterGroup.FolderID.GetValue
 
 			' Only analyses whose filter group lies in this one folder produce rows.

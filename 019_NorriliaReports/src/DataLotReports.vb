@@ -47,9 +47,7 @@ Public NotInheritable Class DataLotReports
             lsAdjustmentPerLengthColTitle = $"Adjustment per lane mile ({lrInfo.CurrencySymbol})"
         End If
         loStats = New List(Of FilterGroupSpecStats)(aoAnalyses.Count)
-        For Each loAnalysis In aoAnalyses
-            ' Every analysis's SourceFilterGroupKey must exist in aoFilterGroups, because the
-            ' KeyedCollection indexer throws on a missing key.
+        For Each loAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
             Dim loFilterGroup = aoFilterGroups(loAnalysis.SourceFilterGroupKey)
             ' Only filter groups whose folder ID equals this fixed value produce a row.
             ' Analyses of groups in any other folder are skipped entirely.
@@ -229,7 +227,7 @@ Public NotInheritable Class DataLotReports
         If aoSpec.Count = 0 Then Return loList
         For Each loThreshold In aoSpec
             loData = New List(Of ChartCategoryPoint)(aoAnalyses.Count)
-            For Each loAnalysis In aoAnalyses
+            For Each loAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
                 Dim loCount As Integer = 0
                 Dim loOverallCount As Integer = 0
                 Dim loFilterGroup = aoFilterGroups(loAnalysis.SourceFilterGroupKey)
@@ -285,7 +283,7 @@ Public NotInheritable Class DataLotReports
             lsAdjustmentPerLengthColTitle = $"Adjustment per lane mile ({lrInfo.CurrencySymbol})"
         End If
         loStats = New List(Of FilterGroupSpecStats)(aoAnalyses.Count)
-        For Each loAnalysis In aoAnalyses
+        For Each loAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
             Dim loFilterGroup = aoFilterGroups(loAnalysis.SourceFilterGroupKey)
             If loFilterGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
                 loSumStats = New FilterGroupSpecStats(aoSpec.Count)
@@ -463,7 +461,7 @@ Public NotInheritable Class DataLotReports
         For Each loThreshold In aoSpec
             loAllData.Add(New List(Of ChartCategoryPoint)(aoAnalyses.Count))
         Next
-        For Each loAnalysis In aoAnalyses
+        For Each loAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
             Dim loFilterGroup = aoFilterGroups(loAnalysis.SourceFilterGroupKey)
             If loFilterGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
                 Dim loSumStats = New FilterGroupSpecStats(aoSpec.Count)
@@ -528,7 +526,7 @@ Public NotInheritable Class DataLotReports
         loDt.MinimumCapacity = aoAnalyses.Count
         Dim loOverallResults As AnalysisResults = Nothing
         Dim loRow As DataRow
-        For Each loAnalysis In aoAnalyses
+        For Each loAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
             loOverallResults = Nothing
             Dim loFilterGroup = aoFilterGroups(loAnalysis.SourceFilterGroupKey)
             If loFilterGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
@@ -574,7 +572,7 @@ Public NotInheritable Class DataLotReports
         ' The temperature series is skipped when no analysis has an overall caliper result.
         If aoAnalyses.Any(Function(item) item.OverallResults.GetItem(eCoverageType.PaverCoverage, eDataSource.ThermalProfileIndex) IsNot Nothing) Then
             loData = New List(Of ChartCategoryPoint)(aoAnalyses.Count)
-            For Each loAnalysis In aoAnalyses
+            For Each loAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
                 Dim loFilterGroup = aoFilterGroups(loAnalysis.SourceFilterGroupKey)
                 If loFilterGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
                     Dim loPoint As ChartCategoryPoint
@@ -597,7 +595,7 @@ Public NotInheritable Class DataLotReports
         ' the only series.
         If aoAnalyses.Any(Function(item) item.OverallResults.GetItem(eCoverageType.PaverCoverage, eDataSource.PassCount) IsNot Nothing) Then
             loData = New List(Of ChartCategoryPoint)(aoAnalyses.Count)
-            For Each loAnalysis In aoAnalyses
+            For Each loAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
                 Dim loFilterGroup = aoFilterGroups(loAnalysis.SourceFilterGroupKey)
                 If loFilterGroup.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277" Then
                     Dim loPoint As ChartCategoryPoint

@@ -53,9 +53,7 @@ Public NotInheritable Class LiftReports
     End If
 
     Dim stats As List(Of FilterGroupSpecStats) = New List(Of FilterGroupSpecStats)(aoAnalyses.Count)
-    For Each lobjA As MachineAnalysis In aoAnalyses
-      ' The KeyedCollection indexer throws KeyNotFoundException if an analysis names a filter
-      ' group that is not in aoFilterGroups.
+    For Each lobjA As MachineAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
       Dim lobjFG As FilterGroup = aoFilterGroups(lobjA.SourceFilterGroupKey)
       ' Analyses from any other folder are skipped entirely, so they are also left out of the
       ' totals row.
@@ -231,7 +229,7 @@ Public NotInheritable Class LiftReports
       Return series
     End If
 
-    For Each lobjA As MachineAnalysis In aoAnalyses
+    For Each lobjA As MachineAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
       Dim lobjFG As FilterGroup = aoFilterGroups(lobjA.SourceFilterGroupKey)
       If lobjFG.FolderID.GetValue() = "1649ECBF6950445BB3F1F50C257E270C" Then
         Dim points As List(Of ChartPiePoint) =
@@ -300,7 +298,7 @@ Public NotInheritable Class LiftReports
     End If
 
     Dim stats As List(Of FilterGroupSpecStats) = New List(Of FilterGroupSpecStats)(aoAnalyses.Count)
-    For Each lobjA As MachineAnalysis In aoAnalyses
+    For Each lobjA As MachineAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
       Dim lobjFG As FilterGroup = aoFilterGroups(lobjA.SourceFilterGroupKey)
       If lobjFG.FolderID.GetValue() = "1649ECBF6950445BB3F1F50C257E270C" Then
         Dim row = New FilterGroupSpecStats(aoSpec.Count)
@@ -453,7 +451,7 @@ Public NotInheritable Class LiftReports
       Return series
     End If
 
-    For Each lobjA As MachineAnalysis In aoAnalyses
+    For Each lobjA As MachineAnalysis In aoAnalyses.Where(Function(item) aoFilterGroups.Contains(item.SourceFilterGroupKey))
       Dim lobjFG As FilterGroup = aoFilterGroups(lobjA.SourceFilterGroupKey)
       If lobjFG.FolderID.GetValue() = "1649ECBF6950445BB3F1F50C257E270C" Then
         Dim points As List(Of ChartPiePoint) =

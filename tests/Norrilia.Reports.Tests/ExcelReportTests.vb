@@ -1,6 +1,8 @@
 Imports System.Drawing
+Imports System.Globalization
 Imports System.IO
 Imports System.Threading
+Imports NPOI.XSSF.UserModel
 Imports Norrilia.Common
 Imports Norrilia.Readers
 Imports Norrilia.Reports
@@ -40,20 +42,61 @@ Partial Public Class ReportJobTests
     ''' </summary>
     <Fact>
     Public Sub ExcelDrsTsiOfEmptyGroup()
-        Using loProject = AnalyseEmptyGroup("thermal.log", eMachineCategory.Paver,
-                Sub(aoPaver, aoFilter)
-                    Dim loSpec As DataSpecTemperature = Nothing
-                    aoPaver.AnalysisSettings.IncludeSublots.SetValue(True)
-                    aoPaver.AnalysisSettings.IncludeSVG.SetValue(True)
-                    Assert.True(aoPaver.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec))
-                    loSpec.DifferentialThresholds.IsEnabled.SetValue(True)
-                End Sub)
+        Using loProject = AnalyseEmptyGroup("thermal.log", eMachineCategory.Paver, AddressOf SetUpDrsTsi)
             Dim loPaver = loProject.MachineProjects(eMachineCategory.Paver)
             Assert.True(loPaver.Analyses.Values.Single().HasDrsResults() AndAlso loPaver.Analyses.Values.Single().HasTsiResults())
             Dim loSettings = Settings(eReportType.Excel, loProject, eCoverageType.Project, eDataSource.Temperature)
             loSettings.IncludeSublotDetails.SetValue(True)
             Assert.True(ExcelGenerator.Create(loProject, loPaver, NewFolder(), loSettings))
         End Using
+    End Sub
+
+    ''' <summary>Sublots, the semivariogram and differential alerts on: the paver's analyses give DRS and TSI results.</summary>
+    Private Shared Sub SetUpDrsTsi(aoPaver As MachineProject, aoFilter As OperationFilter)
+        Dim loSpec As DataSpecTemperature = Nothing
+        aoPaver.AnalysisSettings.IncludeSublots.SetValue(True)
+        aoPaver.AnalysisSettings.IncludeSVG.SetValue(True)
+        Assert.True(aoPaver.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec))
+        loSpec.DifferentialThresholds.IsEnabled.SetValue(True)
+    End Sub
+
+    ''' <summary>
+    ''' As ExcelDrsTsiOfEmptyGroup, with the empty group analysed beside an AASHTO lift group ("Add
+    ''' data lot", given the working group's operation filter) or data-lot group ("Add daily filter"):
+    ''' the Excel report completes, and the Lift or Data Lot workbook's differential sheet holds the group's row.
+    ''' </summary>
+    <Theory>
+    <InlineData(False, " - Lift - ")>
+    <InlineData(True, " - Data Lot - ")>
+    Public Sub ExcelLiftAndDataLotBesideEmptyGroup(abDataLot As Boolean, asWorkbook As String)
+        ' Their pricing headers take the currency of the culture's region, which the invariant culture has not.
+        Dim loCulture = CultureInfo.CurrentCulture
+        CultureInfo.CurrentCulture = New CultureInfo("en-US")
+        Using loProject = AnalyseEmptyGroup("thermal.log", eMachineCategory.Paver, AddressOf SetUpDrsTsi)
+            Dim loTemplate = DirectCast(loProject.FilterLibrary.GroupGenerators.Item("2"), FilterNameTemplateAASHTO)
+            Dim loGroup As FilterGroup
+            If abDataLot Then
+                Dim loFilters As New FilterLibraryCollection(loProject.FilterLibrary)
+                loFilters.Add(eMachineCategory.Paver, loProject.MachineProjects(eMachineCategory.Paver).FilterLibrary)
+                loGroup = loProject.FilterLibrary.Groups(loTemplate.CreateGroups(loProject, loFilters, New AashtoFilterGroupInfo With {.Number = "7", .Lift = "2", .CenterlineOffset = "R"}))
+            Else
+                loTemplate.CreateGroups(loProject.FilterLibrary.Groups, New AashtoDataLotInfo With {.RouteName = "12", .Material = "AC"})
+                loGroup = loProject.FilterLibrary.Groups.Find("12-AC-L1", "1649ECBF6950445BB3F1F50C257E270C")
+                loGroup.OperationFilterKeys.Append(loProject.SelectedFilterGroup.OperationFilterKeys(0))
+            End If
+            loProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(False)
+            loProject.ProjectAnalysisSettings.UseCustomSelections.SetValue(True)
+            loProject.ProjectAnalysisSettings.SelectedFilterGroups.SetValues({"", loGroup.Key})
+            Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(loProject, CancellationToken.None).Status)
+            Dim loSettings = Settings(eReportType.Excel, loProject, eCoverageType.Project, eDataSource.Temperature)
+            loSettings.IncludeSublotDetails.SetValue(True)
+            Dim lsFolder = NewFolder()
+            Assert.True(ExcelGenerator.Create(loProject, loProject.MachineProjects(eMachineCategory.Paver), lsFolder, loSettings))
+            Using loBook As New XSSFWorkbook(Directory.GetFiles(lsFolder, "*" & asWorkbook & "*").Single())
+                Assert.Equal(loGroup.Name, loBook.GetSheetAt(0).GetRow(1).GetCell(0).StringCellValue)
+            End Using
+        End Using
+        CultureInfo.CurrentCulture = loCulture
     End Sub
 
     ''' <summary>
