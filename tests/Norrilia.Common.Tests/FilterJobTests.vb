@@ -42,14 +42,13 @@ Partial Public Class ProjectTests
   <Fact>
   Public Sub FirstAashtoDailyFilterGivesThePaverItsTemperatureLimit()
     Dim oProject = NewProjectWith("thermal.log")
+    Dim oPaver = oProject.MachineProjects(eMachineCategory.Paver)
     Dim oFilters As New FilterLibraryCollection(oProject.FilterLibrary)
-    For Each oMachine In oProject.MachineProjects
-      oFilters.Add(oMachine.Category, oMachine.FilterLibrary)
-    Next
+    oFilters.Add(oPaver.Category, oPaver.FilterLibrary)
     Dim oTemplate = DirectCast(oProject.FilterLibrary.GroupGenerators.Item("2"), FilterNameTemplateAASHTO)
     Dim sKey = oTemplate.CreateGroups(oProject, oFilters, New AashtoFilterGroupInfo With {.Number = "7", .Lift = "2", .CenterlineOffset = "R"})
     Dim sFilterKey = oProject.FilterLibrary.Groups(sKey).DataFilterKey.GetValue()
-    Dim oLimit = oProject.MachineProjects(eMachineCategory.Paver).FilterLibrary.DataFilters(sFilterKey).ItemAsSingle(eFilterVariable.SurfaceTemperature)
+    Dim oLimit = oPaver.FilterLibrary.DataFilters(sFilterKey).ItemAsSingle(eFilterVariable.SurfaceTemperature)
     Assert.Equal(180.0F, oLimit.MinValue.GetValue(eUnit.Fahrenheit))
   End Sub
 
