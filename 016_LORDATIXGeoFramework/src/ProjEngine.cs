@@ -492,6 +492,7 @@ namespace LORDATIX.GeoFramework
       this.WellKnownID = aoSRS.WellKnownID;
       this.FriendlyShortName = aoSRS.FriendlyShortName;
       this.Unit = aiUnit;
+      this.IsGeographic = aoSRS.IsGeographic;
     }
     public override string ToString()
     {

@@ -287,6 +287,9 @@ Public NotInheritable Class Project
     PropertiesXmlReader.LoadData(Properties, loNav.SelectSingleNode("Properties"))
     Dim loPart = loNav.SelectSingleNode("LookupTables")
     If loPart IsNot Nothing Then LookupTables.Read(loPart, True)
+    For Each loChild As XPathNavigator In loNav.Select("AvailableSRS/SRS")
+      AvailableSRS.Add(ReaderUtils.ReadSRS(loChild))
+    Next
     loPart = loNav.SelectSingleNode("FileInitialization")
     If loPart IsNot Nothing Then DisplaySRS.Read(loPart, AvailableSRS)
     ' The spot tests keep the system their locations were entered in, whatever system the project
@@ -374,6 +377,11 @@ Public NotInheritable Class Project
       loWriter.WriteEndElement()
       LookupTables.Write(loWriter, True, False)
       DisplaySRS.Write(loWriter)
+      loWriter.WriteStartElement("AvailableSRS")
+      For Each loSRS In AvailableSRS
+        ReaderUtils.WriteSRS(loWriter, "SRS", loSRS)
+      Next
+      loWriter.WriteEndElement()
       ReaderUtils.WriteSRS(loWriter, "SpotTestsSRS", SpotTests.SpatialReference)
       Servers.Write(loWriter)
       ProjectAnalysisSettings.Write(loWriter)
@@ -540,7 +548,11 @@ Public NotInheritable Class Project
       End If
     End If
     loMachine.AddImportedFile(aoSource, loReader, loInit, aoResult)
-    If aoResult.Result = eFileImportResult.Success AndAlso DisplaySRS.PrimarySRS Is Nothing Then DisplaySRS.PrimarySRS = aoResult.SpatialReference
+    ' The first import's system is the one the project shows, and one of its systems.
+    If aoResult.Result = eFileImportResult.Success AndAlso DisplaySRS.PrimarySRS Is Nothing Then
+      DisplaySRS.PrimarySRS = aoResult.SpatialReference
+      AvailableSRS.Add(aoResult.SpatialReference)
+    End If
     ' Spot tests keep their locations in the project's coordinate system, in meters as the data.
     If SpotTests.SpatialReference Is Nothing Then SpotTests.SpatialReference = aoResult.SpatialReference
   End Sub

@@ -490,7 +490,7 @@ Public NotInheritable Class ProjectSettingsVM
 
         ' Integer.Parse throws unless StationInterval passed validation, so call UpdateModel only
         ' when HasErrors is False.
-        ProjectModel.StationInterval.SetValue(CSng(Integer.Parse(StationInterval, Globalization.CultureInfo.CurrentCulture)))
+        ProjectModel.StationInterval.SetValue(CSng(Integer.Parse(StationInterval, Globalization.CultureInfo.CurrentCulture)), SelectedLocationUnit.Value)
 
         SpotTestTypes.UpdateModel()
 
