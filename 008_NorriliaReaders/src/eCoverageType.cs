@@ -32,7 +32,10 @@ namespace Norrilia.Readers
         // The report screen's data sources (MachineReportVM): a compactor's all passes, final coverage and
         // individual passes (not offered for text), and the raw trace of any other machine.
         Gridding = AllPasses, Grid = FinalCoverage, Autocalibration = IndividualPass, Project = RawData,
+        // First-commit names of the WPF screens: the compactor's three analysis sources (Layers, Standards, Gridded),
+        // the sublot page's lookups, and the paver's thermal profile, which is on its raw data.
+        Layers = AllPasses, Standards = FinalCoverage, Gridded = IndividualPass, ProductionData = AllPasses, FinalDrivenData = FinalCoverage, PassData = IndividualPass, Computed = RawData,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, C_SUMMARY = 208, C_PASSANDCOUNT = 209, C_MDP = 210, Combined = 211, Computed = 212
+        Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, C_SUMMARY = 208, C_PASSANDCOUNT = 209, C_MDP = 210, Combined = 211
     }
 }

@@ -1153,6 +1153,8 @@ Public Class MachineDataView
             laPassCount = New Integer(afEastings.Length - 1) {}
 
             liCurrentCount = 0
+            ' Every point is at least the first pass at its location.
+            liMaxCount = 1
             lxCurrentEasting = Double.NaN
             lxCurrentNorthing = Double.NaN
 

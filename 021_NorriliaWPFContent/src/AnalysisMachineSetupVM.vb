@@ -169,21 +169,21 @@ Public NotInheritable Class AnalysisMachineSetupVM
       Dim liDefaultCoverage As eCoverageType
       ' Gridding projects offer Layers, Standards and Gridded; all others offer Full only.
       If SelectedMachineProject.GriddingAllowed Then
-         liDefaultCoverage = eCoverageType.PlacementDate
+         liDefaultCoverage = eCoverageType.Layers
          Dim loItem = New CheckedListItem(Of eCoverageType)(CoverageType.ToString(liDefaultCoverage), liDefaultCoverage) With {.Checked = AnalysisSettings.Coverages.Contains(liDefaultCoverage)}
          loDataList.Add(loItem)
 
-         liDefaultCoverage = eCoverageType.FullCoverage
+         liDefaultCoverage = eCoverageType.Standards
          loItem = New CheckedListItem(Of eCoverageType)(CoverageType.ToString(liDefaultCoverage), liDefaultCoverage) With {.Checked = AnalysisSettings.Coverages.Contains(liDefaultCoverage)}
          loDataList.Add(loItem)
 
-         liDefaultCoverage = eCoverageType.Spatial
+         liDefaultCoverage = eCoverageType.Gridded
          loItem = New CheckedListItem(Of eCoverageType)(CoverageType.ToString(liDefaultCoverage), liDefaultCoverage) With {.Checked = AnalysisSettings.Coverages.Contains(liDefaultCoverage)}
          loDataList.Add(loItem)
 
          ' Measurements are always taken from the Standards view when gridding is allowed,
          ' whichever coverage was added last.
-         liDefaultCoverage = eCoverageType.FullCoverage
+         liDefaultCoverage = eCoverageType.Standards
       Else
          liDefaultCoverage = eCoverageType.Full
          Dim loItem = New CheckedListItem(Of eCoverageType)(CoverageType.ToString(liDefaultCoverage), liDefaultCoverage) With {.Checked = AnalysisSettings.Coverages.Contains(liDefaultCoverage)}

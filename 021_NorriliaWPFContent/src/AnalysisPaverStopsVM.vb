@@ -148,7 +148,7 @@ Public NotInheritable Class AnalysisPaverStopsVM
             ' select current surface
             For Each legend As LegendVM In MapChildVM.LegendsView
                 ' If several legends match, the last one checked stays selected.
-                If legend.Measurement = eDataSource.CMV AndAlso legend.MachineCategory = eMachineCategory.Paver Then
+                If legend.Measurement = eDataSource.ThermalProfileIndex AndAlso legend.MachineCategory = eMachineCategory.Paver Then
                     MapChildVM.SelectedLegendVM = legend
                 End If
             Next
@@ -159,9 +159,9 @@ Public NotInheritable Class AnalysisPaverStopsVM
 
 #Region "Public Methods"
     Public Sub Update(ByVal aoAnalysis As Norrilia.Common.MachineAnalysis)
-        ' Only the All-coverage CMV entry is read. Both Table and the map markers come from these
+        ' Only the entry that holds the thermal profile is read. Both Table and the map markers come from these
         ' results.
-        Results = aoAnalysis.OverallResults.GetItem(Norrilia.Readers.eCoverageType.All, Norrilia.Readers.eDataSource.CMV).ThermalProfile
+        Results = aoAnalysis.OverallResults.GetItem(Norrilia.Readers.eCoverageType.PaverCoverage, Norrilia.Readers.eDataSource.ThermalProfileIndex).ThermalProfile
         ' The previous table is disposed before it is replaced.
         Table?.Dispose()
         Table = ThermalProfileReports.PaverStopsToTable(Results.PaverStops, Results.SpatialReference, CurrentProject.DisplaySRS.PrimarySRS, CurrentMachineProject.CurrentUnits, True)
@@ -171,7 +171,7 @@ Public NotInheritable Class AnalysisPaverStopsVM
         'it the only example of a MachineDataView with an index computed that needs to be recomputed as we stay on this sheet
         ' Now when one applies a new filter after viewing alert data, one is left with a filter chip that leads to no alert results
         If aoAnalysis.ModifiedFilterGroup IsNot Nothing Then
-            aoDataView = CurrentMachineProject.ObtainDataView(Norrilia.Readers.eCoverageType.All, aoAnalysis.ModifiedFilterGroup, False, True)
+            aoDataView = CurrentMachineProject.ObtainDataView(Norrilia.Readers.eCoverageType.PaverCoverage, aoAnalysis.ModifiedFilterGroup, False, True)
             For Each MapChildVM In MapVM.MapViewModels
                 MapChildVM.SelectedDataView = aoDataView
             Next

@@ -271,11 +271,13 @@ Public NotInheritable Class AnalysisSublotsOneDataVM
         End If
 
         '//set the analysis
-        If Not Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.FinalCoverage, Me.Measurement, Me.SelectedResults) Then
-            If Not Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.IndividualPass, Me.Measurement, Me.SelectedResults) Then
-                Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.AllPasses, Me.Measurement, Me.SelectedResults)
+        If Not Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.FinalDrivenData, Me.Measurement, Me.SelectedResults) Then
+            If Not Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.PassData, Me.Measurement, Me.SelectedResults) Then
+                Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.ProductionData, Me.Measurement, Me.SelectedResults)
             End If
         End If
+        ' A paver's sublots are on its raw data.
+        If Me.SelectedResults Is Nothing Then Me.OperationSublots.TryGetAnalysis(Norrilia.Readers.eCoverageType.RawData, Me.Measurement, Me.SelectedResults)
 
         '//setup the output data table
         If Me.SummaryTable IsNot Nothing Then

@@ -83,7 +83,8 @@ Partial Public Class ProjectTests
 
   ''' <summary>
   ''' paver-stop.csv: a paver trace 5.56 m a row that stands 4.5 minutes at its third row, 11.1 m
-  ''' along. With one row ID per line the stop is found there, and the rows have a footprint.
+  ''' along. With one row ID per line the stop is found there, and the rows have a footprint. The results tree
+  ''' (MachineAnalysisVM) offers Thermal Profile and Paver Stops from the result it asks for.
   ''' </summary>
   <Fact>
   Public Sub VoegelePaverStopIsFound()
@@ -100,6 +101,7 @@ Partial Public Class ProjectTests
     Dim oStop = Assert.Single(oResults.ThermalProfile.PaverStops)
     Assert.Equal(11.1F, oStop.Distance.GetValue(eUnit.Meter), 1)
     Assert.Equal(4, oStop.Duration.GetValue())
+    Assert.Same(oResults, oPaver.Analyses.Values.Single().OverallResults.GetItem(eCoverageType.Computed, eDataSource.Temperature))
     Assert.True(Assert.Single(oResults.Coverage).Value.SelectionAreaCovered.GetValue() > 0)
   End Sub
 

@@ -27,6 +27,22 @@ Public Class ShellTests
         Return loForm
     End Function
 
+    ''' <summary>The roller of grid.csv, imported into a new project of the workspace.</summary>
+    Private Shared Function NewGridRoller(aoWorkspace As Workspace) As MachineProject
+        Assert.Equal(OpenProjectResult.Success, aoWorkspace.CreateProject())
+        Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "grid.csv")}, Workspace.TempPath, aoWorkspace.Project.Servers)
+            Assert.Equal(eFileImportResult.Success, aoWorkspace.Project.AddFiles(loManager, Nothing, Threading.CancellationToken.None).Single().Result)
+        End Using
+        Return aoWorkspace.Project.MachineProjects(eMachineCategory.Compactor)
+    End Function
+
+    ''' <summary>Analyses the roller of the project with its current settings.</summary>
+    Private Shared Sub AnalyzeRoller(aoProject As Project)
+        aoProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+        aoProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Compactor)})
+        Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(aoProject, Threading.CancellationToken.None).Status)
+    End Sub
+
     Private Shared Iterator Function AllControls(aoParent As Control) As IEnumerable(Of Control)
         For Each loChild As Control In aoParent.Controls
             Yield loChild
@@ -128,17 +144,10 @@ Public Class ShellTests
         Dim lsFile = Path.Combine(Path.GetTempPath(), "norrilia-histogram.png")
         File.Delete(lsFile)
         Using loWorkspace As New Workspace, loForm As New Form With {.ClientSize = New Size(700, 500)}, loView As New Norrilia.WinForms.ucAnalysisDistribution2 With {.Dock = DockStyle.Fill}
-            Assert.Equal(OpenProjectResult.Success, loWorkspace.CreateProject())
-            Dim loProject = loWorkspace.Project
-            Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "grid.csv")}, Workspace.TempPath, loProject.Servers)
-                Assert.Equal(eFileImportResult.Success, loProject.AddFiles(loManager, Nothing, Threading.CancellationToken.None).Single().Result)
-            End Using
-            Dim loRoller = loProject.MachineProjects(eMachineCategory.Compactor)
+            Dim loRoller = NewGridRoller(loWorkspace)
             loRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.PlacementDate})
             loRoller.AnalysisSettings.Measurements.SetValues({eDataSource.CCV})
-            loProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
-            loProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Compactor)})
-            Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(loProject, Threading.CancellationToken.None).Status)
+            AnalyzeRoller(loWorkspace.Project)
             loForm.Controls.Add(loView)
             loForm.Show()
             loView.UpdateData(loRoller.Analyses.Values.Single().OverallResults.Single(), "CCV")
