@@ -35,7 +35,10 @@ namespace Norrilia.Readers
         // The map search's views (DataSearchVM): a compactor's all passes (pass counts for the heat-loss curve) and
         // final coverage, and any other machine's raw trace.
         C_PASSANDCOUNT = AllPasses, C_MDP = FinalCoverage, C_SUMMARY = RawData,
+        // First-commit names of the WPF screens: the compactor's three analysis sources (Layers, Standards, Gridded),
+        // the sublot page's lookups, and the paver's thermal profile, which is on its raw data.
+        Layers = AllPasses, Standards = FinalCoverage, Gridded = IndividualPass, ProductionData = AllPasses, FinalDrivenData = FinalCoverage, PassData = IndividualPass, Computed = RawData,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, Combined = 211, Computed = 212
+        Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, Combined = 211
     }
 }
