@@ -32,7 +32,11 @@ namespace Norrilia.Readers
         // The report screen's data sources (MachineReportVM): a compactor's all passes, final coverage and
         // individual passes (not offered for text), and the raw trace of any other machine.
         Gridding = AllPasses, Grid = FinalCoverage, Autocalibration = IndividualPass, Project = RawData,
+        // The sublot pages' keys, each page trying both: a compactor's sublot analyses (all passes), a paver's or dielectric profiler's (raw data).
+        Normal = AllPasses, SpotCoverage = RawData, eEntire = AllPasses, eDevice = RawData, Sublot = AllPasses, Large = RawData,
+        // The data-lot temperature page's TSI chart and IC tab: the paver's raw data, as DataLotReports reads it.
+        Temperature = RawData, PassCount = RawData,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, C_SUMMARY = 208, C_PASSANDCOUNT = 209, C_MDP = 210, Combined = 211, Computed = 212
+        C_SUMMARY = 208, C_PASSANDCOUNT = 209, C_MDP = 210, Combined = 211, Computed = 212
     }
 }

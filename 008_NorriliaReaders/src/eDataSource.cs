@@ -236,7 +236,9 @@ namespace Norrilia.Readers
         AllPassesPassCount = PassCount,
         // A multi-point record's row: its raw record index and that record's recorded position.
         RowId = OriginalIndex, RowCoordinateX = RecordedEasting, RowCoordinateY = RecordedNorthing,
+        // The mat temperature of the QC and data-lot temperature pages (QCSublotsVM, AnalysisDataLotTemperatureVM); the QC speed chart's speed.
+        All = SurfaceTemperature, TemperatureProbe = SurfaceTemperature, Machine = Speed,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        All = 900, CMVETR = 901, CMVOTMR = 902, C_GPS = 903, CollectorCoverage = 904, Machine = 905, PassingEvents = 906, PaverCoverage = 907, RawVibe = 908, SpeedCodeCoverage = 909, TelvorixBigMeter = 910, TemperatureProbe = 911
+        CMVETR = 901, CMVOTMR = 902, C_GPS = 903, CollectorCoverage = 904, PassingEvents = 906, PaverCoverage = 907, RawVibe = 908, SpeedCodeCoverage = 909, TelvorixBigMeter = 910
     }
 }

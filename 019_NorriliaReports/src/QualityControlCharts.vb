@@ -209,8 +209,8 @@ Public NotInheritable Class QualityControlCharts
 
             ' Results for the entire coverage are preferred. Device coverage is used only when no
             ' entire analysis exists.
-            If Not Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.SurfaceTemperature, loSourceAnalysisResults) Then
-                Me.Results.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
+            If Not Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.SurfaceTemperature, loSourceAnalysisResults) Then
+                Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
             End If
 
             liCount = loSourceAnalysisResults.Count
@@ -264,8 +264,8 @@ Public NotInheritable Class QualityControlCharts
 
             Dim loSpec As DataSpecTemperature = Nothing
 
-            If Not Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.SurfaceTemperature, loSourceAnalysisResults) Then
-                Me.Results.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
+            If Not Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.SurfaceTemperature, loSourceAnalysisResults) Then
+                Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
             End If
 
             liCount = loSourceAnalysisResults.Count
@@ -308,8 +308,8 @@ Public NotInheritable Class QualityControlCharts
 
             Dim loSpec As DataSpec = Nothing
 
-            If Not Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.Speed, loSourceAnalysisResults) Then
-                Me.Results.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.Speed, loSourceAnalysisResults)
+            If Not Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.Speed, loSourceAnalysisResults) Then
+                Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.Speed, loSourceAnalysisResults)
             End If
 
             liCount = loSourceAnalysisResults.Count
@@ -352,8 +352,8 @@ Public NotInheritable Class QualityControlCharts
 
             Dim loSpec As DataSpec = Nothing
 
-            If Not Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.SurfaceTemperature, loSourceAnalysisResults) Then
-                Me.Results.TryGetAnalysis(eCoverageType.AllPasses, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
+            If Not Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.SurfaceTemperature, loSourceAnalysisResults) Then
+                Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
             End If
 
             liCount = loSourceAnalysisResults.Count
@@ -399,7 +399,7 @@ Public NotInheritable Class QualityControlCharts
             If Me.Results.Analyses.Any(Function(item) item.Value.ContainsDataType(eDataSource.PassCount)) Then
 
                 ' Pass count reads only the entire coverage, with no device fallback.
-                Me.Results.TryGetAnalysis(eCoverageType.FinalCoverage, eDataSource.PassCount, loSourceAnalysisResults)
+                Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.PassCount, loSourceAnalysisResults)
 
                 liCount = loSourceAnalysisResults.Count
 

@@ -353,8 +353,8 @@ Public NotInheritable Class SublotReports
                 For Each leMeasurement In [Enum].GetValues(GetType(eDataSource)).Cast(Of eDataSource)().Distinct()
                     ' Normal coverage results are preferred; SpotCoverage is used only when Normal
                     ' gives no analysis for this measurement. loResult holds whichever succeeded.
-                    If aoSublots.TryGetAnalysis(eCoverageType.FinalCoverage, leMeasurement, loResult) OrElse
-                       aoSublots.TryGetAnalysis(eCoverageType.RawData, leMeasurement, loResult) Then
+                    If aoSublots.TryGetAnalysis(eCoverageType.Normal, leMeasurement, loResult) OrElse
+                       aoSublots.TryGetAnalysis(eCoverageType.SpotCoverage, leMeasurement, loResult) Then
                         ' With an active overall spec the measurement gets a Passed/Failed text
                         ' column. Otherwise it gets a numeric column holding the mean.
                         If aoMachine.AnalysisSettings.Specification.TryGetValue(leMeasurement, loSpec) AndAlso loSpec.Overall.IsActive Then
@@ -453,8 +453,8 @@ Public NotInheritable Class SublotReports
                     lnCurrent = liSublotRows
                     leMeasurement = loColumn.ExtendedProperties(ExtendedPropertyName.ColumnMeasurement)
 
-                    If aoSublots.TryGetAnalysis(eCoverageType.FinalCoverage, leMeasurement, loResult) OrElse
-                       aoSublots.TryGetAnalysis(eCoverageType.RawData, leMeasurement, loResult) Then
+                    If aoSublots.TryGetAnalysis(eCoverageType.Normal, leMeasurement, loResult) OrElse
+                       aoSublots.TryGetAnalysis(eCoverageType.SpotCoverage, leMeasurement, loResult) Then
 
                         For Each loSublot As Sublot In aoSublots.Definitions
                             loAnalysis = loResult.GetItem(loSublot.Key.GetValue)

@@ -40,7 +40,18 @@ Partial Public Class ReportJobTests
     ''' </summary>
     <Fact>
     Public Sub ExcelDrsTsiOfEmptyGroup()
-        Using loProject = AnalyseEmptyGroup("thermal.log", eMachineCategory.Paver,
+        Using loProject = AnalysePaverDrsTsi()
+            Dim loPaver = loProject.MachineProjects(eMachineCategory.Paver)
+            Assert.True(loPaver.Analyses.Values.Single().HasDrsResults() AndAlso loPaver.Analyses.Values.Single().HasTsiResults())
+            Dim loSettings = Settings(eReportType.Excel, loProject, eCoverageType.Project, eDataSource.Temperature)
+            loSettings.IncludeSublotDetails.SetValue(True)
+            Assert.True(ExcelGenerator.Create(loProject, loPaver, NewFolder(), loSettings))
+        End Using
+    End Sub
+
+    ''' <summary>thermal.log with sublots, differential alerts and the semivariogram on, analysed in the working group.</summary>
+    Private Shared Function AnalysePaverDrsTsi() As Project
+        Return AnalyseEmptyGroup("thermal.log", eMachineCategory.Paver,
                 Sub(aoPaver, aoFilter)
                     Dim loSpec As DataSpecTemperature = Nothing
                     aoPaver.AnalysisSettings.IncludeSublots.SetValue(True)
@@ -48,11 +59,47 @@ Partial Public Class ReportJobTests
                     Assert.True(aoPaver.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec))
                     loSpec.DifferentialThresholds.IsEnabled.SetValue(True)
                 End Sub)
-            Dim loPaver = loProject.MachineProjects(eMachineCategory.Paver)
-            Assert.True(loPaver.Analyses.Values.Single().HasDrsResults() AndAlso loPaver.Analyses.Values.Single().HasTsiResults())
-            Dim loSettings = Settings(eReportType.Excel, loProject, eCoverageType.Project, eDataSource.Temperature)
-            loSettings.IncludeSublotDetails.SetValue(True)
-            Assert.True(ExcelGenerator.Create(loProject, loPaver, NewFolder(), loSettings))
+    End Function
+
+    ''' <summary>
+    ''' The paver of ExcelDrsTsiOfEmptyGroup. Quality Control (QCSublotsVM) offers the differential chart when
+    ''' its sublot lookup finds differentials, which its chart (QualityControlCharts) then reads; the data-lot
+    ''' temperature page gets its TSI chart and its IC tab from its lookups. Both pages hold WPF types, which
+    ''' Mono lacks, so their lookups are made here as they make them.
+    ''' </summary>
+    <Fact>
+    Public Sub PaverQualityControlAndDataLotLookupsFindItsResults()
+        Using loProject = AnalysePaverDrsTsi()
+            Dim loAnalysis = loProject.MachineProjects(eMachineCategory.Paver).Analyses.Values.Single()
+            Dim loSublots = loAnalysis.Sublots.Values.Single()
+            Dim loResults As AnalysisResultsCollection = Nothing
+            If Not loSublots.TryGetAnalysis(eCoverageType.Large, eDataSource.TemperatureProbe, loResults) Then loSublots.TryGetAnalysis(eCoverageType.Sublot, eDataSource.TemperatureProbe, loResults)
+            Assert.Contains(loResults, Function(item) item.Differentials IsNot Nothing)
+            If Not loSublots.TryGetAnalysis(eCoverageType.eEntire, eDataSource.SurfaceTemperature, loResults) Then Assert.True(loSublots.TryGetAnalysis(eCoverageType.eDevice, eDataSource.SurfaceTemperature, loResults))
+            Assert.True(loSublots.TryGetAnalysis(eCoverageType.Temperature, eDataSource.All, loResults))
+            Assert.Contains(loResults, Function(item) item.TransverseSemivariogram IsNot Nothing)
+            Assert.NotNull(loAnalysis.OverallResults.GetItem(eCoverageType.PassCount, eDataSource.All))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' grid.csv (four all-pass cells along 3 m, CCV 20..50) analysed over its final coverage with 1 m sublots: the sublot
+    ''' summary (DetailsToTable, as AnalysisSublotsAllDataVM fills it) has its CCV column.
+    ''' </summary>
+    <Fact>
+    Public Sub RollerSublotSummaryHasItsCcvColumn()
+        Using loProject = AnalyseEmptyGroup("grid.csv", eMachineCategory.Compactor,
+                Sub(aoRoller, aoFilter)
+                    aoRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.FullCoverage})
+                    aoRoller.AnalysisSettings.Measurements.SetValues({eDataSource.CCV})
+                    aoRoller.AnalysisSettings.IncludeSublots.SetValue(True)
+                    aoRoller.AnalysisSettings.SublotLength.SetValue(1.0F, LORDATIX.Units.eUnit.Meter)
+                End Sub)
+            Dim loRoller = loProject.MachineProjects(eMachineCategory.Compactor)
+            Using loTable As New DataTable
+                Assert.True(SublotReports.DetailsToTable(loRoller, loRoller.Analyses.Values.Single().Sublots.Values.Single(), loTable, True))
+                Assert.Contains(loTable.Columns.Cast(Of DataColumn)(), Function(c) c.Caption.StartsWith(MachineProject.MeasurementToString(eDataSource.CCV), StringComparison.Ordinal))
+            End Using
         End Using
     End Sub
 
