@@ -38,7 +38,11 @@ namespace Norrilia.Readers
         // First-commit names of the WPF screens: the compactor's three analysis sources (Layers, Standards, Gridded),
         // the sublot page's lookups, and the paver's thermal profile, which is on its raw data.
         Layers = AllPasses, Standards = FinalCoverage, Gridded = IndividualPass, ProductionData = AllPasses, FinalDrivenData = FinalCoverage, PassData = IndividualPass, Computed = RawData,
+        // The sublot pages' keys, each page trying both: a compactor's sublot analyses (all passes), a paver's or dielectric profiler's (raw data).
+        Normal = AllPasses, SpotCoverage = RawData, eEntire = AllPasses, eDevice = RawData, Sublot = AllPasses, Large = RawData,
+        // The data-lot temperature page's TSI chart and IC tab: the paver's raw data, as DataLotReports reads it.
+        Temperature = RawData, PassCount = RawData,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        Sublot = 204, Large = 205, Temperature = 206, PassCount = 207, Combined = 211
+        Combined = 211
     }
 }

@@ -238,7 +238,9 @@ namespace Norrilia.Readers
         RowId = OriginalIndex, RowCoordinateX = RecordedEasting, RowCoordinateY = RecordedNorthing,
         // The unit of the map search's heat-loss curve (DataSearchVM): the mat temperature's.
         C_GPS = SurfaceTemperature,
+        // The mat temperature of the QC and data-lot temperature pages (QCSublotsVM, AnalysisDataLotTemperatureVM); the QC speed chart's speed.
+        All = SurfaceTemperature, TemperatureProbe = SurfaceTemperature, Machine = Speed,
         // Keys the WPF screens name (Norrilia.WPFContent); no reader produces them.
-        All = 900, CMVETR = 901, CMVOTMR = 902, CollectorCoverage = 904, Machine = 905, PassingEvents = 906, PaverCoverage = 907, RawVibe = 908, SpeedCodeCoverage = 909, TelvorixBigMeter = 910, TemperatureProbe = 911
+        CMVETR = 901, CMVOTMR = 902, CollectorCoverage = 904, PassingEvents = 906, PaverCoverage = 907, RawVibe = 908, SpeedCodeCoverage = 909, TelvorixBigMeter = 910
     }
 }
