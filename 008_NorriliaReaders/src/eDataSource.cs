@@ -181,7 +181,7 @@ namespace Norrilia.Readers
         IncrementalCmv1PercentChange = 172, IncrementalCmv2PercentChange = 173, InternalTemperature = 174, InternalTemperaturePercentChange = 175,
         LiftThickness = 179,
         MAT_TEMP = 184, MachineTemp = SurfaceTemperature /* the mat temperature the machine measures (heat loss, differentials) */, MoMo = 186, MoMoA0CalibrationPercentChange = 187, Moisture = 188,
-        OmegadPOT = 191, OverburdenThickness = 192, PathLength = 194,
+        OmegadPOT = 191, OverburdenThickness = 192, PathLength = Distance /* the distance along the lane (MachineDataView) */,
         PlaneA = 214, PlaneAPercentChange = 215, PlaneB = 216, RangeCalibrationOffset = 217, RangeCalibrationOffsetPercentChange = 218, RangeCalibrationSlope = 219,
         RangeCalibrationSlopePercentChange = 220, RawData = 221,
         Roller = 227, RotationCount = 228,

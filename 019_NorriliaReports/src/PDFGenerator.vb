@@ -1596,7 +1596,7 @@ Public NotInheritable Class PDFGenerator
 
                 ThermalProfileReports.InitializeThermalProfileChart(loChart)
                 ThermalProfileReports.DrawChart(loChart, loView, loResults, CurrentProject.DisplaySRS.PrimarySRS, CurrentMachineProject.CurrentUnits)
-                ThermalProfileReports.DrawThermalProfile(loChart, loView, CurrentMachineProject.DataLegends.ItemByType(eDataSource.ThermalProfile))
+                ThermalProfileReports.DrawThermalProfile(loChart, loView, CurrentMachineProject.DataLegends.ItemByType(eDataSource.ThermalProfileIndex))
 
                 ' Flushes pending dispatcher work so the series drawn above are rendered before
                 ' the chart is captured.

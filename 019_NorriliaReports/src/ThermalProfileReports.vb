@@ -42,7 +42,7 @@ Public NotInheritable Class ThermalProfileReports
         Dim fSnappedStart As Double = (fSegmentWidth * Math.Floor(afDistanceStart / fSegmentWidth))
         Dim fSnappedStop As Double = (fSegmentWidth * Math.Ceiling(afDistanceStop / fSegmentWidth))
         Dim oIndices As ArraySegment(Of Integer) = aoView.GetIndex(DataViewIndex.Filtered)
-        Dim oTemperature As (Single(), LORDATIX.Units.eUnit) = aoView.GetDataSingle(eDataSource.ThermalProfile)
+        Dim oTemperature As (Single(), LORDATIX.Units.eUnit) = aoView.GetDataSingle(eDataSource.ThermalProfileIndex)
         Dim oSensorIndices() As Byte = aoView.GetDataBytes(eDataSource.SensorIndex)
         Dim oDistances As (Single(), LORDATIX.Units.eUnit) = aoView.GetDataSingle(eDataSource.Distance)
 
@@ -51,9 +51,9 @@ Public NotInheritable Class ThermalProfileReports
             Dim oDistance As Single = oDistances.Item1(iValueIndex)
             If oDistance >= fSnappedStart AndAlso oDistance < fSnappedStop Then
                 Dim iPosition As Integer = CInt(Math.Floor((oDistance - fSnappedStart) / fSegmentWidth))
-                ' Sensor indices are 1-based in the data. Each must lie in 1..MaxSensorCount,
+                ' Sensor indices are 0-based in the data. Each must lie in 0..MaxSensorCount - 1,
                 ' or the array access throws.
-                oTemperatures(oSensorIndices(iValueIndex) - 1, iPosition).Add(oTemperature.Item1(iValueIndex))
+                oTemperatures(oSensorIndices(iValueIndex), iPosition).Add(oTemperature.Item1(iValueIndex))
             End If
         Next
 

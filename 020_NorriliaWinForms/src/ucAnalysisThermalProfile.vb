@@ -50,7 +50,7 @@ Friend NotInheritable Class ucAnalysisThermalProfile
                                                  DataView,
                                                  afMin,
                                                  afMax,
-                                                 CurrentMachine.DataLegends.ItemByType(eDataSource.ThermalProfile))
+                                                 CurrentMachine.DataLegends.ItemByType(eDataSource.ThermalProfileIndex))
     End Sub
 
     Private Sub chartDiagrams_ChartLoaded() Handles chartDiagrams.ChartLoaded
@@ -78,7 +78,7 @@ Friend NotInheritable Class ucAnalysisThermalProfile
             ' Flag the draw so size changes it causes do not restart the timer.
             DrawingChart = True
             If moResults IsNot Nothing Then
-                ThermalProfileReports.DrawThermalProfile(chartDiagrams.Chart, DataView, CurrentMachine.DataLegends.ItemByType(eDataSource.ThermalProfile))
+                ThermalProfileReports.DrawThermalProfile(chartDiagrams.Chart, DataView, CurrentMachine.DataLegends.ItemByType(eDataSource.ThermalProfileIndex))
             End If
             DrawingChart = False
 
@@ -128,8 +128,8 @@ Friend NotInheritable Class ucAnalysisThermalProfile
 
         ThermalProfileReports.DrawThermalProfile(chartDiagrams.Chart,
                                                  DataView,
-                                                 CurrentMachine.DataLegends.ItemByType(eDataSource.ThermalProfile))
-        chartDiagrams.ucLegend.UpdateLegend(CurrentMachine, eDataSource.ThermalProfile)
+                                                 CurrentMachine.DataLegends.ItemByType(eDataSource.ThermalProfileIndex))
+        chartDiagrams.ucLegend.UpdateLegend(CurrentMachine, eDataSource.ThermalProfileIndex)
 
     End Sub
 
@@ -199,15 +199,15 @@ Friend NotInheritable Class ucAnalysisThermalProfile
                 ' DrawChart runs before DrawThermalProfile here. The resize and legend handlers
                 ' call only DrawThermalProfile.
                 ThermalProfileReports.DrawChart(chartDiagrams.Chart, DataView, loResults.ThermalProfile, DisplaySRS, CurrentMachine.CurrentUnits)
-                ThermalProfileReports.DrawThermalProfile(chartDiagrams.Chart, DataView, CurrentMachine.DataLegends.ItemByType(eDataSource.ThermalProfile))
+                ThermalProfileReports.DrawThermalProfile(chartDiagrams.Chart, DataView, CurrentMachine.DataLegends.ItemByType(eDataSource.ThermalProfileIndex))
                 DrawingChart = False
 
             End If
 
             'Update the chart legend.
-            chartDiagrams.ucLegend.UpdateLegend(CurrentMachine, eDataSource.ThermalProfile)
+            chartDiagrams.ucLegend.UpdateLegend(CurrentMachine, eDataSource.ThermalProfileIndex)
 
-            chartDiagrams.ucLegend.UpdateLegend(CurrentMachine, eDataSource.ThermalProfile)
+            chartDiagrams.ucLegend.UpdateLegend(CurrentMachine, eDataSource.ThermalProfileIndex)
         End If
     End Sub
 

@@ -301,7 +301,7 @@ Public NotInheritable Class OptionsVM
         Model.AllowAnalytics = AllowAnalytics
         Model.DefaultProjectPath = DefaultProjectPath
         Model.UserName = UserName
-        Model.UpdateLogo(NewLogoPath)
+        If LogoChanged Then Model.UpdateLogo(NewLogoPath)
         
         FilterNamingVM.UpdateModel()
         
