@@ -155,6 +155,15 @@ namespace Norrilia
                 var attributionService = new AzureAttributionService(_azureMapClient);
                 attributionService.Key = _configuration["MapOptions:KeyValue"];
 
+                // The hosted WPF views need the one WPF Application (its dispatcher and the shared styles).
+                // Without WPF (Mono) the WinForms shell starts all the same.
+                try {
+                    CreateWpfApplication();
+                }
+                catch (Exception ex) {
+                    Instrumentation.AddException<Program>(ex);
+                }
+
                 // Create form logger
                 var logger = factory.CreateLogger<frmMain>();
                 form = new frmMain(new MapParentViewModelFactory(providerBuilder, attributionService), logger);
@@ -276,6 +285,21 @@ namespace Norrilia
             // Convert.FromBase64String throw, which stops startup before any handler is attached.
             _configuration["MapOptions:KeyValue"] = FromBase64(_configuration["MapOptions:KeyValue"]);
             _configuration["TelemetryOptions:KeyValue"] = FromBase64(_configuration["TelemetryOptions:KeyValue"]);
+        }
+
+        /// <summary>
+        /// Creates the WPF Application on this (the UI) thread if none exists: closing a WPF dialog
+        /// must not shut its dispatcher down, and views that do not merge Styles.xaml themselves
+        /// find its keys in the application's resources.
+        /// </summary>
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        private static void CreateWpfApplication()
+        {
+            if (System.Windows.Application.Current != null) return;
+            var application = new System.Windows.Application { ShutdownMode = System.Windows.ShutdownMode.OnExplicitShutdown };
+            application.Resources.MergedDictionaries.Add(new System.Windows.ResourceDictionary {
+                Source = new Uri("/Norrilia.WPFContent;component/Resources/Styles.xaml", UriKind.Relative)
+            });
         }
 
         private static string CreateUserId()
