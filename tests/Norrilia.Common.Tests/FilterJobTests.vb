@@ -1,3 +1,4 @@
+Imports System.Threading
 Imports LORDATIX.Units
 Imports Norrilia.Common
 Imports Norrilia.Readers
@@ -50,6 +51,44 @@ Partial Public Class ProjectTests
     Dim sFilterKey = oProject.FilterLibrary.Groups(sKey).DataFilterKey.GetValue()
     Dim oLimit = oPaver.FilterLibrary.DataFilters(sFilterKey).ItemAsSingle(eFilterVariable.SurfaceTemperature)
     Assert.Equal(180.0F, oLimit.MinValue.GetValue(eUnit.Fahrenheit))
+  End Sub
+
+  ''' <summary>
+  ''' paver-stop.csv: rows 0, 5.56, 11.1, 16.7 and 22.2 m along at 150, 149, 148, 147 and 146 degrees,
+  ''' the paver standing 4.5 minutes at 11.1 m. "Remove paver stops" leaves out 2 m before to 8 m
+  ''' after the stop (148 and 147); a 5-20 m distance filter in the data filter keeps 149, 148 and 147.
+  ''' </summary>
+  <Theory>
+  <InlineData(False, 3.0F, 146.0F, 150.0F)>
+  <InlineData(True, 3.0F, 147.0F, 149.0F)>
+  Public Sub PaverDistanceRangeIsLeftOutOrKept(abDataFilter As Boolean, afCount As Single, afMin As Single, afMax As Single)
+    Dim oProject = NewProjectWith("paver-stop.csv")
+    Dim oPaver = oProject.MachineProjects(eMachineCategory.Paver)
+    oPaver.AnalysisSettings.MinPaverStop.SetValue(2)
+    oPaver.AnalysisSettings.RemovePaverStops.SetValue(Not abDataFilter)
+    If abDataFilter Then
+      Dim oFilters As New FilterLibraryCollection(oProject.FilterLibrary)
+      oFilters.Add(oPaver.Category, oPaver.FilterLibrary)
+      Dim oFilter As New DataFilter()
+      oFilters.AddFilter(oFilter, oProject.MachineProjects)
+      ' A Distance item, as FilterCollection reads it from a filter library.
+      Dim oDistance As New DistanceFilter()
+      oDistance.MinValue.SetValue(5.0F)
+      oDistance.MaxValue.SetValue(20.0F)
+      oDistance.UseMinValue.SetValue(True)
+      oDistance.UseMaxValue.SetValue(True)
+      oPaver.FilterLibrary.DataFilters(oFilter.Key).Add(oDistance)
+      oPaver.FilterLibrary.DataFilters(oFilter.Key).RefreshApplicability(oPaver)
+      oProject.SelectedFilterGroup.DataFilterKey.SetValue(oFilter.Key)
+    End If
+    oProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+    oProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Paver)})
+
+    Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(oProject, CancellationToken.None).Status)
+
+    With Assert.Single(Assert.Single(oPaver.Analyses.Values).OverallResults).Statistics
+      Assert.Equal({afCount, afMin, afMax}, {.SampleSize.GetValue(), .Min.GetValue(), .Max.GetValue()})
+    End With
   End Sub
 
 End Class
