@@ -185,7 +185,7 @@ Public NotInheritable Class AlignmentMapSource
         Dim lafEastings As Double()
         Dim lafNorthings As Double()
 
-        Dim loResult As ArrayResult = Nothing
+        Dim loResult As New ArrayResult
 
         Dim loLine As Line
 
