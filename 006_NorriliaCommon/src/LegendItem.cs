@@ -88,8 +88,15 @@ namespace Norrilia.Common
         {
             // Reads only this element's subtree, so the outer reader is not advanced past it.
             XmlReader SubReader = reader.ReadSubtree();
-            while (SubReader.Read())
+            SubReader.Read();
+            while (!SubReader.EOF)
             {
+                if (SubReader.NodeType != XmlNodeType.Element)
+                {
+                    SubReader.Read();
+                    continue;
+                }
+
                 switch (SubReader.Name)
                 {
                     case "FillColor":
@@ -108,6 +115,7 @@ namespace Norrilia.Common
                         };
                         break;
                     default:
+                        SubReader.Read();
                         break;
                 }
             }
