@@ -236,6 +236,7 @@ namespace Norrilia.Common
       X.PropertyChanged += OnPropertyChanged;
       Name.PropertyChanged += OnPropertyChanged;
       PassNumber.PropertyChanged += OnPropertyChanged;
+      FilterGroupKey.PropertyChanged += OnPropertyChanged;
       TestGroupKey.PropertyChanged += OnPropertyChanged;
       StatusKey.PropertyChanged += OnPropertyChanged;
       AlignmentFileKey.PropertyChanged += OnPropertyChanged;
