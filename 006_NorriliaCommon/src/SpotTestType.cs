@@ -133,12 +133,14 @@ namespace Norrilia.Common
 		public void ReadXml( XmlReader reader )
 		{
 			bool endReached = false;
+			bool advanced = false;
 			// Read before moving on, because the attribute is only reachable while the reader is
 			// on the start element.
 			Key = reader.GetAttribute( "Key" );
-			while ( reader.Read() )
+			while ( advanced || reader.Read() )
 			{
 				string elementName = reader.Name;
+				XmlNodeType nodeType = reader.NodeType;
 				switch ( elementName )
 				{
 					case "Name":
@@ -199,6 +201,10 @@ namespace Norrilia.Common
 						}
 						break;
 				}
+
+				// ReadElementContentAs leaves the reader on the following node, which must not be
+				// skipped by the next Read.
+				advanced = reader.NodeType != nodeType || reader.Name != elementName;
 
 				if ( endReached )
 				{

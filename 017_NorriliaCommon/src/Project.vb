@@ -412,7 +412,7 @@ Public NotInheritable Class Project
     Using loStream As New FileStream(Path.Combine(mWorkingPath, csSpotTestsFile), FileMode.Create)
       SpotTests.Write(loStream)
     End Using
-    ' Indented and read back with whitespace, as Options.xml: SpotTestType.ReadXml relies on the whitespace between elements.
+    ' Indented, as Options.xml.
     Using loWriter = XmlWriter.Create(Path.Combine(mWorkingPath, csSpotTestTypesFile), loSettings)
       Dim loSerializer As New Serialization.XmlSerializer(GetType(SpotTestTypeCollection))
       loSerializer.Serialize(loWriter, SpotTestTypes)
