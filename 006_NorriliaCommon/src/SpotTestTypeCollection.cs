@@ -156,16 +156,20 @@ namespace Norrilia.Common
 			// exception during reading leaves them off.
 			Items.AllowNotifications = false;
 			Key = reader.GetAttribute( "Key" );
-			while ( reader.Read() )
+			bool advanced = false;
+			while ( advanced || reader.Read() )
 			{
+				advanced = false;
 				switch ( reader.Name )
 				{
 					case "Name":
 						Name = reader.ReadElementContentAsString();
+						advanced = true;
 						break;
 
 					case "Comments":
 						Comments = reader.ReadElementContentAsString();
+						advanced = true;
 						break;
 
 					case "SpotTestType":
