@@ -113,10 +113,6 @@ public class SpotTestTypesVM : ObservableObject
         new XmlSerializer(typeof(SpotTestTypeManager)).Serialize(loStream, aoManager);
     }
 
-    /// <summary>
-    /// Read through an XmlReader, which keeps the whitespace between elements that
-    /// SpotTestTypeManager.ReadXml steps over; the serializer's own stream reader drops it.
-    /// </summary>
     internal static SpotTestTypeManager Read(string asFile)
     {
         using var loStream = File.OpenRead(asFile);

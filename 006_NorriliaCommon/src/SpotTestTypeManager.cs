@@ -253,9 +253,9 @@ namespace Norrilia.Common
 				}
 				else
 				{
-					// Items.RemoveAt goes to the underlying list and skips the keyed removal path.
+					// RemoveAt also removes the set's key from the key lookup.
 					// Step back so that the shifted item is still visited.
-					Items.RemoveAt( index );
+					RemoveAt( index );
 					index--;
 				}
 			}
@@ -282,11 +282,12 @@ namespace Norrilia.Common
 		public void ReadXml( XmlReader reader )
 		{
 			XmlReader subtree = reader.ReadSubtree();
-			while ( subtree.Read() )
+			subtree.Read();
+			while ( !subtree.EOF )
 			{
 				// The subtree reader and the outer reader share position, so the outer reader's
 				// Name reflects the current node.
-				switch ( reader.Name )
+				switch ( subtree.NodeType == XmlNodeType.Element ? reader.Name : string.Empty )
 				{
 					case "DefaultKey":
 						DefaultKey = subtree.ReadElementContentAsString();
@@ -297,8 +298,15 @@ namespace Norrilia.Common
 						item.ReadXml( subtree );
 						Add( item );
 						break;
+
+					default:
+						subtree.Read();
+						break;
 				}
 			}
+
+			subtree.Close();
+			reader.Read();
 		}
 
 		public void WriteXml( XmlWriter writer )
