@@ -182,18 +182,22 @@ namespace Norrilia.Readers
         private async Task<bool> DownloadFile(Uri uri, string trackId, CancellationToken aCancelToken)
         {
             var returnValue = false;
+            string targetFile = null;
 
             try
             {
                 // This path must match the one built in SelectSources, or the download lands where
                 // the source does not look.
-                string targetFile = Path.Combine(_tempPath, trackId + ".tds");
+                targetFile = Path.Combine(_tempPath, trackId + ".tds");
 
                 // ResponseHeadersRead streams the body into the file instead of buffering it all
-                // in memory. The status code is not checked, so an error response body is also
-                // written to the file.
+                // in memory. An error status code ends the download before anything is written.
                 using (var response = await _downloadClient.GetAsync(uri, HttpCompletionOption.ResponseHeadersRead, aCancelToken))
                 {
+                    if (!response.IsSuccessStatusCode)
+                    {
+                        return false;
+                    }
                     using (var sourceStream = await response.Content.ReadAsStreamAsync())
                     {
                         using (var filestream = new FileStream(targetFile, FileMode.Create))
@@ -209,6 +213,16 @@ namespace Norrilia.Readers
             }
             catch
             {
+                try
+                {
+                    if (targetFile != null && File.Exists(targetFile))
+                    {
+                        File.Delete(targetFile);
+                    }
+                }
+                catch
+                {
+                }
             }
 
             return returnValue;
