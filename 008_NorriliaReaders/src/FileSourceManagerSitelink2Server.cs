@@ -112,12 +112,13 @@ namespace Norrilia.Readers
             // run first, or ReportZip is null.
             if (!File.Exists(aSource.WorkingFile))
             {
-                // Looks the entry up by file name with case ignored. A missing entry gives -1,
-                // which makes GetInputStream throw.
-                var index = ReportZip.FindEntry(aSource.FileName, true);
+                // Looks the entry up by its path below the extract folder with case ignored. A
+                // missing entry gives -1, which makes GetInputStream throw.
+                var index = ReportZip.FindEntry(aSource.FullPath.Substring(Path.Combine(TempPath, "sitelink2").Length + 1), true);
 
                 using (var inputStream = ReportZip.GetInputStream(index))
                 {
+                    Directory.CreateDirectory(Path.GetDirectoryName(aSource.FullPath));
                     using (var filestream = new FileStream(aSource.FullPath, FileMode.Create, FileAccess.Write))
                     {
                         inputStream.CopyTo(filestream);
@@ -147,7 +148,17 @@ namespace Norrilia.Readers
             try
             {
                 // Closes the previous archive first, so only one zip is ever open. Sources added
-                // from earlier zips stay in FileSources.
+                // from earlier zips stay in FileSources and are extracted before it is closed.
+                if (ReportZip != null)
+                {
+                    foreach (FileSource source in FileSources)
+                    {
+                        if (!File.Exists(source.WorkingFile))
+                        {
+                            RetrieveData(source, true, CancellationToken.None);
+                        }
+                    }
+                }
                 ReportZip?.Close();
                 ReportZip = null;
 
@@ -155,6 +166,11 @@ namespace Norrilia.Readers
 
                 foreach (ZipEntry item in ReportZip)
                 {
+                    if (!item.IsFile)
+                    {
+                        continue;
+                    }
+
                     string extractPath = Path.Combine(TempPath, "sitelink2");
                     Directory.CreateDirectory(extractPath);
 
