@@ -1,5 +1,6 @@
 using System;
 using System.Collections.ObjectModel;
+using System.Globalization;
 using System.Net;
 using System.Net.Http;
 using System.Threading;
@@ -29,7 +30,7 @@ namespace Norrilia.Readers.Pavelink
 
             // Both bounds are converted to UTC and sent to whole seconds with a literal Z;
             // fractional seconds are dropped.
-            var uri = $"thermalmappers/tracks?from={startDate.ToUniversalTime():yyyy-MM-ddTHH:mm:ss}Z&to={stopDate.ToUniversalTime():yyyy-MM-ddTHH:mm:ss}Z";
+            var uri = $"thermalmappers/tracks?from={startDate.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture)}Z&to={stopDate.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture)}Z";
 
             using (var message = new HttpRequestMessage(HttpMethod.Get, uri))
             {
