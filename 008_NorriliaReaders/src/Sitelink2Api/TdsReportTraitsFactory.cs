@@ -51,10 +51,9 @@ namespace Norrilia.Readers.Sitelink2Api {
 
         public static DateTimeOffset GetLastTime(DateTime date, NodaTime.DateTimeZone timeZone) {
             var sDate = NodaTime.LocalDate.FromDateTime(date);
-            var stop = timeZone.AtStartOfDay(sDate);
-            // Adds 24 hours to the start of day, not one calendar day, and steps back one tick. On
-            // a 23- or 25-hour DST day the result lands an hour off the true end of the day.
-            stop += NodaTime.Duration.FromDays(1);
+            var stop = timeZone.AtStartOfDay(sDate.PlusDays(1));
+            // Takes the start of the next calendar day and steps back one tick, so a 23- or
+            // 25-hour DST day still ends at its true end.
             stop -= NodaTime.Duration.FromTicks(1);
             return stop.ToDateTimeOffset();
         }
