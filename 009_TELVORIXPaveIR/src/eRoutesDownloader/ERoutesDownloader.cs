@@ -337,6 +337,10 @@ namespace TELVORIX.PaveIR.eRoutesDownloader
                 }
                 Thread.Sleep(100);
             }
+            if (streamResult.IsError)
+            {
+                throw new Exception("Could not write pave project to file", streamResult.Error);
+            }
         }
         
         /// <summary>
