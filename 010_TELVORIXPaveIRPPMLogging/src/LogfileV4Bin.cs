@@ -637,7 +637,7 @@ namespace TELVORIX.PaveIR.PPM.Logging
 				if (_IsMetric == true)
 				{
 					Result = LogfileV4Bin.PDLO_ModifyHeader(operatorName, paverID, roadwayID, startLocation, comment, asphaltMixType, (byte)this._Lift,
-																	(float)this._LayerThickness, (float)(this._PavingWidth), (Int16)(this._MinTemperature), (Int16)(this._MaxTemperature),
+																	(float)(this._LayerThickness / 100), (float)(this._PavingWidth), (Int16)(this._MinTemperature), (Int16)(this._MaxTemperature),
 																	(float)(this._SensorDistance), (float)(this._MeasureHeight), 5.71f);
 				}
 				else
