@@ -947,12 +947,12 @@ namespace TELVORIX.PaveIR.PPM.Logging
                     sb.Append(LogfileV4Bin.s_ValueSeperator);
                     sb.Append(m_WeatherSnapshots[i].TimeStamp.ToLocalTime().ToString());
                     sb.Append(LogfileV4Bin.s_ValueSeperator);
-                    // 0.0328084 converts cm to ft, so 1000 cm gives about 32.8 ft.
-                    sb.Append(units.ConvertHighDistanceToCurrent(m_WeatherSnapshots[i].Distance * 0.0328084));
+                    // Distance is stored in cm. The converter turns metres into feet, so 1000 cm gives about 32.8 ft.
+                    sb.Append(units.ConvertHighDistanceToCurrent(m_WeatherSnapshots[i].Distance * 0.01));
                     sb.Append(LogfileV4Bin.s_ValueSeperator);
                     sb.Append(m_WeatherSnapshots[i].GPSPosition);
                     sb.Append(LogfileV4Bin.s_ValueSeperator);
-                    sb.Append(units.ConvertDegreesToCurrent((m_WeatherSnapshots[i].AirTemperature * 0.1)*1.8 + 32));  // air temperature is °C * 10. Convert to Fahrenheit.
+                    sb.Append(units.ConvertDegreesToCurrent(m_WeatherSnapshots[i].AirTemperature * 0.1));  // air temperature is °C * 10. Convert to Fahrenheit.
                     sb.Append(LogfileV4Bin.s_ValueSeperator);
                     sb.Append(m_WeatherSnapshots[i].AirPressure);
                     sb.Append(LogfileV4Bin.s_ValueSeperator);
