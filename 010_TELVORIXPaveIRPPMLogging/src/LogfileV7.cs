@@ -56,7 +56,7 @@ namespace TELVORIX.PaveIR.PPM.Logging {
 					this.PaveEvents.Add(paveEvent);
 				} else if(sertype is SerTypes.WeatherData) {
 					m_WeatherSnapshots_Original.Add(sertype as SerTypes.WeatherData);
-					SerTypes.WeatherData weatherData = sertype as SerTypes.WeatherData;
+					SerTypes.WeatherData weatherData = (sertype as SerTypes.WeatherData).Clone() as SerTypes.WeatherData;
 					// Scales the stored distance by the correction factor, and the Int32 cast
 					// truncates toward zero. For example, 1000 * 0.985 = 985.0 gives 985, and 999
 					// * 0.5 = 499.5 gives 499.
@@ -64,7 +64,8 @@ namespace TELVORIX.PaveIR.PPM.Logging {
 					this.WeatherSnapshots.Add(weatherData);
 				} else if(sertype is SerTypes.SingleIRSpot) {
 					m_SingleIRSpots_Original.Add(sertype as SerTypes.SingleIRSpot);
-					SerTypes.SingleIRSpot singleIRSpot = sertype as SerTypes.SingleIRSpot;
+					SerTypes.SingleIRSpot singleIRSpot = (sertype as SerTypes.SingleIRSpot).Clone() as SerTypes.SingleIRSpot;
+					singleIRSpot.GPSPosition = (sertype as SerTypes.SingleIRSpot).GPSPosition;
 					// Same scaling and truncation as for weather data.
 					singleIRSpot.Distance = (Int32)(singleIRSpot.Distance * this.DistanceCorrectionFactor);
 					this.SingleIRSpots.Add(singleIRSpot);
@@ -97,12 +98,13 @@ namespace TELVORIX.PaveIR.PPM.Logging {
 					this.PaveEvents.Add(paveEvent);
 				} else if(sertype is SerTypes.WeatherData) {
 					m_WeatherSnapshots_Original.Add(sertype as SerTypes.WeatherData);
-					SerTypes.WeatherData weatherData = sertype as SerTypes.WeatherData;
+					SerTypes.WeatherData weatherData = (sertype as SerTypes.WeatherData).Clone() as SerTypes.WeatherData;
 					weatherData.Distance = (Int32)(weatherData.Distance * this.DistanceCorrectionFactor);
 					this.WeatherSnapshots.Add(weatherData);
 				} else if(sertype is SerTypes.SingleIRSpot) {
 					m_SingleIRSpots_Original.Add(sertype as SerTypes.SingleIRSpot);
-					SerTypes.SingleIRSpot singleIRSpot = sertype as SerTypes.SingleIRSpot;
+					SerTypes.SingleIRSpot singleIRSpot = (sertype as SerTypes.SingleIRSpot).Clone() as SerTypes.SingleIRSpot;
+					singleIRSpot.GPSPosition = (sertype as SerTypes.SingleIRSpot).GPSPosition;
 					singleIRSpot.Distance = (Int32)(singleIRSpot.Distance * this.DistanceCorrectionFactor);
 					this.SingleIRSpots.Add(singleIRSpot);
 				}
