@@ -181,7 +181,7 @@ namespace TELVORIX.PaveIR.PPM.Logging {
             str.AppendLine("\"timeZoneId\":\"" + this.TimeZoneID + "\",");
             str.AppendLine("\"uniqueId\":\"" + this.UniqueID.ToString() + "\",");
             str.AppendLine("\"minds\":" + this.UseMINDSUpload.ToString() + ",");
-            str.AppendLine("\"version\":" + Version.ToString() + ",");
+            str.AppendLine("\"version\":" + Version.ToString());
             str.AppendLine("}");
             return str.ToString();
         }
@@ -214,7 +214,7 @@ namespace TELVORIX.PaveIR.PPM.Logging {
                 }
                 str.Append("\"spots\":[" + spots + "],");
                 str.Append("\"ts\":" + data.TimeStamp + ",");
-                str.Append("\"dt\":" + data.UtcDateTime + ",");
+                str.Append("\"dt\":" + data.UtcDateTime);
                 str.AppendLine("}");
             }
             str.Append("]");
