@@ -173,7 +173,7 @@ namespace TELVORIX.PaveIR.PPM.Logging
         #region IComparable Members
 
         /// <summary>
-        /// The distance difference is truncated to int, so rows less than 1 apart compare as equal.
+        /// Rows are ordered by distance.
         /// </summary>
         public int CompareTo(object obj)
         {
@@ -181,7 +181,7 @@ namespace TELVORIX.PaveIR.PPM.Logging
                  throw new ArgumentException("Object of type SampleRow expected");
 
              SampleRow row = obj as SampleRow;
-             return( (int)(this.Distance - row.Distance) );
+             return this.Distance.CompareTo(row.Distance);
         }
 
         #endregion
