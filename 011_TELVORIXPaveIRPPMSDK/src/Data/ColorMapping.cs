@@ -117,9 +117,9 @@ namespace TELVORIX.PaveIR.PPM.SDK.Data
                 return Color.White;
             }
 
-            // Tenths of a degree above the minimum; the index is counted from the unrounded
-            // minimum while the table starts at its floor.
-            int colorIndex = (int)((temp - minTemperature) * 10);
+            // Tenths of a degree above the minimum; the index is counted from the floored
+            // minimum, where the table starts.
+            int colorIndex = (int)((temp - Math.Floor(minTemperature)) * 10);
             Color color = colorMap[colorIndex];
             if (grayScale)
             {
@@ -152,7 +152,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Data
 
             // Same index rule as getColorForValue, read from the cached ARGB tables instead of
             // building a Color.
-            int colorIndex = (int)((temp - minTemperature) * 10);
+            int colorIndex = (int)((temp - Math.Floor(minTemperature)) * 10);
             if (grayScale)
                 return colorMapARGBGrayScale[colorIndex];
             else
