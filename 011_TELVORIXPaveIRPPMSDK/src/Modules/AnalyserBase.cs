@@ -100,9 +100,15 @@ namespace TELVORIX.PaveIR.PPM.SDK.Modules {
 
     private void doActualWork() 
     {
-      // If processData throws, busy stays true, and all later DoWork calls are then ignored.
-      this.workResult = this.processData(dataAccess, args);
-      this.busy = false;
+      // If processData throws, busy is still reset, so later DoWork calls are accepted.
+      try
+      {
+        this.workResult = this.processData(dataAccess, args);
+      }
+      finally
+      {
+        this.busy = false;
+      }
     }
 
     protected double[] smoothValues ( double[] rawValues )
