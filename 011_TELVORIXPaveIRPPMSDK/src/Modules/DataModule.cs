@@ -167,7 +167,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Modules
         {
             // The given list is kept as it is, not copied, so later changes by the caller show up
             // in Diagrams.
-            this.diagrams = diagrams;
+            this.diagrams = diagrams ?? this.diagrams;
             if (diagrams != null)
             {
                 foreach (DiagramBase<ModuleData> i in diagrams)
@@ -200,6 +200,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Modules
 
         IDataAccess dataAccess;
         object[] analysisParameters;
+        int analysisRunning;
 
         /// <summary>
         /// triggers the analysis of this module in a background thread. OnAnalysisFinished is raised when analysis completes
@@ -212,7 +213,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Modules
             {
                 return;
             }
-            if (analyser.IsBusy)
+            if (analyser.IsBusy || Interlocked.CompareExchange(ref analysisRunning, 1, 0) != 0)
             {
                 return;
             }
@@ -243,8 +244,10 @@ namespace TELVORIX.PaveIR.PPM.SDK.Modules
         {
             if (analyser.IsBusy)
             {
+                Interlocked.Exchange(ref analysisRunning, 0);
                 return;
             }
+            bool valid = true;
             
             // Exceptions from DoWork are caught, because an unhandled exception on this thread
             // would end the whole process.
@@ -255,11 +258,15 @@ namespace TELVORIX.PaveIR.PPM.SDK.Modules
             catch (System.Exception ex)
             {
                 System.Console.WriteLine(ex.Message + ": " + ex.StackTrace);
+                valid = false;
             }
+            ModuleData result = (ModuleData)analyser.Result;
+            IDataAccess finishedData = dataAccess;
+            Interlocked.Exchange(ref analysisRunning, 0);
             // Raised on the worker thread, so UI handlers must marshal to their own thread.
             if (OnAnalysisFinishedHandler != null)
             {
-                OnAnalysisFinishedHandler((ModuleData)analyser.Result, true, dataAccess);
+                OnAnalysisFinishedHandler(result, valid, finishedData);
             }
         }
 
