@@ -59,10 +59,11 @@ namespace TELVORIX.PaveIR.PPM.SDK.Profile
 				if (minimumProfileLength < 0)
 				{
 					minimumProfileLength = 3;
-					// TryParse writes 0 to the output on failure, so a missing or malformed
-					// "MinLogDistanceOnDisplay" leaves the minimum at 0 and not at the default of
-					// 3 set above.
-					double.TryParse(ConfigurationManager.AppSettings["MinLogDistanceOnDisplay"], out minimumProfileLength);
+					// A missing or malformed "MinLogDistanceOnDisplay" keeps the default of 3 set
+					// above.
+					double configuredLength;
+					if (double.TryParse(ConfigurationManager.AppSettings["MinLogDistanceOnDisplay"], out configuredLength))
+						minimumProfileLength = configuredLength;
 				}
 
 				return minimumProfileLength;
@@ -260,10 +261,9 @@ namespace TELVORIX.PaveIR.PPM.SDK.Profile
         return row;
       }
 
-      // _DataIndexStart is an index into the whole logfile, while rows holds only the visible
-      // slice, so a non-zero start shifts this index past the slice and the bounds checks below
-      // clamp it to the last row.
-      var index = _DataIndexStart + (int)(_DataIndexCount * locationFactor);
+      // rows holds only the visible slice, so the index is relative to its first row and the
+      // bounds checks below clamp it to the slice.
+      var index = (int)(_DataIndexCount * locationFactor);
       if (index >= rows.Count)
       {
         return rows.Last();
