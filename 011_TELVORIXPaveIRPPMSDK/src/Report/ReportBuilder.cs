@@ -135,6 +135,20 @@ namespace TELVORIX.PaveIR.PPM.SDK.Report
                 // All segments share the source chart's captions and limits objects, so changing
                 // one changes them all.
                 segment.limits = chart.limits;
+                foreach (var series in chart.series)
+                {
+                    var segmentSeries = new ChartElementSeries();
+                    segmentSeries.color = series.color;
+                    segmentSeries.name = series.name;
+                    foreach (var point in series.point)
+                    {
+                        if (point.x >= xOffset && (point.x < maxSegmentDistance || maxSegmentDistance >= maxValue))
+                        {
+                            segmentSeries.point.Add(point);
+                        }
+                    }
+                    segment.series.Add(segmentSeries);
+                }
                 segments.Add(segment);                
 
                 xOffset += segmentLength;
