@@ -66,7 +66,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Report {
                 System.Xml.XmlWriter xmlWriter = System.Xml.XmlWriter.Create(memoryStream, xmlWriterSettings);
                 Serializer.Serialize(xmlWriter, this);
                 memoryStream.Seek(0, System.IO.SeekOrigin.Begin);
-                streamReader = new System.IO.StreamReader(memoryStream);
+                streamReader = new System.IO.StreamReader(memoryStream, encoding);
                 return streamReader.ReadToEnd();
             }
             finally {
@@ -156,7 +156,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Report {
             System.IO.StreamWriter streamWriter = null;
             try {
                 string xmlString = Serialize(encoding);
-                streamWriter = new System.IO.StreamWriter(fileName, false, System.Text.Encoding.UTF8);
+                streamWriter = new System.IO.StreamWriter(fileName, false, encoding);
                 streamWriter.WriteLine(xmlString);
                 streamWriter.Close();
             }
@@ -316,7 +316,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Report {
                 System.Xml.XmlWriter xmlWriter = System.Xml.XmlWriter.Create(memoryStream, xmlWriterSettings);
                 Serializer.Serialize(xmlWriter, this);
                 memoryStream.Seek(0, System.IO.SeekOrigin.Begin);
-                streamReader = new System.IO.StreamReader(memoryStream);
+                streamReader = new System.IO.StreamReader(memoryStream, encoding);
                 return streamReader.ReadToEnd();
             }
             finally {
@@ -405,7 +405,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Report {
             System.IO.StreamWriter streamWriter = null;
             try {
                 string xmlString = Serialize(encoding);
-                streamWriter = new System.IO.StreamWriter(fileName, false, System.Text.Encoding.UTF8);
+                streamWriter = new System.IO.StreamWriter(fileName, false, encoding);
                 streamWriter.WriteLine(xmlString);
                 streamWriter.Close();
             }
