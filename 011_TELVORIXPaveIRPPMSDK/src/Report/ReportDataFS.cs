@@ -35,7 +35,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Report
         public override void SaveToFile(string fileName, Encoding encoding)
         {
             // Passing false overwrites an existing file instead of appending to it.
-            using (StreamWriter sw = new StreamWriter(fileName, false, Encoding.UTF8))
+            using (StreamWriter sw = new StreamWriter(fileName, false, encoding))
             {
                 XmlWriterSettings settings = new XmlWriterSettings();
                 settings.Encoding = encoding;
