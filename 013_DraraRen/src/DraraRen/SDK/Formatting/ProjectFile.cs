@@ -291,6 +291,7 @@ namespace DraraRen.SDK.Formatting
 				if (apState != null)
 				{
 					apState.Status.SetOperationException(ex);
+					apState.ProgressCallback(apState.Status);
 				}
 			}
 		}
@@ -401,11 +402,18 @@ namespace DraraRen.SDK.Formatting
 
 			long lRowCounter = 0;
 
-			// Writing the header recreates the file, and this call sits outside the try, so its
-			// errors reach the caller or the pool thread.
-			WriteProjectMetaInfo(m_Filename, m_ProjectSettings);
+			// Writing the header recreates the file. In the synchronous write its errors reach the
+			// caller; on the pool thread they are reported through the callback like record errors.
+			if (apState == null)
+			{
+				WriteProjectMetaInfo(m_Filename, m_ProjectSettings);
+			}
 			try
 			{
+				if (apState != null)
+				{
+					WriteProjectMetaInfo(m_Filename, m_ProjectSettings);
+				}
 				// Records are appended after the 100000-byte header in a fixed order: thermal,
 				// weather, single spots, events, V2 events, thickness.
 				using (FileStream fs = new FileStream(m_Filename, FileMode.Append, FileAccess.Write))
@@ -531,6 +539,7 @@ namespace DraraRen.SDK.Formatting
 				if (apState != null)
 				{
 					apState.Status.SetOperationException(ex);
+					apState.ProgressCallback(apState.Status);
 				}
 			}
 		}
