@@ -6,7 +6,7 @@ namespace DraraRen.SDK.Logging
     {
         private string m_FileName;
         private List<ThermalRowEntry> m_ThermalData;
-        private byte[] m_ByteArray = new byte[100];
+        private byte[] m_ByteArray = new byte[byte.MaxValue * sizeof(System.Int16)];
         internal DataCache(string filename)
         {
             m_FileName = filename;
