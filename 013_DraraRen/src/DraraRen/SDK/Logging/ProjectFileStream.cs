@@ -337,16 +337,19 @@ namespace DraraRen.SDK.Logging
               bfWriter = CreateFormatterForData(fs);
             }
 
-            while (m_ObjectsReadyToWrite.Count > 0)
+            lock (m_ObjectsReadyToWrite)
             {
-              // Pop the data object that wants to be written to disk.
-              object obj = m_ObjectsReadyToWrite.Dequeue();
+              while (m_ObjectsReadyToWrite.Count > 0)
+              {
+                // Pop the data object that wants to be written to disk.
+                object obj = m_ObjectsReadyToWrite.Dequeue();
 
-              bfWriter.Serialize(obj);
+                bfWriter.Serialize(obj);
 
-              // Once the file grows past the settings area it is marked as holding data, which
-              // enables the checksum read on the next tick.
-              if (fs.Position > c_ProjectSettingsMaxSize) m_ContainsData = true;
+                // Once the file grows past the settings area it is marked as holding data, which
+                // enables the checksum read on the next tick.
+                if (fs.Position > c_ProjectSettingsMaxSize) m_ContainsData = true;
+              }
             }
           }
         }
@@ -357,6 +360,12 @@ namespace DraraRen.SDK.Logging
       catch (Exception ex)
       {
         m_Logger.ErrorException("Handle_WriteTimer_Tick failed. FileName='" + m_FileName + "'", ex);
+
+        lock (m_ObjectsReadyToWrite)
+        {
+          if (m_IsOpen && m_WriteTimer != null)
+            m_WriteTimer.Change(m_WriteInterval, m_WriteInterval);
+        }
       }
     }
 
@@ -649,14 +658,17 @@ namespace DraraRen.SDK.Logging
       if (dataObject == null)
         return;
 
-      m_ObjectsReadyToWrite.Enqueue(dataObject);
+      lock (m_ObjectsReadyToWrite)
+      {
+        m_ObjectsReadyToWrite.Enqueue(dataObject);
 
-      if (m_WriteTimer != null)
-        return;
+        if (m_WriteTimer != null)
+          return;
 
-      // The timer is created lazily on the first queued object.
-      m_WriteTimer = new Timer(Handle_WriteTimer_Tick, null,
-        m_WriteInterval, m_WriteInterval);
+        // The timer is created lazily on the first queued object.
+        m_WriteTimer = new Timer(Handle_WriteTimer_Tick, null,
+          m_WriteInterval, m_WriteInterval);
+      }
     }
 
     /// <summary>
