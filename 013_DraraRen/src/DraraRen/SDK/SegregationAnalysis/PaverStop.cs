@@ -11,8 +11,7 @@ namespace DraraRen.SDK.SegregationAnalysis
     #region Construction and Destruction
 
     /// <summary>
-    /// Distance is in meters per the property comment, yet the detector compares it to centimeter
-    /// distances.
+    /// Distance is in meters; the detector converts it to centimeters.
     /// </summary>
     public PaverStop(decimal distance, TimeSpan duration)
     {

@@ -69,13 +69,13 @@ namespace DraraRen.SDK.SegregationAnalysis
     /// <returns></returns>
     private ERelationToPaverStop GetRelationToPaverStop(PaverStop paverStop, int distance)
     {
-      // Stop distance is truncated to an integer before the margins are applied. Example: a stop
-      // at 500 with margins 100 and 200 covers 400 to 700 inclusive.
-      int stopWithDistanceBefore = (int) paverStop.Distance - m_distanceBefore;
+      // Stop distance is converted from m to cm and truncated to an integer before the margins are
+      // applied. Example: a stop at 5 m with margins 100 and 200 covers 400 to 700 cm inclusive.
+      int stopWithDistanceBefore = (int) (paverStop.Distance * 100) - m_distanceBefore;
       if (distance < stopWithDistanceBefore)
         return ERelationToPaverStop.Before;
 
-      int stopWithDistanceAfter = (int) paverStop.Distance + m_distanceAfter;
+      int stopWithDistanceAfter = (int) (paverStop.Distance * 100) + m_distanceAfter;
       if (stopWithDistanceAfter < distance)
         return ERelationToPaverStop.After;
 
