@@ -166,9 +166,13 @@ namespace DraraRen.SDK.SegregationAnalysis
 					m_SegmentEvalDistance = (int)(row.Distance + IgnoreBeforePaverStop);
 					// start new segment 
 					m_RasteredRows = new List<ThermalRow>(512);
-					// The next segment starts exactly where this one ended, whatever the row
-					// distance, so segments never drift.
-					m_SegmentEnd_cm += m_ProfileLength_cm;
+					// The segment end moves by whole segment lengths, whatever the row distance,
+					// so segments never drift; after a gap it moves past the next expected row.
+					do
+					{
+						m_SegmentEnd_cm += m_ProfileLength_cm;
+					}
+					while (m_ProfileLength_cm > 0 && m_SegmentEnd_cm <= m_NextExpectedRowDistance_cm);
 				}
 			}
 			else
@@ -529,8 +533,8 @@ namespace DraraRen.SDK.SegregationAnalysis
 			// Create auto left/ autoright join.
 			m_AutoJoint = true;
 			// Auto joint is on only when no sensor is marked off the mat; SensorsOffMat null
-			// throws here.
-			for (int i = 0; i < projectSettings.SensorsOffMat.Length; i++)
+			// leaves it on.
+			for (int i = 0; projectSettings.SensorsOffMat != null && i < projectSettings.SensorsOffMat.Length; i++)
 			{
 				if (projectSettings.SensorsOffMat[i])
 				{
