@@ -30,6 +30,8 @@ namespace SerTypes
 		public GPSPositionPrecise(int latitude, int longitude)
 			: base(latitude, longitude)
 		{
+			m_GPSLatitudePrecise = latitude / 100000.0;
+			m_GPSLongitudePrecise = longitude / 100000.0;
 		}
 
 		/// <summary>
@@ -41,6 +43,8 @@ namespace SerTypes
 		public GPSPositionPrecise(int latitude, int longitude, int altitude)
 			: base(latitude, longitude, altitude)
 		{
+			m_GPSLatitudePrecise = latitude / 100000.0;
+			m_GPSLongitudePrecise = longitude / 100000.0;
 		}
 
 		/// <summary>
