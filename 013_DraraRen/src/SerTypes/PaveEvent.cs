@@ -86,9 +86,9 @@ namespace SerTypes
 					// The enum is written as a 32-bit integer, so its numeric values must stay
 					// stable.
 					bw.Write((Int32)m_EventNr);
-					// A null text makes BinaryWriter throw, and the constructors without text
-					// leave it null.
-					bw.Write(m_Text);
+					// The constructors without text leave it null, which is written as an empty
+					// string.
+					bw.Write(m_Text ?? string.Empty);
 				}
 				return ms.ToArray();
 			}
