@@ -154,13 +154,13 @@ namespace SerTypes
 				// byte.
 				bw.Write(m_TimeZoneBias);
 				bw.Write(m_LayerThickness2);
-				bw.Write(m_JobID);
-				bw.Write(m_CrewID);
-				bw.Write(m_TimeZoneID);
+				bw.Write(m_JobID ?? String.Empty);
+				bw.Write(m_CrewID ?? String.Empty);
+				bw.Write(m_TimeZoneID ?? String.Empty);
 				bw.Write(m_QualityModerate);
 				bw.Write(m_QualityNoSegregation);
-				bw.Write(m_ReportName);
-				bw.Write(m_GeneratedBy);
+				bw.Write(m_ReportName ?? String.Empty);
+				bw.Write(m_GeneratedBy ?? String.Empty);
 
 				if (m_SensorInfos == null) 
 				{
