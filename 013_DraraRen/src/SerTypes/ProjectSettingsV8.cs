@@ -62,14 +62,18 @@ namespace SerTypes
 
 		/// <summary>
 		/// Copies field by field; SingleSensorInfos is assigned by reference, so the clone shares
-		/// that array and its items with the source. DeviceID, PaverID, RowSpace and the thermal
-		/// SensorInfos are not copied here.
+		/// that array and its items with the source. The thermal SensorInfos array is shared the
+		/// same way.
 		/// </summary>
 		public override object Clone()
 		{
 			ProjectSettingsV8 obj = new ProjectSettingsV8();
 			obj.UniqueID = UniqueID;
 			obj.Comment = Comment;
+			obj.DeviceID = DeviceID;
+			obj.PaverID = PaverID;
+			obj.RowSpace = RowSpace;
+			obj.SensorInfos = SensorInfos;
 			obj.CreationDate = CreationDate;
 			obj.DistanceCorrectionFactor = DistanceCorrectionFactor;
 			obj.LayerThickness = LayerThickness;
