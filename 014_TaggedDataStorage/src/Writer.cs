@@ -342,7 +342,7 @@ namespace TaggedDataStorage
             int byteCount = aoData.Length * 2;
             for (int i = 0; i < aoData.Length; i++)
             {
-                byteCount += this._utf8Encoding.GetByteCount(aoData[i]);
+                byteCount += aoData[i] == null ? 0 : this._utf8Encoding.GetByteCount(aoData[i]);
             }
 
             this._binaryWriter.Write(byteCount);

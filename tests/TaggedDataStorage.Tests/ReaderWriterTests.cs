@@ -93,4 +93,22 @@ public class ReaderWriterTests
             Assert.Throws<InvalidDataException>(() => r.ReadInformation());
         }
     }
+
+    [Fact]
+    public void NullStringInArrayReadsBackEmpty()
+    {
+        var ms = new MemoryStream();
+        using (var w = new Writer(ms, true))
+        {
+            w.WriteDataBlock("names", 4, new[] { "ab", null });
+        }
+        using (var r = new Reader(new MemoryStream(ms.ToArray())))
+        {
+            var info = r.ReadInformation();
+            var end = r.BaseStream.Position + info.DataByteLength;
+            Assert.Equal("ab", r.ReadDataString());
+            Assert.Equal("", r.ReadDataString());
+            Assert.Equal(end, r.BaseStream.Position);
+        }
+    }
 }
