@@ -77,9 +77,9 @@ namespace LORDATIX
 				// Make sure that the folder exists so that we can save to it.
 				string folder = Path.GetDirectoryName(asFile);
 				// GetDirectoryName returns an empty string for a bare file name, and
-				// Directory.CreateDirectory throws on that. This constructor has no try block, so
-				// such an exception reaches the caller.
-				if (!Directory.Exists(folder))
+				// Directory.CreateDirectory throws on that, so an empty folder (the current
+				// directory) is not created.
+				if (!string.IsNullOrEmpty(folder) && !Directory.Exists(folder))
 				{
 					Directory.CreateDirectory(folder);
 				}
