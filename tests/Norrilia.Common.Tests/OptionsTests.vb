@@ -36,6 +36,42 @@ Public Class OptionsTests
   End Sub
 
   ''' <summary>
+  ''' Spot test type sets, with comments and a type's legend, come back from an Options.xml that holds no
+  ''' whitespace between its elements.
+  ''' </summary>
+  <Fact>
+  Public Sub SpotTestTypesAreReadBackFromCompactOptions()
+    Dim oOptions = Workspace.Options
+    Dim oSaved = oOptions.SpotTestTypes
+    Try
+      Dim oTypes As New SpotTestTypeManager()
+      oTypes.CreateDefaults()
+      oTypes(0).Comments = "Lab values"
+      Dim oDensity = oTypes(1).Items(SpotTestTypeID.Density)
+      oDensity.LegendItems.Add(New LegendItem With {.FillColor = Color.Red, .Threshold = 2.5F, .StartComparison = eComparison.LessThan})
+      oOptions.SpotTestTypes = oTypes
+      oOptions.Save()
+      Dim sFile = Path.Combine(Workspace.LocalAppDataPath, "Options.xml")
+      Dim oDocument As New Xml.XmlDocument()
+      oDocument.Load(sFile)
+      Using oWriter = Xml.XmlWriter.Create(sFile, New Xml.XmlWriterSettings With {.Encoding = System.Text.Encoding.Unicode})
+        oDocument.Save(oWriter)
+      End Using
+
+      Dim oRead As Options = Nothing
+      Options.LoadOptions(oRead)
+      Assert.Equal(oTypes.DefaultKey, oRead.SpotTestTypes.DefaultKey)
+      Assert.Equal(oTypes.Select(Function(s) s.Key & s.Name & s.Comments & s.Items.Count), oRead.SpotTestTypes.Select(Function(s) s.Key & s.Name & s.Comments & s.Items.Count))
+      Dim oReadDensity = oRead.SpotTestTypes(1).Items(SpotTestTypeID.Density)
+      Assert.Equal(oDensity.ShortName & oDensity.PredefinedUnit.ToString(), oReadDensity.ShortName & oReadDensity.PredefinedUnit.ToString())
+      Dim oItem = Assert.Single(oReadDensity.LegendItems)
+      Assert.Equal((Color.Red.ToArgb(), 2.5F, eComparison.LessThan), (oItem.FillColor.ToArgb(), oItem.Threshold, oItem.StartComparison))
+    Finally
+      oOptions.SpotTestTypes = oSaved
+    End Try
+  End Sub
+
+  ''' <summary>
   ''' A compactor's pass legend, customised as LegendV applies the dialog, comes back from the saved
   ''' project, from a legend file imported as LegendDefaultsVM does, and, saved as the default
   ''' Legends.xml, in the next project's compactor.
