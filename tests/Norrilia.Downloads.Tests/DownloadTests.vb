@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Security
 Imports System.ServiceModel
@@ -303,6 +304,26 @@ Public Class DownloadTests
                     oManager.SelectSources(oList.Tracks.Select(Function(t) t.TrackUuid).ToList())
                     AssertImported(oProject, oProject.AddFiles(oManager, Init(), CancellationToken.None))
                 End Using
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function PavelinkListsTracksInAFinnishCulture() As Task
+        WriteTds("t-1.tds", New Date(2024, 5, 6, 10, 0, 0))
+        Dim oCulture As CultureInfo = CultureInfo.CurrentCulture
+        Using oServer As New PavelinkServerStub(mServed, "production", "fleet", "secret")
+            Pavelink.ClientFactory.BaseUriSetting = oServer.BaseUrl
+            Using oClient As Pavelink.Client = New Pavelink.ClientFactory().CreateClient("fleet", Secure("secret"))
+                ' Finnish writes times as 10.00.00.
+                CultureInfo.CurrentCulture = New CultureInfo("fi-FI")
+                Try
+                    Dim oList = Await New Pavelink.TrackListService(oClient).GetList(sFrom, sTo, CancellationToken.None)
+                    Assert.Equal(Pavelink.TrackListResultCode.Ok, oList.ResultCode)
+                    Assert.Equal({"t-1"}, oList.Tracks.Select(Function(t) t.TrackUuid))
+                Finally
+                    CultureInfo.CurrentCulture = oCulture
+                End Try
             End Using
         End Using
     End Function
