@@ -1,7 +1,7 @@
 // Stand-in for the Pavelink service, https://pavelink.topcon.io/v1/{environment}/: the
 // client-credentials token (with refresh), the thermal-mapper track list, the TDS file list and
 // the plain downloads it points to. Each <trackUUID>.tds of the sample folder is one track,
-// starting and ending at the file's write time.
+// starting and ending at the file's write time; the TDS file list links every track asked for.
 using System;
 using System.Collections.Concurrent;
 using System.Globalization;
@@ -80,8 +80,8 @@ namespace Norrilia.TestServers
             else if (operation == "thermalmappers/tdsfiles")
             {
                 var wanted = query.GetValues("trackUUID") ?? new string[0];
-                Json(response, tracks.Where(f => wanted.Contains(Path.GetFileNameWithoutExtension(f), StringComparer.OrdinalIgnoreCase))
-                    .Select(f => new { trackUUID = Path.GetFileNameWithoutExtension(f), trackName = Path.GetFileNameWithoutExtension(f), url = BaseUri + "files/" + Uri.EscapeDataString(Path.GetFileName(f)) }).ToArray());
+                // Every track asked for gets its link; the link of one without a file answers 404.
+                Json(response, wanted.Select(t => new { trackUUID = t, trackName = t, url = BaseUri + "files/" + Uri.EscapeDataString(t + ".tds") }).ToArray());
             }
             else
             {

@@ -329,6 +329,20 @@ Public Class DownloadTests
     End Function
 
     <Fact>
+    Public Sub PavelinkKeepsNoFileOfADownloadTheServerRefuses()
+        Using oServer As New PavelinkServerStub(mServed, "production", "fleet", "secret")
+            Pavelink.ClientFactory.BaseUriSetting = oServer.BaseUrl
+            Using oClient As Pavelink.Client = New Pavelink.ClientFactory().CreateClient("fleet", Secure("secret")),
+                  oManager As FileSourceManagerPavelink = New FileSourceManagerPavelinkFactory(New DataFileReaderFactory(), New LookupTables(), mTemp).Create(oClient)
+                oManager.SelectSources({"t-9"})
+                Dim oSource As FileSource = oManager.FileSources.Single()
+                Assert.Equal(eFileSourceResult.DownloadError, oManager.RetrieveData(oSource, True, CancellationToken.None).Result)
+                Assert.False(File.Exists(oSource.WorkingFile))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Async Function PavelinkReportsAWrongClientSecret() As Task
         Using oServer As New PavelinkServerStub(mServed, "production", "fleet", "secret")
             Pavelink.ClientFactory.BaseUriSetting = oServer.BaseUrl
