@@ -123,16 +123,25 @@ namespace Norrilia.TestServers
             return full == Folder || full.StartsWith(root, StringComparison.Ordinal) ? full : null;
         }
 
-        /// <summary>A zip archive holding the given files under their own names.</summary>
-        protected static byte[] Zip(IEnumerable<string> files)
+        /// <summary>
+        /// A zip archive holding the given files under their own names, or, with a base folder,
+        /// under their paths below it, each subfolder with an entry of its own.
+        /// </summary>
+        protected static byte[] Zip(IEnumerable<string> files, string baseFolder = null)
         {
             using (var memory = new MemoryStream())
             {
                 using (var archive = new ZipArchive(memory, ZipArchiveMode.Create, true))
                 {
+                    var folders = new HashSet<string>();
                     foreach (var file in files)
                     {
-                        using (var entry = archive.CreateEntry(Path.GetFileName(file)).Open())
+                        var name = baseFolder == null ? Path.GetFileName(file) : file.Substring(baseFolder.Length).TrimStart(Path.DirectorySeparatorChar).Replace(Path.DirectorySeparatorChar, '/');
+                        for (int slash = name.IndexOf('/'); slash >= 0; slash = name.IndexOf('/', slash + 1))
+                        {
+                            if (folders.Add(name.Substring(0, slash + 1))) archive.CreateEntry(name.Substring(0, slash + 1));
+                        }
+                        using (var entry = archive.CreateEntry(name).Open())
                         using (var source = File.OpenRead(file))
                             source.CopyTo(entry);
                     }

@@ -3,7 +3,8 @@
 // redirect carrying code and state, token for the code (the verifier is checked against the
 // challenge) and for a refresh token, both with the client's Basic credentials. API (Bearer):
 // sites (one per subfolder of the sample folder, one per page), TDS report jobs over the .tds
-// files whose write time lies in the job's range, the file key and the zip download.
+// files (also in the site's subfolders) whose write time lies in the job's range, the file key
+// and the zip download (paths below the site folder kept).
 using System;
 using System.Collections.Concurrent;
 using System.IO;
@@ -18,11 +19,11 @@ namespace Norrilia.TestServers
     public sealed class Sitelink2ServerStub : ServerStub
     {
         private readonly string _clientId, _clientSecret, _timeZone;
-        // code -> challenge|redirect, token -> "access"/"refresh", job id -> site|zip id, zip id -> files, key -> zip id
+        // code -> challenge|redirect, token -> "access"/"refresh", job id -> site|zip id, zip id -> site folder and files, key -> zip id
         private readonly ConcurrentDictionary<string, string> _codes = new ConcurrentDictionary<string, string>();
         private readonly ConcurrentDictionary<string, string> _tokens = new ConcurrentDictionary<string, string>();
         private readonly ConcurrentDictionary<string, string> _jobs = new ConcurrentDictionary<string, string>();
-        private readonly ConcurrentDictionary<string, string[]> _zips = new ConcurrentDictionary<string, string[]>();
+        private readonly ConcurrentDictionary<string, Tuple<string, string[]>> _zips = new ConcurrentDictionary<string, Tuple<string, string[]>>();
         private readonly ConcurrentDictionary<string, string> _keys = new ConcurrentDictionary<string, string>();
 
         public Sitelink2ServerStub(string folder, string clientId, string clientSecret, string timeZone = "UTC") : base(folder)
@@ -108,7 +109,7 @@ namespace Norrilia.TestServers
                 var from = DateTimeOffset.FromUnixTimeMilliseconds((long)job["params"]["from"]);
                 var to = DateTimeOffset.FromUnixTimeMilliseconds((long)job["params"]["to"]);
                 var zip = Guid.NewGuid().ToString("N");
-                _zips[zip] = Directory.GetFiles(Path.Combine(Folder, site), "*.tds").Where(f => File.GetLastWriteTimeUtc(f) >= from.UtcDateTime && File.GetLastWriteTimeUtc(f) <= to.UtcDateTime).ToArray();
+                _zips[zip] = Tuple.Create(Path.Combine(Folder, site), Directory.GetFiles(Path.Combine(Folder, site), "*.tds", SearchOption.AllDirectories).Where(f => File.GetLastWriteTimeUtc(f) >= from.UtcDateTime && File.GetLastWriteTimeUtc(f) <= to.UtcDateTime).ToArray());
                 var id = Guid.NewGuid().ToString("N");
                 _jobs[id] = site + "|" + zip;
                 Json(response, new { _id = id, status = "RUNNING" });
@@ -126,7 +127,7 @@ namespace Norrilia.TestServers
             }
             else if (segments.Length == 4 && segments[0] == "reporting" && segments[2] == "files" && _keys.TryGetValue(segments[3], out var zipId))
             {
-                Reply(response, 200, "application/zip", Zip(_zips[zipId]));
+                Reply(response, 200, "application/zip", Zip(_zips[zipId].Item2, _zips[zipId].Item1));
             }
             else
             {

@@ -278,6 +278,50 @@ Public Class DownloadTests
         End Using
     End Function
 
+    ''' <summary>The zip of a report job over the first site's files written between adFrom and adTo.</summary>
+    Private Shared Async Function Sitelink2Report(aoClient As Sitelink2.Client, adFrom As Date, adTo As Date) As Task(Of Stream)
+        Dim oSite As Sitelink2.Site = (Await aoClient.GetSiteList(CancellationToken.None))(0)
+        Dim oTraits = New Sitelink2.TdsReportTraitsFactory("Norrilia").CreateTraits("Road 7", oSite.identifier, adFrom, adTo, oSite.Timezone)
+        Dim oJob = Await aoClient.SubmitReport(oSite.identifier, "longterms", oTraits, CancellationToken.None)
+        If Not oJob.IsFinished Then oJob = Await aoClient.WaitForReportJobToComplete(oSite.identifier, "longterms", oJob.Id, CancellationToken.None)
+        Dim sKey As String = Await aoClient.GetFileKey(oSite.identifier, oJob.results.zip, CancellationToken.None)
+        Return Await aoClient.DownloadReportFile(sKey, CancellationToken.None)
+    End Function
+
+    ''' <summary>Adds the zip of a report job for each range, the earlier ones still open, and imports the sources.</summary>
+    Private Async Function Sitelink2Imports(ParamArray aoRanges() As Tuple(Of Date, Date)) As Task
+        Dim oZips As New List(Of Stream)
+        Using oServer As New Sitelink2ServerStub(mServed, "<client-id>", "<client-secret>"),
+              oClient As Sitelink2.Client = Sitelink2Client(oServer)
+            Dim oProject As Project = NewProject()
+            Using oManager As New FileSourceManagerSitelink2Server(mTemp, New DataFileReaderFactory()) With {.LookupTables = oProject.LookupTables}
+                Try
+                    For Each oRange In aoRanges
+                        oZips.Add(Await Sitelink2Report(oClient, oRange.Item1, oRange.Item2))
+                        Assert.True(oManager.AddFileSource(oZips.Last()))
+                    Next
+                    AssertImported(oProject, oProject.AddFiles(oManager, Init(), CancellationToken.None))
+                Finally
+                    oZips.ForEach(Sub(s) s.Dispose())
+                End Try
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function Sitelink2ImportsAZipWithFolders() As Task
+        WriteTds("Site A/Roller 7/a.tds", New Date(2024, 5, 6, 10, 0, 0))
+        WriteTds("Site A/Roller 8/b.tds", New Date(2024, 5, 7, 10, 0, 0))
+        Await Sitelink2Imports(Tuple.Create(sFrom, sTo))
+    End Function
+
+    <Fact>
+    Public Async Function Sitelink2ImportsAZipAddedBeforeTheLastOne() As Task
+        WriteTds("Site A/a.tds", New Date(2024, 5, 3, 10, 0, 0))
+        WriteTds("Site A/b.tds", New Date(2024, 5, 20, 10, 0, 0))
+        Await Sitelink2Imports(Tuple.Create(sFrom, New Date(2024, 5, 10)), Tuple.Create(New Date(2024, 5, 11), sTo))
+    End Function
+
     <Fact>
     Public Async Function Sitelink2RefusesAReportForAnUnknownSite() As Task
         Using oServer As New Sitelink2ServerStub(mServed, "<client-id>", "<client-secret>"),
