@@ -323,6 +323,20 @@ Public Class DownloadTests
     End Function
 
     <Fact>
+    Public Async Function Sitelink2ReportEndsWithTheDayOfTheClockChange() As Task
+        ' 31 March 2024 has 23 hours in Berlin: 1 April starts at 22:00 UTC.
+        WriteTds("Site A/a.tds", New Date(2024, 3, 31, 21, 30, 0, DateTimeKind.Utc))
+        WriteTds("Site A/b.tds", New Date(2024, 3, 31, 22, 30, 0, DateTimeKind.Utc))
+        Using oServer As New Sitelink2ServerStub(mServed, "<client-id>", "<client-secret>", "Europe/Berlin"),
+              oClient As Sitelink2.Client = Sitelink2Client(oServer),
+              oZip As Stream = Await Sitelink2Report(oClient, New Date(2024, 3, 31), New Date(2024, 3, 31)),
+              oManager As New FileSourceManagerSitelink2Server(mTemp, New DataFileReaderFactory())
+            Assert.True(oManager.AddFileSource(oZip))
+            Assert.Equal({"a.tds"}, oManager.FileSources.Select(Function(f) f.FileName))
+        End Using
+    End Function
+
+    <Fact>
     Public Async Function Sitelink2RefusesAReportForAnUnknownSite() As Task
         Using oServer As New Sitelink2ServerStub(mServed, "<client-id>", "<client-secret>"),
               oClient As Sitelink2.Client = Sitelink2Client(oServer)
