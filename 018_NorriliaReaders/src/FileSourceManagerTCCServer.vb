@@ -522,15 +522,17 @@ ByVal aCancelToken As CancellationToken) As FileSourceResult
   Private Async Function DownloadFile(ByVal asSourcePath As String, aCancelToken As CancellationToken) As Task(Of Boolean)
 
     Dim lReturn As Boolean = False
+    Dim lsTempDir As String = Nothing
 
     Try
 
       Dim lsFileName As String = IO.Path.GetFileName(asSourcePath)
       Dim lsRequest = String.Format(CultureInfo.InvariantCulture, "files?filespaceid={0}&path={1}", Uri.EscapeDataString(Me.FileSpaceID), Uri.EscapeDataString(asSourcePath))
       Dim lUri = New Uri(Me.BaseURL, lsRequest)
-      Dim lsTempDir = IO.Path.Combine(Me.TempPath, lsFileName)
+      lsTempDir = IO.Path.Combine(Me.TempPath, lsFileName)
 
       Using lResponse = Await WebClient.GetAsync(lUri, HttpCompletionOption.ResponseHeadersRead, aCancelToken).ConfigureAwait(False)
+        If Not lResponse.IsSuccessStatusCode Then Return False
         Using stream = Await lResponse.Content.ReadAsStreamAsync().ConfigureAwait(False)
           Using saveToFile = New FileStream(lsTempDir, FileMode.Create)
             Await stream.CopyToAsync(saveToFile).ConfigureAwait(False)
@@ -545,6 +547,7 @@ ByVal aCancelToken As CancellationToken) As FileSourceResult
     Catch ex As Exception
       ReaderUtils.LogException(Of FileSourceManagerTccServer)(ex)
     End Try
+    If Not lReturn Then Utility.DeleteFile(lsTempDir)
 
     Return lReturn
   End Function

@@ -141,6 +141,29 @@ Public Class DownloadTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TccKeepsNoFileOfADownloadTheServerRefuses()
+        Dim sFile As String = WriteTds("Projects/Road 7/FieldData/Points/a.tds", New Date(2024, 5, 6, 10, 0, 0))
+        Using oServer As New TccServerStub(mServed, "acme", "anna", "secret")
+            FileSourceManagerTccServer.BaseUrlSetting = oServer.BaseUrlFormat
+            Dim oModel As New TccServer()
+            oModel.Organization.SetValue("acme")
+            oModel.Username.SetValue("anna")
+            oModel.StartDate.SetValue(sFrom)
+            oModel.StopDate.SetValue(sTo)
+            Using oManager As New FileSourceManagerTccServer(mTemp, New LookupTables(), oModel)
+                oManager.Password = Secure("secret")
+                Assert.True(oManager.RetrieveFolders(CancellationToken.None).Result, oManager.ErrorMessage)
+                oManager.SelectSources(oManager.Files)
+                ' The file goes from the server between listing and download.
+                File.Delete(sFile)
+                Dim oSource As FileSource = oManager.FileSources.Single()
+                Assert.Equal(eFileSourceResult.Failed, oManager.RetrieveData(oSource, True, CancellationToken.None).Result)
+                Assert.False(File.Exists(oSource.WorkingFile))
+            End Using
+        End Using
+    End Sub
+
     Private Function McaModel(aoServer As McaServerStub, asPassword As String) As TelvorixMcaServer
         Dim oModel As New TelvorixMcaServer()
         oModel.Server.SetValue(aoServer.ServerUrl)
