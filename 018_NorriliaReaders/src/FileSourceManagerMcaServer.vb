@@ -418,6 +418,7 @@ Public NotInheritable Class FileSourceManagerMcaServer
             Using loResult As Net.Http.HttpResponseMessage = Await WebClient.GetAsync(loURI,
                                                                                            Net.Http.HttpCompletionOption.ResponseHeadersRead,
                                                                                            aCancelToken).ConfigureAwait(False)
+                If Not loResult.IsSuccessStatusCode Then Return False
                 Using loStream As Stream = Await loResult.Content.ReadAsStreamAsync().ConfigureAwait(False)
                     ' FileMode.Create overwrites any existing file at this path.
                     Using loFileStream As New FileStream(lsPath, FileMode.Create)
@@ -427,6 +428,7 @@ Public NotInheritable Class FileSourceManagerMcaServer
                 End Using
             End Using
         Catch ex As Exception
+            LORDATIX.Utility.DeleteFile(lsPath)
             ErrorMessage = "Error downloading."
         End Try
 

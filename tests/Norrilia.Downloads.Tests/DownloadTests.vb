@@ -155,13 +155,17 @@ Public Class DownloadTests
                 oManager.Password = Secure("secret")
                 Assert.True(oManager.RetrieveFolders(CancellationToken.None).Result, oManager.ErrorMessage)
                 oManager.SelectSources(oManager.Files)
-                ' The file goes from the server between listing and download.
-                File.Delete(sFile)
-                Dim oSource As FileSource = oManager.FileSources.Single()
-                Assert.Equal(eFileSourceResult.Failed, oManager.RetrieveData(oSource, True, CancellationToken.None).Result)
-                Assert.False(File.Exists(oSource.WorkingFile))
+                AssertRefusedDownloadLeavesNoFile(oManager, sFile)
             End Using
         End Using
+    End Sub
+
+    ''' <summary>The file goes from the server between listing and download: the download fails and leaves no file.</summary>
+    Private Shared Sub AssertRefusedDownloadLeavesNoFile(aoManager As NorriliaFileSourceManager, asServedFile As String)
+        File.Delete(asServedFile)
+        Dim oSource As FileSource = aoManager.FileSources.Single()
+        Assert.Equal(eFileSourceResult.Failed, aoManager.RetrieveData(oSource, True, CancellationToken.None).Result)
+        Assert.False(File.Exists(oSource.WorkingFile))
     End Sub
 
     Private Function McaModel(aoServer As McaServerStub, asPassword As String) As TelvorixMcaServer
@@ -189,6 +193,21 @@ Public Class DownloadTests
                 Assert.Equal({"s1", "s2"}, oManager.Sessions.Select(Function(s) s.SessionID))
                 oManager.AddFiles(oManager.Sessions.Select(Function(s) s.ID))
                 AssertImported(oProject, oProject.AddFiles(oManager, Init(), CancellationToken.None))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub McaKeepsNoFileOfADownloadTheServerRefuses()
+        Dim sFile As String = WriteTds("Road 7/Roller 7/s1.tds", New Date(2024, 5, 6, 10, 0, 0))
+        Using oServer As New McaServerStub(mServed, "anna", "secret")
+            Dim oModel As TelvorixMcaServer = McaModel(oServer, "secret")
+            oModel.Project.SetValue("Road 7")
+            Using oManager As New FileSourceManagerMcaServer(mTemp, New LookupTables(), oModel)
+                Assert.True(oManager.RetrieveProjects(CancellationToken.None).Result, oManager.ErrorMessage)
+                Assert.True(oManager.RetrieveSessions(CancellationToken.None).Result, oManager.ErrorMessage)
+                oManager.AddFiles(oManager.Sessions.Select(Function(s) s.ID))
+                AssertRefusedDownloadLeavesNoFile(oManager, sFile)
             End Using
         End Using
     End Sub
