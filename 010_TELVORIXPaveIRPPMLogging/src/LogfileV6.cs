@@ -576,14 +576,15 @@ namespace TELVORIX.PaveIR.PPM.Logging
                                     // independent of _UseDistanceCorrection. Example: 10000 cm *
                                     // 1.05 = 10500 cm.
                                     m_WeatherSnapshots_Original.Add(o as SerTypes.WeatherData);
-                                    SerTypes.WeatherData data = o as SerTypes.WeatherData;
+                                    SerTypes.WeatherData data = (o as SerTypes.WeatherData).Clone() as SerTypes.WeatherData;
                                     data.Distance = (int)((double)data.Distance * DistanceCorrectionFactor);
                                     m_WeatherSnapshots.Add(data);
                                 }
                                 else if (o is SerTypes.SingleIRSpot)
                                 {
                                     m_SingleIRSpots_Original.Add(o as SerTypes.SingleIRSpot);
-                                    SerTypes.SingleIRSpot data = o as SerTypes.SingleIRSpot;
+                                    SerTypes.SingleIRSpot data = (o as SerTypes.SingleIRSpot).Clone() as SerTypes.SingleIRSpot;
+                                    data.GPSPosition = (o as SerTypes.SingleIRSpot).GPSPosition;
                                     data.Distance = (int)((double)data.Distance * DistanceCorrectionFactor);
                                     m_SingleIRSpots.Add(data);
                                 }
