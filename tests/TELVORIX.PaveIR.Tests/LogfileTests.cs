@@ -98,6 +98,28 @@ public class LogfileTests
     }
 
     [Fact]
+    public void ReadingWithDistanceCorrectionKeepsTheStoredWeatherDistance()
+    {
+        var log = new LogfileV7 { DistanceCorrectionFactor = 1.05 };
+        log.WeatherSnapshots_Original.Add(new SerTypes.WeatherData { Distance = 10000, TimeStamp = new DateTime(2021, 5, 14, 8, 0, 0, DateTimeKind.Utc) });
+        string path = Write(log, TempFile(".paveproj"));
+        try
+        {
+            var file = (LogfileV7)LogfileFactory.CreateLogfile(path);
+            file.CustomReadEventOccured += (s, e) => { ((DistanceCorrectionEventArgs)e).Handled = true; };
+            LogfileStreamingResult result = Run(cb => file.BeginRead(cb));
+
+            Assert.False(result.IsError, result.Error?.ToString());
+            Assert.Equal(10500, Assert.Single(file.WeatherSnapshots).Distance);
+            Assert.Equal(10000, Assert.Single(file.WeatherSnapshots_Original).Distance);
+        }
+        finally
+        {
+            File.Delete(path);
+        }
+    }
+
+    [Fact]
     public void FactoryPicksTheReaderByContent()
     {
         string v6 = Write(new LogfileV6(), TempFile(".paveproj"));
