@@ -1,0 +1,18 @@
+using TELVORIX.PaveIR.PPM.SDK.Report;
+using Xunit;
+
+public class ReportBuilderTests
+{
+    [Fact]
+    public void SplitChartKeepsEachSegmentsPoints()
+    {
+        var chart = new ChartElement();
+        ReportBuilder.addSeriesToChart(chart, new[] { 0.0, 2.0, 5.0, 7.0, 10.0 }, new[] { 140.0, 141.0, 142.0, 143.0, 144.0 }, "T", "red");
+
+        var segments = ReportBuilder.splitChartInSegments(chart, 5.0);
+
+        Assert.Equal(2, segments.Count);
+        Assert.Equal(new[] { 0.0, 2.0 }, segments[0].series[0].point.ConvertAll(p => p.x));
+        Assert.Equal(new[] { 5.0, 7.0, 10.0 }, segments[1].series[0].point.ConvertAll(p => p.x));
+    }
+}
