@@ -190,15 +190,15 @@ namespace SerTypes
 					bw.Write(m_UseMINDSUpload);
 					bw.Write(m_TimeZoneBias);
 					bw.Write(m_LayerThickness2);
-					bw.Write(m_JobID);
-					bw.Write(m_CrewID);
-					bw.Write(m_TimeZoneID);
+					bw.Write(m_JobID ?? String.Empty);
+					bw.Write(m_CrewID ?? String.Empty);
+					bw.Write(m_TimeZoneID ?? String.Empty);
 					// Written as QualityModerate then QualityNoSegregation; the reader uses the
 					// same order, which differs from the property order in Clone.
 					bw.Write(m_QualityModerate);
 					bw.Write(m_QualityNoSegregation);
-					bw.Write(m_ReportName);
-					bw.Write(m_GeneratedBy);
+					bw.Write(m_ReportName ?? String.Empty);
+					bw.Write(m_GeneratedBy ?? String.Empty);
 
 					// Write m_SensorInfos (Thermal sensor infos)
 					if (m_SensorInfos == null)
