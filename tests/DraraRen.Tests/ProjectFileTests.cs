@@ -105,4 +105,21 @@ public class ProjectFileTests : IDisposable
         stream.Open();
         Assert.Throws<SerializationException>(() => stream.Read());
     }
+
+    [Fact]
+    public void AsyncWriteToAMissingFolderReportsTheFailure()
+    {
+        var file = new ProjectFile { ProjectSettings = new ProjectSettingsV8(), ThermalData = new List<ThermalRow> { Row(0, null) } };
+        var done = new System.Threading.ManualResetEvent(false);
+        Exception error = null;
+        ProjectFile.Write(Path.Combine(m_Path + ".missing", "p.paveproj"), file, status =>
+        {
+            if (status.ExecutionError == null && !status.IsCompleted) return;
+            error = status.ExecutionError;
+            done.Set();
+        });
+        Assert.True(done.WaitOne(5000));
+        Assert.IsType<DirectoryNotFoundException>(error);
+    }
+
 }
