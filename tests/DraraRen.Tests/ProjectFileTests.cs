@@ -122,4 +122,39 @@ public class ProjectFileTests : IDisposable
         Assert.IsType<DirectoryNotFoundException>(error);
     }
 
+    [Fact]
+    public void AppendsAfterAFailedWriteReachTheFile()
+    {
+        string folder = m_Path + ".dir", moved = m_Path + ".moved", path = Path.Combine(folder, "p.paveproj");
+        Directory.CreateDirectory(folder);
+        try
+        {
+            var stream = new ProjectFileStream("p", path);
+            stream.Open();
+            stream.WriteProjectSettings(new ProjectSettingsV7());
+            Directory.Move(folder, moved);
+            stream.Append(Row(0, null));
+            System.Threading.Thread.Sleep(stream.WriteInterval * 2); // the write fails: the folder is gone
+            Directory.Move(moved, folder);
+            stream.Append(Row(5, null));
+            var distances = new List<int>();
+            for (int wait = 0; wait < 50 && distances.Count < 2; wait++)
+            {
+                System.Threading.Thread.Sleep(100);
+                var reader = new ProjectFileStream("p", path);
+                reader.Open();
+                distances.Clear();
+                object obj;
+                while ((obj = reader.Read()) != null) distances.Add(((ThermalRow)obj).Distance);
+            }
+            Assert.Equal(new[] { 0, 5 }, distances);
+            stream.Close();
+        }
+        finally
+        {
+            if (Directory.Exists(moved)) Directory.Move(moved, folder);
+            Directory.Delete(folder, true);
+        }
+    }
+
 }
