@@ -4,6 +4,7 @@ using System.IO;
 using DraraRen.SDK;
 using DraraRen.SDK.Formatting;
 using DraraRen.SDK.Logging;
+using DraraRen.SDK.SegregationAnalysis;
 using SerTypes;
 using Xunit;
 
@@ -157,4 +158,17 @@ public class ProjectFileTests : IDisposable
         }
     }
 
+    [Fact]
+    public void SegmentsAfterAGapLongerThanASegmentAreAllEvaluated()
+    {
+        var settings = new ProjectSettingsV7 { SegmentLength = 100, RowSpace = 25, NumberOfSensors = 3 };
+        var analyzer = new SegregationAnalyzer();
+        var distances = new List<int> { 0, 25, 50, 75 };
+        for (int d = 500; d <= 1000; d += 25) distances.Add(d);
+        foreach (int d in distances)
+            analyzer.AddThermalRow(new ThermalRow { Distance = d, Spots = new short[] { 1400, 1410, 1420 } }, settings, new PaverStop[0], 0, 0m);
+        // Segments [0-75], [500], [525-575], [600-675], [700-775], [800-875], [900-975] are
+        // closed and all but the last are evaluated.
+        Assert.Equal(6, analyzer.Results.Count);
+    }
 }
