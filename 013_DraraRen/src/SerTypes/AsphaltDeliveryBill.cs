@@ -121,11 +121,11 @@ namespace SerTypes
 						bw.Write((byte)0);
 					else
 					{
-						byte[] b1 = m_GPSPosition.ToByteArray();
+						byte[] gpsData = m_GPSPosition.ToByteArray();
 						// The position length fits in one byte; the 12, 14 or 22 byte forms pick
 						// the subtype on reading.
-						bw.Write((byte)b1.Length);
-						bw.Write(b1, 0, b1.Length);
+						bw.Write((byte)gpsData.Length);
+						bw.Write(gpsData, 0, gpsData.Length);
 					}
 					if (m_MaterialTemperature == null)
 						bw.Write((byte)0);
@@ -162,20 +162,20 @@ namespace SerTypes
 					m_AirTemperature = br.ReadInt16();
 					m_Description = br.ReadString();
 					m_Distance = br.ReadInt32();
-					byte ber1 = br.ReadByte();
-					if (ber1 > 0)
+					byte gpsLength = br.ReadByte();
+					if (gpsLength > 0)
 					{
-						byte[] b1 = new byte[ber1];
-						br.Read(b1, 0, b1.Length);
+						byte[] gpsData = new byte[gpsLength];
+						br.Read(gpsData, 0, gpsData.Length);
 						// An unknown length gives a null position, but the bytes are still
 						// consumed, so later fields stay aligned.
-						m_GPSPosition = GPSPosition.CreateFromByteArray(b1);
+						m_GPSPosition = GPSPosition.CreateFromByteArray(gpsData);
 					}
-					byte berlen = br.ReadByte();
+					byte temperatureCount = br.ReadByte();
 					// A zero count leaves the array untouched rather than empty.
-					if (berlen > 0)
+					if (temperatureCount > 0)
 					{
-						m_MaterialTemperature = new Int16[berlen];
+						m_MaterialTemperature = new Int16[temperatureCount];
 						for (int i = 0; i < m_MaterialTemperature.Length; i++)
 						{
 							m_MaterialTemperature[i] = br.ReadInt16();

@@ -140,10 +140,10 @@ namespace SerTypes
 						bw.Write((byte)0);
 					else
 					{
-						byte[] b1 = m_GPSPos.ToByteArray();
+						byte[] gpsData = m_GPSPos.ToByteArray();
 						// The position is prefixed with its byte length, where 0 means none.
-						bw.Write((byte)b1.Length);
-						bw.Write(b1, 0, b1.Length);
+						bw.Write((byte)gpsData.Length);
+						bw.Write(gpsData, 0, gpsData.Length);
 					}
 				}
 				return ms.ToArray();
@@ -166,13 +166,13 @@ namespace SerTypes
 					// null check in the setter.
 					m_Text = br.ReadString();
 					m_TimeStamp = new DateTime(br.ReadInt64(), DateTimeKind.Utc);
-					byte ber1 = br.ReadByte();
-					if (ber1 > 0)
+					byte gpsLength = br.ReadByte();
+					if (gpsLength > 0)
 					{
-						byte[] b1 = new byte[ber1];
-						br.Read(b1, 0, b1.Length);
+						byte[] gpsData = new byte[gpsLength];
+						br.Read(gpsData, 0, gpsData.Length);
 						// An unrecognized position length leaves the position null.
-						m_GPSPos = GPSPosition.CreateFromByteArray(b1);
+						m_GPSPos = GPSPosition.CreateFromByteArray(gpsData);
 					}
 				}
 			}

@@ -103,12 +103,12 @@ namespace SerTypes
 					}
 					else
 					{
-						byte[] type2 = this.m_GPSPosition.ToByteArray();
+						byte[] gpsData = this.m_GPSPosition.ToByteArray();
 						bw.Write((byte)this.m_GPSPosition.TypeID);
 						// Length is one byte, so a GPS payload over 255 bytes would be recorded
 						// with a wrapped length.
-						bw.Write((byte)type2.Length);
-						bw.Write(type2, 0, type2.Length);
+						bw.Write((byte)gpsData.Length);
+						bw.Write(gpsData, 0, gpsData.Length);
 					}
 				}
 				return ms.ToArray();

@@ -146,10 +146,10 @@ namespace SerTypes
 					}
 					else
 					{
-						byte[] type2 = this.m_GPSPosition.ToByteArray();
+						byte[] gpsData = this.m_GPSPosition.ToByteArray();
 						bw.Write((byte)this.m_GPSPosition.TypeID);
-						bw.Write((byte)type2.Length);
-						bw.Write(type2, 0, type2.Length);
+						bw.Write((byte)gpsData.Length);
+						bw.Write(gpsData, 0, gpsData.Length);
 					}
 
 					if (m_Spots == null)
