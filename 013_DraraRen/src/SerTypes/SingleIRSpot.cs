@@ -141,9 +141,9 @@ namespace SerTypes
 
 							// The type byte picks the GPS class; any other non-zero value falls
 							// back to the base GPSPosition.
-							if (gpsPositionType == 0x0a)
+							if (gpsPositionType == (byte)SerializableTypeID.GPSPositionPrecise)
 								this.m_GPSPosition = new GPSPositionPrecise();
-							else if (gpsPositionType == 0x08)
+							else if (gpsPositionType == (byte)SerializableTypeID.GPSPositionWithQuality)
 								this.m_GPSPosition = new GPSPositionWithQuality();
 							else this.m_GPSPosition = new GPSPosition();
 

@@ -203,9 +203,9 @@ namespace SerTypes
 						byte[] buffer = new byte[bufferLength];
 						br.Read(buffer, 0, buffer.Length);
 
-						if (gpsPositionType == 0x0a)
+						if (gpsPositionType == (byte)SerializableTypeID.GPSPositionPrecise)
 							this.m_GPSPosition = new GPSPositionPrecise();
-						else if (gpsPositionType == 0x08)
+						else if (gpsPositionType == (byte)SerializableTypeID.GPSPositionWithQuality)
 							this.m_GPSPosition = new GPSPositionWithQuality();
 						else this.m_GPSPosition = new GPSPosition();
 
