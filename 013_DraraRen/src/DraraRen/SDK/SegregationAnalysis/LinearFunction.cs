@@ -71,24 +71,24 @@ namespace DraraRen.SDK.SegregationAnalysis
       double meanx = sumx/x.Length;
       double meany = sumy/y.Length;
       
-      double[] temp1 = new double[x.Length];
-      double[] temp2 = new double[x.Length];
-      double[] temp1sqd = new double[x.Length];
+      double[] dx = new double[x.Length];
+      double[] dy = new double[x.Length];
+      double[] dxsqd = new double[x.Length];
       double[] product = new double[x.Length];
-      double temp1sum = 0, prod_sum = 0;
+      double dxsqd_sum = 0, prod_sum = 0;
       for (int i = 0; i < x.Length; i++)
       {
-        temp1[i] = x[i] - meanx;
-        temp2[i] = y[i] - meany;
-        temp1sqd[i] = temp1[i] * temp1[i];
-        product[i] = temp1[i] * temp2[i];
-        temp1sum += temp1sqd[i];
+        dx[i] = x[i] - meanx;
+        dy[i] = y[i] - meany;
+        dxsqd[i] = dx[i] * dx[i];
+        product[i] = dx[i] * dy[i];
+        dxsqd_sum += dxsqd[i];
         prod_sum += product[i];
       }
       
       // Slope = Σ(dx·dy) / Σ(dx²). Example: x = 0,1,2 and y = 1,3,5 give 4/2 = 2 with offset 1.
       // All x equal gives a zero denominator and NaN or infinity.
-      m_Delta = prod_sum / temp1sum;
+      m_Delta = prod_sum / dxsqd_sum;
       m_Offset = ( meany - (m_Delta * meanx));
     }
 
