@@ -22,7 +22,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Modules
         /// </summary>
         protected sealed override ModuleDataBase processData(IDataAccess dataAccess, object[] args)
         {
-            return (ModuleDataBase)analyseData(dataAccess, args);
+            return analyseData(dataAccess, args);
         }
 
         protected abstract ModuleData analyseData(IDataAccess dataAccess, object[] args);
