@@ -139,34 +139,34 @@ namespace TaggedDataStorage
     {
         static TdsDataType()
         {
-            _byteArrays = new Dictionary<TdsDataTypeID, string>();
+            _names = new Dictionary<TdsDataTypeID, string>();
 
-            _byteArrays.Add(TdsDataTypeID.TdsBoolean, "boolean");
-            _byteArrays.Add(TdsDataTypeID.TdsBooleanArray, "boolean-array");
+            _names.Add(TdsDataTypeID.TdsBoolean, "boolean");
+            _names.Add(TdsDataTypeID.TdsBooleanArray, "boolean-array");
 
-            _byteArrays.Add(TdsDataTypeID.TdsByte, "byte");
-            _byteArrays.Add(TdsDataTypeID.TdsByteArray, "byte-array");
+            _names.Add(TdsDataTypeID.TdsByte, "byte");
+            _names.Add(TdsDataTypeID.TdsByteArray, "byte-array");
 
-            _byteArrays.Add(TdsDataTypeID.TdsDouble, "double");
-            _byteArrays.Add(TdsDataTypeID.TdsDoubleArray, "double-array");
+            _names.Add(TdsDataTypeID.TdsDouble, "double");
+            _names.Add(TdsDataTypeID.TdsDoubleArray, "double-array");
 
-            _byteArrays.Add(TdsDataTypeID.TdsInt16, "int16");
-            _byteArrays.Add(TdsDataTypeID.TdsInt16Array, "int16-array");
+            _names.Add(TdsDataTypeID.TdsInt16, "int16");
+            _names.Add(TdsDataTypeID.TdsInt16Array, "int16-array");
 
-            _byteArrays.Add(TdsDataTypeID.TdsInt32, "int32");
-            _byteArrays.Add(TdsDataTypeID.TdsInt32Array, "int32-array");
+            _names.Add(TdsDataTypeID.TdsInt32, "int32");
+            _names.Add(TdsDataTypeID.TdsInt32Array, "int32-array");
 
-            _byteArrays.Add(TdsDataTypeID.TdsInt64, "int64");
-            _byteArrays.Add(TdsDataTypeID.TdsInt64Array, "int64-array");
+            _names.Add(TdsDataTypeID.TdsInt64, "int64");
+            _names.Add(TdsDataTypeID.TdsInt64Array, "int64-array");
 
-            _byteArrays.Add(TdsDataTypeID.TdsSingle, "single");
-            _byteArrays.Add(TdsDataTypeID.TdsSingleArray, "single-array");
+            _names.Add(TdsDataTypeID.TdsSingle, "single");
+            _names.Add(TdsDataTypeID.TdsSingleArray, "single-array");
 
-            _byteArrays.Add(TdsDataTypeID.TdsString, "string");
-            _byteArrays.Add(TdsDataTypeID.TdsStringArray, "string-array");
+            _names.Add(TdsDataTypeID.TdsString, "string");
+            _names.Add(TdsDataTypeID.TdsStringArray, "string-array");
 
-            _byteArrays.Add(TdsDataTypeID.TdsTimestamp, "timestamp");
-            _byteArrays.Add(TdsDataTypeID.TdsTimestampArray, "timestamp-array");
+            _names.Add(TdsDataTypeID.TdsTimestamp, "timestamp");
+            _names.Add(TdsDataTypeID.TdsTimestampArray, "timestamp-array");
         }
 
         /// <summary>
@@ -174,7 +174,7 @@ namespace TaggedDataStorage
         /// </summary>
         public static byte[] ToByteArray(TdsDataTypeID dataType)
         {
-            return Encoding.ASCII.GetBytes(_byteArrays[dataType]);
+            return Encoding.ASCII.GetBytes(_names[dataType]);
         }
 
         /// <summary>
@@ -184,7 +184,7 @@ namespace TaggedDataStorage
         /// <returns></returns>
         public static TdsDataTypeID FromByteArray(string bytes)
         {
-            foreach (var pair in _byteArrays)
+            foreach (var pair in _names)
             {
                 if (string.Equals(pair.Value, bytes, StringComparison.OrdinalIgnoreCase))
                 {
@@ -196,7 +196,7 @@ namespace TaggedDataStorage
         }
 
         #region Data
-        private static readonly Dictionary<TdsDataTypeID, string> _byteArrays;
+        private static readonly Dictionary<TdsDataTypeID, string> _names;
         #endregion
     }
 
@@ -208,45 +208,45 @@ namespace TaggedDataStorage
     {
         static Unit()
         {
-            _byteArrays = new Dictionary<UnitID, string>();
+            _names = new Dictionary<UnitID, string>();
 
-            _byteArrays.Add(UnitID.None, "none");
-            _byteArrays.Add(UnitID.Kilometers, "KM");
-            _byteArrays.Add(UnitID.InternationalMile, "MI_I");
-            _byteArrays.Add(UnitID.InternationalFeet, "FT_I");
-            _byteArrays.Add(UnitID.Meters, "M");
-            _byteArrays.Add(UnitID.Celsius, "CEL");
-            _byteArrays.Add(UnitID.Fahrenheit, "DEGF");
-            _byteArrays.Add(UnitID.Inches, "IN_I");
-            _byteArrays.Add(UnitID.SurveyFeet, "FT_US");
-            _byteArrays.Add(UnitID.Centimeters, "CM");
-            _byteArrays.Add(UnitID.Millimeters, "MM");
-            _byteArrays.Add(UnitID.Hertz, "HZ");
-            _byteArrays.Add(UnitID.VPM, "HZ/MIN");
-            _byteArrays.Add(UnitID.MetersPerSecond, "M/S");
-            _byteArrays.Add(UnitID.MetersPerMinute, "M/MIN");
-            _byteArrays.Add(UnitID.FeetPerMinute, "FT_I/MIN");
-            _byteArrays.Add(UnitID.KilometersPerHour, "KM/HR");
-            _byteArrays.Add(UnitID.MilesPerHour, "MI_I/HR");
-            _byteArrays.Add(UnitID.ShortTon, "STON_AV");
-            _byteArrays.Add(UnitID.MetricTonne, "TNE");
-            _byteArrays.Add(UnitID.Newton, "N");
-            _byteArrays.Add(UnitID.PoundForce, "LBF");
-            _byteArrays.Add(UnitID.KPsi, "KPSI");
-            _byteArrays.Add(UnitID.MegaPsi, "MPSI");
-            _byteArrays.Add(UnitID.MegaNewtonPerSqM, "MN/M2");
-            _byteArrays.Add(UnitID.PoundsPerCuFoot, "LB/FT_I3");
-            _byteArrays.Add(UnitID.KilogramsPerCuMeter, "KG/M3");
-            _byteArrays.Add(UnitID.Radian, "RAD");
-            _byteArrays.Add(UnitID.Degree, "DEG");
-            _byteArrays.Add(UnitID.InchesPerMile, "IN_I/MI_I");
-            _byteArrays.Add(UnitID.MetersPerKM, "M/KM");
-            _byteArrays.Add(UnitID.MillimetersPerKM, "MM/KM");
+            _names.Add(UnitID.None, "none");
+            _names.Add(UnitID.Kilometers, "KM");
+            _names.Add(UnitID.InternationalMile, "MI_I");
+            _names.Add(UnitID.InternationalFeet, "FT_I");
+            _names.Add(UnitID.Meters, "M");
+            _names.Add(UnitID.Celsius, "CEL");
+            _names.Add(UnitID.Fahrenheit, "DEGF");
+            _names.Add(UnitID.Inches, "IN_I");
+            _names.Add(UnitID.SurveyFeet, "FT_US");
+            _names.Add(UnitID.Centimeters, "CM");
+            _names.Add(UnitID.Millimeters, "MM");
+            _names.Add(UnitID.Hertz, "HZ");
+            _names.Add(UnitID.VPM, "HZ/MIN");
+            _names.Add(UnitID.MetersPerSecond, "M/S");
+            _names.Add(UnitID.MetersPerMinute, "M/MIN");
+            _names.Add(UnitID.FeetPerMinute, "FT_I/MIN");
+            _names.Add(UnitID.KilometersPerHour, "KM/HR");
+            _names.Add(UnitID.MilesPerHour, "MI_I/HR");
+            _names.Add(UnitID.ShortTon, "STON_AV");
+            _names.Add(UnitID.MetricTonne, "TNE");
+            _names.Add(UnitID.Newton, "N");
+            _names.Add(UnitID.PoundForce, "LBF");
+            _names.Add(UnitID.KPsi, "KPSI");
+            _names.Add(UnitID.MegaPsi, "MPSI");
+            _names.Add(UnitID.MegaNewtonPerSqM, "MN/M2");
+            _names.Add(UnitID.PoundsPerCuFoot, "LB/FT_I3");
+            _names.Add(UnitID.KilogramsPerCuMeter, "KG/M3");
+            _names.Add(UnitID.Radian, "RAD");
+            _names.Add(UnitID.Degree, "DEG");
+            _names.Add(UnitID.InchesPerMile, "IN_I/MI_I");
+            _names.Add(UnitID.MetersPerKM, "M/KM");
+            _names.Add(UnitID.MillimetersPerKM, "MM/KM");
         }
 
         public static byte[] ToByteArray(UnitID aiUnitID)
         {
-            return System.Text.Encoding.ASCII.GetBytes(_byteArrays[aiUnitID]);
+            return System.Text.Encoding.ASCII.GetBytes(_names[aiUnitID]);
         }
 
         /// <summary>
@@ -254,7 +254,7 @@ namespace TaggedDataStorage
         /// </summary>
         public static UnitID FromByteArray(string Bytes)
         {
-            foreach (var pair in _byteArrays)
+            foreach (var pair in _names)
             {
                 if (string.Equals(pair.Value, Bytes, StringComparison.OrdinalIgnoreCase))
                 {
@@ -266,7 +266,7 @@ namespace TaggedDataStorage
         }
 
         #region Data
-        private static readonly Dictionary<UnitID, string> _byteArrays;
+        private static readonly Dictionary<UnitID, string> _names;
         #endregion Data
     }
 
