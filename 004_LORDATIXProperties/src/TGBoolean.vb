@@ -49,7 +49,7 @@ Public Class TGBoolean
 	End Function
 
 	Public Overrides Function ValueMatches(ByVal aoComparison As ValueProperty(Of Boolean)) As Boolean
-		Return (InternalValue = CBool(aoComparison.GetValue))
+		Return (InternalValue = aoComparison.GetValue)
 	End Function
 
 End Class

@@ -312,11 +312,11 @@ Public NotInheritable Class ColdEdgeFilter
             ' NaN readings are left out, so the range covers only sensors that have a reading.
             If (Single.IsNaN(aAllTemperatures(liTemp)) = False) Then
                 If (liMinRange > aAllSensors(liTemp)) Then
-                    liMinRange = CType(aAllSensors(liTemp), Byte)
+                    liMinRange = aAllSensors(liTemp)
                 End If
 
                 If (liMaxRange < aAllSensors(liTemp)) Then
-                    liMaxRange = CType(aAllSensors(aIndexes.SourceArray(liIndexer)), Byte)
+                    liMaxRange = aAllSensors(aIndexes.SourceArray(liIndexer))
                 End If
             End If
         Next liIndexer

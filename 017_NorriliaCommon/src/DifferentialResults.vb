@@ -77,17 +77,17 @@ Public NotInheritable Class DifferentialResults
     Me.MinValue.SetUnit(aoProperty.Unit.ID, False)
     Me.MaxValue.SetUnit(aoProperty.Unit.ID, False)
 
-    With CType(Me.MinValue, TGSingle).NumericInfo
+    With Me.MinValue.NumericInfo
       .EnforcePrecision = True
       .NumberDecimalDigits = 1
     End With
 
-    With CType(Me.MaxValue, TGSingle).NumericInfo
+    With Me.MaxValue.NumericInfo
       .EnforcePrecision = True
       .NumberDecimalDigits = 1
     End With
 
-    With CType(Me.DifferentialValue, TGSingle).NumericInfo
+    With Me.DifferentialValue.NumericInfo
       .EnforcePrecision = True
       .NumberDecimalDigits = 1
       .InitializeUnits(aoProperty.Unit.Metric, eUnit.FahrenheitDelta, eUnit.CelsiusDelta)

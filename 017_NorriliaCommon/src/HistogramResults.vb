@@ -97,8 +97,8 @@ Public NotInheritable Class HistogramResults
       .Add(New Measurement(CUInt(eProperty.DataID), eProperty.DataID.ToString))
     End With
 
-    CType(Me.Statistic, TGSingleArray).NumericInfo.InitializeUnits(eUnit.PercentFull)
-    CType(Me.Cumulative, TGSingleArray).NumericInfo.InitializeUnits(eUnit.PercentFull)
+    Me.Statistic.NumericInfo.InitializeUnits(eUnit.PercentFull)
+    Me.Cumulative.NumericInfo.InitializeUnits(eUnit.PercentFull)
 
   End Sub
 

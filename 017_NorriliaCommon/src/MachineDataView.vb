@@ -1337,7 +1337,7 @@ Public Class MachineDataView
 
         If CombinedGroup.OperationFilters.Count = 0 Then
             llSharedDataFilterApplies = True
-            lFilteredMatches = CType(New FixedList(Of Integer)(laIndex), FixedList(Of Integer))
+            lFilteredMatches = New FixedList(Of Integer)(laIndex)
 
         Else
             Dim loTempFilter As FilterBase = Nothing
@@ -1355,7 +1355,7 @@ Public Class MachineDataView
                 llSharedDataFilterApplies = True
 
             Else
-                lFilteredMatches = CType(New FixedList(Of Integer)(laIndex), FixedList(Of Integer))
+                lFilteredMatches = New FixedList(Of Integer)(laIndex)
                 llSharedDataFilterApplies = loTempFilter.Filter(Me, lFilteredMatches, Inputs)
                 If llSharedDataFilterApplies Then laIndex = lFilteredMatches.AsSegment
 

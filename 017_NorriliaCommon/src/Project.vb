@@ -280,7 +280,7 @@ Public NotInheritable Class Project
   Private Function Read(aoReader As IProjectReader2, acSeparator As Char) As OpenProjectResult
     Dim loNav = aoReader.OpenXPathNavigator(csProjectFile)
     If loNav Is Nothing OrElse loNav.Name <> "Project" Then Return OpenProjectResult.VeryOldVersion
-    Dim liVersion = CInt(loNav.SelectSingleNode("@Version").ValueAsInt)
+    Dim liVersion = loNav.SelectSingleNode("@Version").ValueAsInt
     If liVersion > ciVersion Then Return OpenProjectResult.NewerVersion
     _AlignmentFiles = New AlignmentFileCollection(Path.Combine(mWorkingPath, "Alignments"))
 

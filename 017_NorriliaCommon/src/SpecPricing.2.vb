@@ -167,7 +167,7 @@ Public NotInheritable Class SpecPricingCollection
         If Me.Count = 0 Then Exit Sub
         ' The collection unit follows the first tier after sorting, and overrides the unit
         ' given to the constructor.
-        If Me.Item(0).Threshold.NumericInfo.HasUnits Then ThresholdUnit = CType(Me.Item(0).Threshold.NumericInfo.Unit.ID, eUnit)
+        If Me.Item(0).Threshold.NumericInfo.HasUnits Then ThresholdUnit = Me.Item(0).Threshold.NumericInfo.Unit.ID
 
         Dim loUperItem, loLowerItem As SpecPricing
         Dim loCacheItem As CacheItem

@@ -519,7 +519,7 @@ Public NotInheritable Class DataFile
 		' The eight fixed measurements are added first and the ICMV sources after them.
 		' Dictionary.Add throws on a duplicate key, so IcmvSources must not contain any of these
 		' eight.
-		Dim loMeasurements As New Dictionary(Of eDataSource, ArrayPropertyBase)(CInt(8))
+		Dim loMeasurements As New Dictionary(Of eDataSource, ArrayPropertyBase)(8)
 		loMeasurements.Add(eDataSource.IcmvAmplitude, Amplitude)
 		loMeasurements.Add(eDataSource.IcmvFrequency, Frequency)
 		loMeasurements.Add(eDataSource.EdvICImpact, ICImpacts)

@@ -10,7 +10,7 @@ Public NotInheritable Class DataImportParameters
     Public ReadOnly Property DrumWidth As LORDATIX.Properties.TGSingle
         Get
             ' Reads the item that New registers under this same enum key.
-            Return DirectCast(Me.Properties.ItemAsSingle(eProperty.DrumWidth), LORDATIX.Properties.TGSingle)
+            Return Me.Properties.ItemAsSingle(eProperty.DrumWidth)
         End Get
     End Property
 

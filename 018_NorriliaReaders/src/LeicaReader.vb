@@ -829,7 +829,7 @@ Public NotInheritable Class LeicaReader
         If Me.Process(aResult.File) Then
           aResult.Result = eFileImportResult.FileImported
           ' This count is taken after Process, so it can differ from NumDataFound.
-          aResult.NumImported = CInt(aResult.File.Timestamp.Length)
+          aResult.NumImported = aResult.File.Timestamp.Length
         Else
           aResult.Result = eFileImportResult.DataFilteredOut
         End If

@@ -89,7 +89,7 @@ Public NotInheritable Class FilterGroupReportM
                 loStringBuilder.Clear()
 
                 'Compaction Modes
-                loByte = CType(loDataFilter.ItemAsByte(eFilterVariable.CompactionMode), FilterParameterByte)
+                loByte = loDataFilter.ItemAsByte(eFilterVariable.CompactionMode)
                 If loByte IsNot Nothing Then
                     'Set sMC string
                     If loByte.SelectAll.GetValue OrElse loByte.SelectedValues.Length = 3 Then
@@ -108,7 +108,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Amplitude
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.Amplitude), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.Amplitude)
                 If loFilterSingle Is Nothing Then
                     _AmpMin = Comparison.ToString(eComparison.None)
                     _AmpMax = Comparison.ToString(eComparison.None)
@@ -131,7 +131,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Frequency
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.Frequency), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.Frequency)
                 If loFilterSingle Is Nothing Then
                     _FreqMin = Comparison.ToString(eComparison.None)
                     _FreqMax = Comparison.ToString(eComparison.None)
@@ -150,7 +150,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Pass Count
-                loFilterInt32 = CType(loDataFilter.ItemAsInt32(eFilterVariable.PassCount), FilterParameterInt32)
+                loFilterInt32 = loDataFilter.ItemAsInt32(eFilterVariable.PassCount)
                 If loFilterInt32 IsNot Nothing Then
                     If loFilterInt32.SelectAll.GetValue Then
                         'Set sPASS to ALL
@@ -201,7 +201,7 @@ Public NotInheritable Class FilterGroupReportM
 
 
                 'Roller Direction
-                loByte = CType(loDataFilter.ItemAsByte(eFilterVariable.RollerDirection), FilterParameterByte)
+                loByte = loDataFilter.ItemAsByte(eFilterVariable.RollerDirection)
                 If loByte IsNot Nothing Then
                     If loByte.SelectAll.GetValue OrElse loByte.SelectedValues.Length = 3 Then
                         'Set sMC string
@@ -220,7 +220,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Percent Air Voids
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.AirVoids), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.AirVoids)
                 ' A missing parameter and a None comparison both produce the None comparison text.
                 ' The comparison text appears only together with its value.
                 If loFilterSingle IsNot Nothing AndAlso loFilterSingle.MinComparison.GetValue <> eComparison.None Then
@@ -237,7 +237,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Dielectric Constant
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.Dielectric), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.Dielectric)
                 If loFilterSingle IsNot Nothing AndAlso loFilterSingle.MinComparison.GetValue <> eComparison.None Then
                     _DielectricMin = loFilterSingle.MinComparison.ToString & " " & loFilterSingle.MinValue.ToString
                 Else
@@ -252,7 +252,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Density
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.DielectricDensity), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.DielectricDensity)
                 If loFilterSingle IsNot Nothing AndAlso loFilterSingle.MinComparison.GetValue <> eComparison.None Then
                     _DensityMin = loFilterSingle.MinComparison.ToString & " " & loFilterSingle.MinValue.ToString
                 Else
@@ -267,7 +267,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Dielectric Height
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.DielectricHeight), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.DielectricHeight)
                 If loFilterSingle IsNot Nothing AndAlso loFilterSingle.MinComparison.GetValue <> eComparison.None Then
                     _DielectricHeightMin = loFilterSingle.MinComparison.ToString & " " & loFilterSingle.MinValue.ToString
                 Else
@@ -282,7 +282,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Dielectric Quality
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.DielectricQuality), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.DielectricQuality)
                 If loFilterSingle IsNot Nothing AndAlso loFilterSingle.MinComparison.GetValue <> eComparison.None Then
                     _DielectricQualityMin = loFilterSingle.MinComparison.ToString & " " & loFilterSingle.MinValue.ToString
                 Else
@@ -297,7 +297,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Speed
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.Speed), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.Speed)
                 If loFilterSingle Is Nothing Then
                     _SpeedMin = Comparison.ToString(eComparison.None)
                     _SpeedMax = Comparison.ToString(eComparison.None)
@@ -314,7 +314,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Impact Count
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.ICImpacts), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.ICImpacts)
                 If loFilterSingle Is Nothing Then
                     _ImpactsMin = Comparison.ToString(eComparison.None)
                     _ImpactsMax = Comparison.ToString(eComparison.None)
@@ -331,7 +331,7 @@ Public NotInheritable Class FilterGroupReportM
                 End If
 
                 'Temp Filter
-                loFilterSingle = CType(loDataFilter.ItemAsSingle(eFilterVariable.SurfaceTemperature), FilterParameterSingle)
+                loFilterSingle = loDataFilter.ItemAsSingle(eFilterVariable.SurfaceTemperature)
                 If loFilterSingle Is Nothing Then
                     Me._TempMin = Comparison.ToString(eComparison.None)
                     Me._TempMax = Comparison.ToString(eComparison.None)
@@ -387,19 +387,19 @@ Public NotInheritable Class FilterGroupReportM
                 'Files
                 Dim loLookupTable As DynamicTable
                 loLookupTable = aoMachine.LookupTables(eLookupTable.File)
-                loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.FileID), FilterParameterInt32)
+                loFilterInt32 = loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.FileID)
                 ' Files are shown by imported file name, not by the lookup table text.
                 _Files = GetFileSelections(loLookupTable, loFilterInt32, aoMachine.ImportedFiles)
 
                 'Machines
                 loLookupTable = aoMachine.LookupTables(eLookupTable.Machines)
-                loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.MachineID), FilterParameterInt32)
+                loFilterInt32 = loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.MachineID)
                 ' Machines and designs are shown by their lookup table text.
                 _Machines = GetLookupTableSelections(loLookupTable, loFilterInt32)
 
                 'Designs
                 loLookupTable = aoMachine.LookupTables(eLookupTable.DesignName)
-                loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName), FilterParameterInt32)
+                loFilterInt32 = loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName)
                 _Designs = GetLookupTableSelections(loLookupTable, loFilterInt32)
 
                 'Time Inclusions
@@ -446,7 +446,7 @@ Public NotInheritable Class FilterGroupReportM
                 'Sensor Location and Offsets
                 '
                 If Me.MachineCategory = eMachineCategory.DielectricProfiler Then
-                    loByte = CType(loOpFilter.DataFilter.ItemAsByte(eFilterVariable.SensorLocation), FilterParameterByte)
+                    loByte = loOpFilter.DataFilter.ItemAsByte(eFilterVariable.SensorLocation)
                     'Set sMC string
                     Dim lbIsAllNotSelected As Boolean
                     If loByte Is Nothing Then
@@ -485,7 +485,7 @@ Public NotInheritable Class FilterGroupReportM
                     loLookupTable = aoMachine.LookupTables(eLookupTable.SensorID)
                     ' Sensor IDs show SensorNames text. Values with no table entry are dropped
                     ' without notice, and if none match the result is an empty string.
-                    loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.SensorID), FilterParameterInt32)
+                    loFilterInt32 = loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.SensorID)
                     'Set dSENSOR_ID Text to sSensorID
                     If loFilterInt32 Is Nothing Then
                         _SensorID = Strings.None
@@ -512,7 +512,7 @@ Public NotInheritable Class FilterGroupReportM
                     loLookupTable = aoMachine.LookupTables(eLookupTable.SensorOffset)
                     ' Sensor offsets show SensorOffsets text, with the same dropping of values
                     ' that have no table entry.
-                    loFilterInt32 = CType(loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.SensorOffset), FilterParameterInt32)
+                    loFilterInt32 = loOpFilter.DataFilter.ItemAsInt32(eFilterVariable.SensorOffset)
                     If loFilterInt32 Is Nothing Then
                         _SensorOffset = Strings.None
                     ElseIf loFilterInt32.SelectAll.GetValue Then
@@ -554,7 +554,7 @@ Public NotInheritable Class FilterGroupReportM
                     'to check the select all flag and not the selected values so lets 
                     'use another byte because I do not want to mess with the agg code.
 
-                    loByte = CType(loOpFilter.DataFilter.ItemAsByte(eFilterVariable.SensorLocation), FilterParameterByte)
+                    loByte = loOpFilter.DataFilter.ItemAsByte(eFilterVariable.SensorLocation)
                     'Set sMC string
                     Dim lbIsAllNotSelected As Boolean
                     If loByte Is Nothing Then

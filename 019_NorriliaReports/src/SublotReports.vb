@@ -64,7 +64,7 @@ Public NotInheritable Class SublotReports
                 lfStartLocationFactor = 0.5
             End If
             ' DirectCast throws InvalidCastException unless SublotLength is a TGSingle.
-            lfSublotLength = DirectCast(aoAnalysis.SublotLength, TGSingle).GetValue
+            lfSublotLength = aoAnalysis.SublotLength.GetValue
 
             For Each loSubLots In aoSublots
                 ' A sublot without results gets no row, but the position factor still advances
@@ -79,7 +79,7 @@ Public NotInheritable Class SublotReports
                     loRow(eAcceptanceTableColumn.Location) = lfSublotMidpoint
                     loRow(eAcceptanceTableColumn.Length) = loSubLots.Length.GetValue
 
-                    loRow(eAcceptanceTableColumn.AcceptancePercentage) = DirectCast(aoResults.GetItem(loSubLots.Key.GetValue).Statistics.AcceptancePercentage, TGSingle).GetValue()
+                    loRow(eAcceptanceTableColumn.AcceptancePercentage) = aoResults.GetItem(loSubLots.Key.GetValue).Statistics.AcceptancePercentage.GetValue()
                 End If
 
                 ' The factor advances for every sublot, including those without results, so each

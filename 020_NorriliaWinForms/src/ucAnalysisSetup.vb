@@ -70,7 +70,7 @@ Friend NotInheritable Class ucAnalysisSetup
             With DirectCast(sender, CheckBox)
                 ' Tag holds the item's Value from DataSourceList. Single throws if no item, or
                 ' more than one, matches it.
-                ViewModel.DataSourceList.Single(Function(item) CType(item.Value, eCoverageType) = CType(.Tag, eCoverageType)).Checked = .Checked
+                ViewModel.DataSourceList.Single(Function(item) item.Value = CType(.Tag, eCoverageType)).Checked = .Checked
             End With
             ' UpdateModel runs after every single toggle, not once per batch.
             ViewModel.UpdateModel()
@@ -82,7 +82,7 @@ Friend NotInheritable Class ucAnalysisSetup
             With DirectCast(sender, CheckBox)
                 ' Tag holds the item's Value from MeasurementList. Single throws unless exactly
                 ' one item matches.
-                ViewModel.MeasurementList.Single(Function(item) CType(item.Value, eDataSource) = CType(.Tag, eDataSource)).Checked = .Checked
+                ViewModel.MeasurementList.Single(Function(item) item.Value = CType(.Tag, eDataSource)).Checked = .Checked
             End With
             ViewModel.UpdateModel()
         End If

@@ -238,7 +238,7 @@ Public NotInheritable Class AnalysisVM
         ' when nothing is selected.
         If SelectedNavigation Is Nothing Then SelectedViewModel = Nothing : Exit Sub
 
-        Dim ao As AnalysisNavigationKey = CType(SelectedNavigation.Tag, AnalysisNavigationKey)
+        Dim ao As AnalysisNavigationKey = SelectedNavigation.Tag
         Select Case ao.NavigationLevel
             Case AnalysisNavigationLevel.Setup
                 SelectedViewModel = New AnalysisSetupVM(CurrentProject)

@@ -851,7 +851,7 @@ Public NotInheritable Class FiltersVM
       Me.SelectedFilterVM = New TimeFilterVM(SelectedNode.Filter, SelectedNode.MachineProject)
     Case FilterNode.eItemType.LocationFilter
       Dim lsKey As String = String.Empty
-      Dim loNode As FilterNode = CType(SelectedNode, FilterNode)
+      Dim loNode As FilterNode = SelectedNode
       ' Walks up to the owning operation filter node. A location filter under a data or override
       ' filter has no such node, and the editor then gets an empty key.
       While loNode.Parent IsNot Nothing

@@ -44,7 +44,7 @@ Public NotInheritable Class SpecThresholdCategoryVM
          If (SetProperty(mSelectedColor, Value, "SelectedColor")) Then
             ' The WPF brush colour is carried over as one packed ARGB integer to build a
             ' System.Drawing.Color for the model.
-            Me.Model.Color.SetValue(System.Drawing.Color.FromArgb(CType(Extensions.ToARGB(Value.Brush.Color), Integer)))
+            Me.Model.Color.SetValue(System.Drawing.Color.FromArgb(Extensions.ToARGB(Value.Brush.Color)))
          End If
       End Set
    End Property

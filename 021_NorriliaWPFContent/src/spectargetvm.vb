@@ -263,7 +263,7 @@ Public Class SpecTargetVM
 
       Me.MaxComparison = (From item In Me.MaxComparisons Where item.Value = CType(Me.Model, SpecTargetRange).MaxComparison.GetValue()).SingleOrDefault()
 
-      Me.CumulativePercentage = CType(Me.Model, SpecTargetRangePercent).TargetPercentage.ToString()
+      Me.CumulativePercentage = Me.Model.TargetPercentage.ToString()
 
       ' The summary is built once here, after every field holds the model's values.
       Me.UpdateCumulativeSummary()
@@ -279,7 +279,7 @@ Public Class SpecTargetVM
    Private Sub UpdateCumulativeSummary()
 
       'sets the summary in the textblock on the page
-      Me.CumulativeSummary = CType(Me.Model, SpecTargetRangePercent).CreateSummary()
+      Me.CumulativeSummary = Me.Model.CreateSummary()
 
    End Sub
 
