@@ -138,8 +138,7 @@ Public Class ThermalProfilerProject
         If aoFile Is Nothing Then Throw New ArgumentNullException(NameOf(aoFile))
 
         ' Every file is accepted as compatible.
-        Dim lbCompatible As Boolean = True
-        Return lbCompatible
+        Return True
     End Function
 
 #End Region
