@@ -105,7 +105,7 @@ Public NotInheritable Class FilterVariable
             ' Variables without a data source, such as ColdEdgeAndBracket, map to eDataSource
             ' value 0.
             Case Else
-                Return CType(0, eDataSource)
+                Return eDataSource.None
         End Select
     End Function
 

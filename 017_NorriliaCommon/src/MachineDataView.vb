@@ -1007,7 +1007,7 @@ Public Class MachineDataView
                     fProp = IcmvToIcmvPercentChange(eItem)
 
                 Else
-                    fProp = CType(0, eDataSource)
+                    fProp = eDataSource.None
                 End If
 
                 If fProp <> 0 Then

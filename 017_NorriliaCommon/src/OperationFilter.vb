@@ -249,7 +249,7 @@ Public Class OperationFilter
           ' The loaded selections replace any existing ones rather than merging with them.
           FunctionSelections.Clear()
           For Each oSelectionXML As XPath.XPathNavigator In oChildXML.SelectChildren(XPath.XPathNodeType.Element)
-            Dim oSector As New FunctionSelection(CType(0, eDataSource))
+            Dim oSector As New FunctionSelection(eDataSource.None)
             oSector.Read(oSelectionXML, True)
             FunctionSelections.Add(oSector)
           Next oSelectionXML

@@ -47,7 +47,7 @@ Friend NotInheritable Class AnalysisResultsSublotAllDataV
             If ViewModel.SourceTable.Columns(grdSublotDetails.Col).ExtendedProperties.ContainsKey(1) Then
                 ViewModel.Measurement = DirectCast(ViewModel.SourceTable.Columns(grdSublotDetails.Col).ExtendedProperties(1), eDataSource)
             Else
-                ViewModel.Measurement = CType(0, eDataSource)
+                ViewModel.Measurement = eDataSource.None
             End If
             LoadSelectedResults()
 

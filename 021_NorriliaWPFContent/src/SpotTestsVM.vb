@@ -787,7 +787,7 @@ Public NotInheritable Class SpotTestsVM
                             ' An unrecognised header still takes a slot, as -1, so laColumnIndex
                             ' stays aligned with the cell positions of each row. No Case matches
                             ' -1, so those cells are skipped.
-                            laColumnIndex.Add(CType(-1, Reports.SpotTests.eColumnIndex))
+                            laColumnIndex.Add(Reports.SpotTests.eColumnIndex.Unknown)
                         End If
                 End Select
             Next
