@@ -1,4 +1,4 @@
-// The rest of the eRoutes DraraRen service v4 proxy beside Reference.cs and Reference.2.cs: the
+// The rest of the eRoutes DraraRen service v4 proxy beside Reference.cs and DraraRenService_v4_0.cs: the
 // WCF client, its message contracts and the data and fault types. No WSDL is in the repository,
 // so the shapes are written from their callers (ERoutesDownloader and the VB file source
 // manager and view model). Numbers are scaled as in the SerTypes records: distances and speeds
