@@ -3,8 +3,8 @@ namespace LORDATIX.Reports
     /// <summary>
     /// Keys of the DataColumn.ExtendedProperties that report tables carry for the grids and writers
     /// that show them. The display format (a .NET format string or a NumberFormatInfo) stands under
-    /// the Integer key 0, as the callers that write the literal 0 (and 021's PaverStopsV, which reads
-    /// it) have it; the measurement (eDataSource) of a column under the Integer key 1, as 020's
+    /// the Integer key 0, as the callers that write the literal 0 (and Norrilia.WPFContent's PaverStopsV, which reads
+    /// it) have it; the measurement (eDataSource) of a column under the Integer key 1, as Norrilia.WinForms's
     /// sublot grid reads it.
     /// </summary>
     public static class ExtendedPropertyName

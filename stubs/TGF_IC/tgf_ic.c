@@ -1,10 +1,10 @@
 /*
  * Stand-in for TGF_IC.dll, the maker's native (Fortran) statistics library that
- * 017_NorriliaCommon/src/NativeMethods.vb calls through DllImport. Own code written from the
+ * Norrilia.Common/src/NativeMethods.vb calls through DllImport. Own code written from the
  * callers (MachineAnalyzer, CompactorAnalyzer, PaverAnalyzer, HeatLossCurve, ProjectAnalyzer,
  * CircleFilter, LocationFilter): same entry points and structure layouts, computing what the
  * callers' structures and names ask for. Every routine returns 1 on success and 2 on failure
- * (006 FortranReturnValue), filling the FortranEvent on failure; IC_semivariogram returns 3
+ * (Norrilia.Common.C FortranReturnValue), filling the FortranEvent on failure; IC_semivariogram returns 3
  * when the lags are computed but no model could be fitted.
  */
 #include <math.h>

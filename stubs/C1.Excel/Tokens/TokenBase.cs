@@ -1,5 +1,5 @@
 // Stand-in for the formula-token base of ComponentOne C1.Excel (C1.Excel.Tokens.TokenBase, TokenType),
-// only what 001_part/src/AreaErr3dToken.cs builds on.
+// only what stubs/C1.Excel/Tokens/AreaErr3dToken.cs builds on.
 namespace C1.Excel.Tokens
 {
     /// <summary>Kinds of formula tokens; the values are the Excel (BIFF8) token codes.</summary>
