@@ -787,12 +787,16 @@ Public MustInherit Class ArrayProperty(Of T)
                 MappedFile.Position = aiTargetIndex * ElementByteSize
 
                 ' Copy the array.
-                aProperty.MappedFile.Seek(0L, SeekOrigin.Begin)
                 ' Stream.CopyTo copies from the source start to its end. The target is written
                 ' from aiTargetIndex * ElementByteSize; for example, index 10 with 4 byte
                 ' elements starts at byte 40. No resize is done here, so callers size the
                 ' target first, as Append does.
-                aProperty.MappedFile.CopyTo(MappedFile)
+                aProperty.CopyTo(MappedFile)
+
+            ElseIf aProperty.IsMapped Then
+
+                ' Copy the array.
+                aProperty.CopyTo(mValues, aiTargetIndex)
 
             Else
 
@@ -952,6 +956,7 @@ Public MustInherit Class ArrayProperty(Of T)
         ElseIf ElementByteSize <= 0 Then
 
             ' The size of the elements in the array must be fixed.
+            Ready = True
             Throw New NotSupportedException()
 
         Else
