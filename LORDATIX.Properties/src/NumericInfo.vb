@@ -39,8 +39,8 @@ Public Class NumericInfo
     ''' -----------------------------------------------------------------------------
     Public ReadOnly Property DisplayFormat As NumberFormatInfo
         Get
-            ' The format is rebuilt lazily. The flag is set by the NumberDecimalDigits setter
-            ' and by each InitializeUnits.
+            ' The format is rebuilt lazily. The flag is set by the NumberDecimalDigits and Unit
+            ' setters and by each InitializeUnits.
             If UpdateDisplayFormat Then
 
                 ' Use a private copy of the culture format.
@@ -139,6 +139,7 @@ Public Class NumericInfo
         End Get
         Friend Set(ByVal value As Unit)
             mUnit = value
+            UpdateDisplayFormat = True
         End Set
     End Property
     Private mUnit As Unit
