@@ -54,10 +54,11 @@ Public NotInheritable Class PropertiesXmlReader
     '----------------------------------------------------------------------------
     Public Shared Sub LoadData(ByVal aoProperties As PropertyCollection, ByVal aoNode As XPathNavigator)
         ' Notifications stay off while the values are assigned, so loading does not raise a
-        ' change event per property; they are switched back on only after every property has
-        ' been visited.
+        ' change event per property; they are switched back on once the loop ends, even if
+        ' loading a property fails.
         aoProperties.AllowNotifications = False
         Dim loPropNode As XPathNavigator
+        Try
         For Each loProperty As PropertyBase In aoProperties
             ' Only a direct child Property element whose ID attribute equals the property's ID
             ' is matched.
@@ -68,7 +69,9 @@ Public NotInheritable Class PropertiesXmlReader
 
             LoadData(loProperty, loPropNode)
         Next loProperty
-        aoProperties.AllowNotifications = True
+        Finally
+            aoProperties.AllowNotifications = True
+        End Try
     End Sub
 
     Public Shared Sub LoadData(ByVal aoProperty As PropertyBase, ByVal aoNode As XPathNavigator)
