@@ -222,6 +222,10 @@ Public NotInheritable Class PropertiesXmlWriter
                             Next liIndex
                             loArray = Nothing
                         End With
+                    Case eDataType.DTColor
+                        With DirectCast(loProperty, TGColor)
+                            loPropNode.SelectSingleNode("Value").InnerText = .GetValue.ToArgb.ToString(CultureInfo.InvariantCulture)
+                        End With
                     Case eDataType.DTDateTime
                         With DirectCast(loProperty, TGDateTime)
                             Dim ldtValue As DateTime
@@ -253,6 +257,18 @@ Public NotInheritable Class PropertiesXmlWriter
                     Case eDataType.DTDouble
                         With DirectCast(loProperty, TGDouble)
                             loPropNode.SelectSingleNode("Value").InnerText = .GetValue.ToString(csDoubleFormat, CultureInfo.InvariantCulture)
+                        End With
+                    Case eDataType.DTDoubleArray
+                        With DirectCast(loProperty, TGDoubleArray)
+                            Dim loArray As XmlNode
+                            loArray = loPropNode.SelectSingleNode("Array")
+                            loArray.RemoveAll()
+                            For liIndex As Int32 = 0 To .UpperBound
+                                loPropElement = aoNode.OwnerDocument.CreateElement("Item")
+                                loPropElement.InnerText = .GetValue(liIndex).ToString(csDoubleFormat, NumberFormatInfo.InvariantInfo)
+                                loArray.AppendChild(loPropElement)
+                            Next liIndex
+                            loArray = Nothing
                         End With
                     Case eDataType.DTInt32, eDataType.DTInheritedInt32
                         With DirectCast(loProperty, TGInt32)
