@@ -33,8 +33,8 @@ Public NotInheritable Class PropertyCollection
     Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As PropertyBase)
         ' Every inserted item forwards its change notices through this collection until it is
         ' removed.
-        AddHandler item.PropertyChanged, AddressOf ItemChangedHandler
         MyBase.InsertItem(index, item)
+        AddHandler item.PropertyChanged, AddressOf ItemChangedHandler
 
     End Sub
     Protected Overrides Sub RemoveItem(ByVal index As Integer)
