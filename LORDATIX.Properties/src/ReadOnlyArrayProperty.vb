@@ -153,7 +153,7 @@ Public Class ReadOnlyArrayProperty(Of T As Structure)
         ' or an array of primitive types.
         ' We check this at run-time. Since this is a generic class
         ' we cannot check before compile this.
-        System.Buffer.BlockCopy(aoValues.Array, 0, Me.InternalData, 0, liLengthInBytes)
+        System.Buffer.BlockCopy(aoValues.Array, aoValues.Offset * liElementSize, Me.InternalData, 0, liLengthInBytes)
       End If
 
     ElseIf Me.IsMapped = True AndAlso Me.IsCompressed = True Then
@@ -165,7 +165,7 @@ Public Class ReadOnlyArrayProperty(Of T As Structure)
         ' leaveOpen keeps loDestination usable, so it can be trimmed to the compressed size
         ' after the deflate stream closes.
         Using loStream As New DeflateStream(loDestination, CompressionLevel.Fastest, True)
-          Arrays.CopyToStream(aoValues.Array, loStream, liElementSize)
+          Arrays.CopyToStream(aoValues, loStream)
         End Using
 
         ' Remove unneeded file space.
@@ -182,7 +182,7 @@ Public Class ReadOnlyArrayProperty(Of T As Structure)
         ' This is fast. It just sets the length in the file system.
         loDestination.SetLength(liLengthInBytes)
 
-        Arrays.CopyToStream(aoValues.Array, loDestination, liElementSize)
+        Arrays.CopyToStream(aoValues, loDestination)
 
       End Using
 
@@ -200,7 +200,7 @@ Public Class ReadOnlyArrayProperty(Of T As Structure)
 
         Using loDestination As New MemoryStream(loBuffer)
           Using loStream As New DeflateStream(loDestination, CompressionLevel.Fastest, True)
-            Arrays.CopyToStream(aoValues.Array, loStream, liElementSize)
+            Arrays.CopyToStream(aoValues, loStream)
           End Using
 
           ' Remove the unused space from the internal array.
@@ -222,22 +222,29 @@ Public Class ReadOnlyArrayProperty(Of T As Structure)
     If aoSource Is Nothing Then Throw New ArgumentNullException(NameOf(aoSource))
     If Me.HasData = True Then Throw New InvalidOperationException("Cannot write to property that has already been written to.")
 
-    ' Copies the source's stored bytes directly and re-compresses them if this instance
+    ' Copies the source's bytes and re-compresses them if this instance
     ' compresses.
-    Dim liLengthInBytes As Integer = aoSource.InternalData.Length
+    Dim loSourceData As Byte() = If(aoSource.InternalData, Array.Empty(Of Byte))
+    If aoSource.IsMapped AndAlso aoSource.Length > 0 Then
+      Using loReader As Stream = aoSource.OpenReadStream, loCopy As New MemoryStream()
+        loReader.CopyTo(loCopy)
+        loSourceData = loCopy.ToArray()
+      End Using
+    End If
+    Dim liLengthInBytes As Integer = loSourceData.Length
 
     If Me.IsCompressed = False AndAlso Me.IsMapped = False Then
       If liLengthInBytes = 0 Then
         Me.InternalData = Array.Empty(Of Byte)
       Else
         ReDim Me.InternalData(liLengthInBytes - 1)
-        System.Buffer.BlockCopy(aoSource.InternalData, 0, Me.InternalData, 0, liLengthInBytes)
+        System.Buffer.BlockCopy(loSourceData, 0, Me.InternalData, 0, liLengthInBytes)
       End If
     ElseIf Me.IsMapped = True AndAlso Me.IsCompressed = True Then
       Using loDestination As New FileStream(Me.MappedFilename, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
         loDestination.SetLength(liLengthInBytes)
         Using loStream As New DeflateStream(loDestination, CompressionLevel.Fastest, True)
-          loStream.Write(aoSource.InternalData, 0, liLengthInBytes)
+          loStream.Write(loSourceData, 0, liLengthInBytes)
         End Using
         loDestination.SetLength(loDestination.Position)
       End Using
@@ -245,7 +252,7 @@ Public Class ReadOnlyArrayProperty(Of T As Structure)
     ElseIf Me.IsMapped = True Then
       Using loDestination As New FileStream(Me.MappedFilename, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
         loDestination.SetLength(liLengthInBytes)
-        loDestination.Write(aoSource.InternalData, 0, liLengthInBytes)
+        loDestination.Write(loSourceData, 0, liLengthInBytes)
       End Using
       Me.LockingStream = Me.OpenReadStream
     ElseIf Me.IsCompressed = True Then
@@ -255,7 +262,7 @@ Public Class ReadOnlyArrayProperty(Of T As Structure)
         Dim loBuffer(liLengthInBytes - 1) As Byte
         Using loDestination As New MemoryStream(loBuffer)
           Using loStream As New DeflateStream(loDestination, CompressionLevel.Fastest, True)
-            loStream.Write(aoSource.InternalData, 0, liLengthInBytes)
+            loStream.Write(loSourceData, 0, liLengthInBytes)
           End Using
           ReDim Me.InternalData(CInt(loDestination.Length - 1))
           System.Buffer.BlockCopy(loBuffer, 0, Me.InternalData, 0, Me.InternalData.Length)
