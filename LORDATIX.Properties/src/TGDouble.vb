@@ -93,6 +93,9 @@ Public Class TGDouble
 
 			End If
 
+		ElseIf NumericInfo.Unit Is Nothing Then
+			Throw New ArgumentException("Unit not allowed.", NameOf(aiUnitID))
+
 		ElseIf UnitConversion.ConvertScalar(Value, liValue, aiUnitID, NumericInfo.Unit.ID) Then
 			SetValue(liValue)
 
@@ -104,7 +107,7 @@ Public Class TGDouble
 
 		' Without abConvert, or if the conversion fails, the number is kept but read in the
 		' new unit. No change notification is raised here.
-		If abConvert AndAlso UnitConversion.ConvertScalar(InternalValue, loNewValue, NumericInfo.Unit.ID, aiNewUnit) Then
+		If abConvert AndAlso NumericInfo.Unit IsNot Nothing AndAlso UnitConversion.ConvertScalar(InternalValue, loNewValue, NumericInfo.Unit.ID, aiNewUnit) Then
 			InternalValue = ProcessValue(loNewValue)
 
 		End If
