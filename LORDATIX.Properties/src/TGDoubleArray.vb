@@ -159,7 +159,7 @@ End Function
 			Else
 				Throw New ArgumentException("None not allowed.", NameOf(aUnitID))
 			End If
-		ElseIf Me.NumericInfo.Unit.ID = aUnitID OrElse aoNewValues.Count = 0 Then
+		ElseIf Me.NumericInfo.Unit Is Nothing OrElse Me.NumericInfo.Unit.ID = aUnitID OrElse aoNewValues.Count = 0 Then
 			Me.SetValues(aoNewValues)
 		Else
 			'Copy to a temp buffer since we dont want to change their array
@@ -174,7 +174,7 @@ End Function
 
 	Public Overloads Overrides Sub SetValues(ByVal aoNewValues() As Double, ByVal aiUnit As eUnit)
 
-		If aiUnit = Me.NumericInfo.Unit.ID Then
+		If Me.NumericInfo.Unit Is Nothing OrElse aiUnit = Me.NumericInfo.Unit.ID Then
 			Me.SetValues(aoNewValues)
 		Else
 			Dim laTemp(aoNewValues.Length - 1) As Double
@@ -229,6 +229,7 @@ End Function
 		If aoComparison Is Nothing Then Return False
 
 		Dim loComp As TGDoubleArray = TryCast(aoComparison, TGDoubleArray)
+		If loComp Is Nothing Then Return False
 
 		If Me.Length <> loComp.Length Then
 			Return False
@@ -239,18 +240,18 @@ End Function
 				If loComp.NumericInfo.HasUnits Then
 					'Each has units. Dont go thru the unit conversion process if we know they will be equal.
 					If Me.NumericInfo.Unit.ID = loComp.NumericInfo.Unit.ID Then
-						If Me.IsMapped Then
+						If Not Me.IsMapped Then
 							laLeft = mValues
 						Else
 							laLeft = Me.GetValues()
 						End If
-						If Me.IsMapped Then
+						If Not loComp.IsMapped Then
 							laRight = loComp.mValues
 						Else
 							laRight = loComp.GetValues()
 						End If
 					Else
-						If Me.IsMapped Then
+						If Not Me.IsMapped Then
 							laLeft = mValues
 						Else
 							laLeft = Me.GetValues()
@@ -271,19 +272,19 @@ End Function
 					'Cant compare with units against no units
 					Return False
 				Else
-					If Me.IsMapped Then
+					If Not Me.IsMapped Then
 						laLeft = mValues
 					Else
 						laLeft = Me.GetValues()
 					End If
-					If Me.IsMapped Then
+					If Not loComp.IsMapped Then
 						laRight = loComp.mValues
 					Else
 						laRight = loComp.GetValues()
 					End If
 				End If
 			End If
-			If laLeft IsNot Nothing AndAlso laRight IsNot Nothing Then
+			If laLeft IsNot Nothing AndAlso laRight IsNot Nothing AndAlso laRight.Length = Me.Length Then
 				For liIndex As Integer = 0 To Me.UpperBound
 					' Equality is exact, so values converted from another unit must match to the
 					' last bit.
