@@ -72,6 +72,8 @@ End Sub
 			Else
 				Throw New ArgumentException("Unit not allowed.", NameOf(aiUnitID))
 			End If
+		ElseIf Me.NumericInfo.Unit Is Nothing Then
+			Throw New ArgumentException("Unit not allowed.", NameOf(aiUnitID))
 		ElseIf Units.UnitConversion.ConvertScalar(Value, lfNewValue, aiUnitID, Me.NumericInfo.Unit.ID) Then
 			Me.SetValue(lfNewValue)
 		End If
@@ -101,7 +103,7 @@ End Sub
 
 		' The value is converted while the old unit is still set. It is written straight to
 		' InternalValue, so no change event is raised.
-		If abConvert AndAlso Units.UnitConversion.ConvertScalar(Me.InternalValue, lfValue, Me.NumericInfo.Unit.ID, aiNewUnit) Then
+		If abConvert AndAlso Me.NumericInfo.Unit IsNot Nothing AndAlso Units.UnitConversion.ConvertScalar(Me.InternalValue, lfValue, Me.NumericInfo.Unit.ID, aiNewUnit) Then
 			Me.InternalValue = ProcessValue(lfValue)
 		End If
 
