@@ -32,8 +32,8 @@ Public Sub New(ByVal aiID As Integer, ByVal asName As String, ByVal asDiskMapPat
 End Sub
 
 ''' <summary>
-''' Returns the index of the entry closest to afValue. The values must be sorted in one direction,
-''' and there must be at least one, because First and Last are read. For {1, 3, 7} and a value of 4,
+''' Returns the index of the entry closest to afValue. The values must be sorted in one direction;
+''' an empty array gives -1. For {1, 3, 7} and a value of 4,
 ''' BinarySearch gives Not 2. 7 is 3 away and 3 is 1 away, so the result is 1. On a tie the higher
 ''' index is kept.
 ''' </summary>
@@ -43,7 +43,7 @@ Public Function FindNearestIndex(ByVal afValue As Double) As Integer
 	Dim lbReversed As Boolean
 
 	'Binary search requires values be in ascending order
-	If loValues.First > loValues.Last Then
+	If loValues.Length > 0 AndAlso loValues.First > loValues.Last Then
 		lbReversed = True
 		Array.Reverse(loValues)
 	End If

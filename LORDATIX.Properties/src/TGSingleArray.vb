@@ -41,7 +41,7 @@ Public Class TGSingleArray
     Dim liIndex As Integer
     
     'is the array sorted ?
-    If loArray.First > loArray.Last Then
+    If loArray.Length > 0 AndAlso loArray.First > loArray.Last Then
       lbReverse = True
       Array.Reverse(loArray)
     End If
@@ -292,23 +292,24 @@ Public Class TGSingleArray
       If loArray.NumericInfo.HasUnits = False Then Return False
       If Me.NumericInfo.Unit.ID = loArray.NumericInfo.Unit.ID Then
         If Me.IsMapped = True Then
-          loValues1 = Me.mValues
-        Else
           loValues1 = Me.GetValues()
-        End If
-        If Me.IsMapped = True Then
-          loValues2 = loArray.mValues
         Else
+          loValues1 = Me.mValues
+        End If
+        If loArray.IsMapped = True Then
           loValues2 = loArray.GetValues()
+        Else
+          loValues2 = loArray.mValues
         End If
       Else
         If Me.IsMapped = True Then
-          loValues1 = Me.mValues
-        Else
           loValues1 = Me.GetValues()
+        Else
+          loValues1 = Me.mValues
         End If
         Try
           loValues2 = loArray.GetValues(Me.NumericInfo.Unit.ID)
+          If loValues2.Length <> Me.Length Then Return False
         Catch ex As Exception
           Return False
         End Try
@@ -316,14 +317,14 @@ Public Class TGSingleArray
     Else
       If loArray.NumericInfo.HasUnits = True Then Return False
       If Me.IsMapped = True Then
-        loValues1 = Me.mValues
-      Else
         loValues1 = Me.GetValues()
-      End If
-      If Me.IsMapped = True Then
-        loValues2 = loArray.mValues
       Else
+        loValues1 = Me.mValues
+      End If
+      If loArray.IsMapped = True Then
         loValues2 = loArray.GetValues()
+      Else
+        loValues2 = loArray.mValues
       End If
     End If
 
