@@ -626,10 +626,10 @@ Public NotInheritable Class TaggedDataStorage
   Public Shared Sub WriteHeader(aoBinaryWriter As BinaryWriter, aoProperty As PropertyBase, abIsSerial As Boolean)
     aoBinaryWriter.Write(aoProperty.ID)
     aoBinaryWriter.Write(CInt(TranslateDataTypeToTDS(aoProperty.DataType)))
-    aoBinaryWriter.Write(aoProperty.Name.Length)
+    Dim laData() As Byte = moUTF8Encoder.GetBytes(aoProperty.Name)
+    aoBinaryWriter.Write(laData.Length)
 
-    If aoProperty.Name.Length > 0 Then
-      Dim laData() As Byte = moUTF8Encoder.GetBytes(aoProperty.Name)
+    If laData.Length > 0 Then
       aoBinaryWriter.Write(laData)
     End If
 
