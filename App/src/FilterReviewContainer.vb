@@ -65,7 +65,9 @@ Friend NotInheritable Class FilterReviewContainer
     ''' </summary>
     Private Sub tbbPasteGroups_ItemClick(ByVal sender As Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs)
         Common.Workspace.EventLog.AddTrace(csName, "tbbPasteGroups_ItemClick")
-        HostedViewModel.PasteSettingsExecute(False)
+        If HostedViewModel Is Nothing = False Then
+            HostedViewModel.PasteSettingsExecute(False)
+        End If
     End Sub
 
     Private Sub tbbRemoveGroup_ItemClick(ByVal sender As Object, ByVal e As DevExpress.XtraBars.ItemClickEventArgs)
