@@ -160,7 +160,7 @@ Friend NotInheritable Class LegendV
         Me.lboxLegend.Top = Me.lblLegendTitle.Height + 2
         Me.lboxLegend.Width = Me.lblLegendTitle.Width
         Me.Height = Me.lboxLegend.Top + Me.lboxLegend.Height + 1
-        Me.Width = Math.Min(oSize.Width + Me.lblLegendTitle.Padding.Left + Me.lblLegendTitle.Padding.Right, Me.MinimumSize.Width)
+        Me.Width = Math.Max(oSize.Width + Me.lblLegendTitle.Padding.Left + Me.lblLegendTitle.Padding.Right, Me.MinimumSize.Width)
 
         Me.lblLegendTitle.Text = sCaption
 
