@@ -30,13 +30,21 @@ Public Module Program
 
         ' The splash runs its own message loop on a separate STA thread, so it keeps painting
         ' while frmMain is built on this thread.
+        Dim oSplashReady As New ManualResetEvent(False)
         Dim oReadingsSplashThread As New Thread(
             Sub()
-                SplashForm = New frmSplashScreen()
+                Try
+                    SplashForm = New frmSplashScreen()
+                    Dim hSplash = SplashForm.Handle
+                Finally
+                    oSplashReady.Set()
+                End Try
                 Application.Run(SplashForm)
             End Sub)
         oReadingsSplashThread.SetApartmentState(ApartmentState.STA)
+        oReadingsSplashThread.IsBackground = True
         oReadingsSplashThread.Start()
+        oSplashReady.WaitOne()
 
         MainForm = New frmMain()
         AddHandler MainForm.Load, AddressOf MainFormLoadHandler
