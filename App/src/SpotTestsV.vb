@@ -103,6 +103,7 @@ Friend NotInheritable Class SpotTestsV
     Public Overrides Sub ClearData()
         ViewModel?.Groups.Clear()
         ContentV.DataContext = Nothing
+        If ViewModel IsNot Nothing Then RemoveHandler ViewModel.PropertyChanged, AddressOf ViewModel_PropertyChanged
         ViewModel = Nothing
     End Sub
 
@@ -133,6 +134,7 @@ Friend NotInheritable Class SpotTestsV
 
     Public Overrides Sub UpdateViewModel(aoViewModel As ContentVM)
         ' Throws InvalidCastException if the view model is not a SpotTestsVM.
+        If ViewModel IsNot Nothing Then RemoveHandler ViewModel.PropertyChanged, AddressOf ViewModel_PropertyChanged
         ViewModel = DirectCast(aoViewModel, SpotTestsVM)
         ContentV.DataContext = ViewModel
         AddHandler ViewModel.PropertyChanged, AddressOf ViewModel_PropertyChanged
