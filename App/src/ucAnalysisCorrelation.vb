@@ -70,7 +70,7 @@ Friend NotInheritable Class ucAnalysisCorrelation
     Next
     If moResults.Correlations.ContainsKey(lsSelectedTestKey) Then
       ddTestType.SetCurrentItem(lsSelectedTestKey)
-    Else
+    ElseIf moResults.Correlations.Count > 0 Then
       ddTestType.SelectedIndex = 0
       SelectedTestKey = ddTestType.SelectedStringItem.Value
     End If
@@ -78,7 +78,7 @@ Friend NotInheritable Class ucAnalysisCorrelation
     ' With fewer than two tests there is nothing to choose, so the drop-down is locked.
     ddTestType.Properties.ReadOnly = ddTestType.Properties.Items.Count < 2
 
-    DrawChart()
+    If moResults.Correlations.Count > 0 Then DrawChart()
 
     moStatus.Ready = True
   End Sub
