@@ -47,7 +47,8 @@ Friend NotInheritable Class ucChart
             loWriter = New StringWriter(System.Globalization.CultureInfo.CurrentCulture)
             Norrilia.WPFContent.WpfUtils.SaveDataTableToStream(loTable, loWriter)
             Clipboard.SetText(loWriter.ToString)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message)
         Finally
             If loWriter IsNot Nothing Then loWriter.Close()
             If llDelete Then loTable.Dispose()
@@ -78,7 +79,8 @@ Friend NotInheritable Class ucChart
         Try
             loWriter = New StreamWriter(lsName)
             Norrilia.WPFContent.WpfUtils.SaveDataTableToStream(loTable, loWriter)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message)
         Finally
             If loWriter IsNot Nothing Then loWriter.Close()
             If llDelete Then loTable.Dispose()
@@ -112,7 +114,7 @@ Friend NotInheritable Class ucChart
         ' A cancelled dialog stops here, before the host is asked for an image.
         If lsName.Length = 0 Then Return
 
-        RaiseEvent CopyImageToClipboard(loImage)
+        RaiseEvent SaveImageToFile(loImage)
         If loImage Is Nothing Then
             Chart.ExportToImage(lsName, System.Drawing.Imaging.ImageFormat.Png)
         Else

@@ -36,10 +36,6 @@ Friend NotInheritable Class ucChart
     Friend Event DataForExport(
         ByRef aoTable As DataTable)
 
-    ''' <summary>
-    ''' The image-to-file button raises this same event, so one handler supplies the image for both
-    ''' the clipboard and PNG export.
-    ''' </summary>
     Friend Event CopyImageToClipboard(
             ByRef aoImage As Image)
 
@@ -101,9 +97,9 @@ Friend NotInheritable Class ucChart
                 End Using
 
             Catch ex As Exception
-                ' Failures are only recorded on the activity and are not shown to the user; the
-                ' activity is Nothing when no listener samples it.
+                ' The activity is Nothing when no listener samples it.
                 loActivity?.AddException(ex).SetStatus(ActivityStatusCode.Error)
+                MessageBox.Show(Me.ParentForm, ex.Message, Strings.AppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 If llDontDispose Then
                     loTable.Dispose()
@@ -139,6 +135,7 @@ Friend NotInheritable Class ucChart
 
             Catch oException As Exception
                 Instrumentation.AddException(Of ucChart)(oException)
+                MessageBox.Show(Me.ParentForm, oException.Message, Strings.AppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 If llDontDispose Then
                     loTable.Dispose()
@@ -185,7 +182,7 @@ Friend NotInheritable Class ucChart
             Dim loImage As Image = Nothing
 
             Try
-                RaiseEvent CopyImageToClipboard(loImage)
+                RaiseEvent SaveImageToFile(loImage)
                 If loImage Is Nothing Then
                     Chart.ExportToImage(lsFileName, Drawing.Imaging.ImageFormat.Png)
                 Else
