@@ -75,6 +75,7 @@ Friend NotInheritable Class ucChartC1
             ' ... и копируем в буфер обмена
             Clipboard.SetText(oSw.ToString)
         Catch oEx As Exception
+            Common.Workspace.EventLog.AddError(oEx)
         Finally
             If oSw IsNot Nothing Then
                 oSw.Close()
@@ -109,7 +110,8 @@ Friend NotInheritable Class ucChartC1
             Try
                 oSw = New StreamWriter(fileName)
                 WPFContent.WpfUtils.SaveDataTableToStream(oDataTable, oSw)
-            Catch
+            Catch ex As Exception
+                Common.Workspace.EventLog.AddError(ex)
             Finally
                 If oSw IsNot Nothing Then
                     oSw.Close()
@@ -142,18 +144,23 @@ Friend NotInheritable Class ucChartC1
 
         Dim fileName As String
         Dim oImage As Image = Nothing
+        Dim bOwnImage As Boolean
 
         fileName = WinForms.Utils.AskFileSaveName(ParentForm, ".png", "PNG Image (*.png)|*.png", String.Empty)
         If fileName.Length > 0 Then
             Try
-                Chart.SaveImage(fileName, Imaging.ImageFormat.Png)
-                oImage = Chart.GetImage(Imaging.ImageFormat.Png)
+                RaiseEvent SaveImageToFile(oImage)
+                If oImage Is Nothing Then
+                    Chart.SaveImage(fileName, Imaging.ImageFormat.Png)
+                    oImage = Chart.GetImage(Imaging.ImageFormat.Png)
+                    bOwnImage = True
+                End If
                 oImage.Save(fileName, System.Drawing.Imaging.ImageFormat.Png)
             Catch ex As Exception
                 Common.Workspace.EventLog.AddError(ex)
             Finally
                 ' Disposes the picture returned by GetImage.
-                If oImage IsNot Nothing Then oImage.Dispose()
+                If bOwnImage AndAlso oImage IsNot Nothing Then oImage.Dispose()
             End Try
         End If
     End Sub

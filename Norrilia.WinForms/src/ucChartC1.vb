@@ -70,6 +70,7 @@ Friend NotInheritable Class ucChartC1
             Catch ex As Exception
                 lo?.AddException(ex)
                 lo?.SetStatus(ActivityStatusCode.Error)
+                MessageBox.Show(Me.ParentForm, ex.Message, Strings.AppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 If (ldt IsNot Nothing) AndAlso bDeleteDT Then
                     ldt.Dispose()
@@ -102,6 +103,7 @@ Friend NotInheritable Class ucChartC1
                 End Using
             Catch ex As Exception
                 Instrumentation.AddException(Of ucChartC1)(ex)
+                MessageBox.Show(Me.ParentForm, ex.Message, Strings.AppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 If bDeleteDT Then
                     ldt.Dispose()
