@@ -36,8 +36,8 @@ Friend NotInheritable Class ucHome
 	End Sub
 
 	Private Sub lnkRecentProject_MouseDown(sender As Object, e As MouseEventArgs)
-		' MouseDown fires before LinkClicked and before the context menu opens, so the Tag holds
-		' the RecentProject under the cursor for both the link click and "open file location".
+		' MouseDown fires before the context menu opens, so the Tag holds the RecentProject under
+		' the cursor for "open file location".
 		mnuRecentOpenFolder.Tag = DirectCast(sender, LinkLabel).Links(0).LinkData
 	End Sub
 
@@ -204,7 +204,13 @@ Friend NotInheritable Class ucHome
 
 			RemoveHandler llr.LinkClicked, AddressOf lnkRecentProject_LinkClicked
 			RemoveHandler llr.MouseDown, AddressOf lnkRecentProject_MouseDown
+			Dim loFont As Font = llr.Font
+			Dim loImage As Image = llr.Image
 			llr.Dispose()
+			loFont.Dispose()
+			If loImage IsNot Nothing Then
+				loImage.Dispose()
+			End If
 		Next
 
 		CurrentWorkspace.CleanRecentProjects()
@@ -258,9 +264,8 @@ Friend NotInheritable Class ucHome
 
 		Workspace.EventLog.AddTrace(csName, "lnkRecentProject_LinkClicked")
 
-		' The Tag is used rather than e.Link because MouseDown has already stored this link's
-		' RecentProject there.
-		Dim loItem = DirectCast(mnuRecentOpenFolder.Tag, RecentProject)
+		' e.Link carries this link's RecentProject for both mouse and keyboard activation.
+		Dim loItem = DirectCast(e.Link.LinkData, RecentProject)
 
 		Await OpenProject(loItem.OriginalPath).ConfigureAwait(False)
 	End Sub

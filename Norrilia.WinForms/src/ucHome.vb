@@ -38,9 +38,8 @@ Friend NotInheritable Class ucHome
 		If e.Button <> MouseButtons.Left Then Return
 
 		Using Activity = WPFContent.TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(lnkRecentProject_LinkClicked)}")
-			' The project comes from the Tag set in lnkRecentProject_MouseDown, not from
-			' e.Link.
-			Dim oP As Common.RecentProject = mnuRecentOpenFolder.Tag
+			' e.Link carries this link's project for both mouse and keyboard activation.
+			Dim oP As Common.RecentProject = e.Link.LinkData
 			Dim sOpen As String = oP.OriginalPath
 
 			' Nothing after this await touches the UI, so the continuation need not return to
@@ -50,9 +49,8 @@ Friend NotInheritable Class ucHome
 	End Sub
 
 	Private Sub lnkRecentProject_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs)
-		' MouseDown fires before LinkClicked and before the context menu opens, so the menu's
-		' Tag always holds the project of the link last pressed. Both handlers read the
-		' project from there.
+		' MouseDown fires before the context menu opens, so the menu's Tag holds the project of
+		' the link last pressed for "open file location".
 		mnuRecentOpenFolder.Tag = DirectCast(sender, LinkLabel).Links(0).LinkData
 	End Sub
 
@@ -220,7 +218,11 @@ Friend NotInheritable Class ucHome
 			' to this control.
 			RemoveHandler oLbCtrl.LinkClicked, AddressOf lnkRecentProject_LinkClicked
 			RemoveHandler oLbCtrl.MouseDown, AddressOf lnkRecentProject_MouseDown
+			Dim oFont As Font = oLbCtrl.Font
+			Dim oImage As Image = oLbCtrl.Image
 			oLbCtrl.Dispose()
+			oFont.Dispose()
+			oImage?.Dispose()
 		Next
 
 		CurrentWorkspace.CleanRecentProjects()
