@@ -181,7 +181,11 @@ Public NotInheritable Class Alignment
         If loCurrentRegion IsNot Nothing Then
             ' For a region at station 1000 and internal 500, first internal 0, a path distance of
             ' 620 gives 1000 + (620 - 500) = 1120.
-            lfReturn = loCurrentRegion.CurrentStation.GetValue + (lfPathDist - (loCurrentRegion.InternalStation.GetValue - lfStartInternal))
+            If loCurrentRegion.IsIncreasing.GetValue Then
+                lfReturn = loCurrentRegion.CurrentStation.GetValue + (lfPathDist - (loCurrentRegion.InternalStation.GetValue - lfStartInternal))
+            Else
+                lfReturn = loCurrentRegion.CurrentStation.GetValue - (lfPathDist - (loCurrentRegion.InternalStation.GetValue - lfStartInternal))
+            End If
         End If
         Return lfReturn
     End Function
