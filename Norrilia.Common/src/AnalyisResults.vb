@@ -399,6 +399,7 @@ Public NotInheritable Class DataLotCoverageAdjustment
             ' nothing recurses.
             Me.ExcludedLength.SetValue(Math.Abs(Me.StationStop.GetValue - Me.StationStart.GetValue))
         End If
+        RaiseEvent PropertyChanged(Me, e)
     End Sub
 
     Friend Sub Read(aoNavigator As Xml.XPath.XPathNavigator)
