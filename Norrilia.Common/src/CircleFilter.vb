@@ -302,7 +302,7 @@ Public NotInheritable Class CircleFilter
         '
         Try
             Call NativeMethods.find_points_in_circle(afX.Length,
-                                                    Me.Radius.GetValue,
+                                                    Me.Radius.GetValue(eUnit.Meters),
                                                     laCenter, afX, afY,
                                                     liMatchCount, aiMatches,
                                                     loError)
