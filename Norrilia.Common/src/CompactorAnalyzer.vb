@@ -369,8 +369,8 @@ Friend NotInheritable Class CompactorAnalyzer
                     Return True
                 End If
 
-            ' Only ICMV sources are set up here; any other measurement leaves every flag
-            ' False.
+            ' Only ICMV sources are set up here; any other measurement returns False with no
+            ' results.
             Case Else 'Execute the default analysis for the provided measurement
                 '6.0 change: only run available sources
                 If DataSourceType.IcmvSources.Contains(aiMeasurement) Then
@@ -388,6 +388,8 @@ Friend NotInheritable Class CompactorAnalyzer
                     ElseIf CurrentCoverageType = eCoverageType.PlacementDate Then
                         loInputs.SublotsCompactionCurve = True
                     End If
+                Else
+                    Return False
                 End If
         End Select
 
@@ -586,7 +588,7 @@ Friend NotInheritable Class CompactorAnalyzer
                         Me.AnalyzeSublots(loSublots, aoSpecTarget, loInputs, aiMeasurement, aoView,
                                           loGroupDataIndexes.AsSegment, loGroupLocations, laGroupDataValues, laGroupPassCounts)
                     Catch ex As Exception
-                        Exit For
+                        Instrumentation.AddException(Of CompactorAnalyzer)(ex)
                     End Try
                 Next
             End If
@@ -623,6 +625,7 @@ Friend NotInheritable Class CompactorAnalyzer
         For Each loSublot As Sublot In aoSublots.Definitions
             If Me.CancelToken.IsCancellationRequested Then Exit For
             lbResult = False
+            lnTotalPasses = 0
 
 
             ' The outline is converted into the group locations' spatial reference, so the
@@ -912,8 +915,10 @@ Friend NotInheritable Class CompactorAnalyzer
                     laTickCounts(laRecords(lnIndex).PassNo) += 1
                 Next
                 For lnPass As Integer = 1 To lnPassCount
-                    Dim ldTimestamp As New DateTime(CLng(laTickSums(lnPass) / laTickCounts(lnPass)) * 20000000L)
-                    aoResults.Timestamp.SetValue(ldTimestamp, lnPass - 1)
+                    If laTickCounts(lnPass) > 0 Then
+                        Dim ldTimestamp As New DateTime(CLng(laTickSums(lnPass) / laTickCounts(lnPass)) * 20000000L)
+                        aoResults.Timestamp.SetValue(ldTimestamp, lnPass - 1)
+                    End If
                 Next
                 ' Elapsed minutes run between the mean times of consecutive passes. They are
                 ' rounded by CInt, halves to even, and floored at 0. The first pass gets no
@@ -1202,6 +1207,7 @@ Friend NotInheritable Class CompactorAnalyzer
             Try
                 loIntersection = loFilterPolygon.Intersection(loSublotPolygon)
             Catch ex As Exception
+                loIntersection = Nothing
             End Try
             ' Only a Polygon intersection becomes an exclusion; a MultiPolygon, another
             ' geometry or an empty ring adds none. With a null intersection the comparison

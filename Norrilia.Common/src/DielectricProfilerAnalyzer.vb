@@ -114,8 +114,7 @@ Friend NotInheritable Class DielectricProfilerAnalyzer
     End Function
     ''' <summary>
     ''' Computes overall statistics, acceptance and spot-test correlations for one measurement,
-    ''' then optional per-sublot statistics. Returns False only when overall statistics fail or
-    ''' an exception occurs while building or analysing sublots.
+    ''' then optional per-sublot statistics. Returns False only when overall statistics fail.
     ''' </summary>
     Private Function AnalyzeMeasurement(aoView As MachineDataView, aiMeasurement As eDataSource, aoAnalysis As MachineAnalysis, aoSpecTarget As SpecTargetRangePercent) As Boolean
         Dim lbResult As Boolean = True 'I put it true because some differences with previous version
@@ -354,13 +353,10 @@ Friend NotInheritable Class DielectricProfilerAnalyzer
                             If CancelToken.IsCancellationRequested Then Exit For
 
                         Catch ex As Exception
-                            ' Any exception stops processing of the remaining groups and makes
-                            ' the function return False. Overall results already added stay in
-                            ' aoAnalysis.
-                            lbResult = False
+                            ' An exception ends only this group's sublots; it is logged and the
+                            ' remaining groups still run.
+                            Instrumentation.AddException(Of DielectricProfilerAnalyzer)(ex)
                         End Try
-
-                        If Not lbResult Then Exit For
 
                     Next
                 End If

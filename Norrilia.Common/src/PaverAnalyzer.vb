@@ -297,9 +297,8 @@ Friend NotInheritable Class PaverAnalyzer
                                 ' indexes.
                                 AnalyzeSublots(loSetup, aiMeasurement, laDataValues, loSublotData, loLocations, laIncluded.SourceArray, loSublots, loFilter.LocationFilters, aoDataSpec)
                             Catch ex As Exception
-                                lbSuccess = False
+                                Instrumentation.AddException(Of PaverAnalyzer)(ex)
                             End Try
-                            If Not lbSuccess Then Exit For
                         Next loFilter
 
                     End If
