@@ -359,8 +359,8 @@ Public NotInheritable Class CompactorProject
   End Function
 
   ''' <summary>
-  ''' True when any file's view holds the measurement. For a percent-change measurement, the first
-  ''' file with a view decides, by whether it holds the base source.
+  ''' True when any file's view holds the measurement. For a percent-change measurement, any file
+  ''' whose view holds the base source also counts.
   ''' </summary>
   Public Overrides Function CanContain(aiMeasurement As eDataSource) As Boolean
 
@@ -378,7 +378,9 @@ Public NotInheritable Class CompactorProject
 
         If DataSourceType.IcmvPercentChangeSources.Contains(aiMeasurement) Then
           Dim liRequirement As eDataSource = IcmvPercentChangeRequirement(aiMeasurement)
-          Return loView.HasData(liRequirement)
+          If loView.HasData(liRequirement) Then
+            Return True
+          End If
         End If
       End If
 
