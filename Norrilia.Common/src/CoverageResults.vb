@@ -176,7 +176,7 @@ Public NotInheritable Class CoverageResults
   ''' </summary>
   Friend Sub SetUnitSystem(ByVal aoUnits As UnitInformation)
 
-    Me.BinPercentage.SetUnit(aoUnits.Area, True)
+    Me.BinPercentage.SetUnit(eUnit.PercentFull, True)
     Me.BinCompactionArea.SetUnit(aoUnits.Area, True)
     Me.SelectionAreaCovered.SetUnit(aoUnits.Area, True)
     Me.SelectionArea.SetUnit(aoUnits.Area, True)
