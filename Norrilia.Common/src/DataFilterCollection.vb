@@ -74,8 +74,15 @@ Public NotInheritable Class DataFilterCollection
 		' Notifications are off during the base insert. The single Add notification below is
 		' raised after sorting and carries the key.
 		Me.AllowNotifications = False
-		MyBase.InsertItem(index, item)
-		Me.AllowNotifications = True
+		Try
+			MyBase.InsertItem(index, item)
+		Catch
+			RemoveHandler item.Changed, AddressOf Item_Changed
+			RemoveHandler item.NameChanged, AddressOf Item_NameChanged
+			Throw
+		Finally
+			Me.AllowNotifications = True
+		End Try
 		Me.Sort()
 		Me.OnCollectionChanged(New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, item.Key))
 
