@@ -741,6 +741,9 @@ Public NotInheritable Class DataLegendCollection
         ' collections now hold them and both have handlers on their Changed events.
         ' CollectionChanged is raised only here, after all legends are added; the constructor and
         ' the XML Read do not raise it.
+        For Each leg In InternalLegends.Values
+            RemoveHandler leg.Changed, AddressOf Legend_ItemChanged
+        Next
         InternalLegends.Clear()
         For Each leg In aoLegends.Items.Values
             AddLegend(leg)
@@ -793,13 +796,14 @@ Public NotInheritable Class DataLegendCollection
         For Each lsAppPath In loPaths
 
             Dim lsLegendPath = IO.Path.Combine(lsAppPath, "Legends.xml")
+            lo_legends = New DataLegendCollection(aiCategory)
             If lo_legends.LoadFromFile(lsLegendPath) Then
                 Return lo_legends
             End If
         Next
 
-        ' A failed LoadFromFile can leave some legends already overwritten, and the same object is
-        ' reused for every path. A fresh default collection is therefore returned when no file
+        ' A failed LoadFromFile can leave some legends already overwritten, so each path starts
+        ' from a fresh collection. A fresh default collection is therefore returned when no file
         ' loads.
         lo_legends = New DataLegendCollection(aiCategory)
         Return lo_legends
