@@ -189,7 +189,7 @@ Friend NotInheritable Class CompactorAnalyzer
 
         For Each lnMeasurement As eDataSource In CurrentMachineProject.AnalysisSettings.Measurements
             If Me.CancelToken.IsCancellationRequested Then Exit For
-            CurrentMachineProject.AnalysisSettings.Specification.TryGetValue(lnMeasurement, loSpec)
+            If Not CurrentMachineProject.AnalysisSettings.Specification.TryGetValue(lnMeasurement, loSpec) Then Continue For
             ' Reset for each measurement so a target from the previous measurement never
             ' carries over.
             loSpecTarget = Nothing

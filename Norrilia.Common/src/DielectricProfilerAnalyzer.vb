@@ -104,8 +104,9 @@ Friend NotInheritable Class DielectricProfilerAnalyzer
         For Each loMeasurement In CurrentMachineProject.AnalysisSettings.Measurements
             If aoView.HasData(loMeasurement) Then
                 If Not CancelToken.IsCancellationRequested Then
-                    CurrentMachineProject.AnalysisSettings.Specification.TryGetValue(loMeasurement, loSpec)
-                    AnalyzeMeasurement(aoView, loMeasurement, aAnalysis, loSpec.Overall)
+                    If CurrentMachineProject.AnalysisSettings.Specification.TryGetValue(loMeasurement, loSpec) AndAlso loSpec IsNot Nothing Then
+                        AnalyzeMeasurement(aoView, loMeasurement, aAnalysis, loSpec.Overall)
+                    End If
                 End If
             End If
         Next

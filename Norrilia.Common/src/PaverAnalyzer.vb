@@ -95,8 +95,8 @@ Friend NotInheritable Class PaverAnalyzer
                 ' stop-excluded view.
                 If aoView.HasData(leMeasurement) Then
                     If Not CancelToken.IsCancellationRequested Then
-                        CurrentMachineProject.AnalysisSettings.Specification.TryGetValue(leMeasurement, loSpec)
-                        If AnalyzeMeasurement(loView, leMeasurement, aAnalysis, loSpec) Then
+                        If CurrentMachineProject.AnalysisSettings.Specification.TryGetValue(leMeasurement, loSpec) AndAlso
+                           AnalyzeMeasurement(loView, leMeasurement, aAnalysis, loSpec) Then
                             ' The paver stop results are attached only to the index measurement's
                             ' overall results.
                             If leMeasurement = eDataSource.ThermalProfileIndex Then
