@@ -81,7 +81,7 @@ Public NotInheritable Class CompactorProject
     AnalysisSettings.Measurements.SetValues(loAllowedSources.ToArray)
 
     'set UI options - a subset of the allowed options
-    AnalysisSettings.SublotLength.SetValue(600, eUnit.Area_m2)
+    AnalysisSettings.SublotLength.SetValue(600, eUnit.Meter)
 
     'specs - create specs in the intended order; this matters in the UI and reporting
     Dim loSpec = New DataSpec(eDataSource.AllPassesPassCount, False)

@@ -33,7 +33,7 @@ Public Class DielectricProfilerProject
     AnalysisSettings.Measurements.SetValues(loAllowedSources.ToArray)
 
     'set UI options - a subset of the allowed options
-    AnalysisSettings.SublotLength.SetValue(150, eUnit.Area_m2)
+    AnalysisSettings.SublotLength.SetValue(150, eUnit.Meter)
 
     'specs - create specs in the intended order; this matters in the UI and reporting
     Dim loSpec = New DataSpec(eDataSource.ElnoxDepth, False)
