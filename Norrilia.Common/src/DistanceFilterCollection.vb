@@ -48,6 +48,29 @@ Public NotInheritable Class DistanceFilterCollection
         RaiseEvent ItemRemoved(lsKey)
         '
     End Sub
+    Protected Overrides Sub SetItem(ByVal index As Integer, ByVal item As DistanceFilter)
+        '
+        Dim loOld As DistanceFilter = Me.Item(index)
+        MyBase.SetItem(index, item)
+        RemoveHandler loOld.PropertyChanged, AddressOf Me.Item_PropertyChanged
+        AddHandler item.PropertyChanged, AddressOf Me.Item_PropertyChanged
+        RaiseEvent ItemRemoved(loOld.Key)
+        RaiseEvent ItemAdded()
+        '
+    End Sub
+    Protected Overrides Sub ClearItems()
+        '
+        Dim loKeys As New System.Collections.Generic.List(Of String)
+        For Each loItem As DistanceFilter In Me
+            RemoveHandler loItem.PropertyChanged, AddressOf Me.Item_PropertyChanged
+            loKeys.Add(loItem.Key)
+        Next
+        MyBase.ClearItems()
+        For Each lsRemovedKey As String In loKeys
+            RaiseEvent ItemRemoved(lsRemovedKey)
+        Next
+        '
+    End Sub
 
     ''' <summary>
     ''' Applies every filter in turn, each narrowing the previous result. An empty collection leaves
