@@ -259,7 +259,7 @@ Friend NotInheritable Class FileMapManager : Implements IDisposable
     'initial load. The +20 accounts for odd rounding errors and tiles on the edge between tiles that increase the count.
     Dim liCutOff As Integer = liGuess - 20
     ' Each location adds at most four entries, which the 20-slot margin covers.
-    If liCutOff <= 0 Then liCutOff = 20
+    If liCutOff <= 0 Then liCutOff = liGuess - 4
 
     For I As Integer = 0 To laLocationIndex.Length - 1
 
