@@ -161,9 +161,12 @@ Public MustInherit Class FilterBase
       ' Moves from the document root to the written element, which is the context Read expects
       ' for its attribute and property lookups.
       loNav.MoveToFirstChild()
-      ' When new keys are not wanted, the target reads the key from the written data instead of
-      ' keeping its own.
+      ' When new keys are not wanted, the target takes this filter's key instead of keeping its
+      ' own.
       aoTarget.Read(loNav, Not abUseNewKeys)
+      If (Not abUseNewKeys) Then
+         aoTarget.Key = Me.Key
+      End If
 
    End Sub
 
