@@ -114,7 +114,7 @@ Public NotInheritable Class FilterDefaults
 			Dim loIterator As XPathNodeIterator = aoXML.Select("Filters")
 
 			While loIterator.MoveNext = True
-				Dim loNode As XPathNavigator = loIterator.Current
+				Dim loNode As XPathNavigator = loIterator.Current.Clone()
 				' The category is stored as its numeric value, matching the "d" format used in
 				' Write.
 				Dim loCategory As eMachineCategory = DirectCast(loNode.SelectSingleNode("@Key").ValueAsInt, eMachineCategory)
