@@ -93,15 +93,16 @@ Public NotInheritable Class CombinedFilterGroup
 
 	#Region " Public Functions "
 	''' <summary>
-	''' Overridden method that uses the CombinedFilterGroup.Key as the hash code. This overridden method is also used
+	''' Overridden method that returns the same hash code for every CombinedFilterGroup, since Equals ignores Key and
+	''' the filter contents can change while the object is held. This overridden method is also used
 	''' when comparing CombinedFilterGroup objects in a dictionary (as keys).
 	''' </summary>
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Overrides Function GetHashCode() As Integer
-		' The hash follows only Key, which each constructor call sets through
-		' ReaderUtils.CreateKey.
-		Return Key.GetHashCode
+		' The hash is constant so that groups which compare equal through Equals
+		' always share a hash code, whatever their Key.
+		Return 0
 	End Function
 
 	''' <summary>
@@ -113,6 +114,9 @@ Public NotInheritable Class CombinedFilterGroup
 		If DistanceFilters.Count <> other.DistanceFilters.Count Then Return False
 		For Each item In DistanceFilters
 			If other.DistanceFilters.Any(Function(x) x.Matches(item)) = False Then Return False
+		Next
+		For Each item In other.DistanceFilters
+			If DistanceFilters.Any(Function(x) x.Matches(item)) = False Then Return False
 		Next
 		If OperationFilters.Count <> other.OperationFilters.Count Then Return False
 		' Operation filters are checked in both directions so that a duplicate on one side
