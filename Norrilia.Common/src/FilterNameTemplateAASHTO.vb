@@ -557,16 +557,18 @@ Public NotInheritable Class FilterNameTemplateAASHTO
 
       Dim loOldGroupSettings As New AashtoDataLotInfo(aoOldSettings)
       loOldGroupSettings.CenterlineOffset = ""
+      loOldGroupSettings.TravelDirection = ""
       Dim lsOldLiftName = loOldGroupSettings.CreateName()
 
       Dim loNewGroupSettings As New AashtoDataLotInfo(aoNewSettings)
       loNewGroupSettings.CenterlineOffset = ""
+      loNewGroupSettings.TravelDirection = ""
       Dim lsNewLiftName = loNewGroupSettings.CreateName()
 
       'Update any existing filters to use the new settings.
       For Each loLiftGroup In loDataLotGroups.Where(Function(item) item.FolderID.GetValue() = "3363BC5ED724437287C205E58D10A277")
         Dim loSettings = TryCast(loLiftGroup.GeneratorSettings, AashtoFilterGroupInfo)
-        ' Lift is compared with the old lot name with its offset cleared, the same form used for
+        ' Lift is compared with the old lot name with its offset and direction cleared, the same form used for
         ' lift group names. Both the lift and the offset must match for a filter group to be
         ' renamed.
         If loSettings IsNot Nothing AndAlso loSettings.Lift = lsOldLiftName AndAlso
@@ -584,6 +586,7 @@ Public NotInheritable Class FilterNameTemplateAASHTO
           If loSettings IsNot Nothing Then
             Dim loLotSettings As New AashtoDataLotInfo(loSettings)
             loLotSettings.CenterlineOffset = ""
+            loLotSettings.TravelDirection = ""
             If loLotSettings.CreateName = lsOldLiftName Then
               lbExists = True
               Exit For
@@ -759,6 +762,8 @@ Public NotInheritable Class FilterNameTemplateAASHTO
       loOperationFilter = aoLibraryChanges.ProjectLibrary.OperationFilters(asOldName)
       If loOperationFilter?.GeneratorID = Key Then
         loOperationFilter.Name.SetValue(lsName)
+      Else
+        loOperationFilter = Nothing
       End If
     End If
 
