@@ -186,7 +186,7 @@ Public NotInheritable Class FunctionFilter
         If aoMatchedIndexes.Count = 0 Then Return System.Array.Empty(Of Single)()
 
         Dim loResult As Single()
-        loResult = aoView.GetDataSingle(eDataSource.TargetSpeedCmdSec).Item1
+        loResult = aoView.GetDataSingle(Me.Variable.ToDataSource()).Item1
 
         ' Changes the array returned by GetDataSingle in place.
         Me.ApplyLinear(loResult, aoMatchedIndexes.AsSegment())
