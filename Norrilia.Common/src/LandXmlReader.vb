@@ -134,7 +134,7 @@ Public NotInheritable Class LandXmlReader
       Dim lsXPath As String
       Dim loXMLResult As XPathNavigator
 
-      Using loStream As XmlReader = XmlReader.Create(aFileSource.OpenStream)
+      Using loStream As XmlReader = XmlReader.Create(aFileSource.OpenStream, New XmlReaderSettings With {.CloseInput = True})
         loReader = New XPathDocument(loStream)
       End Using
 
@@ -292,6 +292,8 @@ Public NotInheritable Class LandXmlReader
         'load alignment geometry coordinates
         lsXPath = "land:CoordGeom"
         For Each loCoordGeomNav As XPathNavigator In loAlignmentNavigator.Select(lsXPath, loNamespaceManager)
+          Eastings.Clear()
+          Northings.Clear()
           loLine = New Line
           lsXPath = "@name"
           loResultNavigator = loCoordGeomNav.SelectSingleNode(lsXPath, loNamespaceManager)
@@ -331,8 +333,9 @@ Public NotInheritable Class LandXmlReader
             End If
           End If
 
-          loAlignmentFile.Alignments.Add(loAlignment)
         Next
+
+        loAlignmentFile.Alignments.Add(loAlignment)
       Next
 
       loAlignmentFile.SpatialReference = aoParameters.SpatialReference
@@ -341,6 +344,7 @@ Public NotInheritable Class LandXmlReader
     Catch loEx As Exception
       ' General Exception handling - no better handling possible
       Instrumentation.AddException(Of LandXmlReader)(loEx)
+      aoResult.Exception = loEx
     End Try
   End Sub
 
