@@ -41,10 +41,11 @@ Public Class LinearSublotsBuilder
 
       If oInclusion.Source.GetValue() <> eLocationFilterSource.None Then
 
+        Dim oCopyLocationFilters = oFilterGroup.OperationFilters.SingleOrDefault().LocationFilters
         ' Walks backward so RemoveAt does not shift entries not yet visited.
-        For lii As Integer = oOperationFilter.LocationFilters.Count - 1 To 0 Step -1
-          If oOperationFilter.LocationFilters(lii).IsExclusion.GetValue() Then
-            oOperationFilter.LocationFilters.RemoveAt(lii)
+        For lii As Integer = oCopyLocationFilters.Count - 1 To 0 Step -1
+          If oCopyLocationFilters(lii).IsExclusion.GetValue() Then
+            oCopyLocationFilters.RemoveAt(lii)
           End If
         Next
 
