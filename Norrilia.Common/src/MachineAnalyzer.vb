@@ -359,9 +359,10 @@ Friend MustInherit Class MachineAnalyzer
     If afArray.Length > 0 Then
       ' The indices are copied before the list is truncated, so that the non-NaN ones can be
       ' added back in their original order. Every index must lie within afArray.
-      Dim laMatchSegment() As Integer = aoMatches.AsSegment.Array
+      Dim loMatchSegment As ArraySegment(Of Integer) = aoMatches.AsSegment
+      Dim laMatchSegment() As Integer = loMatchSegment.Array
       aoMatches.Truncate(0)
-      For I As Integer = 0 To laMatchSegment.Length - 1
+      For I As Integer = loMatchSegment.Offset To loMatchSegment.Offset + loMatchSegment.Count - 1
         If Not Single.IsNaN(afArray(laMatchSegment(I))) Then aoMatches.UnsafeAdd(laMatchSegment(I))
       Next
     End If
