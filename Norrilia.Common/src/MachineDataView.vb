@@ -185,6 +185,8 @@ Public Class MachineDataView
                 Calculations.Clear()
 
                 RowIdStorage?.Dispose()
+                TimeSort?.Dispose()
+                IndexLocationTime?.Dispose()
                 IndexSorted?.Dispose()
                 IndexMapped?.Dispose()
                 LocationTimeIndexMapped?.Dispose()
@@ -1353,6 +1355,7 @@ Public Class MachineDataView
 
             If loTempFilter Is Nothing Then
                 llSharedDataFilterApplies = True
+                lFilteredMatches = New FixedList(Of Integer)(laIndex)
 
             Else
                 lFilteredMatches = New FixedList(Of Integer)(laIndex)
