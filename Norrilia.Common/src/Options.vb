@@ -318,6 +318,7 @@ Public NotInheritable Class Options
 
     Catch ex As Exception
       'Ignore, existance of this file is not mandatory
+      Instrumentation.AddException(Of Options)(ex)
     End Try
 
     ' Iterates a snapshot so handlers that change options do not break the loop. Changes those
