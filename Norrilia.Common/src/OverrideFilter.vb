@@ -288,8 +288,15 @@ Public NotInheritable Class OverrideFilterCollection
 		' The base insert's own notification is suppressed so that exactly one Add notification,
 		' carrying the item, is raised below.
 		AllowNotifications = False
-		MyBase.InsertItem(index, item)
-		AllowNotifications = True
+		Try
+			MyBase.InsertItem(index, item)
+		Catch
+			RemoveHandler item.Changed, AddressOf Item_Changed
+			RemoveHandler item.NameChanged, AddressOf Item_NameChanged
+			Throw
+		Finally
+			AllowNotifications = True
+		End Try
 
 		MyBase.OnCollectionChanged(New System.Collections.Specialized.NotifyCollectionChangedEventArgs(System.Collections.Specialized.NotifyCollectionChangedAction.Add, item))
 	End Sub
