@@ -76,7 +76,7 @@ Public NotInheritable Class PaverStopResult
     Properties.Add(eProperty.Y, "Y", eDataType.tdgDouble)
     Properties.Add(eProperty.Distance, "Distance", eDataType.tdgSingle)
     Properties.Add(eProperty.Duration, "Duration", eDataType.tdgInt32)
-    Properties.Add(eProperty.StartTime, "Duration", eDataType.tdgDateTime)
+    Properties.Add(eProperty.StartTime, "StartTime", eDataType.tdgDateTime)
     Properties.Add(eProperty.StopTime, "StopTime", eDataType.tdgDateTime)
     Properties.Add(eProperty.RowStopX, "RowStopX", eDataType.tdgDouble)
     Properties.Add(eProperty.RowStopY, "RowStopY", eDataType.tdgDouble)
