@@ -115,7 +115,9 @@ Public NotInheritable Class ProjectAnalyzer
 
             ' This runs after every machine is analysed because it reads the compactor and
             ' paver analyses stored above.
-            AnalyzeHeatLoss(aoProject, asGroupKeys, oOverrideFilter, aoCancelToken)
+            If aoProject.ProjectAnalysisSettings.SelectedMachines.Contains(CInt(eMachineCategory.Compactor)) Then
+                AnalyzeHeatLoss(aoProject, asGroupKeys, oOverrideFilter, aoCancelToken)
+            End If
 
             ' Success means at least one machine project, selected or not, holds an analysis.
             ' A cancelled run can still succeed.
@@ -204,7 +206,13 @@ Public NotInheritable Class ProjectAnalyzer
                         oPaverFilterGroup = oPaverMachineAnalysis.ModifiedFilterGroup
                     Else
                         oPaverFilterGroup = project.FilterLibrary.CreateCombinedGroup(oPaverProject, sGroupKey)
-                        oPaverFilterGroup.ApplyOverride(overrideFilter)
+                        Dim oPaverOverrideFilter As OverrideFilter = Nothing
+                        If project.ProjectAnalysisSettings.UseCurrentSelections.GetValue Then
+                            oPaverProject.FilterLibrary.OverrideFilters.TryGetValue(project.SelectedOverrideFilterKey.GetValue(), oPaverOverrideFilter)
+                        ElseIf project.ProjectAnalysisSettings.UseCustomSelections.GetValue Then
+                            oPaverProject.FilterLibrary.OverrideFilters.TryGetValue(project.ProjectAnalysisSettings.SelectedOverrideFilter.GetValue(), oPaverOverrideFilter)
+                        End If
+                        oPaverFilterGroup.ApplyOverride(oPaverOverrideFilter)
                     End If
 
                     'Compute OverMatTemp
