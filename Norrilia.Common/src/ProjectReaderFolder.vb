@@ -87,10 +87,10 @@ Public NotInheritable Class ProjectReaderFolder
 
             'Build full directory path from project root and current path
             asFiles = Directory.GetFiles(lsStartPath, "*", System.IO.SearchOption.AllDirectories)
-            ' The cut starts where asStartPath appears in the full path. For example, "C:\P" with
+            ' The cut starts where asStartPath appears at the end of the full path. For example, "C:\P" with
             ' "Data" gives "C:\P\Data\" and index 5, so "C:\P\Data\x\a.xml" becomes
             ' "Data\x\a.xml". An empty asStartPath gives index 0, so full paths are returned.
-            liIndexLocation = lsStartPath.IndexOf(asStartPath, StringComparison.CurrentCultureIgnoreCase)
+            liIndexLocation = If(asStartPath.Length = 0, 0, lsStartPath.LastIndexOf(asStartPath, StringComparison.CurrentCultureIgnoreCase))
 
             For Index As Integer = 0 To asFiles.Length - 1
                 'Remove project path
