@@ -61,6 +61,9 @@ Public NotInheritable Class SpecPricingCollection
 
         ' Each Add below re-sorts and rebuilds the cache, so loading n tiers rebuilds it n
         ' times.
+        For Each loOldSpec As SpecPricing In Me
+            RemoveHandler loOldSpec.PropertyChanged, AddressOf ItemChangedHandler
+        Next
         Me.Clear()
 
         For Each loNav As XPathNavigator In aoNavigator.Select("SpecPricing")
@@ -106,7 +109,7 @@ Public NotInheritable Class SpecPricingCollection
         ' are refreshed.
         Me.Sort()
         UpdateCache()
-        RaiseEvent PropertyChanged(Me, Nothing)
+        RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(String.Empty))
     End Sub
 
 #Region " PricingCache "

@@ -206,7 +206,7 @@ Public NotInheritable Class SpecThresholdCollection
     If (e.PropertyName <> "Color" AndAlso e.PropertyName <> "Name") Then
       UpdateCache()
     End If
-    RaiseEvent PropertyChanged(Me, Nothing)
+    RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(String.Empty))
   End Sub
 
   ''' <summary>
