@@ -94,8 +94,8 @@ Public NotInheritable Class SpecPricing
 #Region " Methods/Functions "
 
     Friend Sub New()
-        ' A new key is made for each instance. Read loads only Properties, so a loaded item keeps
-        ' this fresh key instead of the one in the file.
+        ' A new key is made for each instance. Read replaces it with the key stored in the file,
+        ' when the file has one.
         _Key = Norrilia.Readers.ReaderUtils.CreateKey()
 
         _Comparison = New Comparison(eProperty.Comparison, "Comparison")
@@ -114,6 +114,9 @@ Public NotInheritable Class SpecPricing
     End Sub
 
     Friend Sub Read(ByVal aoNavigator As Xml.XPath.XPathNavigator)
+        Dim lsKey As String = aoNavigator.GetAttribute("Key", String.Empty)
+        If Not String.IsNullOrEmpty(lsKey) Then _Key = lsKey
+
         LORDATIX.Properties.PropertiesXmlReader.LoadData(Properties, aoNavigator)
     End Sub
 

@@ -103,7 +103,8 @@ Public NotInheritable Class SpecThreshold
     MyBase.New()
     AllowEvents = True
     _Properties = New PropertyCollection
-    ' Each instance gets a new key here. Read loads only the four properties.
+    ' Each instance gets a new key here. Read replaces it with the key stored in the file, when
+    ' the file has one.
     _Key = Readers.ReaderUtils.CreateKey()
 
     _Comparison = New Comparison(eProperty.Comparison, "Comparison")
@@ -120,6 +121,9 @@ Public NotInheritable Class SpecThreshold
   End Sub
 
   Friend Sub Read(aoNavigator As XPath.XPathNavigator)
+    Dim lsKey As String = aoNavigator.GetAttribute("Key", String.Empty)
+    If Not String.IsNullOrEmpty(lsKey) Then _Key = lsKey
+
     PropertiesXmlReader.LoadData(Properties, aoNavigator)
   End Sub
 
