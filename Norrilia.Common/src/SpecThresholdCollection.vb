@@ -199,6 +199,15 @@ Public NotInheritable Class SpecThresholdCollection
     UpdateCache()
   End Sub
 
+  Protected Overrides Sub ClearItems()
+    ' Unhook every item before the list is emptied.
+    For Each loItem As SpecThreshold In Me
+      RemoveHandler loItem.PropertyChanged, AddressOf ItemChangedHandler
+    Next
+    MyBase.ClearItems()
+    UpdateCache()
+  End Sub
+
   Private Sub ItemChangedHandler(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
     MyBase.Sort()
     ' Colour and name do not affect bounds, so only other changes rebuild the cache. The re-sort
