@@ -49,9 +49,9 @@ Class TransverseSemivariogram
 
 
     i = 0
-    ' A pass is processed only when a different row ID follows it.
-    For j = 1 To liPasses.Length - 1
-      If (liPasses(j) = liPasses(i)) Then    '* We are still on the same pass so find the 
+    ' A pass is processed when a different row ID follows it or when the data ends.
+    For j = 1 To liPasses.Length
+      If (j < liPasses.Length AndAlso liPasses(j) = liPasses(i)) Then    '* We are still on the same pass so find the 
         '* end of this pass
         liEnd = j
       Else                                   '* We just transitioned to a new pass.  Now 
