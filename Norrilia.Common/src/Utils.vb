@@ -366,7 +366,7 @@ Public NotInheritable Class Utils
         aoTargetNorthings.SetValues(afSourceNorthing)
         lbResult = True
       Else
-        leolResult = Projection.ArrayConversion(afSourceEasting, afSourceNorthing, KnownSpatialReferences.WebMercator, aoTargetSRS)
+        leolResult = Projection.ArrayConversion(leolResult.X, leolResult.Y, KnownSpatialReferences.WebMercator, aoTargetSRS)
         If leolResult.Result = eConversionResult.Success Then
           aoTargetEastings.SetValues(leolResult.X)
           aoTargetNorthings.SetValues(leolResult.Y)
