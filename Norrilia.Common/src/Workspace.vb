@@ -98,6 +98,8 @@ Public NotInheritable Class Workspace
     ' This guard makes repeated Dispose calls harmless.
     If Not Me.disposedValue Then
       If disposing Then
+        RemoveHandler Options.OptionChanged, AddressOf moOptions_OptionChanged
+        CloseProject()
         If ProjEngine IsNot Nothing Then
           ProjEngine.Dispose()
         End If
@@ -127,6 +129,9 @@ Public NotInheritable Class Workspace
   End Function
 
   Public Function CreateProject(aPath As String) As OpenProjectResult
+    ' A replaced project is left open for its holder (frmMain) to dispose; only its status
+    ' handler is removed.
+    If Project IsNot Nothing Then RemoveHandler Project.StatusUpdate, AddressOf ProjectStatusUpdateHandler
     mProject = New Project
     ' The handler is attached before Open, so status messages raised while opening are relayed.
     AddHandler Project.StatusUpdate, AddressOf ProjectStatusUpdateHandler
@@ -190,11 +195,11 @@ Public NotInheritable Class Workspace
 
         Dim lasFiles() As String = System.IO.Directory.GetFiles(TempPath)
         For Each lsFile As String In lasFiles
-          LORDATIX.Utility.DeleteFile(lsFile)
-          liCount += 1
-          If liCount = aMax Then
+          If liCount >= aMax Then
             Exit For
           End If
+          LORDATIX.Utility.DeleteFile(lsFile)
+          liCount += 1
         Next
       End If
     End If
