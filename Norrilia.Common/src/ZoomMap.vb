@@ -117,7 +117,7 @@ Public NotInheritable Class ZoomMap : Implements IDisposable
 
         laLocX = laTileXArray(I) : laLocY = laTileYArray(I)
         ' A run of the same tile only moves its stop position.
-        If laLocX = liOldX AndAlso laLocY = liOldY Then
+        If I > 0 AndAlso laLocX = liOldX AndAlso laLocY = liOldY Then
           moTileStop(lsKey) = I
         Else
           lsKey = Norrilia.Readers.ReaderUtils.CreateKey(laLocX.ToString(System.Globalization.NumberFormatInfo.InvariantInfo), laLocY.ToString(System.Globalization.NumberFormatInfo.InvariantInfo))
