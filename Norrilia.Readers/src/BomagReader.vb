@@ -538,12 +538,13 @@ Public NotInheritable Class BomagReader
 
                         lsValue = lasFields(mColumns(eColumn.Direction).Index)
 
-                        ' Only "1" and "2" add an entry. Any other value adds nothing for this
-                        ' row.
+                        ' "1" is forward and "2" backward. Any other value is stored as unknown.
                         If String.Equals(lsValue, "1", StringComparison.Ordinal) Then
                             loStorage.RollerDirection.Add(eRollerDirection.Forward)
                         ElseIf String.Equals(lsValue, "2", StringComparison.Ordinal) Then
                             loStorage.RollerDirection.Add(eRollerDirection.Backward)
+                        Else
+                            loStorage.RollerDirection.Add(eRollerDirection.Unknown)
                         End If
 
                     End If
@@ -723,6 +724,8 @@ Public NotInheritable Class BomagReader
                             loStorage.RollerDirection.Add(eRollerDirection.Forward)
                         ElseIf String.Equals(lsValue, "2", StringComparison.Ordinal) Then
                             loStorage.RollerDirection.Add(eRollerDirection.Backward)
+                        Else
+                            loStorage.RollerDirection.Add(eRollerDirection.Unknown)
                         End If
 
                     End If
@@ -760,6 +763,14 @@ Public NotInheritable Class BomagReader
 
             Loop
 
+            ' No row passed the position quality check, so no DataFile is created.
+            If loStorage.Timestamp.Count = 0 Then
+
+                aResult.Result = eFileImportResult.NoData
+                Exit Sub
+
+            End If
+
             ' DataFile Creation
             ' ================================================================================================
 
@@ -775,7 +786,7 @@ Public NotInheritable Class BomagReader
             If ProcessCoordinates(loStorage.Easting, loStorage.Northing, loDataFile.Easting, loDataFile.Northing, aoInitialization, loDataFile) Then
 
                 loDataFile.SampleLength.SetValue(0.2F, eUnit.Second)
-                loDataFile.SampleWidth.SetValue(0.2F, eUnit.Second)
+                loDataFile.SampleWidth.SetValue(aoInitialization.DrumWidth.GetValue(), aoInitialization.DrumWidth.NumericInfo.Unit.ID)
                 loDataFile.OriginalHeaders.SetValue(lsHeaders)
 
                 ' Populate arrays
@@ -835,6 +846,8 @@ Public NotInheritable Class BomagReader
 
         Dim lsLine As String
         Dim loBuilder As New StringBuilder()
+
+        miZoneLength = 0
 
         Do
 

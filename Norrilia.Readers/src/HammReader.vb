@@ -344,6 +344,8 @@ Public NotInheritable Class HammReader : Inherits DataFileReaderBase
                         loStorage.RollerDirection.Add(eRollerDirection.Forward)
                     ElseIf String.Equals(lsValues(6), "2", StringComparison.Ordinal) Then
                         loStorage.RollerDirection.Add(eRollerDirection.Reverse)
+                    Else
+                        loStorage.RollerDirection.Add(eRollerDirection.Unknown)
                     End If
 
                     If liMachineID <> 0 Then
