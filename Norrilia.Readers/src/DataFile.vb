@@ -940,7 +940,7 @@ Public NotInheritable Class DataFile
 
 			loTarget.MaxSensorCount.SetValue(MaxSensorCount.GetValue)
 		End If
-		CreateSortByTime()
+		loTarget.CreateSortByTime()
 
 		Return loTarget
 	End Function
