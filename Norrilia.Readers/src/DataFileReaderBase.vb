@@ -680,7 +680,7 @@ Public MustInherit Class DataFileReaderBase
           ' Only changes between consecutive rows are offered to the set, which skips the hash
           ' lookup for long runs from one machine. The HashSet still removes repeats that are
           ' not adjacent.
-          If iMachIDs(O) <> iLastID Then
+          If O = 0 OrElse iMachIDs(O) <> iLastID Then
             oMachineIDs.Add(iMachIDs(O))
             iLastID = iMachIDs(O)
           End If
@@ -711,7 +711,7 @@ Public MustInherit Class DataFileReaderBase
           If iIndex <> iOriginalIndexes(iSort) Then
             iIndex = iOriginalIndexes(iSort)
             linearIndexes(iCurrent1) = iIndex
-            times(iCurrent1) = llTimes(iSort)
+            times(iIndex) = llTimes(iSort)
             iCurrent1 += 1
           End If
         Next
@@ -724,7 +724,7 @@ Public MustInherit Class DataFileReaderBase
           For Each iSort As Integer In sortedIndexes
             If iIndex <> iOriginalIndexes(iSort) Then
               iIndex = iOriginalIndexes(iSort)
-              iMachIDs(iCurrent1) = machIDs(iSort)
+              iMachIDs(iIndex) = machIDs(iSort)
               iCurrent1 += 1
             End If
           Next
@@ -875,9 +875,9 @@ Public MustInherit Class DataFileReaderBase
               speedArr(startIndex) = singSpeed
             Next
 
-            For O As Integer = (machinePos.Count \ numsPerAve - 1) * numsPerAve To machinePos.Count - 1
+            For O As Integer = Math.Max(0, (machinePos.Count \ numsPerAve - 1) * numsPerAve) To machinePos.Count - 1
               'Fixes issues with 0 offset for drum data.
-              startIndex = linearIndexes(O)
+              startIndex = machinePos.SourceArray(O)
               If iMachIDs(startIndex) <> iMachID Then
                 Continue For
               End If
@@ -915,9 +915,9 @@ Public MustInherit Class DataFileReaderBase
               singHeadArr(startIndex) = singHeading
             Next
 
-            For O As Integer = (machinePos.Count \ numsPerAve - 1) * numsPerAve To machinePos.Count - 1
+            For O As Integer = Math.Max(0, (machinePos.Count \ numsPerAve - 1) * numsPerAve) To machinePos.Count - 1
               'Fixes issues with 0 offset for drum data.
-              startIndex = linearIndexes(O)
+              startIndex = machinePos.SourceArray(O)
               If iMachIDs(startIndex) <> iMachID Then Continue For
               singHeadArr(startIndex) = singHeading
             Next
