@@ -79,6 +79,8 @@ Public NotInheritable Class FileSourceManagerVoegele
                    ' file.
                    aSource.Update()
                    _Ret = New FileSourceResult(eFileSourceResult.Succeeded)
+               ElseIf _Task IsNot Nothing AndAlso _Task.Result = eFileSourceResult.Canceled Then
+                   _Ret = New FileSourceResult(eFileSourceResult.Canceled)
                Else
                    _Ret = New FileSourceResult(eFileSourceResult.Failed)
                End If
@@ -186,10 +188,15 @@ Public NotInheritable Class FileSourceManagerVoegele
 					ElseIf _Message.StatusCode <> Net.HttpStatusCode.OK Then
 						_ret = eFileSourceResult.Failed
 					Else
-						Using _Stream = Await _Message.Content.ReadAsStreamAsync().ConfigureAwait(False),
-						 _FileStream = New System.IO.FileStream(_FilePath, IO.FileMode.Create)
-							Await _Stream.CopyToAsync(_FileStream).ConfigureAwait(False)
-						End Using
+						Try
+							Using _Stream = Await _Message.Content.ReadAsStreamAsync().ConfigureAwait(False),
+							 _FileStream = New System.IO.FileStream(_FilePath, IO.FileMode.Create)
+								Await _Stream.CopyToAsync(_FileStream).ConfigureAwait(False)
+							End Using
+						Catch
+							System.IO.File.Delete(_FilePath)
+							Throw
+						End Try
 						_ret = eFileSourceResult.Succeeded
 					End If
 				End Using
@@ -197,6 +204,7 @@ Public NotInheritable Class FileSourceManagerVoegele
 		Catch ex As TaskCanceledException
 			_ret = eFileSourceResult.Canceled
 		Catch ex As Exception
+			ErrorMessage = ex.Message
 			_ret = eFileSourceResult.Failed
 		End Try
 		Return _ret
