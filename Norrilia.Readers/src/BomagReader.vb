@@ -44,7 +44,7 @@ Public NotInheritable Class BomagReader
             If mLength = mCapacity Then
                 ' Capacity grows by 20% when it is full. For example, 1000 becomes 1200, and
                 ' Convert.ToInt32 rounds the product to the nearest integer.
-                mCapacity = Convert.ToInt32(1.2 * mCapacity)
+                mCapacity = Math.Max(mCapacity + 1, Convert.ToInt32(1.2 * mCapacity))
                 ResizeToCapacity()
             End If
 

@@ -649,7 +649,7 @@ Public NotInheritable Class DynapacReader
     Public Sub Increment()
       If mLength = mCapacity Then
         ' Grows capacity by 20%; for example, 1000 becomes 1200.
-        mCapacity = Convert.ToInt32(1.2 * mCapacity)
+        mCapacity = Math.Max(mCapacity + 1, Convert.ToInt32(1.2 * mCapacity))
         ResizeToCapacity()
       End If
       mLength += 1

@@ -486,7 +486,7 @@ Public NotInheritable Class HammReader : Inherits DataFileReaderBase
         Public Sub Increment()
             If Me.mLength = mCapacity Then
                 ' Grows by 20%, e.g. a capacity of 100 becomes 120.
-                Me.mCapacity = Convert.ToInt32(1.2 * Me.mCapacity)
+                Me.mCapacity = Math.Max(Me.mCapacity + 1, Convert.ToInt32(1.2 * Me.mCapacity))
 
                 Me.ResizeToCapacity()
             End If

@@ -272,7 +272,7 @@ Public NotInheritable Class LeicaReader
       ' receives the row.
       If Me.mLength = Me.mCapacity Then
         ' Capacity grows by 20 percent when the store is full, for example from 1000 to 1200.
-        Me.mCapacity = Convert.ToInt32(1.2 * Me.mCapacity)
+        Me.mCapacity = Math.Max(Me.mCapacity + 1, Convert.ToInt32(1.2 * Me.mCapacity))
         Me.ResizeToCapacity()
       End If
 

@@ -367,7 +367,7 @@ Public NotInheritable Class PlnReader
 
             If mLength = mCapacity Then
                 ' Grows by 20% with rounding, e.g. 1000 becomes 1200 and 5 becomes 6.
-                mCapacity = Convert.ToInt32(1.2 * mCapacity)
+                mCapacity = Math.Max(mCapacity + 1, Convert.ToInt32(1.2 * mCapacity))
                 ResizeToCapacity()
             End If
             mLength += 1

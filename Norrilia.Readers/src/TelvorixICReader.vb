@@ -716,7 +716,7 @@ Public NotInheritable Class TelvorixICReader
 
     Public Sub Increment()
       If mLength = mCapacity Then
-        mCapacity = CInt(mCapacity * 1.2)
+        mCapacity = Math.Max(mCapacity + 1, CInt(mCapacity * 1.2))
 
         ResizeToCapacity()
       End If

@@ -65,7 +65,7 @@ Public NotInheritable Class TopconReader
         ''' </summary>
         Public Sub Increment()
             If mLength = mCapacity Then
-                mCapacity = Convert.ToInt32(1.2 * mCapacity)
+                mCapacity = System.Math.Max(mCapacity + 1, Convert.ToInt32(1.2 * mCapacity))
                 ResizeToCapacity()
             End If
             mLength += 1
