@@ -183,9 +183,9 @@ Friend NotInheritable Class ImportedData
     ' Adds one value to the array
     Private Shared Sub AddValue(Of T)(ByVal aoList As FixedList(Of T), ByVal aoValue As T)
         If aoList.Count = aoList.Capacity Then
-            ' When full, capacity grows by 20%, so 100 becomes 120. This way appends do not resize
-            ' on every call.
-            aoList.Resize(CInt(1.2 * aoList.Capacity))
+            ' When full, capacity grows by 20% (at least one), so 100 becomes 120. This way appends
+            ' do not resize on every call.
+            aoList.Resize(Math.Max(aoList.Capacity + 1, CInt(1.2 * aoList.Capacity)))
         End If
         aoList.Add(aoValue)
     End Sub
