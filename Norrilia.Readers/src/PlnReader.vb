@@ -91,7 +91,7 @@ Public NotInheritable Class PlnReader
                         id = loReader.ReadLine()
                         If id.StartsWith("Plane Rectangular Coordinates=", StringComparison.Ordinal) Then
                             LL = id.IndexOf("=", StringComparison.Ordinal) + 1
-                            If id.Substring(LL, 3) = "UTM" Then
+                            If id.Substring(LL).StartsWith("UTM", StringComparison.Ordinal) Then
                                 ' Metres is only a default. A Length line read earlier keeps
                                 ' its unit.
                                 If foResult.DistanceUnit = eUnit.eNone Then foResult.DistanceUnit = eUnit.eMetres
@@ -105,7 +105,7 @@ Public NotInheritable Class PlnReader
                                 ElseIf id.EndsWith("S", StringComparison.OrdinalIgnoreCase) Then
                                     foResult.PrimarySRS = KnownSpatialReferences.FromUTMZoneID(CInt(id.Substring(0, id.Length - 1)), eHemisphere.eHSSouthern)
                                 End If
-                            ElseIf id.Substring(LL, 6) = "MGA94-" Then
+                            ElseIf id.Substring(LL).StartsWith("MGA94-", StringComparison.Ordinal) Then
                                 If foResult.DistanceUnit = eUnit.eNone Then foResult.DistanceUnit = eUnit.eMetres
                                 id = id.Substring(LL)
                                 id = id.Replace("-", " ")
@@ -158,7 +158,7 @@ Public NotInheritable Class PlnReader
         Dim ldc As DataStorage
 
         Dim lfiNumFormat As NumberFormatInfo = NumberFormatInfo.InvariantInfo
-        Dim ldfi As DateTimeFormatInfo = Nothing
+        Dim ldfi As DateTimeFormatInfo = DateTimeFormatInfo.InvariantInfo
         Dim loFile As DataFile = Nothing
         Dim seHeaderSection As eHeaderSection
         ' CCV is assumed unless the header names CMV.
@@ -256,8 +256,8 @@ Public NotInheritable Class PlnReader
                         ldc.Icmv.Add(LF)
                         ldc.CompactionMode.Add(eCompactionMode.Compacting)
                     End If
-                    ' Fourteen digits, from year down to seconds. A Nothing provider means the
-                    ' current culture is used. Stored as ticks.
+                    ' Fourteen digits, from year down to seconds, read with the invariant
+                    ' culture. Stored as ticks.
                     ldc.DateTime.Add(DateTime.ParseExact(lsParts(7), "yyyyMMddHHmmss", ldfi).Ticks)
                     ' Only "0" and "1" add a direction entry. Any other value adds nothing for
                     ' this row.
