@@ -192,6 +192,7 @@ Partial Public NotInheritable Class TelvorixIRReader
         'If it is positive then use latitude as NH, if negative latitude use SH
         'Use Longitude as the Zone Number
         If (result.IsError = True) Then
+            ReaderUtils.LogException(Of TelvorixIRReader)(result.Error)
             If (TypeOf result.Error Is LogfileCurruptedException) Then
             ElseIf (TypeOf result.Error Is LogfileLoadingException) Then
             End If
