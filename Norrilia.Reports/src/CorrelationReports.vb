@@ -274,11 +274,11 @@ Public NotInheritable Class CorrelationReports
       DXChartEx.FormatAxisAnnotation(loAxisY)
     Catch ex As Exception
 
-      If Not loSubTitle Is Nothing Then
+      If Not loSubTitle Is Nothing AndAlso Not aoChart.Titles.Contains(loSubTitle) Then
         loSubTitle.Dispose()
       End If
 
-      If Not loSeries Is Nothing Then
+      If Not loSeries Is Nothing AndAlso Not aoChart.Series.Contains(loSeries) Then
         loSeries.Dispose()
       End If
 
