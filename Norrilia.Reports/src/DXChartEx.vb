@@ -58,7 +58,9 @@ Public NotInheritable Class DXChartEx
         Dim loStream As New MemoryStream
         Try
             MyBase.ExportToImage(loStream, ImageFormat.Png)
-            Return New Bitmap(loStream)
+            Using loSource As New Bitmap(loStream)
+                Return New Bitmap(loSource)
+            End Using
         Catch ex As Exception
             Return Nothing
         Finally
