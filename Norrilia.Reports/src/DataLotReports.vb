@@ -62,7 +62,7 @@ Public NotInheritable Class DataLotReports
                         ' SublotCount counts only results with a non-empty category key. It is
                         ' the denominator for every category percentage.
                         loSumStats.SublotCount += loResults.LongCount(Function(item) item.Differentials IsNot Nothing AndAlso item.Differentials.CategoryKey.Length > 0)
-                        loSumStats.SublotLength += loResults.Sum(Function(item) item.Differentials.Length.GetValue(liDisplayUnit))
+                        loSumStats.SublotLength += loResults.Where(Function(item) item.Differentials IsNot Nothing).Sum(Function(item) item.Differentials.Length.GetValue(liDisplayUnit))
                         For lix = 0 To aoSpec.Count - 1
                             Dim loSpec = aoSpec(lix)
                             ' Results without Differentials compare to Nothing, which the
@@ -71,7 +71,7 @@ Public NotInheritable Class DataLotReports
                         Next
 
                         If llIsPricingEnabled Then
-                            loSumStats.PriceAdjustment += loResults.Sum(Function(item) item.Differentials.PriceAdjustment)
+                            loSumStats.PriceAdjustment += loResults.Where(Function(item) item.Differentials IsNot Nothing).Sum(Function(item) item.Differentials.PriceAdjustment)
                         End If
                     End If
                 Next
@@ -246,7 +246,7 @@ Public NotInheritable Class DataLotReports
                             Next
                         End If
                     Next
-                    Dim loPoint = New ChartCategoryPoint(loFilterGroup.Name, 100 * (loCount / loOverallCount))
+                    Dim loPoint = New ChartCategoryPoint(loFilterGroup.Name, If(loOverallCount = 0, 0, 100 * (loCount / loOverallCount)))
                     loData.Add(loPoint)
                 End If
             Next
@@ -294,7 +294,7 @@ Public NotInheritable Class DataLotReports
                         ' Only results with a non-empty TSI category key count toward the
                         ' denominator.
                         loSumStats.SublotCount += loResults.LongCount(Function(item) item.TransverseSemivariogram IsNot Nothing AndAlso item.TransverseSemivariogram.TsiCategoryKey.Length > 0)
-                        loSumStats.SublotLength += loResults.Sum(Function(item) item.TransverseSemivariogram.Length.GetValue(liDisplayUnit))
+                        loSumStats.SublotLength += loResults.Where(Function(item) item.TransverseSemivariogram IsNot Nothing).Sum(Function(item) item.TransverseSemivariogram.Length.GetValue(liDisplayUnit))
                         For lix = 0 To aoSpec.Count - 1
                             Dim loSpec = aoSpec(lix)
                             ' Results without TransverseSemivariogram compare to Nothing and
@@ -303,7 +303,7 @@ Public NotInheritable Class DataLotReports
                         Next
 
                         If llIsPricingEnabled Then
-                            loSumStats.PriceAdjustment += loResults.Sum(Function(item) item.TransverseSemivariogram.PriceAdjustment)
+                            loSumStats.PriceAdjustment += loResults.Where(Function(item) item.TransverseSemivariogram IsNot Nothing).Sum(Function(item) item.TransverseSemivariogram.PriceAdjustment)
                         End If
                     End If
                 Next

@@ -255,7 +255,7 @@ Public NotInheritable Class LiftReports
           Next
           ' The "/" operator is floating-point division, so shares are not truncated: 1 of 3 gives
           ' 33.33.
-          Dim powerSect = New ChartPiePoint(rs.Name.GetValue(), 100 * categoryCount / totalCount, rs.Color.GetValue().ToMediaColor())
+          Dim powerSect = New ChartPiePoint(rs.Name.GetValue(), If(totalCount = 0, 0, 100 * categoryCount / totalCount), rs.Color.GetValue().ToMediaColor())
           points.Add(powerSect)
         Next
         Dim powerSummaryP As ChartPieSeries = New ChartPieSeries(lobjFG.Name, points)
@@ -475,7 +475,7 @@ Public NotInheritable Class LiftReports
             End If
           Next
 
-          Dim powerSect = New ChartPiePoint(rs.Name.GetValue(), 100 * categoryCount / totalCount, rs.Color.GetValue().ToMediaColor())
+          Dim powerSect = New ChartPiePoint(rs.Name.GetValue(), If(totalCount = 0, 0, 100 * categoryCount / totalCount), rs.Color.GetValue().ToMediaColor())
           points.Add(powerSect)
         Next
         Dim powerSummaryP As ChartPieSeries = New ChartPieSeries(lobjFG.Name, points)
