@@ -51,7 +51,7 @@ Friend Class FilterGroupSpecStats
             ' maxSublotAdjustment 100 and 4 sublots the maximum is 400, and the percent is 125.
             _PriceAdjustmentPerLength = Me.PriceAdjustment / Me.PricingLaneLength
             _MaxPriceAdjustmentPossible = maxSublotAdjustment * Me.SublotCount
-            If maxSublotAdjustment = 0 Then
+            If Me.MaxPriceAdjustmentPossible = 0 Then
                 _PercentOfMaxAdjustment = 0
             Else
                 ' Negative results are clamped to 0.
