@@ -483,6 +483,9 @@ Public NotInheritable Class FilterGroupSpreadsheetV
                                          CompactorFactory.IcmvFilters.Contains(item.Variable.GetValue())),
                 FilterParameterSingle)
 
+            lsName = "ICMV"
+            lsUnit = String.Empty
+
             If loIcmvFilter IsNot Nothing Then
 
                 ' This header checks HasUnits before reading the unit, so a unitless ICMV
