@@ -71,7 +71,7 @@ Public NotInheritable Class LiftReports
 
             ' This length is in the display location unit; it is converted to km or miles after
             ' all sublots are summed.
-            row.SublotLength += (From item In rdaReader
+            row.SublotLength += (From item In rdaReader Where item.Differentials IsNot Nothing
                                  Select item.Differentials.Length.GetValue(baseLengthUnit)).Sum
 
             For i = 0 To aoSpec.Count - 1
@@ -82,7 +82,7 @@ Public NotInheritable Class LiftReports
             Next
 
             If enablePricing Then
-              row.PriceAdjustment += (From item In rdaReader
+              row.PriceAdjustment += (From item In rdaReader Where item.Differentials IsNot Nothing
                                       Select item.Differentials.PriceAdjustment).Sum
             End If
           End If
@@ -311,7 +311,7 @@ Public NotInheritable Class LiftReports
             ' TSI percentages.
             row.SublotCount += CInt((From itm In rdaReader Where itm.TransverseSemivariogram IsNot Nothing AndAlso itm.TransverseSemivariogram.TsiCategoryKey.Length > 0).LongCount)
 
-            row.SublotLength += (From item In rdaReader
+            row.SublotLength += (From item In rdaReader Where item.TransverseSemivariogram IsNot Nothing
                                  Select item.TransverseSemivariogram.Length.GetValue(baseLengthUnit)).Sum
 
             For i = 0 To aoSpec.Count - 1
@@ -320,7 +320,7 @@ Public NotInheritable Class LiftReports
             Next
 
             If enablePricing Then
-              row.PriceAdjustment += (From item In rdaReader
+              row.PriceAdjustment += (From item In rdaReader Where item.TransverseSemivariogram IsNot Nothing
                                       Select item.TransverseSemivariogram.PriceAdjustment).Sum
             End If
           End If
