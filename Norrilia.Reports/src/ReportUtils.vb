@@ -183,7 +183,9 @@ Public NotInheritable Class ReportUtils
       Export.SaveImage(aoChart, loStream, ImageFormat.Png)
       ' The stream is rewound so the Bitmap reads the PNG from its first byte.
       loStream.Position = 0L
-      Return New Drawing.Bitmap(loStream)
+      Using loImage As New Drawing.Bitmap(loStream)
+        Return New Drawing.Bitmap(loImage)
+      End Using
     End Using
   End Function
 
