@@ -534,7 +534,7 @@ Public NotInheritable Class SublotReports
             ' column keeps its bare name.
             loResults = aoSublotResults.FirstOrDefault
 
-            If loResults IsNot Nothing Then
+            If loResults IsNot Nothing AndAlso loResults.Statistics IsNot Nothing Then
                 loNumericInfo = loResults.Statistics.Mean.NumericInfo
 
                 If loNumericInfo.HasUnits Then
@@ -654,7 +654,7 @@ Public NotInheritable Class SublotReports
             ' share one measurement.
             aoChart.ChartArea.AxisY.Text = aoMeasurementToString(loResults.Measurement)
 
-            If loResults.Statistics.Mean.NumericInfo.HasUnits Then
+            If loResults.Statistics IsNot Nothing AndAlso loResults.Statistics.Mean.NumericInfo.HasUnits Then
                 aoChart.ChartArea.AxisY.Text &= loResults.Statistics.Mean.NumericInfo.Unit.ToString(UnitFormat.Symbol)
             End If
         End If
@@ -1044,6 +1044,8 @@ Public NotInheritable Class SublotReports
             Instrumentation.AddException(Of SublotReports)(e)
             Throw
 
+        Finally
+            aoTable.EndLoadData()
         End Try
 
     End Function
