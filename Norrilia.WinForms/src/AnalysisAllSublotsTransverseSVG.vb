@@ -47,6 +47,7 @@ Partial Friend NotInheritable Class AnalysisAllSublotsTransverseSVG
             SummaryTable = Nothing
         End If
 
+        Me.grdTsi.DataSource = Nothing
         If Not TsiTable Is Nothing Then
             TsiTable.Dispose()
             TsiTable = Nothing
@@ -160,7 +161,7 @@ Partial Friend NotInheritable Class AnalysisAllSublotsTransverseSVG
                         ' No search when the current row already holds the key, as when the change
                         ' came from clicking that row. Row 0 is the header, so data rows start at
                         ' 1.
-                        If .Row > 0 AndAlso Me.SelectedSublotKey <> DirectCast(.Item(.Row, "SublotKey"), String) Then
+                        If .Row <= 0 OrElse Me.SelectedSublotKey <> DirectCast(.Item(.Row, "SublotKey"), String) Then
                             For r As Integer = 1 To .Rows.Count - 1
                                 If Me.SelectedSublotKey = DirectCast(.Item(r, "SublotKey"), String) Then
                                     ucResults.Table.Row = r
