@@ -1137,7 +1137,7 @@ Public NotInheritable Class SublotReports
             loSeries.FillStyle.OutlineColor = Color.DarkBlue
             loSeries.SymbolStyle.Shape = SymbolShapeEnum.None
         Else
-            If aoSpec.IsEnabled.GetValue Then
+            If aoSpec IsNot Nothing AndAlso aoSpec.IsEnabled.GetValue Then
                 For Each loCategory As SpecThreshold In aoSpec
                     ' We need an array the full length of the data just to start.
                     ReDim laValues(laMidpoint.Length - 1)

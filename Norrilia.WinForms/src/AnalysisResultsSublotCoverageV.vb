@@ -63,7 +63,7 @@ Friend NotInheritable Class AnalysisResultsSublotCoverageV
 #Region "Chart"
         Dim dataSpec As DataSpec = Nothing
         ViewModel.CurrentMachineProject.AnalysisSettings.Specification.TryGetValue(ViewModel.Measurement, dataSpec)
-        SublotReports.DrawCoverage(Me.ucResults.Chart.Chart, ViewModel.SublotResults, ViewModel.CurrentMachineProject.AnalysisSettings.SublotLength, dataSpec.CoverageThresholds)
+        SublotReports.DrawCoverage(Me.ucResults.Chart.Chart, ViewModel.SublotResults, ViewModel.CurrentMachineProject.AnalysisSettings.SublotLength, If(dataSpec Is Nothing, Nothing, dataSpec.CoverageThresholds))
 #End Region
         If ucResults.Table.Rows.Count > 1 Then
             ucResults.Table.Row = 1
