@@ -69,6 +69,7 @@ Friend NotInheritable Class ChartControl
                 End Using
             Catch ex As Exception
                 Instrumentation.AddException(Of ChartControl)(ex)
+                MessageBox.Show(Me.ParentForm, ex.Message, Strings.AppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End Using
     End Sub

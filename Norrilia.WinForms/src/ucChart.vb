@@ -191,6 +191,7 @@ Friend NotInheritable Class ucChart
 
             Catch ex As Exception
                 Instrumentation.AddException(Of ucChart)(ex)
+                MessageBox.Show(Me.ParentForm, ex.Message, Strings.AppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 loImage?.Dispose()
             End Try

@@ -150,6 +150,7 @@ Friend NotInheritable Class ucChartC1
                 End If
             Catch ex As Exception
                 Instrumentation.AddException(Of ucChartC1)(ex)
+                MessageBox.Show(Me.ParentForm, ex.Message, Strings.AppName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End Using
     End Sub
