@@ -140,6 +140,7 @@ Friend NotInheritable Class SpotTestsV : Inherits Norrilia.WinForms.IContentCont
     Public Overrides Sub ClearData()
 
         If ViewModel IsNot Nothing Then
+            RemoveHandler ViewModel.PropertyChanged, AddressOf Me.ViewModel_PropertyChanged
             ViewModel.Groups.Clear()
         End If
         ' The view's DataContext is detached before the reference is dropped.
@@ -200,6 +201,9 @@ Friend NotInheritable Class SpotTestsV : Inherits Norrilia.WinForms.IContentCont
 
         ' Implicit conversion to SpotTestsVM. Any other ContentVM type throws InvalidCastException
         ' here.
+        If ViewModel IsNot Nothing Then
+            RemoveHandler ViewModel.PropertyChanged, AddressOf Me.ViewModel_PropertyChanged
+        End If
         ViewModel = aoViewModel
 
         Me.ContentV.DataContext = ViewModel
