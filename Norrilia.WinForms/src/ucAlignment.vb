@@ -289,7 +289,7 @@ Friend NotInheritable Class ucAlignment
     Private Sub tvAlignment_AfterLabelEdit(sender As Object, e As NodeLabelEditEventArgs) Handles tvAlignment.AfterLabelEdit
         ' e.Label is Nothing when the edit is cancelled or the text is unchanged. Cancelling keeps
         ' the node's existing text.
-        If String.IsNullOrEmpty(e.Label) Then
+        If String.IsNullOrWhiteSpace(e.Label) Then
             e.CancelEdit = True
         Else
 
@@ -658,7 +658,7 @@ Friend NotInheritable Class ucAlignment
                 tvAlignment.SelectedNode = tvAlignment.Nodes.Item(0)
             End If
         Else
-            tvAlignment.SelectedNode = tvAlignment.Nodes.Find(lsSelectedNodeKey, True)(0)
+            tvAlignment.SelectedNode = tvAlignment.Nodes.Find(lsSelectedNodeKey, True).FirstOrDefault()
         End If
         tvAlignment.EndUpdate()
 
