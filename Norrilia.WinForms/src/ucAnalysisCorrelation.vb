@@ -125,8 +125,13 @@ Friend NotInheritable Class ucAnalysisCorrelation
         Next
 
         'now set the selected index
+        If Me.ddTestType.Items.Count = 0 Then
+            moStatus.Ready = True
+            Return
+        End If
+
         If loSelected Is Nothing Then
-            ' With no correlations the list is empty, and this throws ArgumentOutOfRangeException.
+            ' With no previous test among the keys, the first test is selected.
             Me.ddTestType.SelectedIndex = 0
 
             ' The handler is gated off here, so the key must be read back directly.
