@@ -24,12 +24,13 @@ Friend NotInheritable Class ucAnalysisCoverage
     Private Property SummaryTable As DataTable
     Private Property FilterGroupName As String
     Private Property AllowCharts As Boolean
+    Private Property DisplayedFilterGroup As FilterGroup
 
     Private Sub FilterGroupCollection_PropertyChanged(sender As Object, e As PropertyChangedEventArgs)
         ' Only a rename matters; the charts are re-titled and the table reloaded, and nothing
         ' happens before data is loaded.
         If e.PropertyName = NameOf(FilterGroup.Name) Then
-            If SelectedAnalysisResults IsNot Nothing Then
+            If SelectedAnalysisResults IsNot Nothing AndAlso sender Is DisplayedFilterGroup Then
                 Dim loFilterGroup As FilterGroup = CType(sender, FilterGroup)
                 FilterGroupName = loFilterGroup.Name
                 DrawSummaryChart()
@@ -74,7 +75,7 @@ Friend NotInheritable Class ucAnalysisCoverage
 
     Private Sub mnuGrid_DropDownOpening(sender As Object, e As EventArgs) Handles mnuGrid.Opening
         ' With only the summary row, the options that drop it would copy nothing.
-        If SummaryTable.Rows.Count = 1 Then
+        If SummaryTable Is Nothing OrElse SummaryTable.Rows.Count = 1 Then
             mnuGridCopyNoSummary.Visible = False
             mnuGridCopyDataOnly.Visible = False
         Else
@@ -156,14 +157,20 @@ Friend NotInheritable Class ucAnalysisCoverage
 
         Dim loFilterGroup As FilterGroup = CurrentProject.FilterLibrary.GetFilterGroup(aoAnalysis.SourceFilterGroupKey)
         FilterGroupName = loFilterGroup.Name
+        DisplayedFilterGroup = loFilterGroup
         ' SingleOrDefault throws if more than one overall result has coverage, so at most one may.
         SelectedAnalysisResults = aoAnalysis.OverallResults.SingleOrDefault(Function(aoItem) aoItem.Coverage.Count <> 0)
         ' Removing before the final AddHandler keeps repeated calls from subscribing twice;
         ' removing an unattached handler does nothing.
         RemoveHandler CurrentProject.FilterLibrary.Groups.PropertyChanged, AddressOf FilterGroupCollection_PropertyChanged
 
-        ' With no coverage the table is not loaded and the grid keeps whatever it showed before.
+        ' With no coverage the table is not loaded and the grid is emptied.
         If SelectedAnalysisResults Is Nothing Then
+            Ready = False
+            AllowCharts = False
+            BinAreaStartIndex = -1
+            BinPercentStartIndex = -1
+            grdSummary.DataSource = Nothing
             pnlCharts.Visible = False
             Return
         End If
