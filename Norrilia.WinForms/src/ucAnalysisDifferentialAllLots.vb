@@ -37,9 +37,9 @@ Friend NotInheritable Class ucAnalysisDifferentialAllLots
                     ucResults.Table.Row = -1
                 Else
                     With ucResults.Table
-                        ' Row 0 is the header row, so the search runs only when a data row is
-                        ' current and holds a different key.
-                        If (.Row > 0) AndAlso (SelectedSublotKey <> CStr(.Item(.Row, "SublotKey"))) Then
+                        ' Row 0 is the header row, so the search runs when no data row is
+                        ' current or the current one holds a different key.
+                        If (.Row <= 0) OrElse (SelectedSublotKey <> CStr(.Item(.Row, "SublotKey"))) Then
                             For liLoop As Int32 = 1 To .Rows.Count - 1
                                 If SelectedSublotKey = CStr(.Item(liLoop, "SublotKey")) Then
                                     ucResults.Table.Row = liLoop
