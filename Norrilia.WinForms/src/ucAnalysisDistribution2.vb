@@ -54,7 +54,10 @@ Friend NotInheritable Class ucAnalysisDistribution2
 
         Using loStream As New IO.MemoryStream()
             chartHistogram.Chart.SaveImage(loStream, System.Drawing.Imaging.ImageFormat.Png)
-            aoImage = System.Drawing.Image.FromStream(loStream)
+            loStream.Position = 0
+            Using loTempImage As System.Drawing.Image = System.Drawing.Image.FromStream(loStream)
+                aoImage = New System.Drawing.Bitmap(loTempImage)
+            End Using
         End Using
 
         'Remove annotation
