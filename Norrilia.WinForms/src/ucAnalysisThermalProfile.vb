@@ -61,7 +61,7 @@ Friend NotInheritable Class ucAnalysisThermalProfile
         ChartLoaded = True
         ' UpdateData skips drawing until ChartLoaded is True, so any analysis set before loading
         ' finished is drawn here.
-        UpdateData()
+        If CurrentAnalysis IsNot Nothing Then UpdateData()
 
     End Sub
 
@@ -148,6 +148,11 @@ Friend NotInheritable Class ucAnalysisThermalProfile
         End While
 
         chartDiagrams.ucLegend.UpdateLegend(Nothing, Nothing)
+        If CurrentMachine IsNot Nothing Then
+            RemoveHandler CurrentMachine.DataLegends.ItemChanged, _
+                          AddressOf DataLegendChangedHandler
+        End If
+        moResults = Nothing
         CurrentMachine = Nothing
 
     End Sub
@@ -160,6 +165,10 @@ Friend NotInheritable Class ucAnalysisThermalProfile
                           ByVal aoDisplaySRS As SpatialReferenceSystem)
 
         'Initialize properties from parameters.
+        If CurrentMachine IsNot Nothing Then
+            RemoveHandler CurrentMachine.DataLegends.ItemChanged, _
+                          AddressOf DataLegendChangedHandler
+        End If
         CurrentMachine = aoMachine
         CurrentAnalysis = aoAnalysis
         DisplaySRS = aoDisplaySRS
