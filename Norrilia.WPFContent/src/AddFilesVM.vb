@@ -221,7 +221,8 @@ Public NotInheritable Class AddFilesVM
 			ret = False
 		End If
 		If ret AndAlso CompactionWidthVisibility = Visibility.Visible Then
-			ret = LORDATIX.Math.IsNumeric(CompactionWidth, CultureInfo.CurrentCulture)
+			Dim fWidth As Single
+			ret = Single.TryParse(CompactionWidth, NumberStyles.AllowDecimalPoint, CultureInfo.CurrentCulture, fWidth) AndAlso fWidth > 0
 		End If
 
 		If ret Then
@@ -373,6 +374,9 @@ Public NotInheritable Class AddFilesVM
 				If CancelSource IsNot Nothing Then
 					CancelSource.Dispose()
 				End If
+				If MapVM IsNot Nothing Then
+					MapVM.Dispose()
+				End If
 			End If
 		End If
 		Me.disposedValue = True
@@ -494,7 +498,6 @@ Public NotInheritable Class AddFilesVM
 			If Not oResult.SpatialReference.Matches(KnownSpatialReferences.WebMercator, False) Then
 				Dim oConv = Utils.ConvertLocation(oResult.FirstEasting, oResult.FirstNorthing, oResult.SpatialReference, KnownSpatialReferences.GRS80)
 
-				MapVM = _MapParentViewModelFactory.Create(CurrentWorkspace.Project)
 				UpdateMap(oConv.Y, oConv.X)
 			End If
 		End If
