@@ -280,7 +280,7 @@ Public NotInheritable Class AlignmentMapSource
             End If
 
             'The offset is the difference from the current station to the first labeled station.
-            lfStationOffset = liFirstStationLabel - lfCurrentInternalStation
+            lfStationOffset = Math.Abs(liFirstStationLabel - lfCurrentInternalStation)
 
             ' The label numbers follow the region's own stationing, while the position uses the
             ' continuous internal station.
@@ -326,12 +326,12 @@ Public NotInheritable Class AlignmentMapSource
                                                        .RotatedAngleDeg = -lfPoint.Angle * (180.0 / Math.PI),
                                                        .Station = liFirstStationLabel})
                 ElseIf liIncreaseOrDecrease < 0 Then
-                    ' While decreasing below the origin no later station can be on the path. While
+                    ' While decreasing, a position below the origin ends this region. While
                     ' increasing, stepping continues until the origin is reached.
                     Exit Do
                 End If
 
-                lfCurrentInternalStation = lfCurrentInternalStation + liIncreaseOrDecrease
+                lfCurrentInternalStation = lfCurrentInternalStation + liStationInterval
                 liFirstStationLabel += liIncreaseOrDecrease
 
             Loop
