@@ -160,19 +160,19 @@ Public NotInheritable Class AllSublotsTemperatureVM
       lsb.Append(TsiStats.SublotLengthCaption)
       lsb.Append(ControlChars.Tab)
       lsb.Append(TsiStats.StandardDeviationCaption)
-      If TsiStatsVisibility = Windows.Visibility.Visible Then
+      If TsiCategoriesVisibility = Windows.Visibility.Visible Then
         lsb.Append(ControlChars.Tab)
         lsb.Append(TsiStats.StandardDeviationCategoryCaption)
       End If
       lsb.Append(ControlChars.Tab)
       lsb.Append(TsiStats.TsviCaption)
-      If TsiStatsVisibility = Windows.Visibility.Visible Then
+      If TsiCategoriesVisibility = Windows.Visibility.Visible Then
         lsb.Append(ControlChars.Tab)
         lsb.Append(TsiStats.TsviCategoryCaption)
       End If
       lsb.Append(ControlChars.Tab)
       lsb.Append(TsiStats.TsiCaption)
-      If TsiStatsVisibility = Windows.Visibility.Visible Then
+      If TsiCategoriesVisibility = Windows.Visibility.Visible Then
         lsb.Append(ControlChars.Tab)
         lsb.Append(TsiStats.TsiCategoryCaption)
       End If
@@ -194,19 +194,19 @@ Public NotInheritable Class AllSublotsTemperatureVM
       lsb.Append(loItem.SublotLength)
       lsb.Append(ControlChars.Tab)
       lsb.Append(loItem.StandardDeviation)
-      If TsiStatsVisibility = Windows.Visibility.Visible Then
+      If TsiCategoriesVisibility = Windows.Visibility.Visible Then
         lsb.Append(ControlChars.Tab)
         lsb.Append(loItem.StandardDeviationCategory)
       End If
       lsb.Append(ControlChars.Tab)
       lsb.Append(loItem.Tsvi)
-      If TsiStatsVisibility = Windows.Visibility.Visible Then
+      If TsiCategoriesVisibility = Windows.Visibility.Visible Then
         lsb.Append(ControlChars.Tab)
         lsb.Append(loItem.TsviCategory)
       End If
       lsb.Append(ControlChars.Tab)
       lsb.Append(loItem.Tsi)
-      If TsiStatsVisibility = Windows.Visibility.Visible Then
+      If TsiCategoriesVisibility = Windows.Visibility.Visible Then
         lsb.Append(ControlChars.Tab)
         lsb.Append(loItem.TsiCategory)
       End If
