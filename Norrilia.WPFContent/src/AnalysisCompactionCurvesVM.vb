@@ -157,7 +157,7 @@ Public NotInheritable Class AnalysisCompactionCurvesVM
   End Sub
 
   ''' <summary>
-  ''' The file is overwritten if it exists. Errors such as an unwritable path are discarded.
+  ''' The file is overwritten if it exists. Errors such as an unwritable path are shown to the user.
   ''' </summary>
   Friend Shared Sub WriteDataToFile(aoCurve As CompactionCurveChartVM, asFile As String)
 
@@ -167,6 +167,7 @@ Public NotInheritable Class AnalysisCompactionCurvesVM
       End Using
 
     Catch ex As Exception
+      MessageBox.Show(ex.Message, String.Empty, MessageBoxButton.OK, MessageBoxImage.Error)
     End Try
 
   End Sub
