@@ -277,7 +277,11 @@ Public NotInheritable Class AnalysisSetupVM
 
             If lItem Is Nothing Then
                 lItem = New CheckedListItem(Of eMachineCategory)(MachineCategory.ToString(lItemProject.Category), lItemProject.Category)
-                Machines.Add(lItem)
+                If Application.Current.Dispatcher.CheckAccess Then
+                    AddMachineListItem(lItem)
+                Else
+                    Application.Current.Dispatcher.Invoke(New Action(Of CheckedListItem(Of eMachineCategory))(AddressOf AddMachineListItem), lItem)
+                End If
             End If
 
             ' Every refresh sets the ticks from the saved model, so the list always mirrors
@@ -422,6 +426,10 @@ Public NotInheritable Class AnalysisSetupVM
 
     Private Sub RemoveMachineListItem(ByVal aItem As CheckedListItem(Of eMachineCategory))
         Machines.Remove(aItem)
+    End Sub
+
+    Private Sub AddMachineListItem(ByVal aItem As CheckedListItem(Of eMachineCategory))
+        Machines.Add(aItem)
     End Sub
 #End Region
 
