@@ -288,7 +288,7 @@ Public NotInheritable Class AnalysisSublotsOneDataVM
         Me.SummaryTable = New DataTable
 
         SublotReports.SummaryToTable(Me.CurrentMachineProject.AnalysisSettings,
-                             Me.SpecTarget.HasActiveTargets,
+                             Me.SpecTarget IsNot Nothing AndAlso Me.SpecTarget.HasActiveTargets,
                              Me.OperationSublots.Definitions,
                              Me.SelectedResults,
                              Me.SummaryTable,

@@ -134,7 +134,7 @@ Friend NotInheritable Class AnalysisResultsSublotOneDataV
         Dim loTarget = ViewModel.SpecTarget
         ' The acceptance tab is shown only when the overall target is active. Otherwise the chart
         ' is cleared and the page hidden.
-        If loTarget.Overall.IsActive Then
+        If loTarget IsNot Nothing AndAlso loTarget.Overall.IsActive Then
             tbpAcceptance.PageVisible = True
             Norrilia.Reports.SublotReports.DrawAcceptance(ViewModel.CurrentMachineProject.AnalysisSettings, ViewModel.OperationSublots.Definitions,
                                                       ViewModel.SelectedResults, loTarget.Overall.TargetPercentage.GetValue(),
