@@ -125,6 +125,7 @@ Public NotInheritable Class AnalysisVM
             For Each asNewItems As MachineProject In e.NewItems
                 AddHandler asNewItems.Analyses.CollectionChanged, AddressOf Analyses_CollectionChanged
                 AddHandler asNewItems.ImportedFiles.CollectionChanged, AddressOf ImportedFilesCollectionChanged
+                AddHandler asNewItems.AnalysisSettings.PropertyChanged, AddressOf MachineAnalysisSettingsChangedHandler
             Next
         End If
     End Sub
@@ -186,6 +187,10 @@ Public NotInheritable Class AnalysisVM
                 ' The shown view model's data is released before the machine VMs it came from are
                 ' disposed.
                 If SelectedViewModel IsNot Nothing Then SelectedViewModel.ClearData()
+
+                RemoveHandler CurrentProject.FilterLibrary.Groups.PropertyChanged, AddressOf FilterGroupChangedHandler
+                RemoveHandler CurrentProject.MachineProjects.CollectionChanged, AddressOf MachinesCollectionChangedHandler
+                RemoveHandler CurrentProject.ProjectAnalysisSettings.PropertyChanged, AddressOf ProjectAnalysisSettingsChangedHandler
 
                 For Each aoMachine As MachineProject In CurrentProject.MachineProjects
                     RemoveHandler aoMachine.Analyses.CollectionChanged, AddressOf Analyses_CollectionChanged
