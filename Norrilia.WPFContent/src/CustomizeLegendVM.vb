@@ -168,6 +168,10 @@ Public NotInheritable Class CustomizeLegendVM : Inherits ObservableObject
         Me.Validate()
     End Sub
 
+    Private Function UseNorriliaDefaults_CanExecute() As Boolean
+        Return Me.NorriliaDefaultLegend IsNot Nothing
+    End Function
+
     Private Sub UseNorriliaDefaults_Execute()
         ' Cleared first so the defaults replace the current items instead of appending.
         Me.LegendItems.Clear()
@@ -185,9 +189,8 @@ Public NotInheritable Class CustomizeLegendVM : Inherits ObservableObject
 #End Region
 
     Private Sub LegendItem_PropertyChanged(sender As Object, e As PropertyChangedEventArgs)
-        ' Any edit of any item recomputes IsChanged from whether every item's Text parses, then
-        ' refreshes CanAccept.
-        Me.IsChanged = Me.LegendItems.All(Function(item) item.IsValid)
+        ' Any edit of any item marks the dialog changed, then refreshes CanAccept.
+        Me.IsChanged = True
         Me.Validate()
     End Sub
 
@@ -195,7 +198,7 @@ Public NotInheritable Class CustomizeLegendVM : Inherits ObservableObject
         Me.Add = New RelayCommand(AddressOf Add_Execute)
         Me.Remove = New RelayCommand(AddressOf Remove_Execute, AddressOf Remove_CanExecute)
         Me.UseCustomDefaults = New RelayCommand(AddressOf UseCustomDefaults_Execute, AddressOf UseCustomDefaults_CanExecute)
-        Me.UseNorriliaDefaults = New RelayCommand(AddressOf UseNorriliaDefaults_Execute)
+        Me.UseNorriliaDefaults = New RelayCommand(AddressOf UseNorriliaDefaults_Execute, AddressOf UseNorriliaDefaults_CanExecute)
 
         Dim loDefaultSystemDataLegend As Common.DataLegend = Nothing
 
