@@ -29,8 +29,9 @@ Partial Public NotInheritable Class DataSearchResults
         Try
           ' True keeps the text on the clipboard after the application exits.
           Clipboard.SetDataObject(Data, True)
-        Catch
-          ' do nothing
+        Catch ex As Exception
+          ' Let the user know the copy did not reach the clipboard.
+          MessageBox.Show(ex.Message, String.Empty, MessageBoxButton.OK, MessageBoxImage.Warning)
         End Try
       End If
     End Using
