@@ -215,10 +215,10 @@ Public NotInheritable Class DataSearchVM
 		' Each default sits at the lower bound, so the initial radius is valid.
 		If aoDisplaySRS.Unit = LORDATIX.Units.eUnit.U_METER Then
 			Me._RadiusUnit = LORDATIX.Units.UnitConversion.Units(LORDATIX.Units.eUnit.U_METER)
-			Me.Radius = "0.3"
+			Me.Radius = (0.3).ToString("f1", System.Globalization.NumberFormatInfo.CurrentInfo)
 		Else
 			Me._RadiusUnit = LORDATIX.Units.UnitConversion.Units(LORDATIX.Units.eUnit.U_FOOT)
-			Me.Radius = "1.0"
+			Me.Radius = (1.0).ToString("f1", System.Globalization.NumberFormatInfo.CurrentInfo)
 		End If
 		Me._RadiusCaption = String.Format(System.Globalization.CultureInfo.CurrentCulture, "{0} ({1})", Norrilia.Languages.Strings.Radius, Me.RadiusUnit.ToString)
 		Me._SourceView = aoDataView
