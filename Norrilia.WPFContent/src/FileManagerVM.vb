@@ -29,6 +29,13 @@ Public NotInheritable Class FileManagerVM
 				If MapVM IsNot Nothing Then
 					MapVM.Dispose()
 				End If
+
+				If CurrentProject IsNot Nothing Then
+					RemoveHandler CurrentProject.MachineProjects.CollectionChanged, AddressOf MachineProjects_CollectionChanged
+					For Each loMachineProject In CurrentProject.MachineProjects
+						RemoveHandler loMachineProject.ImportedFiles.CollectionChanged, AddressOf ImportedFiles_CollectionChanged
+					Next
+				End If
 			End If
 
 			Me.disposedValue = True
@@ -350,7 +357,7 @@ Public NotInheritable Class FileManagerVM
 
 			' A legend of the same category is kept, so a legend chosen on the map survives a
 			' change of file.
-			If loMapChildVM.SelectedLegendVM?.MachineCategory <> CurrentMachineProject?.Category Then
+			If loMapChildVM.SelectedLegendVM Is Nothing OrElse loMapChildVM.SelectedLegendVM.MachineCategory <> CurrentMachineProject?.Category Then
 				loMapChildVM.SelectedLegendVM = loLegendVM
 			End If
 		Next
