@@ -11,6 +11,9 @@ Partial Public NotInheritable Class FilterDefaultsV : Inherits UserControl
 
     Private Sub ViewDataContextChangedHandler(ByVal sender As Object, ByVal e As System.Windows.DependencyPropertyChangedEventArgs)
         ' Any DataContext other than a FilterDefaultsVM leaves ViewModel as Nothing.
+        If Me.ViewModel IsNot Nothing Then
+            RemoveHandler Me.ViewModel.EditSelected, AddressOf Me.ViewModel_EditSelected
+        End If
         Me.ViewModel = TryCast(Me.DataContext, FilterDefaultsVM)
         If Me.ViewModel IsNot Nothing Then
             AddHandler Me.ViewModel.EditSelected, AddressOf Me.ViewModel_EditSelected
