@@ -266,8 +266,8 @@ Public NotInheritable Class FilterDefaultsVM
             Dim loModel As FilterDefaults = Models(SelectedItem.Key).Copy(True)
             Models.Add(loModel.Key, loModel)
             Dim loTreeNode As TreeNodeVMBase = CreateNavigationItem(loModel)
-            loTreeNode.IsSelected = True
             Navigation.Add(loTreeNode)
+            loTreeNode.IsSelected = True
         End If
     End Sub
 
@@ -276,9 +276,14 @@ Public NotInheritable Class FilterDefaultsVM
         Return ((Not (SelectedItem Is Nothing)) AndAlso Models.ContainsKey(SelectedItem.Key))
     End Function
     Private Sub Delete_Execute()
-        ' Kept so Undelete can restore it with its original key.
+        ' Kept so Undelete can restore it, with its original key unless that key is in use again.
         DeletedModels.Push(Models(SelectedItem.Key))
         Models.Remove(SelectedItem.Key)
+
+        If ((Not (SelectedDefaults Is Nothing)) AndAlso (SelectedDefaults.Key = SelectedItem.Key)) Then
+            SelectedDefaults = Nothing
+        End If
+
         Navigation.Remove(SelectedItem)
 
         ' With a single set left, it becomes the active one.
@@ -305,6 +310,10 @@ Public NotInheritable Class FilterDefaultsVM
     End Function
     Private Sub Undelete_Execute()
         Dim loModel As FilterDefaults = DeletedModels.Pop
+        If Models.ContainsKey(loModel.Key) Then
+            'this key is already in use
+            loModel = loModel.Copy(True)
+        End If
         Models.Add(loModel.Key, loModel)
         Dim loTreeNode As TreeNodeVMBase = CreateNavigationItem(loModel)
         Navigation.Add(loTreeNode)
