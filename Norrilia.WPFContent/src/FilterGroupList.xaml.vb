@@ -146,7 +146,7 @@ Public NotInheritable Class FilterGroupListVM
                     Library.Groups.Remove(SelectedItem.Key)
                     ' This must run before SelectedItem is cleared, because SelectedItem is the
                     ' item being removed.
-                    loFolderItem.Children.Remove(SelectedItem)
+                    Items.First(Function(f) f.Children.Contains(SelectedItem)).Children.Remove(SelectedItem)
                     SelectedItem = Nothing
                 End If
         End Select
@@ -177,7 +177,7 @@ Public NotInheritable Class FilterGroupListVM
     Public Function MoveItem_CanExecute(aoParameter As Object) As Boolean
         Dim loFolder = TryCast(aoParameter, FilterGroupFolder)
         If loFolder Is Nothing Then Return False
-        If SelectedItem.ItemType = FilterListItem.eItemType.Group Then
+        If SelectedItem?.ItemType = FilterListItem.eItemType.Group Then
             ' Disabled when the target folder already holds a group with this name, which keeps
             ' names unique within a folder.
             Return Not Library.Groups.Contains(SelectedItem.Text, loFolder.Key)
@@ -297,8 +297,8 @@ Public NotInheritable Class FilterGroupListVM
         loItem.ItemCommands.Add(New MenuItemVM With {.DisplayName = "Copy",
                                                      .MenuCommand = New GalaSoft.MvvmLight.CommandWpf.RelayCommand(Of Object)(AddressOf CopyItem_Execute, AddressOf CopyItem_CanExecute)
                                                     })
-        ' The folder row is passed as the parameter because DeleteItem_Execute removes the group
-        ' from that folder's Children.
+        ' The folder row is passed as the parameter; DeleteItem_Execute removes the group from
+        ' whichever folder's Children currently holds it.
         loItem.ItemCommands.Add(New MenuItemVM With {.DisplayName = "Delete",
                                                      .MenuCommand = New GalaSoft.MvvmLight.CommandWpf.RelayCommand(Of Object)(AddressOf DeleteItem_Execute, AddressOf DeleteItem_CanExecute),
                                                      .Parameter = aoFolderItem
