@@ -297,7 +297,7 @@ Public NotInheritable Class FilterNameTemplateAashtoVM
 	Public Function ChangeDataLotGroup_CanExecute() As Boolean
 		Return Not String.IsNullOrEmpty(PreviousFilterGroupName) AndAlso
 				Not String.IsNullOrEmpty(FilterGroupNamePreview) AndAlso
-				Not LibraryChanges.ProjectLibrary.Groups.Contains(FilterGroupNamePreview, "541595462CCC47D89DE39A9E2B5EDAB5")
+				Not LibraryChanges.ProjectLibrary.Groups.Contains(FilterGroupNamePreview, "3363BC5ED724437287C205E58D10A277")
 	End Function
 	Public Sub ChangeDataLotGroup_Execute()
 		FirstNewGroupKey = Generator.CreateGroups(Project, LibraryChanges, PreviousFilterGroupName, FilterGroupInfo)
