@@ -41,7 +41,7 @@ Public NotInheritable Class FilterNameTemplateNoneVM
         Set(ByVal value As ListItem(Of String))
             ' SetProperty returns True only when the selection changes, so NewSettings.FolderID
             ' follows only real changes.
-            If Me.SetProperty(Me.moSelectedFolder, value) Then Me.NewSettings.FolderID = value.Value
+            If Me.SetProperty(Me.moSelectedFolder, value) Then Me.NewSettings.FolderID = If(value Is Nothing, "", value.Value)
         End Set
     End Property
 
