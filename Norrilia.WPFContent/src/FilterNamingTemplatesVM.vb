@@ -74,8 +74,8 @@ Public NotInheritable Class FilterNamingTemplatesVM
         Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(NewTemplate_Execute)}")
             Dim NT As New TemplateVM
             NT.Name = "New item"
-            NT.IsSelected = True
             TemplateList.Add(NT)
+            NT.IsSelected = True
         End Using
     End Sub
 
@@ -256,6 +256,8 @@ Public NotInheritable Class FilterNamingTemplatesVM
             Else
                 TemplateList.Last.IsSelected = True
             End If
+        ElseIf TemplateList.Count = 0 Then
+            SelectedTemplate = Nothing
         End If
     End Sub
     Friend Sub New()
