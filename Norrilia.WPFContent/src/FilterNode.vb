@@ -35,10 +35,10 @@ Public NotInheritable Class FilterNode
         Dim loNPC As ComponentModel.INotifyPropertyChanged = TryCast(aoFilter, ComponentModel.INotifyPropertyChanged)
         If loNPC IsNot Nothing Then
             AddHandler loNPC.PropertyChanged, AddressOf FilterChangedHandler
-            ' If the filter does not raise PropertyChanged, IsValid keeps its default of True
-            ' until the child collection changes.
-            Me.SetWarning()
         End If
+        ' If the filter does not raise PropertyChanged, IsValid is checked once here and again
+        ' only when the child collection changes.
+        Me.SetWarning()
     End Sub
 
     Private Sub FilterChangedHandler(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
@@ -48,12 +48,13 @@ Public NotInheritable Class FilterNode
     End Sub
 
     Private Sub ChildrenCollectionChangedHandler(sender As Object, e As Collections.Specialized.NotifyCollectionChangedEventArgs)
-        If e.Action = Collections.Specialized.NotifyCollectionChangedAction.Add Then
+        If e.Action = Collections.Specialized.NotifyCollectionChangedAction.Add OrElse e.Action = Collections.Specialized.NotifyCollectionChangedAction.Replace Then
             ' Every added child must be a FilterNode, or the cast throws.
             For Each loItem As FilterNode In e.NewItems
                 AddHandler loItem.PropertyChanged, AddressOf ChildPropertyChangedHandler
             Next
-        ElseIf e.Action = Collections.Specialized.NotifyCollectionChangedAction.Remove Then
+        End If
+        If e.Action = Collections.Specialized.NotifyCollectionChangedAction.Remove OrElse e.Action = Collections.Specialized.NotifyCollectionChangedAction.Replace Then
             For Each loItem As FilterNode In e.OldItems
                 RemoveHandler loItem.PropertyChanged, AddressOf ChildPropertyChangedHandler
             Next
