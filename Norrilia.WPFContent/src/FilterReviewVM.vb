@@ -664,6 +664,7 @@ Public NotInheritable Class FilterReviewVM
                 loSource.Append(ControlChars.Tab)
                 loSource.Append(loItem.ExclusionStopDifferenceDistance)
                 loSource.Append(ControlChars.Tab)
+                loSource.Append(ControlChars.Tab)
                 loSource.Append(loItem.Comments)
                 loSource.AppendLine()
             Next
@@ -894,9 +895,11 @@ Public NotInheritable Class FilterReviewVM
         ExclusionStopDifferenceCaption = "Exclusion stop difference" & lsUnit
 
         LoadFilterDefaults()
-        ' The first entry becomes the default selection, and its key is written into the model.
+        ' The entry matching the stored key is selected. Otherwise the first entry becomes the
+        ' default selection, and its key is written into the model.
         If SelectedFilterDefaults Is Nothing Then
-            SelectedFilterDefaults = FilterDefaultsList.FirstOrDefault
+            SelectedFilterDefaults = FilterDefaultsList.FirstOrDefault(Function(item) item.Value = Model.FilterDefaultsKey.GetValue())
+            If SelectedFilterDefaults Is Nothing Then SelectedFilterDefaults = FilterDefaultsList.FirstOrDefault
         End If
         ' Rows are rebuilt from scratch, so any unsaved row state is discarded.
         GroupSettings.Clear()
