@@ -24,6 +24,10 @@ Public NotInheritable Class FiltersV
     ''' The DirectCast throws if DataContext is anything other than a FiltersVM or Nothing.
     ''' </summary>
     Private Sub FiltersV_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        If ViewModel IsNot Nothing Then
+            RemoveHandler ViewModel.Confirm, AddressOf ViewModel_Confirm
+            RemoveHandler ViewModel.PropertyChanged, AddressOf ViewModelPropertyChangedHandler
+        End If
         ViewModel = DirectCast(DataContext, FiltersVM)
         If ViewModel IsNot Nothing Then
             AddHandler ViewModel.Confirm, AddressOf ViewModel_Confirm
