@@ -577,6 +577,12 @@ Public NotInheritable Class FiltersVM
   Private Sub Dispose(ByVal disposing As Boolean)
     If Not Me.disposedValue Then
       If disposing Then
+        RemoveHandler CurrentProject.MachineProjects.CollectionChanged, AddressOf MachineProjects_CollectionChanged
+        RemoveHandler CurrentProject.FilterLibrary.DataFilters.CollectionChanged, AddressOf DataFilters_CollectionChanged
+        RemoveHandler CurrentProject.FilterLibrary.OperationFilters.CollectionChanged, AddressOf OperationFilters_CollectionChanged
+        RemoveHandler CurrentProject.FilterLibrary.OperationFilters.PropertyChanged, AddressOf OperationFilterChangedHandler
+        RemoveHandler CurrentProject.FilterLibrary.OverrideFilters.CollectionChanged, AddressOf OverrideFilters_CollectionChanged
+        RemoveHandler Me.CurrentProject.PropertyChanged, AddressOf CurrentProject_PropertyChanged
         If Me.MapVM IsNot Nothing Then Me.MapVM.Dispose()
       End If
     End If
