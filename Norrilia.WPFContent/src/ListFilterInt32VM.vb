@@ -138,35 +138,45 @@ Public NotInheritable Class ListFilterInt32VM
 
           ' Lookup keys are the filter values and lookup values the shown text. Only this table
           ' comes from the project; the others come from the machine.
-          For Each kvPair In CurrentProject.LookupTables(eLookupTable.DataGroupingGroup)
-            AddListItem(kvPair.Value, kvPair.Key)
-          Next
+          If CurrentProject IsNot Nothing Then
+            For Each kvPair In CurrentProject.LookupTables(eLookupTable.DataGroupingGroup)
+              AddListItem(kvPair.Value, kvPair.Key)
+            Next
+          End If
 
         Case eFilterVariable.DataGroupingTitle
           Dim CurrentService As ImportedFile = Nothing
 
           ' Here the lookup value is a key into ImportedFiles and the file's name is shown.
           ' Entries whose file is not found are left out.
-          For Each kvPair In CurrentMachine.LookupTables(eLookupTable.DataGroupingTitle)
-            If CurrentMachine.ImportedFiles.TryGetValue(kvPair.Value, CurrentService) Then
-              AddListItem(CurrentService.Name.GetValue(), kvPair.Key)
-            End If
-          Next
+          If CurrentMachine IsNot Nothing Then
+            For Each kvPair In CurrentMachine.LookupTables(eLookupTable.DataGroupingTitle)
+              If CurrentMachine.ImportedFiles.TryGetValue(kvPair.Value, CurrentService) Then
+                AddListItem(CurrentService.Name.GetValue(), kvPair.Key)
+              End If
+            Next
+          End If
 
         Case eFilterVariable.ContractNumber
-          For Each kvPair In CurrentMachine.LookupTables(eLookupTable.ContractNumber)
-            AddListItem(kvPair.Value, kvPair.Key)
-          Next
+          If CurrentMachine IsNot Nothing Then
+            For Each kvPair In CurrentMachine.LookupTables(eLookupTable.ContractNumber)
+              AddListItem(kvPair.Value, kvPair.Key)
+            Next
+          End If
 
         Case eFilterVariable.CustomBlock1
-          For Each kvPair In CurrentMachine.LookupTables(eLookupTable.CB1)
-            AddListItem(kvPair.Value, kvPair.Key)
-          Next
+          If CurrentMachine IsNot Nothing Then
+            For Each kvPair In CurrentMachine.LookupTables(eLookupTable.CB1)
+              AddListItem(kvPair.Value, kvPair.Key)
+            Next
+          End If
 
         Case eFilterVariable.CustomBlock2
-          For Each kvPair In CurrentMachine.LookupTables(eLookupTable.CB2)
-            AddListItem(kvPair.Value, kvPair.Key)
-          Next
+          If CurrentMachine IsNot Nothing Then
+            For Each kvPair In CurrentMachine.LookupTables(eLookupTable.CB2)
+              AddListItem(kvPair.Value, kvPair.Key)
+            Next
+          End If
 
         Case eFilterVariable.NumberOfRollers
           For b = 1 To 20
