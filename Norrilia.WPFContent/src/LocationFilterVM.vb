@@ -1390,10 +1390,12 @@ Public NotInheritable Class LocationFilterVM
             Do Until sLine Is Nothing
                 sItems = sLine.Split(ControlChars.Tab)
                 If sItems.Length <> 0 Then
+                    dThisX = Double.NaN
+                    dThisY = Double.NaN
 
                     ' Examine each row. Figure out which coordinates comprise the row
                     ' and decide what to do with it.
-                    For iItem As Integer = 0 To oItems.Count - 1
+                    For iItem As Integer = 0 To Math.Min(oItems.Count, sItems.Length) - 1
                         Select Case oItems(iItem)
                             Case ePasteItem.X
                                 ' Thousands separators are accepted, e.g. "1,234.5" reads as
