@@ -80,6 +80,7 @@ Public NotInheritable Class MachineAnalysisVM
                 Me.PaverStops.Dispose()
                 Me.SublotsAllData.Dispose()
                 Me.SublotsOneData.Dispose()
+                Me.SublotsCoverage.Dispose()
             End If
         End If
         Me.disposedValue = True
