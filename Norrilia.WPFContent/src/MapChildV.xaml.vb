@@ -173,6 +173,9 @@ Public NotInheritable Partial Class MapChildV
     End Sub
 
     Private Sub MapChildV_DataContextChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
+        If (ViewModel IsNot Nothing) Then
+            RemoveHandler ViewModel.SearchLocation, AddressOf SearchLocationHandler
+        End If
         If (e.NewValue Is Nothing) Then
             ' Index 1 is the data provider added when the context was set, and index 0 is a base
             ' provider. Both are removed and disposed here, so at least one provider must remain
@@ -274,8 +277,8 @@ Public NotInheritable Partial Class MapChildV
             If (TypeOf (mp) Is BaseMapProvider Or TypeOf (mp) Is Telerik.Windows.Controls.Map.EmptyProvider) AndAlso
                 Not loBasemapProviders.Contains(mp) Then
                 ucMap.Providers.Remove(mp)
+                mp?.Dispose()
             End If
-            mp?.Dispose()
         Next
 
         Application.Current.Dispatcher.Invoke(New Action(AddressOf InsertBaseProviders), Windows.Threading.DispatcherPriority.ContextIdle)
