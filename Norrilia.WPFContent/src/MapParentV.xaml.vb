@@ -102,7 +102,7 @@ Partial Public NotInheritable Class MapParentV
                 If Not loRes.HasValue OrElse loRes.GetValueOrDefault Then
                     ' Only a True dialog result with a valid entry moves the map; Location
                     ' takes latitude (Y) before longitude (X).
-                    If loVM.IsValid AndAlso loRes.HasValue Then
+                    If loVM IsNot Nothing AndAlso loVM.IsValid AndAlso loRes.HasValue Then
                         'probably should do something about level...
                         ViewModel.Center = New Location(loVM.Coordinates.Y, loVM.Coordinates.X)
                     End If
@@ -131,6 +131,11 @@ Partial Public NotInheritable Class MapParentV
         Else
             ' A DataContext of another type leaves ViewModel Nothing, so no handlers are
             ' attached.
+            If ViewModel IsNot Nothing Then
+                ViewModel.StopAttributionTimer()
+                RemoveHandler ViewModel.PropertyChanged, AddressOf ViewModel_PropertyChanged
+                RemoveHandler ViewModel.PreviewAttribution, AddressOf ViewModel_PreviewAttribution
+            End If
             ViewModel = TryCast(DataContext, MapParentVM)
             If ViewModel IsNot Nothing Then
                 ' MapViewModels needs at least four entries, mapped in grid order: top-left,
@@ -139,7 +144,7 @@ Partial Public NotInheritable Class MapParentV
                 map2.DataContext = ViewModel.MapViewModels(1)
                 map3.DataContext = ViewModel.MapViewModels(2)
                 map4.DataContext = ViewModel.MapViewModels(3)
-                ' These handlers are removed only in the Nothing branch above.
+                ' These handlers are removed when the DataContext changes again.
                 AddHandler ViewModel.PropertyChanged, AddressOf ViewModel_PropertyChanged
                 AddHandler ViewModel.PreviewAttribution, AddressOf ViewModel_PreviewAttribution
             End If
