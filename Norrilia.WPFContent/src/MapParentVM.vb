@@ -164,6 +164,14 @@ Public NotInheritable Class MapParentVM
 				For Each loMapVM As MapChildVM In MapViewModels
 					loMapVM.Dispose()
 				Next
+				If _CurrentProject IsNot Nothing Then
+					RemoveHandler _CurrentProject.PropertyChanged, AddressOf CurrentProject_PropertyChanged
+					RemoveHandler _CurrentProject.AlignmentFiles.CollectionChanged, AddressOf AlignmentFiles_CollectionChanged
+					RemoveHandler _CurrentProject.AlignmentFiles.PropertyChanged, AddressOf AlignmentFiles_PropertyChanged
+					For Each loProject In _CurrentProject.MachineProjects
+						If loProject.DataLegends IsNot Nothing Then RemoveHandler loProject.DataLegends.ItemChanged, AddressOf Me.DataLegendChangedHandler
+					Next
+				End If
 			End If
 		End If
 		disposedValue = True
@@ -810,8 +818,9 @@ Public NotInheritable Class MapParentVM
 		Dim CheckedItem As CheckedListItem(Of String) = CType(sender, CheckedListItem(Of String))
 		Dim loSource As AlignmentMapSource
 
-		' This reacts to any property change of an item, not only Checked. A checked item
+		' This reacts only to changes of Checked. A checked item
 		' always rebuilds the alignment source.
+		If e.PropertyName <> NameOf(CheckedItem.Checked) Then Return
 		If CheckedItem.Checked Then
 			For Each loAlignmentVM As CheckedListItem(Of String) In Alignments
 				If loAlignmentVM IsNot sender Then
@@ -1129,7 +1138,7 @@ Public NotInheritable Class MapParentVM
 					lsEarthData = lsr.ReadToEnd()
 				End Using
 
-				lsEarthData = lsEarthData.Replace("[NAME]", lsProjectName)
+				lsEarthData = lsEarthData.Replace("[NAME]", System.Security.SecurityElement.Escape(lsProjectName))
 				' KML coordinates are longitude first, then latitude.
 				lsEarthData = lsEarthData.Replace("[LOCATION]", lonString + "," + latString)
 
@@ -1224,6 +1233,7 @@ Public NotInheritable Class MapParentVM
 	Public Sub Read(aoNewVM As XPath.XPathNavigator, aoOldVM As XPath.XPathNavigator)
 		' Suppresses dirty marking while the saved legends are reapplied.
 		SuspendEvents = True
+		Try
 
 		If aoNewVM IsNot Nothing Then
 
@@ -1344,7 +1354,9 @@ Public NotInheritable Class MapParentVM
 			'<!-- END OLD VIEW MODEL CODE -->
 		End If
 
-		SuspendEvents = False
+		Finally
+			SuspendEvents = False
+		End Try
 	End Sub
 
 	Private Shared Function ImportProviderKey(aKey As String) As AzureMapProviderType
@@ -1378,7 +1390,7 @@ Public NotInheritable Class MapParentVM
 	End Function
 
 	Friend Sub SetAttribution(aGeoBounds As LocationRect)
-		Dim loSelectedProvider As CheckedListItem(Of AzureMapProviderType) = BaseMapProviders.SingleOrDefault(Function(item As CheckedListItem(Of AzureMapProviderType)) item.Checked)
+		Dim loSelectedProvider As CheckedListItem(Of AzureMapProviderType) = Application.Current.Dispatcher.Invoke(Of CheckedListItem(Of AzureMapProviderType))(Function() BaseMapProviders.SingleOrDefault(Function(item As CheckedListItem(Of AzureMapProviderType)) item.Checked))
 		Dim attributionText As String
 		If loSelectedProvider Is Nothing OrElse loSelectedProvider.Value = AzureMapProviderType.None OrElse MapViewModels(0).BasemapProviders Is Nothing Then
 			attributionText = String.Empty
