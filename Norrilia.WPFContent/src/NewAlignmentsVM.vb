@@ -351,6 +351,8 @@ Public NotInheritable Class NewAlignmentsVM
                     If AlignmentParameters.SpatialReference.IsGeographic = False Then
                         AlignmentParameters.DistanceUnit = SelectedLocationUnit.Value
                         AlignmentParameters.SpatialReference = New SpatialReferenceSystem(AlignmentParameters.SpatialReference, AlignmentParameters.DistanceUnit)
+                    ElseIf AlignmentParameters.DistanceUnitRequired Then
+                        AlignmentParameters.DistanceUnit = SelectedLocationUnit.Value
                     End If
 
                     'Import
