@@ -40,7 +40,7 @@ Public NotInheritable Class OptionsV
     Private Sub btnAddLogo_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Using oAct = TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(btnAddLogo_Click)}")
             Dim oDialog As New Microsoft.Win32.OpenFileDialog
-            If oDialog.ShowDialog(Me.Owner).GetValueOrDefault() Then
+            If oDialog.ShowDialog(Me).GetValueOrDefault() Then
                 ' Only the file extension is tagged, and only when the activity exists and all
                 ' data is requested.
                 If oAct IsNot Nothing AndAlso oAct.IsAllDataRequested Then oAct.SetTag("file.type", System.IO.Path.GetExtension(oDialog.FileName))
