@@ -445,10 +445,14 @@ Public NotInheritable Class OptionsVM
                 End If
                 
                 If Changed = False Then
-                    Changed = FilterDefaultsVM.CanAccept
+                    Changed = FilterDefaultsVM.IsChanged OrElse FilterDefaultsVM.Models.Count <> Model.FilterDefaults.Count
                 End If
                 
-                Changed = lbFormatsValid
+                If Changed = False Then
+                    Changed = SpotTestTypesVM.Changed
+                End If
+                
+                Changed = Changed AndAlso lbFormatsValid
                 
             Else
                 ' Invalid templates or unacceptable filter defaults always leave Changed False.
