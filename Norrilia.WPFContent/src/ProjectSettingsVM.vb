@@ -406,7 +406,7 @@ Public NotInheritable Class ProjectSettingsVM
                 Changed = Not String.Equals(ProjectModel.StationInterval.ToString, StationInterval)
             End If
 
-            If Changed = False Then
+            If Changed = False AndAlso SelectedCultureName IsNot Nothing Then
                 Changed = Not String.Equals(ProjectModel.CultureName.GetValue, SelectedCultureName.Value)
             End If
 
@@ -482,11 +482,21 @@ Public NotInheritable Class ProjectSettingsVM
             End If
         Next
 
+        'Coordinate Systems that are unchecked should not be in the Available SRSs
+        For Each crs In AllCoordinateSystems.Where(Function(item) Not item.Checked)
+            Dim matchingSRS = ProjectModel.AvailableSRS.Where(Function(item) item.Matches(crs.Value, False)).ToList()
+            For Each srs In matchingSRS
+                ProjectModel.AvailableSRS.Remove(srs)
+            Next
+        Next
+
 
         ProjectModel.SetUnitSystem(UseMetric, SelectedLocationUnit.Value)
         ProjectModel.ProjectName.SetValue(ProjectName)
         ProjectModel.Comments.SetValue(Comments)
-        ProjectModel.CultureName.SetValue(SelectedCultureName.Value)
+        If SelectedCultureName IsNot Nothing Then
+            ProjectModel.CultureName.SetValue(SelectedCultureName.Value)
+        End If
 
         ' Integer.Parse throws unless StationInterval passed validation, so call UpdateModel only
         ' when HasErrors is False.
@@ -495,13 +505,18 @@ Public NotInheritable Class ProjectSettingsVM
         SpotTestTypes.UpdateModel()
 
         ' The culture is written both to the project and to the workspace options.
-        Norrilia.Common.Workspace.Options.CultureName = SelectedCultureName.Value
+        If SelectedCultureName IsNot Nothing Then
+            Norrilia.Common.Workspace.Options.CultureName = SelectedCultureName.Value
+        End If
     End Sub
 
     Private Sub UpdateStationIntervalVM()
+        ' The message is built from the current label, so it is removed before the label changes.
+        RemoveError(StationIntervalLabelText & " must be a number greater than 0 with no decimals.", NameOf(StationInterval))
         StationIntervalLabelText = Strings.StationInterval & StationIntervalNumber.NumericInfo.Unit.ToString(UnitFormat.Standard)
         ' "f0" gives whole-number text that passes the check in the StationInterval setter.
         ' Setting it reruns that check.
+        mStationInterval = Nothing
         StationInterval = StationIntervalNumber.ToString("f0")
     End Sub
 
