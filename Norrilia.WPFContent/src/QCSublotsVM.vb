@@ -193,6 +193,13 @@ Public NotInheritable Class QCSublotsVM
     End If
 
     'DETERMINE RESULTS
+    ' A hidden chart cannot stay selected. Updating is still True, so these changes do not
+    ' reach the handler.
+    For Each chartType In Me._AllChartTypes
+      If chartType.Visibility <> Visibility.Visible AndAlso chartType.Checked Then
+        chartType.Checked = False
+      End If
+    Next
     If Me._AllChartTypes(eQualityControlChart.TSI).Checked = True AndAlso chartTSIResults IsNot Nothing Then
       chartResults = chartTSIResults
     ElseIf Me._AllChartTypes(eQualityControlChart.DifferentialSegregation).Checked = True AndAlso chartTSIResults IsNot Nothing Then
