@@ -263,7 +263,8 @@ Public NotInheritable Class SpecPricingVM
   End Enum
 
   ''' <summary>
-  ''' The first line is always read as headers, and columns are mapped by exact caption text.
+  ''' The first line is read as headers, and columns are mapped by exact caption text. When no
+  ''' caption matches, the first line is read as data in the column order used by copy.
   ''' Unknown headers are ignored. A cell that fails to parse leaves that field at its default.
   ''' Any exception stops the whole paste, and the model is replaced only after every row has been
   ''' read. With no data rows, nothing is replaced.
@@ -304,6 +305,13 @@ Public NotInheritable Class SpecPricingVM
 
       Next
 
+
+      If Not mlHeaders.Any(Function(h) h <> ePasteItem.Unknown) Then
+        mlHeaders = New List(Of ePasteItem) From {ePasteItem.Comparison, ePasteItem.Threshold, ePasteItem.Adjustment}
+        If AllowLinearAdjustment Then mlHeaders.Add(ePasteItem.LinearAdjustment)
+        moReader.Dispose()
+        moReader = New IO.StringReader(System.Windows.Forms.Clipboard.GetText())
+      End If
 
       'process the lines of data
       While True
