@@ -263,11 +263,11 @@ Public Class SpecThresholdsVM
 
             Dim loText = System.Windows.Forms.Clipboard.GetText
             loSr = New System.IO.StringReader(loText)
-            ' The first line is always read as the header row, and each column's role comes
-            ' from its position there. If the pasted text has no headers, its first data row
-            ' is used up as the header and most of its columns count as unknown. Empty
-            ' clipboard text makes ReadLine return Nothing, so the Split throws and the catch
-            ' turns the paste into a no-op.
+            ' The first line is read as the header row, and each column's role comes from its
+            ' position there. If it holds none of the name, comparison or colour headers, the
+            ' text is taken as having no headers and is read again from the start in the copy
+            ' column order. Empty clipboard text makes ReadLine return Nothing, so the Split
+            ' throws and the catch turns the paste into a no-op.
             lasText = loSr.ReadLine
             lasItems = lasText.Split({ControlChars.Tab})
             For Each lsName In lasItems
@@ -283,6 +283,11 @@ Public Class SpecThresholdsVM
                     lasPasteItems.Add(ePasteItem.Unknown)
                 End If
             Next
+            If Not lasPasteItems.Exists(Function(item) item = ePasteItem.Name OrElse item = ePasteItem.Comparison OrElse item = ePasteItem.Color) Then
+                lasPasteItems = New List(Of ePasteItem) From {ePasteItem.Name, ePasteItem.Comparison, ePasteItem.Threshold, ePasteItem.Color}
+                loSr.Dispose()
+                loSr = New System.IO.StringReader(loText)
+            End If
 
 
             While True
