@@ -343,9 +343,8 @@ Public NotInheritable Class SpotTestVM
             Next
         End If
 
-        ' The station is read here in the project location unit. UpdateModel writes it back in
-        ' DisplayDistanceUnit from the display SRS. A round trip keeps the value only when these
-        ' two units agree.
+        ' The station is read here in the project location unit, the unit the grid captions show.
+        ' RefreshStation keeps that unit, so UpdateModel writes it back in the same unit.
         RefreshStation(aoProject.CurrentUnits.LocationUnit)
         UpdateTooltip()
 
@@ -360,10 +359,9 @@ Public NotInheritable Class SpotTestVM
                        aoStoredSRS As SpatialReferenceSystem,
                        aiStationInterval As Integer,
                        aoTestType As SpotTestType)
-        ' The interval and distance unit are kept so UpdateModel parses stations and offsets with
-        ' the same settings used for display.
+        ' The interval is kept so UpdateModel parses stations with the same settings used for
+        ' display.
         StationInterval = aiStationInterval
-        DisplayDistanceUnit = aoDisplaySRS.Unit
         SetUnit(aoTestType)
         RefreshCoordinates(aoDisplaySRS, aoStoredSRS)
     End Sub
@@ -384,6 +382,7 @@ Public NotInheritable Class SpotTestVM
     End Sub
 
     Friend Sub RefreshStation(aoDisplayUnit As Units.eUnit)
+        DisplayDistanceUnit = aoDisplayUnit
         StationValue = ReportUtils.ToStationString(Model.Station.GetValue(aoDisplayUnit),
                                                    StationInterval)
         StationOffset = Model.StationOffset.GetValue(aoDisplayUnit)
