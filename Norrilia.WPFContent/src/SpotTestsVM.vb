@@ -416,8 +416,7 @@ Public NotInheritable Class SpotTestsVM
                 End If
             Next
 
-            AddHandler lGroup.Items.ItemPropertyChanged, AddressOf ViewModels_ItemPropertyChanged
-            AddHandler lGroup.Items.CollectionChanged, AddressOf GroupCollectionChangedHandler
+            AttachGroupHandlers(lGroup)
         Next
 
         AddHandler Groups.ItemPropertyChanged, AddressOf GroupPropertyChangedHandler
@@ -541,7 +540,9 @@ Public NotInheritable Class SpotTestsVM
                     IgnoreEvents = False
                 Case "TestType"
                     Dim loType As SpotTestType = Nothing
-                    CurrentProject.SpotTestTypes.Items.TryGetValue(laViewModel.TestType.Value, loType)
+                    If laViewModel.TestType IsNot Nothing Then
+                        CurrentProject.SpotTestTypes.Items.TryGetValue(laViewModel.TestType.Value, loType)
+                    End If
                     laViewModel.SetUnit(loType)
                 Case Else
                     laViewModel.UpdateModel(CurrentProject.DisplaySRS.PrimarySRS, CurrentProject.SpotTests.SpatialReference)
@@ -635,6 +636,16 @@ Public NotInheritable Class SpotTestsVM
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' Attaches the item and collection handlers to a group exactly once.
+    ''' </summary>
+    Private Sub AttachGroupHandlers(ByVal aoGroup As SpotTestGroupVM)
+        RemoveHandler aoGroup.Items.ItemPropertyChanged, AddressOf ViewModels_ItemPropertyChanged
+        RemoveHandler aoGroup.Items.CollectionChanged, AddressOf GroupCollectionChangedHandler
+        AddHandler aoGroup.Items.ItemPropertyChanged, AddressOf ViewModels_ItemPropertyChanged
+        AddHandler aoGroup.Items.CollectionChanged, AddressOf GroupCollectionChangedHandler
+    End Sub
+
 
 
 #End Region
@@ -715,6 +726,10 @@ Public NotInheritable Class SpotTestsVM
                     Groups.Add(loGroupVM)
                 End If
             End If
+        Next
+
+        For Each loGroupVM In Groups
+            AttachGroupHandlers(loGroupVM)
         Next
 
         ' A missing or removed selection falls to the first group. Setting Checked raises
@@ -918,10 +933,9 @@ Public NotInheritable Class SpotTestsVM
                                 End If
 
                             Case Reports.SpotTests.eColumnIndex.StationOffset
-                                ' Offset reuses lfStation as scratch. NumberStyles.Integer accepts
-                                ' only whole numbers with optional sign and white space, so other
-                                ' text leaves the offset unset.
-                                If Single.TryParse(lsaLine(liHeaderIndex), Globalization.NumberStyles.Integer, Globalization.CultureInfo.CurrentCulture, lfStation) Then
+                                ' Offset reuses lfStation as scratch. Text that does not parse as
+                                ' a number leaves the offset unset.
+                                If Single.TryParse(lsaLine(liHeaderIndex), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.CurrentCulture, lfStation) Then
                                     loNewSpotTest.StationOffset.SetValue(lfStation, CurrentProject.CurrentUnits.LocationUnit)
                                 End If
 
@@ -963,14 +977,20 @@ Public NotInheritable Class SpotTestsVM
     End Function
 
     Friend Function PasteFromClipboardReplace() As Integer
-        For Each laViewModel As SpotTestVM In Me.SelectedGroup.Items
-            Me.SpotTestsModel.Remove(laViewModel.Key)
-        Next
-        ' The group is emptied before the clipboard is read. If the paste then adds nothing, the
-        ' selected group is left empty and its previous tests are gone from the model.
-        Me.SelectedGroup.Items.Clear()
+        Dim laOldItems As New List(Of SpotTestVM)(Me.SelectedGroup.Items)
+        Dim liAdded As Integer = PasteFromClipboardAdd()
+        ' The previous tests are removed only after the paste has added at least one test. If the
+        ' paste adds nothing, the selected group keeps its previous tests.
+        If liAdded > 0 Then
+            For Each laViewModel As SpotTestVM In laOldItems
+                Me.SpotTestsModel.Remove(laViewModel.Key)
+                Me.SelectedGroup.Items.Remove(laViewModel)
+            Next
+            DrawPoints()
+            LoadChart()
+        End If
 
-        Return PasteFromClipboardAdd()
+        Return liAdded
 
     End Function
 
