@@ -77,12 +77,14 @@ Public NotInheritable Class StationSelectionVM
         End Get
         Set
             If [Set](mSelectedAlignment, Value) Then
-                ' Regions is rebuilt for every new alignment. SelectedRegion changes here only
-                ' when exactly one region exists.
+                ' Regions is rebuilt for every new alignment. SelectedRegion becomes the lone
+                ' region, or is cleared when there are zero or several regions.
                 Regions = New ReadOnlyCollection(Of Common.StationRegion)(SelectedAlignment.StationRegions)
 
                 If Regions.Count = 1 Then
                     SelectedRegion = Regions.First
+                Else
+                    SelectedRegion = Nothing
                 End If
             End If
         End Set
