@@ -68,13 +68,14 @@ Public Class TelvorixServerVM
 		Dim myRunspace As New Runspace
 
 		' At most three logon attempts, stopping at the first success. If all three fail, the
-		' method returns without raising an error.
+		' last error is raised to the caller.
 		While liConnectionAttempts < 3 AndAlso Not lbFoundServer
 			Try
 				aoServer.Logon(New Runspace.TaskInfo)
 				lbFoundServer = True
 			Catch ex As Exception
 				liConnectionAttempts = liConnectionAttempts + 1
+				If liConnectionAttempts >= 3 Then Throw
 				' In VB an empty string equals Nothing, so both become a single space.
 				Dim lsUsername As String = If(mTelvorixServer.Username = Nothing, " ", mTelvorixServer.Username)
 
