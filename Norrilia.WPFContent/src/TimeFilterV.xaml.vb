@@ -97,15 +97,19 @@ Public NotInheritable Class TimeFilterVM
         End Get
         Set(value As Date)
             If [Set](mStartDate, value) AndAlso Not Me.Loading Then
-                ' A start before MinDate stays on screen as a validation error and is not written
-                ' to the model. The start is not checked against MaxDate here; Refresh handles
-                ' that case.
+                ' A start before MinDate or after MaxDate stays on screen as a validation error and
+                ' is not written to the model.
                 If Me.StartDate < MinDate Then
+                    RemoveError($"Start date is greater than {MaxDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StartDate))
                     AddError($"Start date is less than {MinDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StartDate))
-                Else
-                    ' RemoveError gets the same text that AddError built, so both messages must
-                    ' stay identical for the error to clear.
+                ElseIf Me.StartDate > MaxDate Then
                     RemoveError($"Start date is less than {MinDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StartDate))
+                    AddError($"Start date is greater than {MaxDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StartDate))
+                Else
+                    ' RemoveError gets the same text that AddError built, so each pair of messages
+                    ' must stay identical for the error to clear.
+                    RemoveError($"Start date is less than {MinDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StartDate))
+                    RemoveError($"Start date is greater than {MaxDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StartDate))
                     FilterModel.MinValue.SetValue(value)
                 End If
             End If
@@ -129,12 +133,17 @@ Public NotInheritable Class TimeFilterVM
         End Get
         Set(value As Date)
             If [Set](mStopDate, value) AndAlso Not Me.Loading Then
-                ' Mirrors StartDate: a stop after MaxDate is reported and not saved, and the lower
-                ' bound is left to Refresh.
+                ' Mirrors StartDate: a stop after MaxDate or before MinDate is reported and not
+                ' saved.
                 If Me.StopDate > MaxDate Then
+                    RemoveError($"Stop date is less than {MinDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StopDate))
                     AddError($"Stop date is greater than {MaxDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StopDate))
+                ElseIf Me.StopDate < MinDate Then
+                    RemoveError($"Stop date is greater than {MaxDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StopDate))
+                    AddError($"Stop date is less than {MinDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StopDate))
                 Else
                     RemoveError($"Stop date is greater than {MaxDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StopDate))
+                    RemoveError($"Stop date is less than {MinDate.ToString(Globalization.CultureInfo.CurrentCulture)}", NameOf(StopDate))
                     FilterModel.MaxValue.SetValue(value)
                 End If
             End If
