@@ -112,9 +112,12 @@ Public NotInheritable Class McaServerVM
                     Password.Dispose()
                 End If
                 If CancelSource IsNot Nothing Then
-                    CancelSource.Dispose()
+                    ' A download is running: Download_Execute releases the source and the
+                    ' downloader once it returns.
+                    CancelSource.Cancel()
+                ElseIf Downloader IsNot Nothing Then
+                    Downloader.Dispose()
                 End If
-                If Downloader IsNot Nothing Then Downloader.Dispose()
                 ' After unregistering, status messages are no longer routed to this instance.
                 Messenger.Default.Unregister(Of StatusMessage)(Me, AddressOf ReceiveMessage)
             End If
@@ -509,14 +512,21 @@ Public NotInheritable Class McaServerVM
         ' CancelSource.Token. Setting it also disables List and Download and enables Cancel
         ' for the duration.
         CancelSource = New CancellationTokenSource
-        ' The import runs off the UI thread. ConfigureAwait(True) resumes on the UI context,
-        ' so the callback and the Status update touch bound state on the dispatcher thread.
-        loResults = Await Task.Run(Function() CurrentProject.AddFiles(Downloader, loInitializationData, CancelSource.Token)).ConfigureAwait(True)
-        If DownloadFinishedCallback IsNot Nothing Then DownloadFinishedCallback.Invoke(loResults)
+        Try
+            ' The import runs off the UI thread. ConfigureAwait(True) resumes on the UI context,
+            ' so the callback and the Status update touch bound state on the dispatcher thread.
+            loResults = Await Task.Run(Function() CurrentProject.AddFiles(Downloader, loInitializationData, CancelSource.Token)).ConfigureAwait(True)
+            If DownloadFinishedCallback IsNot Nothing Then DownloadFinishedCallback.Invoke(loResults)
 
-        CancelSource.Dispose()
-        CancelSource = Nothing
-        Status = String.Empty
+            Status = String.Empty
+        Catch ex As Exception
+            Status = ex.Message
+        Finally
+            ' Clearing the source disposes it and re-enables List and Download.
+            CancelSource = Nothing
+            ' A Dispose during the download leaves the downloader for release here.
+            If disposedValue AndAlso Downloader IsNot Nothing Then Downloader.Dispose()
+        End Try
     End Sub
 
 #End Region 'Methods

@@ -198,10 +198,10 @@ Public NotInheritable Class TelvorixServerVM
 				'dispose managed state (managed objects).
 
 				If CancelSource IsNot Nothing Then
-					CancelSource.Dispose()
-				End If
-
-				If Server IsNot Nothing Then
+					' A download is running: Download_Execute releases the source and the server once it
+					' returns.
+					CancelSource.Cancel()
+				ElseIf Server IsNot Nothing Then
 					Server.Dispose()
 				End If
 
@@ -403,17 +403,24 @@ Public NotInheritable Class TelvorixServerVM
 		' begins.
 		CancelSource = New CancellationTokenSource()
 
-           ' The import runs off the UI thread. The awaiter returns to the UI thread for the
-           ' callback and the status reset.
-           Dim loResults As FileImportResultCollection = Await Task.Run(Function() CurrentProject.AddFiles(Server, loInitialization, CancelSource.Token)).ConfigureAwait(True)
+           Try
+               ' The import runs off the UI thread. The awaiter returns to the UI thread for the
+               ' callback and the status reset.
+               Dim loResults As FileImportResultCollection = Await Task.Run(Function() CurrentProject.AddFiles(Server, loInitialization, CancelSource.Token)).ConfigureAwait(True)
 
-           If DownloadFinishedCallback IsNot Nothing Then
-               DownloadFinishedCallback.Invoke(loResults)
-           End If
+               If DownloadFinishedCallback IsNot Nothing Then
+                   DownloadFinishedCallback.Invoke(loResults)
+               End If
 
-           ' This disposes the source and re-enables Download.
-           CancelSource = Nothing
-           Status = String.Empty
+               Status = String.Empty
+           Catch ex As Exception
+               Status = ex.Message
+           Finally
+               ' This disposes the source and re-enables Download.
+               CancelSource = Nothing
+               ' A Dispose during the download leaves the server for release here.
+               If disposedValue AndAlso Server IsNot Nothing Then Server.Dispose()
+           End Try
 
        End Sub
 

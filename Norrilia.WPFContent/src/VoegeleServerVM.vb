@@ -103,31 +103,40 @@ Public NotInheritable Class VoegeleServerVM
 
     Public Async Sub Download_Execute()
         CancelSource = New CancellationTokenSource
-        Dim loInit As New FileInitialization()
-        loInit.PrimarySRS = KnownSpatialReferences.GRS80
+        Try
+            Dim loInit As New FileInitialization()
+            loInit.PrimarySRS = KnownSpatialReferences.GRS80
 
-        ' The server key and the pasted links are set before the background import reads them.
-        CurrentProject.ServerKey.SetValue(Model.Key)
-        Server.AddFiles(Files)
-        ' ConfigureAwait(True) resumes on the UI thread, so the callback and the property setters
-        ' below run there.
-        Dim loResults = Await Task.Run(Function() CurrentProject.AddFiles(Server, loInit, CancelSource.Token)).ConfigureAwait(True)
+            ' The server key and the pasted links are set before the background import reads them.
+            CurrentProject.ServerKey.SetValue(Model.Key)
+            Server.AddFiles(Files)
+            ' ConfigureAwait(True) resumes on the UI thread, so the callback and the property setters
+            ' below run there.
+            Dim loResults = Await Task.Run(Function() CurrentProject.AddFiles(Server, loInit, CancelSource.Token)).ConfigureAwait(True)
 
-        If DownloadFinishedCallback IsNot Nothing Then
-            DownloadFinishedCallback.Invoke(loResults)
-        End If
+            If DownloadFinishedCallback IsNot Nothing Then
+                DownloadFinishedCallback.Invoke(loResults)
+            End If
 
-        If CancelSource.IsCancellationRequested Then
-            For I = loResults.Count - 1 To 0 Step -1
-                If loResults(I).Result = eFileImportResult.Canceled Then
-                    Server.RemoveFile(I)
-                End If
-            Next
-        End If
+            If CancelSource.IsCancellationRequested Then
+                For I = loResults.Count - 1 To 0 Step -1
+                    If loResults(I).Result = eFileImportResult.Canceled Then
+                        Server.RemoveFile(I)
+                    End If
+                Next
+            End If
 
-        ' Clearing the source disposes it and re-enables Download.
-        CancelSource = Nothing
-        Status = String.Empty
+            Status = String.Empty
+        Catch ex As Exception
+            Status = ex.Message
+        Finally
+            ' Clearing the source disposes it and re-enables Download.
+            CancelSource = Nothing
+            ' A Dispose during the download leaves the server for release here.
+            If disposedValue AndAlso Server IsNot Nothing Then
+                Server.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Property Cancel As RelayCommand
@@ -160,9 +169,9 @@ Public NotInheritable Class VoegeleServerVM
         If Not Me.disposedValue Then
             If disposing Then
                 If CancelSource IsNot Nothing Then
-                    CancelSource.Dispose()
-                End If
-                If Server IsNot Nothing Then
+                    ' A download is running: Download_Execute releases the source and the server once it returns.
+                    CancelSource.Cancel()
+                ElseIf Server IsNot Nothing Then
                     Server.Dispose()
                 End If
 
