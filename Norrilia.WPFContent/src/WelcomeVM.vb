@@ -109,7 +109,7 @@ Public NotInheritable Class WelcomeVM
         LocationUnitList.Add(New ListItem(Of eUnit)(UnitConversion.Units(eUnit.Meters).LongName, UnitConversion.Units(eUnit.Meters).ID))
         LocationUnitList.Add(New ListItem(Of eUnit)(UnitConversion.Units(eUnit.FeetAndInchesInternational).LongName, UnitConversion.Units(eUnit.FeetAndInchesInternational).ID))
         ' SingleOrDefault gives Nothing when the stored unit is none of the three; Accept
-        ' needs a selection because it reads its Value.
+        ' keeps the stored unit when there is no selection.
         SelectedLocationUnit = LocationUnitList.SingleOrDefault(Function(item) item.Value = Workspace.Options.LocationUnit)
 
     End Sub
@@ -122,7 +122,7 @@ Public NotInheritable Class WelcomeVM
         Workspace.Options.UseMetric = UseSIUnits
         Workspace.Options.AllowAnalytics = AllowAnalytics
         Workspace.Options.DefaultProjectPath = DefaultProjectPath
-        Workspace.Options.LocationUnit = SelectedLocationUnit.Value
+        If SelectedLocationUnit IsNot Nothing Then Workspace.Options.LocationUnit = SelectedLocationUnit.Value
         ' DialogPath is set to the chosen project folder as well.
         Workspace.DialogPath = DefaultProjectPath
         ' Cleared before Save so the flag is stored with the other options.
