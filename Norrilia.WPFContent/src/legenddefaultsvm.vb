@@ -106,14 +106,14 @@ Public NotInheritable Class LegendDefaultsVM
 
     ''' <summary>
     ''' Covers only categories present in the project, unlike ImportLegends. A category shared by
-    ''' two machine projects makes Add throw.
+    ''' two machine projects gets a single collection.
     ''' </summary>
     Friend Sub LegendsHardReset()
         Dim loLegendCollections As New Dictionary(Of eMachineCategory, DataLegendCollection)
         Dim loLegends As DataLegendCollection
         For Each mp In Me.ProjectModel.MachineProjects
             loLegends = New DataLegendCollection(mp.Category)
-            loLegendCollections.Add(mp.Category, loLegends)
+            loLegendCollections(mp.Category) = loLegends
         Next
 
         Me.Legends.Clear()
