@@ -202,6 +202,7 @@ Public Class SpecTargetSingleQCVM
          End If
          ' Loaded text is not parsed or checked here because Ready is False.
          Me.MinValue = Me.Model.MinValue.ToString()
+         Me.RemoveError(Me.MinValueErrorMessage, "MinValue")
          Me.MinComparison = (From item In Me.MinComparisons Where item.Value = Me.Model.MinComparison.GetValue()).SingleOrDefault()
          If (Me.Model.MaxValue.NumericInfo.HasUnits) Then
             Me.MaxValueCaption = Strings.Maximum + Me.Model.MaxValue.NumericInfo.Unit.ToString(LORDATIX.Units.UnitFormat.ShortName)
@@ -209,6 +210,7 @@ Public Class SpecTargetSingleQCVM
             Me.MaxValueCaption = Strings.Maximum
          End If
          Me.MaxValue = Me.Model.MaxValue.ToString()
+         Me.RemoveError(Me.MaxValueErrorMessage, "MaxValue")
          Me.MaxComparison = (From item In Me.MaxComparisons Where item.Value = Me.Model.MaxComparison.GetValue()).SingleOrDefault()
          Me.UpdateSummary()
          Ready = True

@@ -229,6 +229,12 @@ Public Class SpecTargetVM
       ' summary updates.
       Ready = False
 
+      ' Errors left from the previous target are cleared before their messages change with the
+      ' mode.
+      Me.RemoveError(Me.MinValueErrorMessage, "MinValue")
+      Me.RemoveError(Me.MaxValueErrorMessage, "MaxValue")
+      Me.RemoveError(Me.PercentErrorMessage, "CumulativePercentage")
+
       Me.IsInteger = abIsInteger
       ' Messages are chosen before the fields load, so later edits report the text for the current
       ' mode.
