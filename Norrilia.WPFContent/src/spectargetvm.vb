@@ -15,8 +15,8 @@ Public Class SpecTargetVM
 
 
    ''' <summary>
-   ''' Set by UpdateData. It picks whole-number parsing for MinValue and the whole-number error
-   ''' text.
+   ''' Set by UpdateData. It picks whole-number parsing for MinValue and MaxValue and the
+   ''' whole-number error text.
    ''' </summary>
    Private Property IsInteger As Boolean
 
@@ -114,7 +114,16 @@ Public Class SpecTargetVM
       Set
          If (SetProperty(mMaxValue, Value, "MaxValue") AndAlso Me.Ready) Then
             Dim lnValue As Single
-            If (Single.TryParse(Me.MaxValue, lnValue)) Then
+            Dim lnValueInteger As Integer
+            If (Me.IsInteger) Then
+               If (Integer.TryParse(Me.MaxValue, lnValueInteger)) Then
+                  CType(Me.Model, SpecTargetRange).MaxValue.SetValue(lnValueInteger)
+                  Me.UpdateCumulativeSummary()
+                  Me.RemoveError(Me.MaxValueErrorMessage, "MaxValue")
+               Else
+                  Me.AddError(Me.MaxValueErrorMessage, "MaxValue")
+               End If
+            ElseIf (Single.TryParse(Me.MaxValue, lnValue)) Then
                CType(Me.Model, SpecTargetRange).MaxValue.SetValue(lnValue)
                Me.UpdateCumulativeSummary()
                Me.RemoveError(Me.MaxValueErrorMessage, "MaxValue")
