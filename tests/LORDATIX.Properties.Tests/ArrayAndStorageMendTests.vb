@@ -1,0 +1,37 @@
+Imports System.IO
+Imports LORDATIX.Properties
+Imports LORDATIX.Units
+Imports Xunit
+
+Public Class ArrayAndStorageMendTests
+
+    Private Shared Function MapFolder() As String
+        Return Path.Combine(Path.GetTempPath(), "map" & Guid.NewGuid().ToString("N"))
+    End Function
+
+    <Fact>
+    Public Sub DatsRecordWithNonAsciiNameReadsBack()
+        Dim loProps As New PropertyCollection
+        loProps.Add(1, "Température", eDataType.DTInt32)
+        loProps.ItemAsInt32(1).SetValue(42)
+        loProps.Add(2, "Width", eDataType.DTDouble)
+        loProps.ItemAsDouble(2).SetValue(3.5)
+        Dim loStream As New MemoryStream
+        Using loWriter As New BinaryWriter(loStream, Text.Encoding.UTF8, True)
+            LORDATIX.Properties.TaggedDataStorage.Write(loProps, loWriter)
+        End Using
+
+        Dim loRead As New PropertyCollection
+        loStream.Position = 0
+        Using loReader As New BinaryReader(loStream)
+            While loStream.Position < loStream.Length
+                Assert.Equal("DATS", Text.Encoding.ASCII.GetString(loReader.ReadBytes(4)))
+                LORDATIX.Properties.TaggedDataStorage.ReadSerialBlock(loRead, loReader)
+            End While
+        End Using
+
+        Assert.Equal("Température", loRead.ItemAsInt32(1).Name)
+        Assert.Equal(42, loRead.ItemAsInt32(1).GetValue())
+        Assert.Equal(3.5, loRead.ItemAsDouble(2).GetValue())
+    End Sub
+End Class
