@@ -34,4 +34,17 @@ Public Class ArrayAndStorageMendTests
         Assert.Equal(42, loRead.ItemAsInt32(1).GetValue())
         Assert.Equal(3.5, loRead.ItemAsDouble(2).GetValue())
     End Sub
+
+    <Fact>
+    Public Sub MappedDoubleArraysWithEqualValuesMatch()
+        Dim lsFolder = MapFolder()
+        Using loLeft As New TGDoubleArray(1, "Left", lsFolder), loRight As New TGDoubleArray(2, "Right", lsFolder)
+            loLeft.NumericInfo.InitializeUnits(eUnit.Meters)
+            loRight.NumericInfo.InitializeUnits(eUnit.Meters)
+            loLeft.SetValues(New Double() {1.5, -2, 7})
+            loRight.SetValues(New Double() {1.5, -2, 7})
+
+            Assert.True(loLeft.ValuesMatch(loRight))
+        End Using
+    End Sub
 End Class
