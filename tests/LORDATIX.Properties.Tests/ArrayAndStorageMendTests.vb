@@ -47,4 +47,17 @@ Public Class ArrayAndStorageMendTests
             Assert.True(loLeft.ValuesMatch(loRight))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub AppendInMemoryArrayToMappedArray()
+        Dim loSource As New TGInt32Array(1, "Source")
+        loSource.SetValues(New Integer() {4, 5})
+        Using loTarget As New TGInt32Array(2, "Target", MapFolder())
+            loTarget.SetValues(New Integer() {1, 2, 3})
+
+            loTarget.Append(loSource)
+
+            Assert.Equal(New Integer() {1, 2, 3, 4, 5}, loTarget.GetValues())
+        End Using
+    End Sub
 End Class
