@@ -60,4 +60,13 @@ Public Class ArrayAndStorageMendTests
             Assert.Equal(New Integer() {1, 2, 3, 4, 5}, loTarget.GetValues())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ReadOnlyArrayStoresTheSegmentItIsGiven()
+        Dim loArray As New ReadOnlyArrayProperty(Of Integer)
+
+        loArray.SetValues(New ArraySegment(Of Integer)(New Integer() {9, 1, 2, 9}, 1, 2))
+
+        Assert.Equal(New Integer() {1, 2}, loArray.GetValues())
+    End Sub
 End Class
