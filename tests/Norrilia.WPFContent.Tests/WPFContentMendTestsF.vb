@@ -1,0 +1,55 @@
+Imports System.IO
+Imports System.Linq
+Imports System.Threading
+Imports LORDATIX.GeoFramework
+Imports LORDATIX.Units
+Imports Norrilia.Common
+Imports Norrilia.Readers
+Imports Norrilia.WPFContent
+Imports Xunit
+
+''' <summary>
+''' View-model steps of the filter, naming-template and alignment screens, as the user takes them
+''' (plain logic, no WPF type).
+''' </summary>
+Public Class WPFContentMendTestsF
+
+    ''' <summary>
+    ''' A LandXML road 10 km north with a station equation at 1000 m: the stationing there jumps to
+    ''' 50000 and decreases. The labels of that region lie along the road after it starts, beyond
+    ''' every label of the first region.
+    ''' </summary>
+    <Fact>
+    Public Sub DecreasingRegionLabelsFollowTheRegionStart()
+        Dim lsFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
+        File.WriteAllText(lsFile,
+            "<LandXML xmlns=""http://www.landxml.org/schema/LandXML-1.2""><Units><Metric linearUnit=""meter""/></Units><Alignments>" &
+            "<Alignment name=""Main"" staStart=""0"" length=""10000"">" &
+            "<StaEquation staBack=""1000"" staAhead=""50000"" staInternal=""1000"" staIncrement=""decreasing""/>" &
+            "<CoordGeom><Line><Start>5400000 500000</Start><End>5410000 500000</End></Line></CoordGeom>" &
+            "</Alignment></Alignments></LandXML>")
+        Try
+            Using loWorkspace As New Workspace()
+                Assert.Equal(OpenProjectResult.Success, loWorkspace.CreateProject())
+                Dim loParameters As New AlignmentImportParameters With {.DistanceUnit = eUnit.Meter,
+                    .SpatialReference = New SpatialReferenceSystem(KnownSpatialReferences.WebMercator, eUnit.Meter)}
+                Dim loResult As New AlignmentImportResult
+                Using loManager As New FileSourceManagerAlignment({lsFile})
+                    loManager.DetermineFileTypes()
+                    CType(loManager.CreateReader(0), AlignmentReaderBase).ImportData(loManager, 0, loParameters, loResult, CancellationToken.None)
+                End Using
+                loWorkspace.Project.AlignmentFiles.Add(loResult.Alignment)
+
+                Dim loSource As New AlignmentMapSource(loWorkspace.Project.AlignmentFiles.Single(), loWorkspace.Project.StationInterval)
+                Dim loFirst = loSource.Stations.Where(Function(item) item.Station < 10000).ToList()
+                Dim loSecond = loSource.Stations.Where(Function(item) item.Station >= 10000).ToList()
+                Assert.NotEmpty(loFirst)
+                Assert.NotEmpty(loSecond)
+                Assert.True(loSecond.Min(Function(item) item.Location.Latitude) >= loFirst.Max(Function(item) item.Location.Latitude))
+            End Using
+        Finally
+            File.Delete(lsFile)
+        End Try
+    End Sub
+
+End Class
