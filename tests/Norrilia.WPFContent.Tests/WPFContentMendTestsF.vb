@@ -52,4 +52,31 @@ Public Class WPFContentMendTestsF
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Filter review of a machine whose review names the second filter defaults set: opening the
+    ''' screen shows that set, and the stored choice stays.
+    ''' </summary>
+    <Fact>
+    Public Sub FilterReviewKeepsTheStoredFilterDefaults()
+        Using loWorkspace As New Workspace()
+            Dim loSecond As FilterDefaults = ProjectFactory.CreateFilterDefaults(Workspace.Options.CurrentUnits)
+            Workspace.Options.FilterDefaults.Add(loSecond.Key, loSecond)
+            Try
+                Assert.Equal(OpenProjectResult.Success, loWorkspace.CreateProject())
+                Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "roller.csvr")}, Workspace.TempPath, loWorkspace.Project.Servers)
+                    Assert.Equal(eFileImportResult.Success, loWorkspace.Project.AddFiles(loManager, Nothing, CancellationToken.None).Single().Result)
+                End Using
+                Dim loMachine As MachineProject = loWorkspace.Project.MachineProjects.Single()
+                loMachine.FilterReview.FilterDefaultsKey.SetValue(loSecond.Key)
+
+                Dim loVM As New FilterReviewVM(loWorkspace.Project, loMachine)
+                loVM.UpdateData()
+                Assert.Equal(loSecond.Key, loVM.SelectedFilterDefaults.Value)
+                Assert.Equal(loSecond.Key, loMachine.FilterReview.FilterDefaultsKey.GetValue())
+            Finally
+                Workspace.Options.FilterDefaults.Remove(loSecond.Key)
+            End Try
+        End Using
+    End Sub
+
 End Class
