@@ -79,4 +79,23 @@ Public Class WPFContentMendTestsF
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Options, filter naming templates: a new template becomes the selected one, so Delete removes
+    ''' it and not the template selected before.
+    ''' </summary>
+    <Fact>
+    Public Sub NewTemplateIsTheOneDeleted()
+        Using New Workspace()
+            Dim loVM As New FilterNamingTemplatesVM()
+            Dim loOld As TemplateVM = loVM.SelectedTemplate
+            Assert.NotNull(loOld)
+            loVM.NewTemplate.Execute(Nothing)
+            Dim loNew As TemplateVM = loVM.TemplateListRO.Last()
+            Assert.Same(loNew, loVM.SelectedTemplate)
+            loVM.Delete.Execute(Nothing)
+            Assert.DoesNotContain(loNew, loVM.TemplateListRO)
+            Assert.Contains(loOld, loVM.TemplateListRO)
+        End Using
+    End Sub
+
 End Class
