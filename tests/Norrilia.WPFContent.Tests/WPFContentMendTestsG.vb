@@ -1,0 +1,51 @@
+Imports System.IO
+Imports System.Linq
+Imports System.Threading
+Imports LORDATIX.GeoFramework
+Imports LORDATIX.UI.Win
+Imports LORDATIX.Units
+Imports Norrilia.Common
+Imports Norrilia.Readers
+Imports Norrilia.WPFContent
+Imports Xunit
+
+''' <summary>
+''' Project Properties and spot tests over a new project that imported roller.csvr, a roller file in
+''' UTM 32N (meters), as AddFilesVM imports it.
+''' </summary>
+Public Class WPFContentMendTestsG
+    Implements IDisposable
+
+    Private ReadOnly mWorkspace As New Workspace()
+
+    Private Function Import() As Project
+        Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
+        Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "roller.csvr")}, Workspace.TempPath, mWorkspace.Project.Servers)
+            Assert.Equal(eFileImportResult.Success, mWorkspace.Project.AddFiles(loManager, Nothing, CancellationToken.None).Single().Result)
+        End Using
+        mWorkspace.Project.CultureName.SetValue("en-US")
+        Return mWorkspace.Project
+    End Function
+
+    ''' <summary>A project shown in lat/lon, as a lat/lon file sets it on import: a station typed for a spot test is stored.</summary>
+    <Fact>
+    Public Sub SpotTestStationTypedInALatLonProjectIsStored()
+        Dim loProject = Import()
+        loProject.SetUnitSystem(True, eUnit.Meter)
+        loProject.StationInterval.SetValue(100.0F, eUnit.Meter)
+        loProject.DisplaySRS.PrimarySRS = KnownSpatialReferences.GRS80
+        Dim loSpotTest As New SpotTest()
+        loSpotTest.Station.SetValue(100.0F, eUnit.Meter)
+
+        Dim loTest As New SpotTestVM(loSpotTest, Nothing, New ListItem(Of String)("Pass", "1"), {}, {}, loProject)
+        loTest.StationValue = "2+50"
+        loTest.UpdateModel(loProject.DisplaySRS.PrimarySRS, loProject.SpotTests.SpatialReference)
+        Assert.Equal(250.0F, loSpotTest.Station.GetValue(eUnit.Meter), 1)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mWorkspace.CloseProject()
+        mWorkspace.Dispose()
+    End Sub
+
+End Class
