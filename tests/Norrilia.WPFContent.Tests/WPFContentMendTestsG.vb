@@ -43,6 +43,18 @@ Public Class WPFContentMendTestsG
         Assert.Equal(250.0F, loSpotTest.Station.GetValue(eUnit.Meter), 1)
     End Sub
 
+    ''' <summary>A project whose culture is none of the listed ones still opens Project Properties, and OK applies an edit.</summary>
+    <Fact>
+    Public Sub PropertiesOpenForAProjectWithAnUnlistedCulture()
+        Dim loProject = Import()
+        loProject.CultureName.SetValue(String.Empty)
+
+        Dim loVM As New ProjectSettingsVM(loProject) With {.ProjectName = "Renamed"}
+        Assert.True(loVM.Changed)
+        loVM.UpdateModel()
+        Assert.Equal("Renamed", loProject.ProjectName.GetValue())
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         mWorkspace.CloseProject()
         mWorkspace.Dispose()
