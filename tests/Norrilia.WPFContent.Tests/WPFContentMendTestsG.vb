@@ -55,6 +55,20 @@ Public Class WPFContentMendTestsG
         Assert.Equal("Renamed", loProject.ProjectName.GetValue())
     End Sub
 
+    ''' <summary>A coordinate system ticked and saved, then unticked and saved, is no longer one of the project's.</summary>
+    <Fact>
+    Public Sub UntickedSystemLeavesTheProject()
+        Dim loVM As New ProjectSettingsVM(Import())
+        loVM.AllCoordinateSystems.Single(Function(item) item.Value.Matches(KnownSpatialReferences.GRS80, False)).Checked = True
+        loVM.UpdateModel()
+
+        loVM = New ProjectSettingsVM(mWorkspace.Project)
+        loVM.AllCoordinateSystems.Single(Function(item) item.Value.Matches(KnownSpatialReferences.GRS80, False)).Checked = False
+        Assert.True(loVM.Changed)
+        loVM.UpdateModel()
+        Assert.DoesNotContain(mWorkspace.Project.AvailableSRS, Function(item) item.Matches(KnownSpatialReferences.GRS80, False))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         mWorkspace.CloseProject()
         mWorkspace.Dispose()
