@@ -3,7 +3,7 @@ Imports LORDATIX.Properties
 Imports LORDATIX.Units
 Imports Xunit
 
-Public Class ArrayAndStorageMendTests
+Public Class ArrayAndStorageTests
 
     Private Shared Function MapFolder() As String
         Return Path.Combine(Path.GetTempPath(), "map" & Guid.NewGuid().ToString("N"))

@@ -7,21 +7,7 @@ Imports Norrilia.Readers
 Imports Xunit
 
 ''' <summary>Alignment import and map tiles on plain input.</summary>
-<Collection("Workspace")>
-Public Class CommonMendTestsD
-  Implements IDisposable
-
-  Private ReadOnly mWorkspace As Workspace
-  Private ReadOnly mTemp As String = Path.Combine(WorkspaceFixture.Root, Guid.NewGuid().ToString("N"))
-
-  Public Sub New(aoFixture As WorkspaceFixture)
-    mWorkspace = aoFixture.Workspace
-    Directory.CreateDirectory(mTemp)
-  End Sub
-
-  Public Sub Dispose() Implements IDisposable.Dispose
-    mWorkspace.CloseProject()
-  End Sub
+Partial Public Class ProjectTests
 
   ''' <summary>
   ''' One alignment drawn as two geometry blocks, a line 100 m north then a line 100 m east, is
@@ -52,7 +38,7 @@ Public Class CommonMendTestsD
   Public Sub MapAtZoomZeroHoldsTheWorldTile()
     Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
     Dim oProject = mWorkspace.Project
-    Using oManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "grid.csv")}, Workspace.TempPath, oProject.Servers)
+    Using oManager As New FileSourceManagerDataFile({Sample("grid.csv")}, Workspace.TempPath, oProject.Servers)
       Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, Nothing, CancellationToken.None).Single().Result)
     End Using
     Dim oRoller = oProject.MachineProjects(eMachineCategory.Compactor)

@@ -9,10 +9,9 @@ Imports Norrilia.WPFContent
 Imports Xunit
 
 ''' <summary>
-''' View-model steps of the filter, naming-template and alignment screens, as the user takes them
-''' (plain logic, no WPF type).
+''' View-model steps of the filter, naming-template and alignment screens, as the user takes them.
 ''' </summary>
-Public Class WPFContentMendTestsF
+Partial Public Class ViewModelTests
 
     ''' <summary>
     ''' A LandXML road 10 km north with a station equation at 1000 m: the stationing there jumps to

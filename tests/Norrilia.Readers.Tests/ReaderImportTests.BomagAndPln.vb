@@ -4,7 +4,7 @@ Imports LORDATIX.Units
 Imports Norrilia.Readers
 Imports Xunit
 
-''' <summary>Reader cases of the reviewed mends (issue 40), run through the same helpers as the sample imports.</summary>
+''' <summary>Bomag and PLN cases, run through the same helpers as the sample imports.</summary>
 Partial Public Class ReaderImportTests
 
     ''' <summary>A gridded Bomag export covers the drum's width, as entered in the import settings (2 m).</summary>

@@ -9,23 +9,8 @@ Imports Norrilia.Readers
 Imports Norrilia.WPFContent
 Imports Xunit
 
-''' <summary>
-''' Project Properties and spot tests over a new project that imported roller.csvr, a roller file in
-''' UTM 32N (meters), as AddFilesVM imports it.
-''' </summary>
-Public Class WPFContentMendTestsG
-    Implements IDisposable
-
-    Private ReadOnly mWorkspace As New Workspace()
-
-    Private Function Import() As Project
-        Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
-        Using loManager As New FileSourceManagerDataFile({Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "roller.csvr")}, Workspace.TempPath, mWorkspace.Project.Servers)
-            Assert.Equal(eFileImportResult.Success, mWorkspace.Project.AddFiles(loManager, Nothing, CancellationToken.None).Single().Result)
-        End Using
-        mWorkspace.Project.CultureName.SetValue("en-US")
-        Return mWorkspace.Project
-    End Function
+''' <summary>Project Properties and spot tests over the imported roller.csvr project.</summary>
+Partial Public Class ProjectSettingsTests
 
     ''' <summary>A project shown in lat/lon, as a lat/lon file sets it on import: a station typed for a spot test is stored.</summary>
     <Fact>
@@ -67,11 +52,6 @@ Public Class WPFContentMendTestsG
         Assert.True(loVM.Changed)
         loVM.UpdateModel()
         Assert.DoesNotContain(mWorkspace.Project.AvailableSRS, Function(item) item.Matches(KnownSpatialReferences.GRS80, False))
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        mWorkspace.CloseProject()
-        mWorkspace.Dispose()
     End Sub
 
 End Class
