@@ -21,9 +21,8 @@ Public NotInheritable Class MachineAnalysisSettings
 
 #Region "Enums"
   ''' <summary>
-  ''' Each value is the index the matching getter passes to Properties. IsValid is 18 even though it
-  ''' is listed after IncludeSublots (19). Renumbering one entry without changing its getter reads a
-  ''' different property.
+  ''' Each value is the id under which the constructor adds the property of that name and its getter
+  ''' reads it. IsValid is 18 even though it is listed after IncludeSublots (19).
   ''' </summary>
   Private Enum eProperty
     Radius = 4
@@ -47,42 +46,42 @@ Public NotInheritable Class MachineAnalysisSettings
   '><Property 'Coverages': Norrilia | Common>
   Public ReadOnly Property Coverages As CoverageTypeArray
     Get
-      Return CType(Properties.Item(17), CoverageTypeArray)
+      Return CType(Properties.Item(eProperty.Coverages), CoverageTypeArray)
     End Get
   End Property
 
   '><Property 'Measurements': Norrilia | Common>
   Public ReadOnly Property Measurements As MeasurementArray
     Get
-      Return CType(Properties.Item(16), MeasurementArray)
+      Return CType(Properties.Item(eProperty.Measurements), MeasurementArray)
     End Get
   End Property
 
   '><Property 'Radius': Norrilia | Common>
   Public ReadOnly Property Radius As TGSingle
     Get
-      Return Properties.ItemAsSingle(4)
+      Return Properties.ItemAsSingle(eProperty.Radius)
     End Get
   End Property
 
   '><Property 'IncludeSublots': Norrilia | Common>
   Public ReadOnly Property IncludeSublots As TGBoolean
     Get
-      Return Properties.ItemAsBoolean(19)
+      Return Properties.ItemAsBoolean(eProperty.IncludeSublots)
     End Get
   End Property
 
   '><Property 'IncludeSVG': Norrilia | Common>
   Public ReadOnly Property IncludeSVG As TGBoolean
     Get
-      Return Properties.ItemAsBoolean(6)
+      Return Properties.ItemAsBoolean(eProperty.IncludeSVG)
     End Get
   End Property
 
   '><Property 'RemovePaverStops': Norrilia | Common>
   Public ReadOnly Property RemovePaverStops As TGBoolean
     Get
-      Return Properties.ItemAsBoolean(15)
+      Return Properties.ItemAsBoolean(eProperty.RemovePaverStops)
     End Get
   End Property
 
@@ -92,28 +91,28 @@ Public NotInheritable Class MachineAnalysisSettings
   '><Property 'MinPaverStop': Norrilia | Common>
   Public ReadOnly Property MinPaverStop As TGInt32
     Get
-      Return Properties.ItemAsInt32(12)
+      Return Properties.ItemAsInt32(eProperty.MinPaverStop)
     End Get
   End Property
 
   '><Property 'SublotLength': Norrilia | Common>
   Public ReadOnly Property SublotLength As TGSingle
     Get
-      Return Properties.ItemAsSingle(20)
+      Return Properties.ItemAsSingle(eProperty.SublotLength)
     End Get
   End Property
 
   '><Property 'FilterGroupKey': Norrilia | Common>
   Public ReadOnly Property FilterGroupKey As TGString
     Get
-      Return Properties.ItemAsString(21)
+      Return Properties.ItemAsString(eProperty.FilterGroupKey)
     End Get
   End Property
 
   '><Property 'IsValid': Norrilia | Common>
   Public ReadOnly Property IsValid As TGBoolean
     Get
-      Return Properties.ItemAsBoolean(18)
+      Return Properties.ItemAsBoolean(eProperty.IsValid)
     End Get
   End Property
 
