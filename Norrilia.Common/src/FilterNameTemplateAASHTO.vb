@@ -23,9 +23,8 @@ Public NotInheritable Class FilterNameTemplateAASHTO
 
   ''' <summary>
   ''' These numbers are the IDs stored in the XML Property elements, so they must not change.
-  ''' CenterlineOffset onward take 23 to 27. The constructor registers CustomSiteZone with the
-  ''' literal 27, which must stay equal to this member. IDs 7, 10, 12 and 18 are read only as
-  ''' legacy data in Read.
+  ''' CenterlineOffset onward take 23 to 27. IDs 7, 10, 12 and 18 are read only as legacy data
+  ''' in Read.
   ''' </summary>
   Private Enum eProperty
 
@@ -140,14 +139,14 @@ Public NotInheritable Class FilterNameTemplateAASHTO
 
   Public Sub New()
 
-    Properties.Add(New TravelDirectionArray(14, "DirectionOfTravel"))
-    Properties.Add(8, "RouteNumber", LORDATIX.Properties.eDataType.String)
-    Properties.Add(9, "SiteZones", LORDATIX.Properties.eDataType.Array)
-    Properties.Add(16, "CustomSiteZones", LORDATIX.Properties.eDataType.String)
-    Properties.Add(27, "CustomSiteZone", LORDATIX.Properties.eDataType.String)
+    Properties.Add(New TravelDirectionArray(eProperty.DirectionOfTravel, "DirectionOfTravel"))
+    Properties.Add(eProperty.RouteNumber, "RouteNumber", LORDATIX.Properties.eDataType.String)
+    Properties.Add(eProperty.SiteZones, "SiteZones", LORDATIX.Properties.eDataType.Array)
+    Properties.Add(eProperty.CustomSiteZones, "CustomSiteZones", LORDATIX.Properties.eDataType.String)
+    Properties.Add(eProperty.CustomSiteZone, "CustomSiteZone", LORDATIX.Properties.eDataType.String)
 
-    Properties.Add(11, "NumberOfLifts", LORDATIX.Properties.eDataType.Int32)
-    Properties.Add(13, "CustomLaneOffsets", LORDATIX.Properties.eDataType.String)
+    Properties.Add(eProperty.NumberOfLifts, "NumberOfLifts", LORDATIX.Properties.eDataType.Int32)
+    Properties.Add(eProperty.CustomLaneOffsets, "CustomLaneOffsets", LORDATIX.Properties.eDataType.String)
 
     Properties.Add(eProperty.NamingTemplateKey, "NamingTemplateKey", LORDATIX.Properties.eDataType.String)
     Properties.Add(eProperty.RouteSystemValue, "RouteSystemValue", LORDATIX.Properties.eDataType.String)
