@@ -403,8 +403,8 @@ Friend NotInheritable Class CompactorAnalyzer
 
         If loInputs.FullCoverage Then
             ' Coverage only runs when some operation filter has an inclusion location whose
-            ' source is not 0.
-            If SelectedCombinedGroup.OperationFilters.Any(Function(aoFilter) CInt(aoFilter.LocationFilters.Inclusion().Source.GetValue) <> 0) Then
+            ' source is not None.
+            If SelectedCombinedGroup.OperationFilters.Any(Function(aoFilter) aoFilter.LocationFilters.Inclusion().Source.GetValue <> eLocationFilterSource.None) Then
                 Me.StatusInfo.Analysis = Languages.Strings.Coverage
                 Me.StatusInfo.Measurement = String.Empty
                 Me.StatusInfo.Update()
@@ -1011,7 +1011,7 @@ Friend NotInheritable Class CompactorAnalyzer
             ' The index list is refilled from the full filtered set for every filter before
             ' that filter narrows it.
             loIndexes = New FixedList(Of Integer)(aoFilteredIndexes.Count)
-            For Each loFilter As OperationFilter In SelectedCombinedGroup.OperationFilters.Where(Function(aoFilter) CInt(aoFilter.LocationFilters.Inclusion().Source.GetValue()) <> 0)
+            For Each loFilter As OperationFilter In SelectedCombinedGroup.OperationFilters.Where(Function(aoFilter) aoFilter.LocationFilters.Inclusion().Source.GetValue() <> eLocationFilterSource.None)
                 loIndexes.Clear()
                 loIndexes.AddRange(aoFilteredIndexes)
                 loFilter.Filter(aoView, loIndexes, loFilterInputs)
@@ -1028,10 +1028,10 @@ Friend NotInheritable Class CompactorAnalyzer
                 Next
                 lnAreaCount = 0
                 ' laAreas has a slot for every location filter, but only the first lnAreaCount
-                ' are filled. Only filters whose source is not 0 and whose conversion
+                ' are filled. Only filters whose source is not None and whose conversion
                 ' succeeded are filled in; failed conversions are left out without notice.
                 ReDim laAreas(loFilter.LocationFilters.Count - 1)
-                For Each loLocation As LocationFilter In loFilter.LocationFilters.Where(Function(item) CInt(item.Source.GetValue()) <> 0)
+                For Each loLocation As LocationFilter In loFilter.LocationFilters.Where(Function(item) item.Source.GetValue() <> eLocationFilterSource.None)
                     ' loLocations is reused for the converted outline. The point coordinates
                     ' were already copied into laRecords, so this overwrite must stay after
                     ' that loop.
@@ -1189,7 +1189,7 @@ Friend NotInheritable Class CompactorAnalyzer
         laAreas(0).X(aoSublotGeometry.Length) = laAreas(0).X(0)
         laAreas(0).Y(aoSublotGeometry.Length) = laAreas(0).Y(0)
         lnAreaCount = 1
-        For Each loFilter In aoLocationFilters.Where(Function(item) item.IsExclusion.GetValue() AndAlso CInt(item.Source.GetValue()) <> 0)
+        For Each loFilter In aoLocationFilters.Where(Function(item) item.IsExclusion.GetValue() AndAlso item.Source.GetValue() <> eLocationFilterSource.None)
             loConverted = Utils.ConvertLocations(loFilter.ActualEastings.GetValues(), loFilter.ActualNorthings.GetValues(),
                                                  loFilter.SpatialReference, aoSublotGeometry.SpatialReference)
             ' One exclusion that fails to convert cancels the whole coverage for this sublot.
