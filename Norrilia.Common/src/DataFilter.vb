@@ -303,40 +303,40 @@ Public NotInheritable Class DataFilter
 				End If
 			End If
 
-			' Keeps only selected values 1 and 2, in that order, and drops any others.
+			' Keeps only selected values Forward and Reverse, in that order, and drops any others.
 			loByte = Me(eFilterVariable.RollerDirection)
 
 			If loByte IsNot Nothing Then
 				loValues.Clear()
 
-				If loByte.SelectedValues.GetValues().Contains(CByte(1)) Then
-					loValues.Add(CByte(1))
+				If loByte.SelectedValues.GetValues().Contains(CByte(eRollerDirection.Forward)) Then
+					loValues.Add(CByte(eRollerDirection.Forward))
 				End If
 
-				If loByte.SelectedValues.GetValues().Contains(CByte(2)) Then
-					loValues.Add(CByte(2))
+				If loByte.SelectedValues.GetValues().Contains(CByte(eRollerDirection.Reverse)) Then
+					loValues.Add(CByte(eRollerDirection.Reverse))
 				End If
 
 				loByte.SelectedValues.SetValues(loValues.ToArray())
 			End If
 
-			' Keeps only 2, 3 and 1, in that order. The resulting array order follows these
-			' checks, not the stored order.
+			' Keeps only Oscillation, Static and Vibratory, in that order. The resulting array order
+			' follows these checks, not the stored order.
 			loByte = Me(eFilterVariable.CompactionMode)
 
 			If loByte IsNot Nothing Then
 				loValues.Clear()
 
-				If loByte.SelectedValues.GetValues().Contains(CByte(2)) Then
-					loValues.Add(CByte(2))
+				If loByte.SelectedValues.GetValues().Contains(CByte(eCompactionMode.Oscillation)) Then
+					loValues.Add(CByte(eCompactionMode.Oscillation))
 				End If
 
-				If loByte.SelectedValues.GetValues().Contains(CByte(3)) Then
-					loValues.Add(CByte(3))
+				If loByte.SelectedValues.GetValues().Contains(CByte(eCompactionMode.Static)) Then
+					loValues.Add(CByte(eCompactionMode.Static))
 				End If
 
-				If loByte.SelectedValues.GetValues().Contains(CByte(1)) Then
-					loValues.Add(CByte(1))
+				If loByte.SelectedValues.GetValues().Contains(CByte(eCompactionMode.Vibratory)) Then
+					loValues.Add(CByte(eCompactionMode.Vibratory))
 				End If
 
 				loByte.SelectedValues.SetValues(loValues.ToArray())
