@@ -320,10 +320,10 @@ namespace Norrilia.Common
             }
           case PropertyID.PointTestUnit: // 22
             {
-              // A unit of 0 is what WriteDataToTDS writes when the value has no units, so Value
+              // A unit of None is what WriteDataToTDS writes when the value has no units, so Value
               // keeps its current unit in that case.
               var lkUnit = (eUnit)aoReader.ReadInt32();
-              if (lkUnit != 0)
+              if (lkUnit != eUnit.None)
               {
                 Value.SetUnit(lkUnit, false);
               }
@@ -431,7 +431,7 @@ namespace Norrilia.Common
       }
       else
       {
-        aoWriter.Write((int)0);
+        aoWriter.Write((int)eUnit.None);
       }
 
       //New columns in schema version 2

@@ -81,9 +81,9 @@ Public Class FilterCollection
 	Friend Overloads Function Find(ByVal aiFilterType As eFilterVariable) As FilterBase
 		Dim loFilter As FilterBase = Nothing
 
-		' Variable 0 never matches. SingleOrDefault throws if two filters share the type,
+		' Undefined never matches. SingleOrDefault throws if two filters share the type,
 		' while Contains accepts that.
-		If aiFilterType <> 0 Then
+		If aiFilterType <> eFilterVariable.Undefined Then
 			loFilter = Me.SingleOrDefault(Function(item As FilterBase) item.Variable.GetValue = aiFilterType)
 		End If
 

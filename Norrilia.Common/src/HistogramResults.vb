@@ -127,10 +127,10 @@ Public NotInheritable Class HistogramResults
   Friend Sub SetUnitSystem(ByVal aUnits As UnitInformation)
     Dim loUnit As eUnit
 
-    ' A unit of zero counts as no unit, so MiddleBounds keeps the unit it already has. A data ID
+    ' A unit of None counts as no unit, so MiddleBounds keeps the unit it already has. A data ID
     ' not in the table also leaves it unchanged.
     If aUnits.Units.TryGetValue(Me.DataID.GetValue, loUnit) Then
-      If loUnit <> 0 Then
+      If loUnit <> eUnit.None Then
         Me.MiddleBounds.SetUnit(loUnit, True)
       End If
     End If

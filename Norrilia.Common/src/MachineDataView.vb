@@ -66,8 +66,8 @@ Public Class MachineDataView
     Protected Sub New(ByVal aoView As MachineDataView, ByVal aiViewType As eCoverageType)
 
         If aoView Is Nothing Then Throw New ArgumentNullException("aoView")
-        ' 0 is the undefined coverage type.
-        If aiViewType = 0 Then Throw New ArgumentException("aiViewType undefined.")
+        ' None is the undefined coverage type.
+        If aiViewType = eCoverageType.None Then Throw New ArgumentException("aiViewType undefined.")
 
         ' This constructor creates only IndexSorted. Other index arrays stay Nothing, and their
         ' accessors fall back to BaseView.
