@@ -164,7 +164,6 @@ Public NotInheritable Class Alignment
 
         Dim loMDL As KeyValuePair(Of String, Line) = GeometryCollection.First
         Dim loS() As Double = loMDL.Value.ActualEastings.GetValues
-        loMDL = GeometryCollection.First
         Dim loE() As Double = loMDL.Value.ActualNorthings.GetValues
         Dim lfPathDist As Double = GeometryUtils.DistanceOnPath(loS, loE, afEasting, afNorthing)
         Dim loCurrentRegion As StationRegion = Nothing
