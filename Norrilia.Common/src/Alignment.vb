@@ -162,10 +162,10 @@ Public NotInheritable Class Alignment
             Return Double.NaN
         End If
 
-        Dim loMDL As KeyValuePair(Of String, Line) = GeometryCollection.First
-        Dim loS() As Double = loMDL.Value.ActualEastings.GetValues
-        Dim loE() As Double = loMDL.Value.ActualNorthings.GetValues
-        Dim lfPathDist As Double = GeometryUtils.DistanceOnPath(loS, loE, afEasting, afNorthing)
+        Dim loFirstLine As KeyValuePair(Of String, Line) = GeometryCollection.First
+        Dim lafEastings() As Double = loFirstLine.Value.ActualEastings.GetValues
+        Dim lafNorthings() As Double = loFirstLine.Value.ActualNorthings.GetValues
+        Dim lfPathDist As Double = GeometryUtils.DistanceOnPath(lafEastings, lafNorthings, afEasting, afNorthing)
         Dim loCurrentRegion As StationRegion = Nothing
         Dim lfStartInternal As Double = StationRegions.First.InternalStation.GetValue
         For Each loRegion In CollectAllRegions()
