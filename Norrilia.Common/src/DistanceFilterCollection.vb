@@ -82,7 +82,7 @@ Public NotInheritable Class DistanceFilterCollection
         If aoView Is Nothing Then Throw New ArgumentNullException("aoView")
         If aoMatchedIndexes Is Nothing Then Throw New ArgumentNullException("aoMatchedIndexes")
 
-        Dim lFVal As Single
+        Dim lfValue As Single
         Dim laValues() As Single
         Dim laMatches() As Integer = aoView.GetIndex(aoMatchedIndexes.AsSegment()).Array
         ' Item2 is the unit of the stored distances. Bounds are read in that unit so comparisons
@@ -92,48 +92,48 @@ Public NotInheritable Class DistanceFilterCollection
 
         For Each loFilter As DistanceFilter In Me
             aoMatchedIndexes.Clear()
-            Dim lsng1 As Single = loFilter.MinValue.GetValue(loUnitVal.Item2)
-            Dim lsng2 As Single = loFilter.MaxValue.GetValue(loUnitVal.Item2)
+            Dim lfMin As Single = loFilter.MinValue.GetValue(loUnitVal.Item2)
+            Dim lfMax As Single = loFilter.MaxValue.GetValue(loUnitVal.Item2)
             ' Exclusion is the exact complement of inclusion. For the range 100 to 200, inclusion
             ' keeps 100, 150 and 200, while exclusion keeps 99 and 201 and drops both ends.
             If loFilter.Exclusion.GetValue Then
                 If loFilter.UseMinValue.GetValue AndAlso loFilter.UseMaxValue.GetValue Then
                     For lj As Integer = 0 To laMatches.Length - 1
-                        lFVal = laValues(laMatches(lj))
-                        If lFVal < lsng1 OrElse lFVal > lsng2 Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
+                        lfValue = laValues(laMatches(lj))
+                        If lfValue < lfMin OrElse lfValue > lfMax Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
                     Next
 
                 ElseIf loFilter.UseMinValue.GetValue AndAlso Not loFilter.UseMaxValue.GetValue Then
                     For lj As Integer = 0 To laMatches.Length - 1
-                        lFVal = laValues(laMatches(lj))
-                        If lFVal < lsng1 Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
+                        lfValue = laValues(laMatches(lj))
+                        If lfValue < lfMin Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
                     Next
 
                 ElseIf Not loFilter.UseMinValue.GetValue AndAlso loFilter.UseMaxValue.GetValue Then
                     For lj As Integer = 0 To laMatches.Length - 1
-                        lFVal = laValues(laMatches(lj))
-                        If lFVal > lsng2 Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
+                        lfValue = laValues(laMatches(lj))
+                        If lfValue > lfMax Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
                     Next
                 End If
             Else
                 If loFilter.UseMinValue.GetValue AndAlso loFilter.UseMaxValue.GetValue Then
                     For lj As Integer = 0 To laMatches.Length - 1
-                        lFVal = laValues(laMatches(lj))
-                        If lFVal >= lsng1 AndAlso lFVal <= lsng2 Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
+                        lfValue = laValues(laMatches(lj))
+                        If lfValue >= lfMin AndAlso lfValue <= lfMax Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
                     Next
 
                 ElseIf loFilter.UseMinValue.GetValue AndAlso Not loFilter.UseMaxValue.GetValue Then
                     For lj As Integer = 0 To laMatches.Length - 1
-                        lFVal = laValues(laMatches(lj))
+                        lfValue = laValues(laMatches(lj))
 
-                        If lFVal >= lsng1 Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
+                        If lfValue >= lfMin Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
                     Next
 
                 ElseIf Not loFilter.UseMinValue.GetValue AndAlso loFilter.UseMaxValue.GetValue Then
                     For lj As Integer = 0 To laMatches.Length - 1
-                        lFVal = laValues(laMatches(lj))
+                        lfValue = laValues(laMatches(lj))
 
-                        If lFVal <= lsng2 Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
+                        If lfValue <= lfMax Then aoMatchedIndexes.UnsafeAdd(laMatches(lj))
                     Next
                 End If
             End If
