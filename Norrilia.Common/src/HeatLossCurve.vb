@@ -179,8 +179,8 @@ Public NotInheritable Class HeatLossCurve
         oDataEntriesC.Add(poNorriliaData.Temperatures(liIndex))
       End If
     Next
-    Dim yT() As Single = oDataEntriesT.ToArray
-    Dim yC() As Single = oDataEntriesC.ToArray
+    Dim lafElapsedTimes() As Single = oDataEntriesT.ToArray
+    Dim lafTemperatures() As Single = oDataEntriesC.ToArray
 
     Dim fittedXData(99) As Single
     Dim fittedYData(99) As Single
@@ -188,11 +188,11 @@ Public NotInheritable Class HeatLossCurve
     Try
       ' Temperatures are converted in place. If the conversion fails, or an exception is thrown,
       ' the curve keeps only what was already set.
-      If UnitConversion.ConvertArray(yC, poNorriliaData.TemperatureUnit, aiTargetUnit) Then
-        loLossCurve.ActualElapsedTime.SetValues(yT)
-        loLossCurve.ActualTemperature.SetValues(yC, aiTargetUnit)
+      If UnitConversion.ConvertArray(lafTemperatures, poNorriliaData.TemperatureUnit, aiTargetUnit) Then
+        loLossCurve.ActualElapsedTime.SetValues(lafElapsedTimes)
+        loLossCurve.ActualTemperature.SetValues(lafTemperatures, aiTargetUnit)
 
-        If (abPerformFit AndAlso NativeMethods.call_polycurvefit(oDataEntriesT.Count, 2, yT, yC, fittedXData, fittedYData) = 1) Then
+        If (abPerformFit AndAlso NativeMethods.call_polycurvefit(oDataEntriesT.Count, 2, lafElapsedTimes, lafTemperatures, fittedXData, fittedYData) = 1) Then
           loLossCurve.FittedElapsedTime.SetValues(fittedXData)
           loLossCurve.FittedTemperature.SetValues(fittedYData, aiTargetUnit)
         End If
