@@ -348,21 +348,21 @@ Public Class LinearSublotsBuilder
     '
     ' Combine both sides of the lines to create a polygon 
     '
-    Dim lii2 As Integer = 0
+    Dim liPoint As Integer = 0
     For lii = 0 To loBoundingPolygon.Count - 1
-      lafDefinitionEastings(lii2) = loBoundingPolygon(lii).X
-      lafDefinitionNorthings(lii2) = loBoundingPolygon(lii).Y
-      lii2 += 1
+      lafDefinitionEastings(liPoint) = loBoundingPolygon(lii).X
+      lafDefinitionNorthings(liPoint) = loBoundingPolygon(lii).Y
+      liPoint += 1
     Next
 
     For lii = loReversedBoundingPolygon.Count - 1 To 1 Step -1
-      lafDefinitionEastings(lii2) = loReversedBoundingPolygon(lii).X
-      lafDefinitionNorthings(lii2) = loReversedBoundingPolygon(lii).Y
-      lii2 += 1
+      lafDefinitionEastings(liPoint) = loReversedBoundingPolygon(lii).X
+      lafDefinitionNorthings(liPoint) = loReversedBoundingPolygon(lii).Y
+      liPoint += 1
     Next
 
-    lafDefinitionEastings(lii2) = loReversedBoundingPolygon(0).X
-    lafDefinitionNorthings(lii2) = loReversedBoundingPolygon(0).Y
+    lafDefinitionEastings(liPoint) = loReversedBoundingPolygon(0).X
+    lafDefinitionNorthings(liPoint) = loReversedBoundingPolygon(0).Y
 
     Dim loSublot As New Sublot
 
