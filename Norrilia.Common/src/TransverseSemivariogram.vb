@@ -13,13 +13,13 @@ Class TransverseSemivariogram
     '* 2. Determine lag
     '*******************************
     Dim lSd As Single
-    Dim liWidth As Single
+    Dim lfWidth As Single
     Dim liWidth2Per As Integer
     ' The lag step is the footprint width in feet, and every later distance is a multiple of it.
-    Units.UnitConversion.ConvertScalar(aoView.FootprintMeters.Width, liWidth, Units.eUnit.Meters, Units.eUnit.Feet)
+    Units.UnitConversion.ConvertScalar(aoView.FootprintMeters.Width, lfWidth, Units.eUnit.Meters, Units.eUnit.Feet)
     ' Number of lag bins. For example, 6.7 / 1.0 ft rounds to 7 and 6.7 / 2.0 ft rounds to 3. A
     ' zero width gives infinity, and ToInt32 throws OverflowException.
-    liWidth2Per = ToInt32(6.7 / liWidth)
+    liWidth2Per = ToInt32(6.7 / lfWidth)
     '*******************************
     '* 3. Perform analysis
     '*******************************
@@ -90,7 +90,7 @@ Class TransverseSemivariogram
     For liDistance = 1 To (liWidth2Per - 1)
       ' Slope between adjacent lags per foot. Only negative slopes are summed, and the total goes
       ' into the last slot.
-      laMarked(liDistance) = (laSvg(liDistance + 1) - laSvg(liDistance)) / liWidth
+      laMarked(liDistance) = (laSvg(liDistance + 1) - laSvg(liDistance)) / lfWidth
       If (laMarked(liDistance) < 0) Then
         laMarked(liWidth2Per) += laMarked(liDistance)
       End If
@@ -101,12 +101,12 @@ Class TransverseSemivariogram
     Dim laDist(liWidth2Per - 1) As Double
     For liEnd = 1 To liWidth2Per
       ' Lag distances in feet. A 1.0 ft width with 7 bins gives 1 through 7.
-      laDist(liEnd - 1) = liWidth * liEnd
+      laDist(liEnd - 1) = lfWidth * liEnd
     Next
     aoResults.LagDistances.SetValues(laDist, Units.eUnit.Feet)
     ' Starts at index 1 so slot 0 is excluded and the values line up with laDist.
     aoResults.SVGValues.SetValues(New ArraySegment(Of Double)(laSvg, 1, liWidth2Per))
-    aoResults.Tsvi.SetValue(ToSingle((liWidth / 0.82) * Abs(laMarked(liWidth2Per))))
+    aoResults.Tsvi.SetValue(ToSingle((lfWidth / 0.82) * Abs(laMarked(liWidth2Per))))
     '*********************************************************
     '* Finally set standard deviation if we have valid data
     '*********************************************************
