@@ -129,9 +129,9 @@ Public NotInheritable Class FilterNameTemplateAashtoVM
 		End Get
 		Set(ByVal value As ListItem(Of eTravelDirection))
 			If SetProperty(mSelectedTravelDirection, value) Then
-				' A null item, or one whose value is 0, stores an empty direction rather than its
-				' text.
-				If value IsNot Nothing AndAlso CInt(value.Value) <> 0 Then
+				' A null item, or one whose value is None, stores an empty direction rather than
+				' its text.
+				If value IsNot Nothing AndAlso value.Value <> eTravelDirection.None Then
 					DataLotInfo.TravelDirection = SelectedTravelDirection.Text
 				Else
 					DataLotInfo.TravelDirection = ""

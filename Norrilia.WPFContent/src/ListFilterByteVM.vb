@@ -119,15 +119,15 @@ Public NotInheritable Class ListFilterByteVM
 
     If FilterModel.Variable.GetValue() = eFilterVariable.CompactionMode Then
       _Items = New ObservableItemCollection(Of CheckedListItem(Of Byte))()
-      AddListItem(CompactionMode.ToString(CByte(2)), CByte(2))
-      AddListItem(CompactionMode.ToString(CByte(3)), CByte(3))
-      AddListItem(CompactionMode.ToString(CByte(1)), CByte(1))
+      AddListItem(CompactionMode.ToString(CByte(eCompactionMode.Oscillation)), CByte(eCompactionMode.Oscillation))
+      AddListItem(CompactionMode.ToString(CByte(eCompactionMode.Static)), CByte(eCompactionMode.Static))
+      AddListItem(CompactionMode.ToString(CByte(eCompactionMode.Vibratory)), CByte(eCompactionMode.Vibratory))
 
     ElseIf FilterModel.Variable.GetValue() = eFilterVariable.RollerDirection Then
       _Items = New ObservableItemCollection(Of CheckedListItem(Of Byte))()
-      AddListItem(RollerDirection.ToString(CByte(1)), CByte(1))
-      AddListItem(RollerDirection.ToString(CByte(2)), CByte(2))
-      AddListItem(RollerDirection.ToString(CByte(3)), CByte(3))
+      AddListItem(RollerDirection.ToString(CByte(eRollerDirection.Forward)), CByte(eRollerDirection.Forward))
+      AddListItem(RollerDirection.ToString(CByte(eRollerDirection.Reverse)), CByte(eRollerDirection.Reverse))
+      AddListItem(RollerDirection.ToString(CByte(eRollerDirection.Neutral)), CByte(eRollerDirection.Neutral))
 
     Else
       ' For other variables without a machine, Items stays Nothing and the list is hidden; every
