@@ -193,8 +193,8 @@ Public NotInheritable Class AlignmentMapSource
             loPolyline = New PolylineData()
             loLocations = New LocationCollection()
 
-            lafEastings = CType(loLine.ActualEastings, ArrayProperty(Of Double)).GetValues()
-            lafNorthings = CType(loLine.ActualNorthings, ArrayProperty(Of Double)).GetValues()
+            lafEastings = loLine.ActualEastings.GetValues()
+            lafNorthings = loLine.ActualNorthings.GetValues()
 
             'The Northings and Eastings are all ready in WebMercator
             If (StoredSRS.Matches(KnownSpatialReferences.WebMercator, False)) Then

@@ -41,7 +41,7 @@ Public NotInheritable Class FilterDefaultsSummaryVM : Inherits LORDATIX.Observab
         _ApplyUnits = New GalaSoft.MvvmLight.CommandWpf.RelayCommand(AddressOf ApplyUnits_Execute, AddressOf ApplyUnits_CanExecute)
         _Model = aoModel
         ' This must come after Model is assigned, because the Comments setter writes to Model.
-        Comments = CType(aoModel.Comments, LORDATIX.Properties.ValueProperty(Of String)).GetValue()
+        Comments = aoModel.Comments.GetValue()
         _UnitManagers = New Collection(Of Common.UnitManager)
 
         Dim um As Common.UnitManager = New Common.UnitManager(True, CType(7, LORDATIX.Units.eUnit))

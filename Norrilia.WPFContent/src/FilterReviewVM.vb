@@ -856,7 +856,7 @@ Public NotInheritable Class FilterReviewVM
 
         ' The maximum difference and the station captions use the model's numeric unit. The
         ' coordinate captions use the project location unit.
-        Dim lsUnit As String = CType(Model.MaxLocationDifference, ValuePropertyNumeric(Of Single)).NumericInfo.Unit.ToString(UnitFormat.DisplayShort)
+        Dim lsUnit As String = Model.MaxLocationDifference.NumericInfo.Unit.ToString(UnitFormat.DisplayShort)
         Dim lsCoordinateUnit As String
         ' Geographic coordinates get no unit suffix.
         If CurrentProject.DisplaySRS.PrimarySRS IsNot Nothing AndAlso CurrentProject.DisplaySRS.PrimarySRS.IsGeographic Then

@@ -171,7 +171,7 @@ Public NotInheritable Class FiltersVM
     Me.IgnoreModelEvents = True
     Call FilterLibraries.Item(eMachineCategory.Paver).FunctionFilters.Add(loFilter)
     Me.IgnoreModelEvents = False
-    Dim loNode As FilterNode = AddNode(loFilter, TryCast(CType(loParentNode, TreeNodeVMBase), FilterNode))
+    Dim loNode As FilterNode = AddNode(loFilter, loParentNode)
     loNode.EditRequested = True
     loNode.Expanded = True
     ' Selecting the node last opens its editor through the SelectedNode setter.

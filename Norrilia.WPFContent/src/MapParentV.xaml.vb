@@ -88,7 +88,7 @@ Partial Public NotInheritable Class MapParentV
                 If loAlignSource.AlignmentFileModel IsNot Nothing Then
                     ' An alignment file model wins over a single alignment model when both are
                     ' present.
-                    loVM = New ZoomToStationVM(DirectCast(loAlignSource.AlignmentFileModel.Alignments, IEnumerable(Of Alignment)), loAlignSource.StoredSRS, ViewModel.CurrentProject.StationInterval)
+                    loVM = New ZoomToStationVM(loAlignSource.AlignmentFileModel.Alignments, loAlignSource.StoredSRS, ViewModel.CurrentProject.StationInterval)
                 ElseIf loAlignSource.AlignmentModel IsNot Nothing Then
                     loVM = New ZoomToStationVM(loAlignSource.AlignmentModel, loAlignSource.StoredSRS, ViewModel.CurrentProject.StationInterval)
                 End If

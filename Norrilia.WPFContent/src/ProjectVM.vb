@@ -214,7 +214,7 @@ Public NotInheritable Class ProjectVM
         For Each lvItem In New LORDATIX.Collections.CollectionReverseEnumerator(Of ListItem(Of String))(InternalOverrideFilters)
             If lvItem.Value.Length > 0 Then
                 If CurrentProject.FilterLibrary.OverrideFilters.TryGetValue(lvItem.Value, [of]) Then
-                    lvItem.Text = CType([of].Name, LORDATIX.Properties.ValueProperty(Of String)).GetValue()
+                    lvItem.Text = [of].Name.GetValue()
                 Else
                     InternalOverrideFilters.Remove(lvItem)
                 End If
@@ -225,7 +225,7 @@ Public NotInheritable Class ProjectVM
             ' Each key is added only once, and SingleOrDefault below relies on that because it
             ' throws when more than one item matches.
             If Not InternalOverrideFilters.Any(Function(item) item.Value = [of].Key) Then
-                InternalOverrideFilters.Add(New ListItem(Of String)(CType([of].Name, LORDATIX.Properties.ValueProperty(Of String)).GetValue(), [of].Key))
+                InternalOverrideFilters.Add(New ListItem(Of String)([of].Name.GetValue(), [of].Key))
             End If
         Next
 

@@ -30,7 +30,7 @@ Public Class SpecTargetVM
             If (Me.Ready) Then
                ' Range members are reached through SpecTargetRange, and the cumulative summary is
                ' rebuilt after each change.
-               CType(Me.Model, SpecTargetRange).MinComparison.SetValue(Me.MinComparison.Value)
+               Me.Model.MinComparison.SetValue(Me.MinComparison.Value)
                Me.UpdateCumulativeSummary()
             End If
          End If
@@ -59,7 +59,7 @@ Public Class SpecTargetVM
                ' In whole-number mode "3" is accepted and "2.5" fails with the whole-number
                ' message.
                If (Integer.TryParse(Me.MinValue, lnValue)) Then
-                  CType(Me.Model, SpecTargetRange).MinValue.SetValue(lnValue)
+                  Me.Model.MinValue.SetValue(lnValue)
                   Me.UpdateCumulativeSummary()
                   Me.RemoveError(Me.MinValueErrorMessage, "MinValue")
                Else
@@ -68,7 +68,7 @@ Public Class SpecTargetVM
             Else
                Dim lnValueSingle As Single
                If (Single.TryParse(Me.MinValue, lnValueSingle)) Then
-                  CType(Me.Model, SpecTargetRange).MinValue.SetValue(lnValueSingle)
+                  Me.Model.MinValue.SetValue(lnValueSingle)
                   Me.UpdateCumulativeSummary()
                   Me.RemoveError(Me.MinValueErrorMessage, "MinValue")
                Else
@@ -89,7 +89,7 @@ Public Class SpecTargetVM
          If (SetProperty(mMaxComparison, Value, "MaxComparison")) Then
             Me.MaxValueEnabled = (MaxComparison.Value <> Norrilia.Readers.eComparison.None)
             If (Me.Ready) Then
-               CType(Me.Model, SpecTargetRange).MaxComparison.SetValue(Me.MaxComparison.Value)
+               Me.Model.MaxComparison.SetValue(Me.MaxComparison.Value)
                Me.UpdateCumulativeSummary()
             End If
          End If
@@ -117,14 +117,14 @@ Public Class SpecTargetVM
             Dim lnValueInteger As Integer
             If (Me.IsInteger) Then
                If (Integer.TryParse(Me.MaxValue, lnValueInteger)) Then
-                  CType(Me.Model, SpecTargetRange).MaxValue.SetValue(lnValueInteger)
+                  Me.Model.MaxValue.SetValue(lnValueInteger)
                   Me.UpdateCumulativeSummary()
                   Me.RemoveError(Me.MaxValueErrorMessage, "MaxValue")
                Else
                   Me.AddError(Me.MaxValueErrorMessage, "MaxValue")
                End If
             ElseIf (Single.TryParse(Me.MaxValue, lnValue)) Then
-               CType(Me.Model, SpecTargetRange).MaxValue.SetValue(lnValue)
+               Me.Model.MaxValue.SetValue(lnValue)
                Me.UpdateCumulativeSummary()
                Me.RemoveError(Me.MaxValueErrorMessage, "MaxValue")
             Else
@@ -257,26 +257,26 @@ Public Class SpecTargetVM
       End If
 
 
-      If (CType(Me.Model, SpecTargetRange).MinValue.NumericInfo.HasUnits) Then
-         Me.MinValueCaption = Strings.Minimum + CType(Me.Model, SpecTargetRange).MinValue.NumericInfo.Unit.ToString(LORDATIX.Units.UnitFormat.ShortName)
+      If (Me.Model.MinValue.NumericInfo.HasUnits) Then
+         Me.MinValueCaption = Strings.Minimum + Me.Model.MinValue.NumericInfo.Unit.ToString(LORDATIX.Units.UnitFormat.ShortName)
       Else
          Me.MinValueCaption = Strings.Minimum
       End If
 
 
-      Me.MinValue = CType(Me.Model, SpecTargetRange).MinValue.ToString()
+      Me.MinValue = Me.Model.MinValue.ToString()
 
-      Me.MinComparison = (From item In Me.MinComparisons Where item.Value = CType(Me.Model, SpecTargetRange).MinComparison.GetValue()).SingleOrDefault()
+      Me.MinComparison = (From item In Me.MinComparisons Where item.Value = Me.Model.MinComparison.GetValue()).SingleOrDefault()
 
-      If (CType(Me.Model, SpecTargetRange).MaxValue.NumericInfo.HasUnits) Then
-         Me.MaxValueCaption = Strings.Maximum + CType(Me.Model, SpecTargetRange).MaxValue.NumericInfo.Unit.ToString(LORDATIX.Units.UnitFormat.ShortName)
+      If (Me.Model.MaxValue.NumericInfo.HasUnits) Then
+         Me.MaxValueCaption = Strings.Maximum + Me.Model.MaxValue.NumericInfo.Unit.ToString(LORDATIX.Units.UnitFormat.ShortName)
       Else
          Me.MaxValueCaption = Strings.Maximum
       End If
 
-      Me.MaxValue = CType(Me.Model, SpecTargetRange).MaxValue.ToString()
+      Me.MaxValue = Me.Model.MaxValue.ToString()
 
-      Me.MaxComparison = (From item In Me.MaxComparisons Where item.Value = CType(Me.Model, SpecTargetRange).MaxComparison.GetValue()).SingleOrDefault()
+      Me.MaxComparison = (From item In Me.MaxComparisons Where item.Value = Me.Model.MaxComparison.GetValue()).SingleOrDefault()
 
       Me.CumulativePercentage = Me.Model.TargetPercentage.ToString()
 
