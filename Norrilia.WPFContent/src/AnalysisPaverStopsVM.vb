@@ -116,10 +116,10 @@ Public NotInheritable Class AnalysisPaverStopsVM
         ' must stay in PaverStops order. Zoom centres on X/Y, while the marker is drawn at
         ' RowStopX/RowStopY.
         Dim oResult As Norrilia.Common.PaverStopResult = Results.PaverStops(SelectedRowIndex)
-        Dim Ls As LORDATIX.GeoFramework.ScalarResult = LORDATIX.GeoFramework.Projection.ScalarConversion(oResult.X.GetValue(), oResult.Y.GetValue(), Results.SpatialReference, MapVM.MapSRS)
-        If Ls.Result = LORDATIX.GeoFramework.eConversionResult.Success Then
+        Dim loLocation As LORDATIX.GeoFramework.ScalarResult = LORDATIX.GeoFramework.Projection.ScalarConversion(oResult.X.GetValue(), oResult.Y.GetValue(), Results.SpatialReference, MapVM.MapSRS)
+        If loLocation.Result = LORDATIX.GeoFramework.eConversionResult.Success Then
             ' Location takes latitude first, so the converted Y comes before X.
-            MapVM.Center = New Location(Ls.Y, Ls.X)
+            MapVM.Center = New Location(loLocation.Y, loLocation.X)
         End If
     End Sub
 #End Region

@@ -243,8 +243,8 @@ Public NotInheritable Class AnalysisVM
         ' when nothing is selected.
         If SelectedNavigation Is Nothing Then SelectedViewModel = Nothing : Exit Sub
 
-        Dim ao As AnalysisNavigationKey = SelectedNavigation.Tag
-        Select Case ao.NavigationLevel
+        Dim loKey As AnalysisNavigationKey = SelectedNavigation.Tag
+        Select Case loKey.NavigationLevel
             Case AnalysisNavigationLevel.Setup
                 SelectedViewModel = New AnalysisSetupVM(CurrentProject)
             Case AnalysisNavigationLevel.None
@@ -254,17 +254,17 @@ Public NotInheritable Class AnalysisVM
                 If SelectedViewModel IsNot Nothing Then SelectedViewModel.ClearData()
                 ' The top-level Filter Review node carries no machine type, so selecting it shows
                 ' no content.
-                If ao.MachineType = eMachineCategory.None Then SelectedViewModel = Nothing : Exit Sub
+                If loKey.MachineType = eMachineCategory.None Then SelectedViewModel = Nothing : Exit Sub
 
                 ' The indexer throws for an unknown category. Per-machine nodes are built only
                 ' from MachineAnalyses keys, so keys exist while the tree is current.
-                SelectedViewModel = MachineAnalyses(ao.MachineType).CreateViewModel(SelectedNavigation.Tag)
+                SelectedViewModel = MachineAnalyses(loKey.MachineType).CreateViewModel(SelectedNavigation.Tag)
 
             Case Else
                 If SelectedViewModel IsNot Nothing Then SelectedViewModel.ClearData()
-                If ao.MachineType = eMachineCategory.None Then SelectedViewModel = Nothing : Exit Sub
+                If loKey.MachineType = eMachineCategory.None Then SelectedViewModel = Nothing : Exit Sub
 
-                SelectedViewModel = MachineAnalyses(ao.MachineType).CreateViewModel(SelectedNavigation.Tag)
+                SelectedViewModel = MachineAnalyses(loKey.MachineType).CreateViewModel(SelectedNavigation.Tag)
 
         End Select
     End Sub

@@ -117,18 +117,18 @@ Public NotInheritable Class DataSearchVM
 			Return Me.mRadius
 		End Get
 		Set(aoValue As String)
-			Dim osH As String
+			Dim osRadiusMessage As String
 			Dim sValue As Single
 			Dim bInBounds As Boolean
 			If Me.Set(Of String)(Me.mRadius, aoValue) Then
 				' Only feet and meters can pass validation. Any other unit leaves bInBounds False
 				' with an empty message.
 				If Me.RadiusUnit.ID = LORDATIX.Units.eUnit.U_FOOT Then
-					osH = "Radius must be between 1 and 15 feet."
+					osRadiusMessage = "Radius must be between 1 and 15 feet."
 				ElseIf Me.RadiusUnit.ID = LORDATIX.Units.eUnit.U_METER Then
-					osH = "Radius must be between 0.3 and 5 meters."
+					osRadiusMessage = "Radius must be between 0.3 and 5 meters."
 				Else
-					osH = ""
+					osRadiusMessage = ""
 				End If
 				' TryParse uses the current culture, matching the Single.Parse in Search_Execute,
 				' so any value that validates here also parses there.
@@ -146,9 +146,9 @@ Public NotInheritable Class DataSearchVM
 				End If
 
 				If bInBounds Then
-					Me.RemoveError(osH, NameOf(Me.Radius))
+					Me.RemoveError(osRadiusMessage, NameOf(Me.Radius))
 				Else
-					Me.AddError(osH, NameOf(Me.Radius))
+					Me.AddError(osRadiusMessage, NameOf(Me.Radius))
 				End If
 			End If
 		End Set

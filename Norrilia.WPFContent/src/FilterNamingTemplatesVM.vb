@@ -72,10 +72,10 @@ Public NotInheritable Class FilterNamingTemplatesVM
     End Property
     Private Sub NewTemplate_Execute()
         Using TelemetryHelpers.Instrumentation.StartActivity($"{csName}.{NameOf(NewTemplate_Execute)}")
-            Dim NT As New TemplateVM
-            NT.Name = "New item"
-            TemplateList.Add(NT)
-            NT.IsSelected = True
+            Dim loTemplate As New TemplateVM
+            loTemplate.Name = "New item"
+            TemplateList.Add(loTemplate)
+            loTemplate.IsSelected = True
         End Using
     End Sub
 

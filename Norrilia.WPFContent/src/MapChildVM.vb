@@ -1426,18 +1426,18 @@ Public NotInheritable Class MapChildVM
     End Sub
 
     Friend Sub ApplyLegendChanges(aoLegend As CustomizeLegendVM)
-        Dim cl As DataLegend = Me.CurrentProject.MachineProjects(Me.SelectedLegendVM.MachineProjectKey).DataLegends.Items(Me.SelectedLegendVM.Key)
+        Dim loLegend As DataLegend = Me.CurrentProject.MachineProjects(Me.SelectedLegendVM.MachineProjectKey).DataLegends.Items(Me.SelectedLegendVM.Key)
 
-        cl.BackgroundColor.SetValue(System.Drawing.Color.FromArgb(LORDATIX.UI.Win.Extensions.ToARGB(aoLegend.SelectedBackground.Brush.Color)))
+        loLegend.BackgroundColor.SetValue(System.Drawing.Color.FromArgb(LORDATIX.UI.Win.Extensions.ToARGB(aoLegend.SelectedBackground.Brush.Color)))
 
         ' Levels are added between BeginUpdate and EndUpdate, so the legend is changed as one
         ' batch. SelectedLegendVM must be set.
-        cl.BeginUpdate()
+        loLegend.BeginUpdate()
         For Each item As CustomizeLegendItemVM In aoLegend.SortedLegendItems.View
-            cl.AddLevel(item.Level, ColorUtils.GetKnownColor(LORDATIX.UI.Win.Extensions.ToARGB(item.BrushInfo.Brush.Color)))
+            loLegend.AddLevel(item.Level, ColorUtils.GetKnownColor(LORDATIX.UI.Win.Extensions.ToARGB(item.BrushInfo.Brush.Color)))
         Next
-        cl.EndUpdate()
-        SelectedLegendVM.Update(cl)
+        loLegend.EndUpdate()
+        SelectedLegendVM.Update(loLegend)
         Me.DrawMapWrapper()
     End Sub
 

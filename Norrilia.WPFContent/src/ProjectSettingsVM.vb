@@ -120,14 +120,14 @@ Public NotInheritable Class ProjectSettingsVM
         End Get
         Set
             If SetProperty(mStationInterval, Value) Then
-                Dim unnecessary As Integer
+                Dim liStationInterval As Integer
                 ' The message includes the current label text, so RemoveError can only clear it if
                 ' the label hasn't changed since AddError.
                 Dim stationIntervalErrorMessage As String = StationIntervalLabelText & " must be a number greater than 0 with no decimals."
 
                 ' Only whole numbers above 0 pass: "0", "-5" and "12.5" all add the error. On
                 ' failure StationIntervalNumber keeps its last valid value.
-                If Integer.TryParse(StationInterval, unnecessary) AndAlso CInt(StationInterval) > 0 Then
+                If Integer.TryParse(StationInterval, liStationInterval) AndAlso CInt(StationInterval) > 0 Then
                     StationIntervalNumber.SetValue(CSng(StationInterval))
                     RemoveError(stationIntervalErrorMessage, NameOf(StationInterval))
                 Else

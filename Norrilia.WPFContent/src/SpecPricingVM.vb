@@ -190,20 +190,20 @@ Public NotInheritable Class SpecPricingVM
   End Sub
 
   Private Sub AddCategoryVM(ByVal aoModel As SpecPricing)
-    Dim mpC As SpecPricingCategoryVM
+    Dim loCategoryVM As SpecPricingCategoryVM
 
-    mpC = New SpecPricingCategoryVM(aoModel)
+    loCategoryVM = New SpecPricingCategoryVM(aoModel)
 
     ' These assignments go through the setters, so each value read is also passed back to the
     ' model's SetValue when it differs from the default.
-    mpC.AdjustmentIsLinear = aoModel.IsLinear.GetValue
-    mpC.AdjustmentValue = aoModel.BasePrice.GetValue
+    loCategoryVM.AdjustmentIsLinear = aoModel.IsLinear.GetValue
+    loCategoryVM.AdjustmentValue = aoModel.BasePrice.GetValue
     ' A model comparison outside the four listed ones leaves Comparison as Nothing. Copy then
     ' writes an empty cell for it.
-    mpC.Comparison = Comparisons.SingleOrDefault(Function(item) item.Value = aoModel.Comparison.GetValue)
-    mpC.Threshold = aoModel.Threshold.GetValue
+    loCategoryVM.Comparison = Comparisons.SingleOrDefault(Function(item) item.Value = aoModel.Comparison.GetValue)
+    loCategoryVM.Threshold = aoModel.Threshold.GetValue
 
-    Categories.Add(mpC)
+    Categories.Add(loCategoryVM)
   End Sub
 
   Private Sub CopyGridToClipboard(ByVal abIncludeHeaders As Boolean)
@@ -336,19 +336,19 @@ Public NotInheritable Class SpecPricingVM
               End If
 
             Case ePasteItem.Comparison
-              Dim lo = Comparison.Parse(masItems(i))
-              spvm.Comparison = Comparisons.SingleOrDefault(Function(item) item.Value = lo)
+              Dim leComparison = Comparison.Parse(masItems(i))
+              spvm.Comparison = Comparisons.SingleOrDefault(Function(item) item.Value = leComparison)
 
             Case ePasteItem.LinearAdjustment
-              Dim lbR As Boolean
-              If Boolean.TryParse(masItems(i), lbR) Then
-                spvm.AdjustmentIsLinear = lbR
+              Dim lbIsLinear As Boolean
+              If Boolean.TryParse(masItems(i), lbIsLinear) Then
+                spvm.AdjustmentIsLinear = lbIsLinear
               End If
 
             Case ePasteItem.Threshold
-              Dim lr As Single
-              If Single.TryParse(masItems(i), lr) Then
-                spvm.Threshold = lr
+              Dim lfThreshold As Single
+              If Single.TryParse(masItems(i), lfThreshold) Then
+                spvm.Threshold = lfThreshold
               End If
 
           End Select

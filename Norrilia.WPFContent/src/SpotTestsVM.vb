@@ -1053,18 +1053,18 @@ Public NotInheritable Class SpotTestsVM
         End If
         Dim loDisplaySRS As SpatialReferenceSystem = CurrentProject.DisplaySRS.PrimarySRS
         Dim loMapSRS As SpatialReferenceSystem = MapVM.MapSRS
-        Dim lf1 As Double
-        Dim lf2 As Double
+        Dim lfNorthing As Double
+        Dim lfEasting As Double
         ' Projected coordinates in a non-metre unit are converted to metres before projecting.
         ' Geographic coordinates pass through unchanged.
         If ((Not loDisplaySRS.IsGeographic) AndAlso (loDisplaySRS.Unit <> eUnit.Meter)) Then
-            UnitConversion.ConvertScalar(aoSpotTestVM.Northing, lf1, loDisplaySRS.Unit, eUnit.Meter)
-            UnitConversion.ConvertScalar(aoSpotTestVM.Easting, lf2, loDisplaySRS.Unit, eUnit.Meter)
+            UnitConversion.ConvertScalar(aoSpotTestVM.Northing, lfNorthing, loDisplaySRS.Unit, eUnit.Meter)
+            UnitConversion.ConvertScalar(aoSpotTestVM.Easting, lfEasting, loDisplaySRS.Unit, eUnit.Meter)
         Else
-            lf1 = aoSpotTestVM.Northing
-            lf2 = aoSpotTestVM.Easting
+            lfNorthing = aoSpotTestVM.Northing
+            lfEasting = aoSpotTestVM.Easting
         End If
-        Dim loLocation As ScalarResult = Projection.ScalarConversion(lf2, lf1, loDisplaySRS, loMapSRS)
+        Dim loLocation As ScalarResult = Projection.ScalarConversion(lfEasting, lfNorthing, loDisplaySRS, loMapSRS)
         If loLocation.Result = eConversionResult.Success Then
             loSpotTestMap = New SpotTestMapVM
             loSpotTestMap.Key = aoSpotTestVM.Key
