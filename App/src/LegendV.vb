@@ -90,7 +90,7 @@ Friend NotInheritable Class LegendV
         ' With no project, the title is cleared and the list is left empty.
         If aoProject Is Nothing Then
             Me.lblLegendTitle.Text = String.Empty
-            Me.SelectedMeasurement = 0
+            Me.SelectedMeasurement = Norrilia.Readers.eDataSource.None
             Me.Legends = Nothing
             Exit Sub
         End If

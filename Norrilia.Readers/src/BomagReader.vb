@@ -297,7 +297,7 @@ Public NotInheritable Class BomagReader
             ' WebMercator is the fallback. It is combined with the detected distance unit when
             ' one was found.
             If loInitialization.PrimarySRS Is Nothing Then
-                If loInitialization.DistanceUnit = 0 Then
+                If loInitialization.DistanceUnit = eUnit.None Then
                     loInitialization.PrimarySRS = KnownSpatialReferences.WebMercator
                 Else
                     loInitialization.PrimarySRS = New SpatialReferenceSystem(KnownSpatialReferences.WebMercator, loInitialization.DistanceUnit)

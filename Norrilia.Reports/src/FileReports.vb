@@ -283,8 +283,8 @@ Public NotInheritable Class FileReports
                     If loCol IsNot Nothing Then
 
                         loLegend = aoMachineProject.DataLegends.ItemByType(lnSource)
-                        ' A legend unit of 0 means the caption gets no unit suffix.
-                        If loLegend.MeasurementUnit = 0 Then
+                        ' A legend unit of None means the caption gets no unit suffix.
+                        If loLegend.MeasurementUnit = eUnit.None Then
                             loCol.Caption = Norrilia.Common.MachineProject.MeasurementToString(lnSource)
                         Else
                             loUnit = UnitConversion.Units(loLegend.MeasurementUnit)
