@@ -513,7 +513,7 @@ Public NotInheritable Class DynapacReader
       aoFile.Amplitude.SetValues(aoData.Amplitude.AsSegment(), mColumns(eColumn.Amplitude).Unit)
 
       'Initialize the units of speed because we now use enumerations which do not have relations.
-      DirectCast(aoFile.Speed, ArrayPropertyNumeric(Of Single)).NumericInfo.InitializeUnits(eUnit.MilePerHour, eUnit.MilePerHour, eUnit.KilometerPerHour)
+      aoFile.Speed.NumericInfo.InitializeUnits(eUnit.MilePerHour, eUnit.MilePerHour, eUnit.KilometerPerHour)
       aoFile.Speed.SetValues(aoData.Speed.AsSegment(), mColumns(eColumn.Speed).Unit)
 
       aoFile.CompactionMode.SetValues(aoData.CompactionMode.AsSegment)

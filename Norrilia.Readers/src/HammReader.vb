@@ -386,7 +386,7 @@ Public NotInheritable Class HammReader : Inherits DataFileReaderBase
             loDataFile.Timestamp.SetValues(loStorage.DateTime.AsSegment)
 
             ' HMVs
-            DirectCast(loDataFile.DataSourceAsSingle(eDataSource.HmvIcmv), ArrayProperty(Of Single)).SetValues(loStorage.HMV.AsSegment())
+            loDataFile.DataSourceAsSingle(eDataSource.HmvIcmv).SetValues(loStorage.HMV.AsSegment())
 
             ' Vibe Frequency
             loDataFile.Frequency.SetValues(loStorage.Frequency.AsSegment(), eUnit.Frequency)
@@ -395,22 +395,22 @@ Public NotInheritable Class HammReader : Inherits DataFileReaderBase
             loDataFile.Amplitude.SetValues(loStorage.Amplitude.AsSegment(), eUnit.Centimetre)
 
             ' Speed
-            DirectCast(loDataFile.Speed, ArrayPropertyNumeric(Of Single)).NumericInfo.InitializeUnits(
+            loDataFile.Speed.NumericInfo.InitializeUnits(
                 eUnit.MilePerHour, eUnit.MilePerHour, eUnit.KilometerPerHour)
             ' Speed values are stored as km/h. Display units are initialised above.
             loDataFile.Speed.SetValues(loStorage.Speed.AsSegment(), eUnit.KilometerPerHour)
 
             ' Roller direction
-            DirectCast(loDataFile.RollerDirection, ArrayProperty(Of Byte)).SetValues(loStorage.RollerDirection.AsSegment())
+            loDataFile.RollerDirection.SetValues(loStorage.RollerDirection.AsSegment())
 
             ' Compaction Mode
-            DirectCast(loDataFile.CompactionMode, ArrayProperty(Of Byte)).SetValues(loStorage.CompactionMode.AsSegment())
+            loDataFile.CompactionMode.SetValues(loStorage.CompactionMode.AsSegment())
 
             ' Workflow
-            DirectCast(loDataFile.DesignName, ArrayProperty(Of Integer)).SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, Me.LookupTables(eLookupTable.Workflow).Add(Strings.NoneItem)))
+            loDataFile.DesignName.SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, Me.LookupTables(eLookupTable.Workflow).Add(Strings.NoneItem)))
 
             ' Machine
-            DirectCast(loDataFile.MachineID, ArrayProperty(Of Integer)).SetValues(loStorage.MachineID.AsSegment())
+            loDataFile.MachineID.SetValues(loStorage.MachineID.AsSegment())
 
             ' Surface Temperature
             If lbIsTemperatureAvailable Then

@@ -779,7 +779,7 @@ Public NotInheritable Class LeicaReader
       .MachineCategory.SetValue(eMachineCategory.PaveCAT)
       .CoverageType.SetValue(eCoverageType.Compaction)
 
-      CType(.Speed, ArrayPropertyNumeric(Of Single)).NumericInfo.InitializeUnits(eUnit.MetersPerHour, eUnit.MetersPerHour, eUnit.Kilometer_per_hour)
+      .Speed.NumericInfo.InitializeUnits(eUnit.MetersPerHour, eUnit.MetersPerHour, eUnit.Kilometer_per_hour)
 
       ' Both edges must convert, or the whole file is reported as filtered out.
       If ProcessCoordinates(loData.LeftX, loData.LeftY, .LeftX, .LeftY, aoInitialization, aResult.File) AndAlso
@@ -797,25 +797,25 @@ Public NotInheritable Class LeicaReader
         .Timestamp.SetValues(loData.Timestamp.AsSegment)
 
         If lbICMVDetected Then
-          CType(.DataSourceAsSingle(eDataSource.LeicaIcmv), ArrayProperty(Of Single)).SetValues(loData.ICMV.AsSegment)
+          .DataSourceAsSingle(eDataSource.LeicaIcmv).SetValues(loData.ICMV.AsSegment)
 
           .Frequency.SetValues(loData.Frequency.AsSegment, loSignals(eSignal.Frequency).Unit)
           .Amplitude.SetValues(loData.Amplitude.AsSegment, loSignals(eSignal.Amplitude).Unit)
 
         End If
 
-        CType(.CompactionMode, ArrayProperty(Of Byte)).SetValues(loData.CompactionMode.AsSegment)
+        .CompactionMode.SetValues(loData.CompactionMode.AsSegment)
 
         If loSignalMap.Contains(eSignal.Direction) Then
-          CType(.RollerDirection, ArrayProperty(Of Byte)).SetValues(loData.RollerDirection.AsSegment)
+          .RollerDirection.SetValues(loData.RollerDirection.AsSegment)
         End If
 
         If loData.MachineID.Count > 0 Then
-          CType(.MachineID, ArrayProperty(Of Integer)).SetValues(loData.MachineID.AsSegment)
+          .MachineID.SetValues(loData.MachineID.AsSegment)
         End If
 
         If loData.DesignID.Count > 0 Then
-          CType(.DesignName, ArrayProperty(Of Integer)).SetValues(loData.DesignID.AsSegment)
+          .DesignName.SetValues(loData.DesignID.AsSegment)
         End If
 
         If lbHasEstimatedICMV Then

@@ -223,7 +223,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Profile
       // factor of 1.0 yields an index one past the last sensor and is caught by the next check.
       int index = (int) (locationFactorY * ((ILogfileV4) Logfile).NumberOfSensors);
       if(index >= sampleRow.Spots.Length) return null;
-      return (ISampleSpot) sampleRow.Spots[index];
+      return sampleRow.Spots[index];
     }  // public ISampleSpot GetSampleSpot(locationFactorX, locationFactorY)
 
 
