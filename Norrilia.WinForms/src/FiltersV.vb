@@ -42,7 +42,7 @@ Friend NotInheritable Partial Class FiltersV
         ' before it is hosted below.
         _ContentView = New Norrilia.WPFContent.FiltersV
 
-        hostContent.Child = CType(ContentView, UIElement)
+        hostContent.Child = ContentView
     End Sub
 
     Private ReadOnly Property ContentView As Norrilia.WPFContent.FiltersV
