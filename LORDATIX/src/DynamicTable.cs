@@ -66,8 +66,7 @@ namespace LORDATIX
 		public int KeyOf(string asValue)
 		{
 			int index = this.IndexOfValue(asValue);
-			int key = index == -1 ? index : this.Keys[index];
-			return key;
+			return index == -1 ? index : this.Keys[index];
 		}
 
 		#endregion

@@ -86,9 +86,7 @@ Friend NotInheritable Partial Class FiltersV
 
             Dim loManagerVM As Norrilia.WPFContent.FilterGroupManagerVM = New Norrilia.WPFContent.FilterGroupManagerVM(ViewModel.CurrentProject)
 
-            Dim loManagerWndc As New FilterGroupManager() With {.DataContext = loManagerVM}
-
-            Dim loManagerWindow = CType(loManagerWndc, WPFDialogWindow)
+            Dim loManagerWindow As New FilterGroupManager() With {.DataContext = loManagerVM}
 
             loManagerWindow.Show(Me.ParentForm)
 

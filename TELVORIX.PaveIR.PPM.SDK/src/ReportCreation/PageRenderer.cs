@@ -470,14 +470,12 @@ namespace TELVORIX.PaveIR.PPM.SDK.ReportCreation
 
         private double convertWidthToReal(float width)
         {
-            double result = width * _setup.PageWidth * _page.Width;
-            return result;
+            return width * _setup.PageWidth * _page.Width;
         }
 
         private float convertHeightToRelative(double height)
         {
-            float result = (float)(height / _page.Height / _setup.PageHeight);
-            return result;
+            return (float)(height / _page.Height / _setup.PageHeight);
         }
     }
 }
