@@ -76,8 +76,8 @@ Public NotInheritable Class PlnReader
         If aFileSourceManager Is Nothing Then Throw New ArgumentNullException("aFileSourceManager")
         If aFileSource Is Nothing Then Throw New ArgumentNullException("aFileSource")
 
-        Dim id As String
-        Dim LL As Integer
+        Dim lsLine As String
+        Dim llPosition As Integer
 
         ' Saved settings take precedence. The header is scanned only when none exist, and only
         ' up to "[Current Data]".
@@ -88,39 +88,39 @@ Public NotInheritable Class PlnReader
 
                 Using loReader As New StreamReader(aFileSource.OpenStream, Encoding.ASCII)
                     While Not loReader.EndOfStream
-                        id = loReader.ReadLine()
-                        If id.StartsWith("Plane Rectangular Coordinates=", StringComparison.Ordinal) Then
-                            LL = id.IndexOf("=", StringComparison.Ordinal) + 1
-                            If id.Substring(LL).StartsWith("UTM", StringComparison.Ordinal) Then
+                        lsLine = loReader.ReadLine()
+                        If lsLine.StartsWith("Plane Rectangular Coordinates=", StringComparison.Ordinal) Then
+                            llPosition = lsLine.IndexOf("=", StringComparison.Ordinal) + 1
+                            If lsLine.Substring(llPosition).StartsWith("UTM", StringComparison.Ordinal) Then
                                 ' Metres is only a default. A Length line read earlier keeps
                                 ' its unit.
                                 If foResult.DistanceUnit = eUnit.eNone Then foResult.DistanceUnit = eUnit.eMetres
                                 ' Takes the four characters ending two before "(". For "UTM
                                 ' Zone 54S (x)" this gives "54S", zone 54, northern or
                                 ' southern from the last letter.
-                                LL = id.IndexOf("(", StringComparison.Ordinal) - 5
-                                id = id.Substring(LL, 4).Trim()
-                                If id.EndsWith("N", StringComparison.OrdinalIgnoreCase) Then
-                                    foResult.PrimarySRS = KnownSpatialReferences.FromUTMZoneID(CInt(id.Substring(0, id.Length - 1)), eHemisphere.eHSNorthern)
-                                ElseIf id.EndsWith("S", StringComparison.OrdinalIgnoreCase) Then
-                                    foResult.PrimarySRS = KnownSpatialReferences.FromUTMZoneID(CInt(id.Substring(0, id.Length - 1)), eHemisphere.eHSSouthern)
+                                llPosition = lsLine.IndexOf("(", StringComparison.Ordinal) - 5
+                                lsLine = lsLine.Substring(llPosition, 4).Trim()
+                                If lsLine.EndsWith("N", StringComparison.OrdinalIgnoreCase) Then
+                                    foResult.PrimarySRS = KnownSpatialReferences.FromUTMZoneID(CInt(lsLine.Substring(0, lsLine.Length - 1)), eHemisphere.eHSNorthern)
+                                ElseIf lsLine.EndsWith("S", StringComparison.OrdinalIgnoreCase) Then
+                                    foResult.PrimarySRS = KnownSpatialReferences.FromUTMZoneID(CInt(lsLine.Substring(0, lsLine.Length - 1)), eHemisphere.eHSSouthern)
                                 End If
-                            ElseIf id.Substring(LL).StartsWith("MGA94-", StringComparison.Ordinal) Then
+                            ElseIf lsLine.Substring(llPosition).StartsWith("MGA94-", StringComparison.Ordinal) Then
                                 If foResult.DistanceUnit = eUnit.eNone Then foResult.DistanceUnit = eUnit.eMetres
-                                id = id.Substring(LL)
-                                id = id.Replace("-", " ")
-                                id = id.Replace("_", " ")
+                                lsLine = lsLine.Substring(llPosition)
+                                lsLine = lsLine.Replace("-", " ")
+                                lsLine = lsLine.Replace("_", " ")
                                 ' Dashes and underscores become spaces before the
                                 ' case-insensitive name match. SingleOrDefault gives Nothing
                                 ' when no zone matches.
-                                foResult.PrimarySRS = KnownSpatialReferences.AustraliaZones.SingleOrDefault(Function(loItem) loItem.FriendlyShortName.Equals(id, StringComparison.OrdinalIgnoreCase))
+                                foResult.PrimarySRS = KnownSpatialReferences.AustraliaZones.SingleOrDefault(Function(loItem) loItem.FriendlyShortName.Equals(lsLine, StringComparison.OrdinalIgnoreCase))
                             End If
-                        ElseIf id.StartsWith("Length", StringComparison.Ordinal) Then
+                        ElseIf lsLine.StartsWith("Length", StringComparison.Ordinal) Then
                             ' Seven characters skip "Length=". Inches are mapped to small
                             ' inches.
-                            foResult.DistanceUnit = Unit.FromString(id.Substring(7))
+                            foResult.DistanceUnit = Unit.FromString(lsLine.Substring(7))
                             If foResult.DistanceUnit = eUnit.eInches Then foResult.DistanceUnit = eUnit.eSmallInches
-                        ElseIf id.StartsWith("[Current Data]", StringComparison.Ordinal) Then
+                        ElseIf lsLine.StartsWith("[Current Data]", StringComparison.Ordinal) Then
                             Exit While
                         End If
                     End While
@@ -146,8 +146,8 @@ Public NotInheritable Class PlnReader
 
     Private Sub ReadData(aReader As StreamReader, aStreamLength As Long, aInitialization As FileInitialization, aResult As FileImportResult)
 
-        Dim id As String
-        Dim LF As Single
+        Dim lsLine As String
+        Dim lfValue As Single
         Dim foHeader As New StringBuilder
         Dim lsParts(19) As String
         Dim loStringSplitter As New StringSplitter(lsParts, ","c)
@@ -155,7 +155,7 @@ Public NotInheritable Class PlnReader
         Dim lfHeight As Single
         Dim llMachineID, llDesignID As Integer
         Dim lsMachineName As String
-        Dim ldc As DataStorage
+        Dim loStorage As DataStorage
 
         Dim lfiNumFormat As NumberFormatInfo = NumberFormatInfo.InvariantInfo
         Dim ldfi As DateTimeFormatInfo = DateTimeFormatInfo.InvariantInfo
@@ -163,7 +163,7 @@ Public NotInheritable Class PlnReader
         Dim seHeaderSection As eHeaderSection
         ' CCV is assumed unless the header names CMV.
         Dim seDataSource As eDataSource = eDataSource.CcvIcmv
-        Dim llLF As Integer
+        Dim llValueStart As Integer
 
         Try
             Dim llFieldCount As Integer
@@ -171,111 +171,111 @@ Public NotInheritable Class PlnReader
             ' The header ends only at "[Current Data]". If that line never appears, ReadLine
             ' returns Nothing, the next call throws, and the Catch block reports an exception.
             While True '1) Header
-                id = aReader.ReadLine
+                lsLine = aReader.ReadLine
                 ' IndexOf returns -1 when there is no "=", so the offset becomes 0 and
                 ' Substring returns the whole line.
-                llLF = id.IndexOf("=", StringComparison.Ordinal) + 1
-                If id.StartsWith("[Construction Area]", StringComparison.OrdinalIgnoreCase) Then
+                llValueStart = lsLine.IndexOf("=", StringComparison.Ordinal) + 1
+                If lsLine.StartsWith("[Construction Area]", StringComparison.OrdinalIgnoreCase) Then
                     seHeaderSection = eHeaderSection.ConstructionArea
-                ElseIf id.StartsWith("[Equipment Info]", StringComparison.OrdinalIgnoreCase) Then
+                ElseIf lsLine.StartsWith("[Equipment Info]", StringComparison.OrdinalIgnoreCase) Then
                     seHeaderSection = eHeaderSection.EquipmentInfo
-                ElseIf id.StartsWith("[Coordinate System Info]", StringComparison.OrdinalIgnoreCase) Then
+                ElseIf lsLine.StartsWith("[Coordinate System Info]", StringComparison.OrdinalIgnoreCase) Then
                     seHeaderSection = eHeaderSection.CoordinateSystemInfo
-                ElseIf id.StartsWith("[Unit]", StringComparison.OrdinalIgnoreCase) Then
+                ElseIf lsLine.StartsWith("[Unit]", StringComparison.OrdinalIgnoreCase) Then
                     seHeaderSection = eHeaderSection.Unit
-                ElseIf id.StartsWith("[Construction Info]", StringComparison.OrdinalIgnoreCase) Then
+                ElseIf lsLine.StartsWith("[Construction Info]", StringComparison.OrdinalIgnoreCase) Then
                     seHeaderSection = eHeaderSection.ConstructionInfo
-                ElseIf id.StartsWith("[ZAHYOUINFO]", StringComparison.OrdinalIgnoreCase) Then
+                ElseIf lsLine.StartsWith("[ZAHYOUINFO]", StringComparison.OrdinalIgnoreCase) Then
                     seHeaderSection = eHeaderSection.ZAHYOUINFO
-                ElseIf id.StartsWith("[Current Data]", StringComparison.OrdinalIgnoreCase) Then
+                ElseIf lsLine.StartsWith("[Current Data]", StringComparison.OrdinalIgnoreCase) Then
                     Exit While
                 Else
                     ' Section marker lines are not kept. Only the lines inside sections go
                     ' into the stored header text.
-                    foHeader.AppendLine(id)
+                    foHeader.AppendLine(lsLine)
                     ' Mesh size, machine model and design name are honoured only inside their
                     ' own section. The compaction value type is honoured in any section.
-                    If seHeaderSection = eHeaderSection.ZAHYOUINFO AndAlso id.StartsWith("MESHSIZE=", StringComparison.OrdinalIgnoreCase) Then
+                    If seHeaderSection = eHeaderSection.ZAHYOUINFO AndAlso lsLine.StartsWith("MESHSIZE=", StringComparison.OrdinalIgnoreCase) Then
                         Single.TryParse(
-                            id.Substring(llLF),
+                            lsLine.Substring(llValueStart),
                             NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite Or NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint Or NumberStyles.AllowThousands Or NumberStyles.AllowExponent,
                             lfiNumFormat,
                             lfHeight
                         )
-                    ElseIf seHeaderSection = eHeaderSection.EquipmentInfo AndAlso id.StartsWith("Machine Model=", StringComparison.OrdinalIgnoreCase) Then
-                        lsMachineName = id.Substring(llLF).Trim
+                    ElseIf seHeaderSection = eHeaderSection.EquipmentInfo AndAlso lsLine.StartsWith("Machine Model=", StringComparison.OrdinalIgnoreCase) Then
+                        lsMachineName = lsLine.Substring(llValueStart).Trim
                         ' A blank model name is registered as the none item, so every file
                         ' still gets a machine entry.
                         If String.IsNullOrWhiteSpace(lsMachineName) Then lsMachineName = Strings.NoneItem
                         llMachineID = LookupTables.Item(eLookupTable.Machine).Add(lsMachineName)
-                    ElseIf seHeaderSection = eHeaderSection.ConstructionArea AndAlso id.StartsWith("Name=", StringComparison.OrdinalIgnoreCase) Then
-                        llDesignID = LookupTables.Item(eLookupTable.DesignName).Add(id.Substring(llLF).Trim)
-                    ElseIf id.StartsWith("Compactor Measurement Value=", StringComparison.OrdinalIgnoreCase) Then
-                        If id.EndsWith("=CCV", StringComparison.OrdinalIgnoreCase) Then
+                    ElseIf seHeaderSection = eHeaderSection.ConstructionArea AndAlso lsLine.StartsWith("Name=", StringComparison.OrdinalIgnoreCase) Then
+                        llDesignID = LookupTables.Item(eLookupTable.DesignName).Add(lsLine.Substring(llValueStart).Trim)
+                    ElseIf lsLine.StartsWith("Compactor Measurement Value=", StringComparison.OrdinalIgnoreCase) Then
+                        If lsLine.EndsWith("=CCV", StringComparison.OrdinalIgnoreCase) Then
                             seDataSource = eDataSource.CcvIcmv
-                        ElseIf id.EndsWith("=CMV", StringComparison.OrdinalIgnoreCase) Then
+                        ElseIf lsLine.EndsWith("=CMV", StringComparison.OrdinalIgnoreCase) Then
                             seDataSource = eDataSource.TopconIcmv
                         End If
                     End If
                 End If
             End While
 
-            id = aReader.ReadLine() '2) Read data
+            lsLine = aReader.ReadLine() '2) Read data
             ' Capacity is estimated from the stream length and the first data line's length.
             ' Increment grows it later if the estimate is short.
-            ldc = New DataStorage(CountRows(aReader.BaseStream, aStreamLength, id.Length))
+            loStorage = New DataStorage(CountRows(aReader.BaseStream, aStreamLength, lsLine.Length))
 
             While True
-                llFieldCount = loStringSplitter.Split(id)
+                llFieldCount = loStringSplitter.Split(lsLine)
                 ' Rows whose fourth field ends in ".5" are dropped whole: no row is counted
                 ' and no column gets a value, so every stored column stays aligned with the
                 ' others.
                 If Not lsParts(3).EndsWith(".5", StringComparison.Ordinal) Then
-                    ldc.Increment()
-                    ldc.Easting.Add(Double.Parse(lsParts(0), lfiNumFormat))
-                    ldc.Northing.Add(Double.Parse(lsParts(1), lfiNumFormat))
-                    ldc.Frequency.Add(Single.Parse(lsParts(4), lfiNumFormat))
-                    LF = Single.Parse(lsParts(5), lfiNumFormat)
+                    loStorage.Increment()
+                    loStorage.Easting.Add(Double.Parse(lsParts(0), lfiNumFormat))
+                    loStorage.Northing.Add(Double.Parse(lsParts(1), lfiNumFormat))
+                    loStorage.Frequency.Add(Single.Parse(lsParts(4), lfiNumFormat))
+                    lfValue = Single.Parse(lsParts(5), lfiNumFormat)
                     ' A temperature of exactly 1.4 is stored as NaN and does not count as a
                     ' reading. Surface temperature is only written when at least one other
                     ' value was seen.
-                    If LF = 1.4F Then
-                        LF = Single.NaN
+                    If lfValue = 1.4F Then
+                        lfValue = Single.NaN
                     ElseIf Not lbHasTemperature Then
                         lbHasTemperature = True
                     End If
-                    ldc.Temperature.Add(LF)
-                    LF = Single.Parse(lsParts(6), lfiNumFormat)
+                    loStorage.Temperature.Add(lfValue)
+                    lfValue = Single.Parse(lsParts(6), lfiNumFormat)
                     ' A zero compaction value becomes NaN with RollerOff, so zero never
                     ' reaches the compaction statistics as a real value.
-                    If LF = 0 Then
-                        ldc.Icmv.Add(Single.NaN)
-                        ldc.CompactionMode.Add(eCompactionMode.RollerOff)
+                    If lfValue = 0 Then
+                        loStorage.Icmv.Add(Single.NaN)
+                        loStorage.CompactionMode.Add(eCompactionMode.RollerOff)
                     Else
                         lbHasCompactionValue = True
-                        ldc.Icmv.Add(LF)
-                        ldc.CompactionMode.Add(eCompactionMode.Compacting)
+                        loStorage.Icmv.Add(lfValue)
+                        loStorage.CompactionMode.Add(eCompactionMode.Compacting)
                     End If
                     ' Fourteen digits, from year down to seconds, read with the invariant
                     ' culture. Stored as ticks.
-                    ldc.DateTime.Add(DateTime.ParseExact(lsParts(7), "yyyyMMddHHmmss", ldfi).Ticks)
+                    loStorage.DateTime.Add(DateTime.ParseExact(lsParts(7), "yyyyMMddHHmmss", ldfi).Ticks)
                     ' Only "0" and "1" add a direction entry. Any other value adds nothing for
                     ' this row.
                     If String.Equals(lsParts(9), "0", StringComparison.Ordinal) Then
-                        ldc.RollerDirection.Add(eRollerDirection.ClockWise)
+                        loStorage.RollerDirection.Add(eRollerDirection.ClockWise)
                     ElseIf String.Equals(lsParts(9), "1", StringComparison.Ordinal) Then
-                        ldc.RollerDirection.Add(eRollerDirection.AntiClockWise)
+                        loStorage.RollerDirection.Add(eRollerDirection.AntiClockWise)
                     End If
                     ' Speed is added only for rows with exactly 13 fields, so the speed list
                     ' can hold fewer values than there are rows. It is written only when it
                     ' holds at least one value.
                     If llFieldCount = 13 Then
                         'Speed does not appear in all current files
-                        ldc.Speed.Add(Single.Parse(lsParts(11), lfiNumFormat))
+                        loStorage.Speed.Add(Single.Parse(lsParts(11), lfiNumFormat))
                     End If
                 End If
                 If aReader.EndOfStream Then Exit While
-                id = aReader.ReadLine
+                lsLine = aReader.ReadLine
             End While
 
             ' A mesh size that is missing, unparsable or zero falls back to 0.3 m. It is used
@@ -290,20 +290,20 @@ Public NotInheritable Class PlnReader
 
             ' A false result is reported as extents too large, and no data is written to the
             ' file.
-            If ProcessCoordinates(ldc.Easting, ldc.Northing, loFile.Easting, loFile.Northing, aInitialization, loFile) Then
+            If ProcessCoordinates(loStorage.Easting, loStorage.Northing, loFile.Easting, loFile.Northing, aInitialization, loFile) Then
 
-                loFile.Timestamp.SetValues(ldc.DateTime.AsSegment)
+                loFile.Timestamp.SetValues(loStorage.DateTime.AsSegment)
                 ' Frequency is written only when some row had a nonzero compaction value.
                 If lbHasCompactionValue Then
-                    loFile.DataSourceAsSingle(seDataSource).SetValues(ldc.Icmv.AsSegment)
-                    loFile.Frequency.SetValues(ldc.Frequency.AsSegment, eUnit.eHertz)
+                    loFile.DataSourceAsSingle(seDataSource).SetValues(loStorage.Icmv.AsSegment)
+                    loFile.Frequency.SetValues(loStorage.Frequency.AsSegment, eUnit.eHertz)
                 End If
-                loFile.CompactionMode.SetValues(ldc.CompactionMode.AsSegment)
+                loFile.CompactionMode.SetValues(loStorage.CompactionMode.AsSegment)
                 loFile.Speed.NumericInfo.InitializeUnits(eUnit.eKilometresPerHour, eUnit.eKilometresPerHour, eUnit.eMilesPerHour)
-                If ldc.Speed.Count > 0 Then
-                    loFile.Speed.SetValues(ldc.Speed.AsSegment)
+                If loStorage.Speed.Count > 0 Then
+                    loFile.Speed.SetValues(loStorage.Speed.AsSegment)
                 End If
-                loFile.RollerDirection.SetValues(ldc.RollerDirection.AsSegment)
+                loFile.RollerDirection.SetValues(loStorage.RollerDirection.AsSegment)
 
                 ' An ID of 0 means no machine line was read, so the none item is used for
                 ' every row.
@@ -312,7 +312,7 @@ Public NotInheritable Class PlnReader
                 If llDesignID = 0 Then llDesignID = LookupTables.Item(eLookupTable.DesignName).Add(Strings.NoneItem)
                 loFile.DesignName.SetValues(Repeat(Of Integer)(loFile.Timestamp.Length, llDesignID))
 
-                If lbHasTemperature Then loFile.SurfaceTemperature.SetValues(ldc.Temperature.AsSegment, eUnit.eCelsius)
+                If lbHasTemperature Then loFile.SurfaceTemperature.SetValues(loStorage.Temperature.AsSegment, eUnit.eCelsius)
                 If foHeader.Length <> 0 Then loFile.OriginalHeaders.SetValue(foHeader.ToString.Trim)
 
                 If Process(loFile) Then
