@@ -254,7 +254,7 @@ Public NotInheritable Class DifferentialReports
 		Dim locsPoints() As Double
 		' Points set to the hole value are not drawn. Each series therefore shows bars only
 		' for its own category, and every other position is left as a gap.
-		Dim did As Double = aoChart.ChartGroups.Group0.ChartData.Hole
+		Dim ldHoleValue As Double = aoChart.ChartGroups.Group0.ChartData.Hole
 		If aoSublotResults.Count > 0 Then
 			ReDim locsPoints(aoSublotResults.Count - 1)
 		Else
@@ -262,11 +262,11 @@ Public NotInheritable Class DifferentialReports
 		End If
 		' Bars sit at the centre of each equal-length segment. With a length of 10 the x
 		' values are 5, 15, 25 and so on.
-		Dim dfx As Double = 0.5
-		Dim dfl As Double = aoSublotLength.GetValue
+		Dim ldBarPosition As Double = 0.5
+		Dim ldSublotLength As Double = aoSublotLength.GetValue
 		For tnp As Integer = 0 To locsPoints.Length - 1
-			locsPoints(tnp) = dfx * dfl
-			dfx += 1
+			locsPoints(tnp) = ldBarPosition * ldSublotLength
+			ldBarPosition += 1
 		Next tnp
 
 		' Painting stays suspended until ResumePainting at the end, so the many property
@@ -294,7 +294,7 @@ Public NotInheritable Class DifferentialReports
 					If res?.Differentials?.CategoryKey.GetValue = thresh.Key Then
 						locsFData(tnp) = res.Differentials.DifferentialValue.GetValue
 					Else
-						locsFData(tnp) = did
+						locsFData(tnp) = ldHoleValue
 					End If
 				Next tnp
 				Dim series As C1.Win.C1Chart.ChartDataSeries = aoChart.ChartGroups.Group0.ChartData.SeriesList.AddNewSeries()
