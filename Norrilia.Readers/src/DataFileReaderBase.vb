@@ -936,8 +936,8 @@ Public MustInherit Class DataFileReaderBase
           aFile.RecordedHeading.SetValues(singHeadArr)
           Dim singPassHeadArr(aFile.OriginalIndex.Length - 1) As Single
           Dim iOrigIndexes() As Integer = aFile.OriginalIndex.GetValues()
-          For DO1 As Integer = 0 To iOrigIndexes.Length - 1
-            singPassHeadArr(DO1) = singHeadArr(iOrigIndexes(DO1))
+          For iPass As Integer = 0 To iOrigIndexes.Length - 1
+            singPassHeadArr(iPass) = singHeadArr(iOrigIndexes(iPass))
           Next
 
           aFile.Heading.SetValues(singPassHeadArr)
@@ -949,8 +949,8 @@ Public MustInherit Class DataFileReaderBase
         Else
           Dim singPassSpeedArr(aFile.OriginalIndex.Length - 1) As Single
           Dim iOrigIndexes() As Integer = aFile.OriginalIndex.GetValues()
-          For DO1 As Integer = 0 To iOrigIndexes.Length - 1
-            singPassSpeedArr(DO1) = speedArr(iOrigIndexes(DO1))
+          For iPass As Integer = 0 To iOrigIndexes.Length - 1
+            singPassSpeedArr(iPass) = speedArr(iOrigIndexes(iPass))
           Next
 
           aFile.Speed.SetValues(singPassSpeedArr, eUnit.MetersPerSecond)
