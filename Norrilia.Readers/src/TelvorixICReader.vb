@@ -289,7 +289,7 @@ Public NotInheritable Class TelvorixICReader
     Dim iSection As Integer
     Dim iItemCount As Integer
     Dim fValue As Single
-    Dim iInt32 As Integer
+    Dim iCompMode As Integer
     Dim iICMVType As Integer
     Dim oData As DataStorage
     Dim sMachineID As String = ""
@@ -475,15 +475,15 @@ Public NotInheritable Class TelvorixICReader
         oData.Speed.Add(fValue)
 
         ' Read comp. mode
-        iInt32 = Byte.Parse(asFields(ColumnInfos(eColumn.CompMode).Index), oNumFormat)
-        If iInt32 = 0 OrElse iInt32 = 3 Then
+        iCompMode = Byte.Parse(asFields(ColumnInfos(eColumn.CompMode).Index), oNumFormat)
+        If iCompMode = 0 OrElse iCompMode = 3 Then
           ' Expect field values to be "NaN"
           oData.CompactionMode.Add(CByte(Globals.eCompactionMode.NotWorking))
           oData.ICMV.Add(Single.NaN)
           oData.Amplitude.Add(Single.NaN)
           oData.Frequency.Add(Single.NaN)
 
-        ElseIf iInt32 = 2 Then
+        ElseIf iCompMode = 2 Then
           ' Reading transport mode, but we do not keep this information
           ' Expect field values to be "NaN"
           oData.CompactionMode.Add(CByte(Globals.eCompactionMode.TransportMode))
@@ -491,7 +491,7 @@ Public NotInheritable Class TelvorixICReader
           oData.Amplitude.Add(Single.NaN)
           oData.Frequency.Add(Single.NaN)
 
-        ElseIf iInt32 = 1 Then
+        ElseIf iCompMode = 1 Then
 
           ' Vibration on
           ' Also check bounce
