@@ -631,14 +631,14 @@ Public NotInheritable Class BomagReader
                     loDataFile.SurfaceTemperature.SetValues(loStorage.Temperature.AsSegment(), mColumns(eColumn.Temperature).Unit)
                 End If
 
-                Dim liBogus As Integer
+                Dim liNoneID As Integer
 
                 'Design Name
-                liBogus = LookupTables.Item(eLookupTable.DesignName).Add(Norrilia.Languages.Strings.NoneItem)
-                loDataFile.DesignName.SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, liBogus))
+                liNoneID = LookupTables.Item(eLookupTable.DesignName).Add(Norrilia.Languages.Strings.NoneItem)
+                loDataFile.DesignName.SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, liNoneID))
 
-                liBogus = LookupTables.Item(eLookupTable.Machine).Add(Norrilia.Languages.Strings.NoneItem)
-                loDataFile.MachineID.SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, liBogus))
+                liNoneID = LookupTables.Item(eLookupTable.Machine).Add(Norrilia.Languages.Strings.NoneItem)
+                loDataFile.MachineID.SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, liNoneID))
 
                 If Process(loDataFile) Then
 
@@ -806,14 +806,14 @@ Public NotInheritable Class BomagReader
                     loDataFile.SurfaceTemperature.SetValues(loStorage.Temperature.AsSegment(), mColumns(eColumn.Temperature).Unit)
                 End If
 
-                Dim liBogus As Integer
+                Dim liNoneID As Integer
 
                 'Design Name
-                liBogus = LookupTables.Item(eLookupTable.DesignName).Add(Norrilia.Languages.Strings.NoneItem)
-                loDataFile.DesignName.SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, liBogus))
+                liNoneID = LookupTables.Item(eLookupTable.DesignName).Add(Norrilia.Languages.Strings.NoneItem)
+                loDataFile.DesignName.SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, liNoneID))
 
-                liBogus = LookupTables.Item(eLookupTable.Machine).Add(Norrilia.Languages.Strings.NoneItem)
-                loDataFile.MachineID.SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, liBogus))
+                liNoneID = LookupTables.Item(eLookupTable.Machine).Add(Norrilia.Languages.Strings.NoneItem)
+                loDataFile.MachineID.SetValues(Arrays.Repeat(loDataFile.Timestamp.Length, liNoneID))
 
                 If Process(loDataFile) Then
 
