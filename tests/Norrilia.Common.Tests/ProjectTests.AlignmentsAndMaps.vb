@@ -36,11 +36,7 @@ Partial Public Class ProjectTests
   ''' <summary>At zoom 0 the world is the one tile (0, 0), so the temperature map of grid.csv's roller holds that tile.</summary>
   <Fact>
   Public Sub MapAtZoomZeroHoldsTheWorldTile()
-    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
-    Dim oProject = mWorkspace.Project
-    Using oManager As New FileSourceManagerDataFile({Sample("grid.csv")}, Workspace.TempPath, oProject.Servers)
-      Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, Nothing, CancellationToken.None).Single().Result)
-    End Using
+    Dim oProject = NewProjectWith("grid.csv")
     Dim oRoller = oProject.MachineProjects(eMachineCategory.Compactor)
     Dim oView = oRoller.ObtainDataView(eCoverageType.AllPasses)
     Dim oMap = oRoller.ObtainDataMap(oView, oRoller.DataLegends(eDataSource.SurfaceTemperature), 0)
