@@ -95,9 +95,10 @@ namespace Norrilia.Readers.Sitelink2Api {
             var stateGuid = Guid.NewGuid().ToString();
 
             //---NEEDED to avoid "man in the middle" attacks
-            var codeVerifier = Pkce.GenerateCodeVerifier(128);
+            var codeVerifier = Pkce.GenerateCodeVerifier(96);
             // The verifier is Base64Url-encoded, and that encoded text is what goes into both the
-            // challenge and the token exchange.
+            // challenge and the token exchange; 96 characters encode to 128, the most a verifier
+            // may have.
             codeVerifier = Base64UrlEncoder.Encode(codeVerifier);
             var codeChallenge = Base64UrlEncoder.Encode(Pkce.GenerateCodeChallenge(codeVerifier));
 
@@ -128,7 +129,7 @@ namespace Norrilia.Readers.Sitelink2Api {
         }
 
         private string GenerateAuthorizationLink(string codeChallenge, string redirect, string state) {
-            return $"authorize?client_id={ClientId}&redirect_uri={redirect}&response_type=code&state={state}&code_challenge={codeChallenge}&code_challenge_method=s256";
+            return $"authorize?client_id={ClientId}&redirect_uri={redirect}&response_type=code&state={state}&code_challenge={codeChallenge}&code_challenge_method=S256";
         }
 
         private async Task<bool> GetAccessToken(string code, string codeVerifier, CancellationToken cancelToken) {
