@@ -101,10 +101,11 @@ namespace Norrilia.Readers.Pavelink
             }
 
             // Errors stays null on success and after exceptions, so those both take the file-list
-            // constructor.
+            // constructor. The list is null after an exception or a "null" body; callers always
+            // get a collection.
             if (errors == null)
             {
-                result = new TdsListResult(resultCode, tdsDownloads);
+                result = new TdsListResult(resultCode, tdsDownloads ?? new Collection<TdsDownloadModel>());
             }
             else
             {
