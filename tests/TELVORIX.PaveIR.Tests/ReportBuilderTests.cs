@@ -1,3 +1,5 @@
+using System;
+using TELVORIX.PaveIR.PPM.SDK.Data;
 using TELVORIX.PaveIR.PPM.SDK.Report;
 using Xunit;
 
@@ -14,5 +16,15 @@ public class ReportBuilderTests
         Assert.Equal(2, segments.Count);
         Assert.Equal(new[] { 0.0, 2.0 }, segments[0].series[0].point.ConvertAll(p => p.x));
         Assert.Equal(new[] { 5.0, 7.0, 10.0 }, segments[1].series[0].point.ConvertAll(p => p.x));
+    }
+
+    [Fact]
+    public void BuiltMetaInformationHasItsStations()
+    {
+        var meta = new ProjectMetaInformationBuilder(Guid.NewGuid(), "p.paveproj")
+            .SetProjectStartRange(0, 300).SetStationData(10, 0, 100, true).Create();
+
+        Assert.Equal(new[] { 10, 11, 12, 13 }, Array.ConvertAll(meta.Stations, s => s.Number));
+        Assert.Equal(new[] { 0.0, 100.0, 200.0, 300.0 }, Array.ConvertAll(meta.Stations, s => s.Distance));
     }
 }

@@ -329,9 +329,6 @@ namespace TELVORIX.PaveIR.PPM.SDK.Data
       result.screedWidthFixedLeft = screedWidthFixedLeft;
       result.screedWidthFixedRight = screedWidthFixedRight;
       result.segmentLength = segmentLength;
-      // Called before spotDistance and the station fields are assigned, so setupStations sees zero
-      // values, returns early, and the clone keeps an empty stations array.
-      result.setupStations();
       result.spotDistance = spotDistance;
       result.startDate = startDate;
       result.startDistance = startDistance;
@@ -343,6 +340,7 @@ namespace TELVORIX.PaveIR.PPM.SDK.Data
       result.totalDistance = totalDistance;
       result.useFilter = useFilter;
       result.userComment = userComment;
+      result.setupStations();
 
       return result;
     }
