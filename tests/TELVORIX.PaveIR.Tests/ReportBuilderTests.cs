@@ -1,6 +1,11 @@
 using System;
+using System.Drawing;
+using System.IO;
+using PdfSharp.Drawing;
+using PdfSharp.Pdf;
 using TELVORIX.PaveIR.PPM.SDK.Data;
 using TELVORIX.PaveIR.PPM.SDK.Report;
+using TELVORIX.PaveIR.PPM.SDK.ReportCreation;
 using Xunit;
 
 public class ReportBuilderTests
@@ -26,5 +31,23 @@ public class ReportBuilderTests
 
         Assert.Equal(new[] { 10, 11, 12, 13 }, Array.ConvertAll(meta.Stations, s => s.Number));
         Assert.Equal(new[] { 0.0, 100.0, 200.0, 300.0 }, Array.ConvertAll(meta.Stations, s => s.Distance));
+    }
+
+    [Fact]
+    public void AddImageEmbedsTheResizedImage()
+    {
+        using (var document = new PdfDocument())
+        using (var image = new Bitmap(40, 20))
+        using (var pdf = new MemoryStream())
+        {
+            PdfPage page = document.AddPage();
+            using (XGraphics graphics = XGraphics.FromPdfPage(page))
+                new PageRenderer(page, graphics).AddImage(image, new RectangleF(0, 0, 0.5f, 0.5f), 0.5f);
+            document.Save(pdf, false);
+
+            string text = System.Text.Encoding.ASCII.GetString(pdf.ToArray());
+            Assert.Contains("/Width 20", text);
+            Assert.Contains("/Height 10", text);
+        }
     }
 }

@@ -181,16 +181,19 @@ namespace TELVORIX.PaveIR.PPM.SDK.ReportCreation
         }
         public void AddImage(Image image, RectangleF relativeLocation, float resizeFactor = 1)
         {
+            Image resizedImage = image;
             if (resizeFactor != 1)
             {
                 int width = (int)(resizeFactor * image.Width);
                 int height = (int)(resizeFactor * image.Height);
-                Image resizedImage = new Bitmap(image, new Size(width, height));
+                resizedImage = new Bitmap(image, new Size(width, height));
             }
-            // The image is always drawn at the full size of the target rectangle, whatever the
-            // resize factor.
+            // The image fills the target rectangle; the resize factor only sets the pixel size of
+            // the embedded copy, e.g. 0.5 halves its width and height.
             XRect location = convertRectangle(relativeLocation);
-            XImage _image = convertImage(image);
+            XImage _image = convertImage(resizedImage);
+            if (resizedImage != image)
+                resizedImage.Dispose();
 
             _graphics.DrawImage(_image, location);
         }
