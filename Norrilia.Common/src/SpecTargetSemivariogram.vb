@@ -206,11 +206,12 @@ Public Class SpecTargetSemivariogram
   ''' </summary>
   Friend Sub SetUnitSystem(ByVal aoUnits As UnitInformation)
     Dim loUnit As eUnit
-    ' Both StdDev start thresholds take the unit used for Accel_TotalRMS data.
-    loUnit = aoUnits.Units(Readers.eDataSource.Accel_TotalRMS)
+    ' Both StdDev start thresholds hold a temperature spread, so they take the DeltaTemperature
+    ' unit and their values are converted to it.
+    loUnit = aoUnits.Units(Readers.eDataSource.DeltaTemperature)
     'Update units.
-    StdDevModerateStart.Threshold.SetUnit(loUnit, False)
-    StdDevSevereStart.Threshold.SetUnit(loUnit, False)
+    StdDevModerateStart.Threshold.SetUnit(loUnit, True)
+    StdDevSevereStart.Threshold.SetUnit(loUnit, True)
   End Sub
 
   Public Overrides Function CreateSummary() As String
