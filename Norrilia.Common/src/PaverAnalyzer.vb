@@ -578,6 +578,7 @@ Friend NotInheritable Class PaverAnalyzer
                     ' break value.
                     liBeginIndex = laGroupData(liPtr)
                     liRowBreak = laRowIDs(liBeginIndex)
+                    lbIsStop = False
                 End If
                 liLastRow = laGroupData(liPtr)
             Next liPtr
