@@ -424,8 +424,8 @@ Public NotInheritable Class DynapacReader
         End If
 
         'Based on the ICMV, validate if there is compaction mode data. An empty ICMV value should also mean 
-        'the rest is empty and we should add an empty value for all data.
-        lsID = lasValues(mColumns(eColumn.ICMV).Index)
+        'the rest is empty and we should add an empty value for all data. A missing ICMV column counts as empty.
+        lsID = If(mColumns(eColumn.ICMV) Is Nothing, Nothing, lasValues(mColumns(eColumn.ICMV).Index))
 
         'Note: it is very important that compaction mode and ICMV are set at the same time for every single record!
         If String.IsNullOrEmpty(lsID) Then
@@ -500,8 +500,9 @@ Public NotInheritable Class DynapacReader
       aoFile.SampleWidth.SetValue(moFileHeaderInfo.GridSize, eUnit.Meter)
 
       aoFile.Timestamp.SetValues(aoData.Timestamp.AsSegment())
-      ' These must match the names accepted in ReadHeaders. Any other name writes no ICMV source.
-      Select Case moFileHeaderInfo.ICMVHeaderName
+      ' These must match the names accepted in ReadHeaders. Any other name, or a missing ICMV column,
+      ' writes no ICMV source.
+      Select Case If(mColumns(eColumn.ICMV) Is Nothing, Nothing, moFileHeaderInfo.ICMVHeaderName)
         Case "CMV"
           aoFile.DataSourceAsSingle(eDataSource.DynapacIcmv).SetValues(aoData.ICMV.AsSegment(), mColumns(eColumn.ICMV).Unit)
         Case "E-VIB1"
