@@ -259,12 +259,14 @@ Public NotInheritable Class PlnReader
                     ' Fourteen digits, from year down to seconds, read with the invariant
                     ' culture. Stored as ticks.
                     loStorage.DateTime.Add(DateTime.ParseExact(lsParts(7), "yyyyMMddHHmmss", ldfi).Ticks)
-                    ' Only "0" and "1" add a direction entry. Any other value adds nothing for
-                    ' this row.
+                    ' "0" and "1" are the two known directions. Any other value, or an empty
+                    ' field, adds Unknown, so every row gets a direction entry.
                     If String.Equals(lsParts(9), "0", StringComparison.Ordinal) Then
                         loStorage.RollerDirection.Add(eRollerDirection.ClockWise)
                     ElseIf String.Equals(lsParts(9), "1", StringComparison.Ordinal) Then
                         loStorage.RollerDirection.Add(eRollerDirection.AntiClockWise)
+                    Else
+                        loStorage.RollerDirection.Add(eRollerDirection.Unknown)
                     End If
                     ' Speed is added only for rows with exactly 13 fields, so the speed list
                     ' can hold fewer values than there are rows. It is written only when it

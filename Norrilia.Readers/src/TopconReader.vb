@@ -456,6 +456,8 @@ Public NotInheritable Class TopconReader
                     loStorage.RollerDirection.Add(eRollerDirection.Forward)
                 ElseIf loRow.Reverse = "1"c Then
                     loStorage.RollerDirection.Add(eRollerDirection.Reverse)
+                Else
+                    loStorage.RollerDirection.Add(eRollerDirection.Unknown)
                 End If
 
                 '*** Task ID 

@@ -1,9 +1,10 @@
 Imports System.IO
+Imports LORDATIX.GeoFramework
 Imports LORDATIX.Units
 Imports Norrilia.Readers
 Imports Xunit
 
-''' <summary>Dynapac files without compaction meter data.</summary>
+''' <summary>Dynapac files without compaction meter data, and direction codes other than the two known ones.</summary>
 Partial Public Class ReaderImportTests
 
     ''' <summary>Writes a copy of a sample whose lines aoChange edits.</summary>
@@ -29,6 +30,38 @@ Partial Public Class ReaderImportTests
                 End If
             End Sub)
         AssertImported(Import(sFile), eMachineCategory.Compactor, eCoverageType.AllPasses, 2, eDataSource.IcmvSpeed, eUnit.KilometerPerHour, 3.5F)
+    End Sub
+
+    ''' <summary>A row whose direction is none of the two codes gets Unknown, so the later rows keep their own directions.</summary>
+    <Theory>
+    <InlineData("roller.pln", 14, 9, "")>
+    <InlineData("roller.pln", 14, 9, "2")>
+    <InlineData("topcon.csv", 2, 4, "2")>
+    Public Sub UncodedDirectionKeepsTheDirectionsInLine(asName As String, aiRow As Integer, aiField As Integer, asValue As String)
+        Dim sFile As String = Changed(asName,
+            Sub(l)
+                For Each oChange In {New With {.Row = aiRow, .Value = asValue}, New With {.Row = aiRow + 1, .Value = "1"}}
+                    Dim asFields() As String = l(oChange.Row).Split(","c)
+                    asFields(aiField) = oChange.Value
+                    l(oChange.Row) = String.Join(",", asFields)
+                Next
+            End Sub)
+        Dim oServers As New ServerCollection()
+        Dim oServer As New TopconServer()
+        oServer.SelectedSiteJSON.SetValue("{""id"":""1"",""name"":""Site"",""uuid"":""u"",""timeZone"":""Europe/Berlin"",""link"":[]}")
+        oServer.TasksJSON.SetValue("{""tasks"":[]}")
+        oServer.LayersJSON.SetValue("{""layers"":[]}")
+        oServers.Add(oServer)
+
+        ' The Topcon file needs its site and a system for its feet coordinates; the PLN file names its own.
+        Dim oResult As FileImportResult = Import(sFile, oServers, If(asName = "topcon.csv", KnownSpatialReferences.FromUTMZoneID(32, eHemisphere.North), Nothing))
+
+        Assert.True(oResult.Result = eFileImportResult.Success, oResult.Result.ToString() & " " & oResult.Exception?.ToString())
+        Using oFile As DataFile = oResult.File
+            Dim oDirections = DirectCast(oFile.DataSource(eDataSource.RollerDirection), RollerDirectionArray)
+            Assert.Equal(New eRollerDirection() {eRollerDirection.Forward, eRollerDirection.Unknown, eRollerDirection.Reverse},
+                         Enumerable.Range(0, oDirections.Length).Select(Function(i) CType(oDirections.GetValue(i), eRollerDirection)).ToArray())
+        End Using
     End Sub
 
 End Class
