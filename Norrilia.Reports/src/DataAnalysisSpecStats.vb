@@ -317,7 +317,7 @@ Public NotInheritable Class DifferentialReports
 		aoChart.ChartArea.AxisY.Max = 100
 		aoChart.ChartArea.AxisY.Min = 0
 		If aoSublotResults.Count > 0 Then
-			aoChart.ChartArea.AxisY.Text = Norrilia.Languages.Strings.Differential & aoSublotResults(0).Differentials.DifferentialValue.NumericInfo.Unit.ToString(Units.UnitFormat.SymbolInParentheses)
+			aoChart.ChartArea.AxisY.Text = Norrilia.Languages.Strings.Differential & aoSublotResults.First(Function(item) item.Differentials IsNot Nothing).Differentials.DifferentialValue.NumericInfo.Unit.ToString(Units.UnitFormat.SymbolInParentheses)
 		Else
 			aoChart.ChartArea.AxisY.Text = Norrilia.Languages.Strings.Differential
 		End If

@@ -1185,11 +1185,11 @@ Public NotInheritable Class PDFGenerator
 #Region "Differential"
 
     ''' <summary>
-    ''' The whole section is skipped when there are no results or the first result has no
-    ''' differentials. The details table is added only when DetailsToTable reports data.
+    ''' The whole section is skipped when no result has differentials. The details table is added
+    ''' only when DetailsToTable reports data.
     ''' </summary>
     Private Sub AddDifferential(aoSublotResults As AnalysisResultsCollection, aoCategories As SpecThresholdCollection, abPricingEnabled As Boolean)
-        If aoSublotResults.Count <> 0 AndAlso aoSublotResults.First.Differentials IsNot Nothing Then
+        If aoSublotResults.Count <> 0 AndAlso aoSublotResults.Any(Function(item) item.Differentials IsNot Nothing) Then
             moPDF.MoveDown()
             moPDF.AddParagraph(Strings.Differential, eStyle.Bullet)
 
