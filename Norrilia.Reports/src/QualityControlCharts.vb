@@ -398,8 +398,9 @@ Public NotInheritable Class QualityControlCharts
 
             If Me.Results.Analyses.Any(Function(item) item.Value.ContainsDataType(eDataSource.PassCount)) Then
 
-                ' Pass count reads only the entire coverage, with no device fallback.
-                Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.PassCount, loSourceAnalysisResults)
+                If Not Me.Results.TryGetAnalysis(eCoverageType.eEntire, eDataSource.PassCount, loSourceAnalysisResults) Then
+                    Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.PassCount, loSourceAnalysisResults)
+                End If
 
                 liCount = loSourceAnalysisResults.Count
 
