@@ -154,14 +154,14 @@ Public NotInheritable Class FileReports
             Next
 
             If laValue.Count <> 0 Then
-                ' 16 * 1024 * 1024 = 16,777,216 rows at most. One blank row per index entry is added
-                ' up front so each column can be filled in its own pass by writing loRows(i)
-                ' directly.
+                ' The initial capacity is 16 * 1024 * 1024 = 16,777,216 rows at most. One blank row
+                ' per index entry is added up front so each column can be filled in its own pass by
+                ' writing loRows(i) directly.
                 loResultTable.MinimumCapacity = Math.Min(laValue.Count, 1024 * 1024 * 16) 'limit initial capacity to around 16 million entries
                 ' Suspends notifications, index maintenance and constraint checks while the
                 ' cells are written.
                 loResultTable.BeginLoadData()
-                For i As Integer = 1 To loResultTable.MinimumCapacity
+                For i As Integer = 1 To laValue.Count
                     loResultTable.Rows.Add(loResultTable.NewRow)
                 Next
                 Dim loRows As DataRowCollection = loResultTable.Rows
