@@ -116,8 +116,8 @@ Public NotInheritable Class PropertiesXmlReader
                     DirectCast(aoProperty, TGColor).SetValue(Color.FromArgb(aoNode.SelectSingleNode("Value").ValueAsInt))
                 Case eDataType.DTDateTime
                     ' The "s" pattern has no fraction or offset, so the parsed value has
-                    ' DateTimeKind.Unspecified. Values written through the XmlNode overload
-                    ' were converted to UTC first, and this parse does not convert them back.
+                    ' DateTimeKind.Unspecified. Both writer overloads write the value as held,
+                    ' so the clock time comes back as written.
                     DirectCast(aoProperty, TGDateTime).SetValue(DateTime.ParseExact(aoNode.SelectSingleNode("Value").Value, "s", InvariantDateTimeFormat))
                 Case eDataType.DTDateTimeArray
                     Dim loItemIterator As XPathNodeIterator = aoNode.Select("Array/Item")

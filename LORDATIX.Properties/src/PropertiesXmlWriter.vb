@@ -229,12 +229,9 @@ Public NotInheritable Class PropertiesXmlWriter
                     Case eDataType.DTDateTime
                         With DirectCast(loProperty, TGDateTime)
                             Dim ldtValue As DateTime
-                            ldtValue = .GetValue()  'Convert to UTC for output
-                            ' ToUniversalTime treats a Local or Unspecified value as local
-                            ' time before converting. For example, 14:00 on a machine at UTC+2
-                            ' is stored as 12:00; a value already marked Utc is left
-                            ' unchanged.
-                            ldtValue = ldtValue.ToUniversalTime
+                            ' Written as held, as in the XmlWriter overload: the "s" pattern
+                            ' carries no zone, and the reader parses the text back unchanged.
+                            ldtValue = .GetValue()
                             loPropNode.SelectSingleNode("Value").InnerText = ldtValue.ToString("s", CultureInfo.InvariantCulture)
                         End With
                     Case eDataType.DTDateTimeArray
@@ -245,10 +242,8 @@ Public NotInheritable Class PropertiesXmlWriter
                             Dim ldtValue As DateTime
                             For liIndex As Int32 = 0 To .UpperBound
                                 loPropElement = aoNode.OwnerDocument.CreateElement("Item")
-                                ldtValue = .GetValue(liIndex) 'Convert to UTC for output
-                                ' Each item is converted to UTC the same way as the single
-                                ' DateTime case before formatting.
-                                ldtValue = ldtValue.ToUniversalTime
+                                ' Each item is written as held, like the single DateTime case.
+                                ldtValue = .GetValue(liIndex)
                                 loPropElement.InnerText = ldtValue.ToString("s", CultureInfo.InvariantCulture)
                                 loArray.AppendChild(loPropElement)
                             Next liIndex
