@@ -93,7 +93,7 @@ Public NotInheritable Class McaServerVM
             ' SingleOrDefault leaves the selection as Nothing when no entry matches, and it
             ' throws when more than one entry matches.
             SelectedCoordinateSystem = CoordinateSystems.
-                SingleOrDefault(Function(item) item.Value.Matches(Model.SpatialReference, False))
+                SingleOrDefault(Function(item) item.Value IsNot Nothing AndAlso item.Value.Matches(Model.SpatialReference, False))
         End If
         DownloadFinishedCallback = aDownloadFinishedCallback
         ' Any StatusMessage sent through the default messenger overwrites Status.
