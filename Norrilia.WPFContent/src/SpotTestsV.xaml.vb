@@ -172,8 +172,7 @@ Public NotInheritable Class SpotTestsV
         If abIncludeHeaders = True Then
             Dim loColumnHeaders As New List(Of String)
 
-            ' Only visible columns get a header, while the rows below always write the same fixed
-            ' fields.
+            ' Only visible columns get a header, and the rows below leave out the same fields.
             For Each loColumn As DataGridColumn In grdItems.Columns
                 If loColumn.Visibility = Visibility.Visible Then
                     loColumnHeaders.Add(loColumn.Header.ToString)
@@ -195,11 +194,13 @@ Public NotInheritable Class SpotTestsV
                 ' Times and numbers use the current culture and the view model's number format, so
                 ' the text matches what the user sees.
                 loSb.Append(loItem.Timestamp.ToString(CultureInfo.CurrentCulture))
-                ' The pass number and its tab appear only when set; every other optional field
-                ' keeps its tab even when empty, holding its position.
-                If loItem.PassNumber IsNot Nothing Then
+                ' The pass field and its tab appear only when the Pass column is shown, as its
+                ' header does; like every other optional field it stays empty when not set.
+                If ViewModel.SelectedGroup.PassVisibility = Visibility.Visible Then
                     loSb.Append(ControlChars.Tab)
-                    loSb.Append(loItem.PassNumber.Text)
+                    If loItem.PassNumber IsNot Nothing Then
+                        loSb.Append(loItem.PassNumber.Text)
+                    End If
                 End If
                 loSb.Append(ControlChars.Tab)
                 loSb.Append(loItem.Northing.ToString(ViewModel.NumberFormat, CultureInfo.CurrentCulture))
