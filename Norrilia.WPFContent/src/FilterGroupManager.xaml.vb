@@ -160,14 +160,10 @@ Public NotInheritable Class FilterGroupManagerVM
             Return Me.mChanged
         End Get
         Set(value As Boolean)
-            ' The handlers below are detached only on the switch to True, and a later return to
-            ' False does not reattach them. From then on, only the template GroupsChanged event
-            ' and Folders_Changed still call CheckForChanges.
+            ' The library handlers stay attached, so later edits still reach CheckForChanges.
             If (value <> Me.mChanged) Then
                 Me.mChanged = value
                 If (Me.Changed = True) Then
-                    RemoveHandler Me.ProjectLibraryChanges.Changed, AddressOf Me.FilterLibrary_Changed
-                    RemoveHandler Me.ProjectLibraryChanges.Groups.CollectionChanged, AddressOf Me.Groups_CollectionChanged
                     Me.Accept.RaiseCanExecuteChanged()
                 End If
             End If
@@ -284,21 +280,16 @@ Public NotInheritable Class FilterGroupManagerVM
 
     ''' <summary>
     ''' Each call removes the handlers and then adds them, so repeated calls for the same library
-    ''' leave exactly one subscription. The handlers are attached only while nothing has changed
-    ''' yet.
+    ''' leave exactly one subscription, whether or not anything has changed yet.
     ''' </summary>
     Private Sub UpdateGroupList()
-        If (Me.Changed = False) Then
-            RemoveHandler Me.ProjectLibraryChanges.Changed, AddressOf Me.FilterLibrary_Changed
-            RemoveHandler Me.ProjectLibraryChanges.Groups.CollectionChanged, AddressOf Me.Groups_CollectionChanged
-            RemoveHandler Me.ProjectLibraryChanges.GroupFolders.CollectionChanged, AddressOf Me.Folders_Changed
-        End If
+        RemoveHandler Me.ProjectLibraryChanges.Changed, AddressOf Me.FilterLibrary_Changed
+        RemoveHandler Me.ProjectLibraryChanges.Groups.CollectionChanged, AddressOf Me.Groups_CollectionChanged
+        RemoveHandler Me.ProjectLibraryChanges.GroupFolders.CollectionChanged, AddressOf Me.Folders_Changed
         Me.GroupListVM.Library = Me.ProjectLibraryChanges
-        If (Me.Changed = False) Then
-            AddHandler Me.ProjectLibraryChanges.Changed, AddressOf Me.FilterLibrary_Changed
-            AddHandler Me.ProjectLibraryChanges.Groups.CollectionChanged, AddressOf Me.Groups_CollectionChanged
-            AddHandler Me.ProjectLibraryChanges.GroupFolders.CollectionChanged, AddressOf Me.Folders_Changed
-        End If
+        AddHandler Me.ProjectLibraryChanges.Changed, AddressOf Me.FilterLibrary_Changed
+        AddHandler Me.ProjectLibraryChanges.Groups.CollectionChanged, AddressOf Me.Groups_CollectionChanged
+        AddHandler Me.ProjectLibraryChanges.GroupFolders.CollectionChanged, AddressOf Me.Folders_Changed
     End Sub
 
     ''' <summary>
