@@ -224,7 +224,7 @@ Public NotInheritable Class DifferentialReports
 			If aAcceptance.IsEnabled.GetValue Then
 				loRow = loTable.Rows.Add()
 				loRow(eOneLotColumn.Item) = Norrilia.Languages.Strings.Category
-				loRow(eOneLotColumn.Value) = aAcceptance.ItemByKey(aoDifferential.CategoryKey.GetValue).Name.GetValue
+				loRow(eOneLotColumn.Value) = aAcceptance.ItemByKey(aoDifferential.CategoryKey.GetValue)?.Name.GetValue
 			End If
 
 			If aPricing.IsEnabled.GetValue Then

@@ -126,7 +126,7 @@ Public NotInheritable Class SublotDrs
         _StartDistance = aoSublot.StartDistance.GetValue()
         _SublotLength = aoSublot.Length.GetValue()
         _Drs = aoSublot.DifferentialValue.GetValue()
-        _DrsCategory = aoSpec.ItemByKey(aoSublot.CategoryKey.GetValue()).Name.GetValue()
+        _DrsCategory = aoSpec.ItemByKey(aoSublot.CategoryKey.GetValue())?.Name.GetValue()
         _PriceAdjustment = aoSublot.PriceAdjustment
     End Sub
 End Class

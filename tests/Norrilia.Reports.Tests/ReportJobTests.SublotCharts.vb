@@ -31,4 +31,24 @@ Partial Public Class ReportJobTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The sublot of ExcelDrsTsiOfEmptyGroup, its differential category then removed from the enabled
+    ''' acceptance thresholds: its lot table and its all-sublots DRS row are built with a blank category.
+    ''' </summary>
+    <Fact>
+    Public Sub LotTableLeavesACategoryNotInTheAcceptanceBlank()
+        Using loProject = AnalyseEmptyGroup("thermal.log", eMachineCategory.Paver, AddressOf SetUpDrsTsi)
+            Dim loPaver = loProject.MachineProjects(eMachineCategory.Paver)
+            Dim loLot = loPaver.Analyses.Values.Single().Sublots.Values.Single().Analyses.Values.Single().Single().Differentials
+            Dim loSpec As DataSpecTemperature = Nothing
+            Assert.True(loPaver.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec))
+            Assert.True(loSpec.DifferentialThresholds.Remove(loSpec.DifferentialThresholds.ItemByKey(loLot.CategoryKey.GetValue)))
+            Using loTable = DifferentialReports.LotToTable(loLot, loSpec.DifferentialThresholds, loSpec.DifferentialPricing)
+                Assert.Equal(Norrilia.Languages.Strings.Category, loTable.Rows(3)(0))
+                Assert.True(loTable.Rows(3).IsNull(1))
+            End Using
+            Assert.True(String.IsNullOrEmpty(New SublotDrs("", "", loLot, loSpec.DifferentialThresholds).DrsCategory))
+        End Using
+    End Sub
+
 End Class
