@@ -167,7 +167,7 @@ Friend NotInheritable Class AnalysisResultsSublotAllDataV
                 aViewModel.CurrentMachineProject.AnalysisSettings.Specification.TryGetValue(eDataSource.Temperature, currentSpec)
                 If results.Differentials IsNot Nothing Then
                     sb.AppendLine(Strings.DifferentialCategory & ": " &
-                                  currentSpec.DifferentialThresholds.ItemByKey(results.Differentials.CategoryKey.GetValue()).Name.GetValue())
+                                  currentSpec.DifferentialThresholds.ItemByKey(results.Differentials.CategoryKey.GetValue())?.Name.GetValue())
                 End If
                 If results.TransverseSemivariogram IsNot Nothing Then
                     sb.AppendLine(Strings.ThermalSegregationCategory & ": " &
