@@ -449,6 +449,8 @@ Public NotInheritable Class DynapacReader
             Else
               loData.Amplitude.Add(Single.Parse(lsID, loNFI))
             End If
+          Else
+            loData.Amplitude.Add(Single.NaN)
           End If
           If Not mColumns(eColumn.Frequency) Is Nothing Then
             lsID = lasValues(mColumns(eColumn.Frequency).Index)
@@ -457,6 +459,8 @@ Public NotInheritable Class DynapacReader
             Else
               loData.Frequency.Add(Single.Parse(lsID, loNFI))
             End If
+          Else
+            loData.Frequency.Add(Single.NaN)
           End If
         End If
 
@@ -510,8 +514,9 @@ Public NotInheritable Class DynapacReader
         Case "E-VIB2"
           aoFile.DataSourceAsSingle(eDataSource.DynapacEvib2Icmv).SetValues(aoData.ICMV.AsSegment(), mColumns(eColumn.ICMV).Unit)
       End Select
-      aoFile.Frequency.SetValues(aoData.Frequency.AsSegment(), mColumns(eColumn.Frequency).Unit)
-      aoFile.Amplitude.SetValues(aoData.Amplitude.AsSegment(), mColumns(eColumn.Amplitude).Unit)
+      ' A missing amplitude or frequency column writes no source.
+      If Not mColumns(eColumn.Frequency) Is Nothing Then aoFile.Frequency.SetValues(aoData.Frequency.AsSegment(), mColumns(eColumn.Frequency).Unit)
+      If Not mColumns(eColumn.Amplitude) Is Nothing Then aoFile.Amplitude.SetValues(aoData.Amplitude.AsSegment(), mColumns(eColumn.Amplitude).Unit)
 
       'Initialize the units of speed because we now use enumerations which do not have relations.
       aoFile.Speed.NumericInfo.InitializeUnits(eUnit.MilePerHour, eUnit.MilePerHour, eUnit.KilometerPerHour)

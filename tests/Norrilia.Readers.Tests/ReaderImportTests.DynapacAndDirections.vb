@@ -32,6 +32,18 @@ Partial Public Class ReaderImportTests
         AssertImported(Import(sFile), eMachineCategory.Compactor, eCoverageType.AllPasses, 2, eDataSource.IcmvSpeed, eUnit.KilometerPerHour, 3.5F)
     End Sub
 
+    ''' <summary>A roller with compaction meter values but no amplitude or frequency column.</summary>
+    <Fact>
+    Public Sub DynapacFileWithoutAmplitudeAndFrequencyColumnsImports()
+        Dim sFile As String = Changed("passes.txt",
+            Sub(l)
+                For I As Integer = 0 To l.Count - 1
+                    l(I) = l(I).Replace(",Amplitude,Frequency", String.Empty).Replace(",0.8,30", String.Empty)
+                Next
+            End Sub)
+        AssertImported(Import(sFile), eMachineCategory.Compactor, eCoverageType.AllPasses, 2, eDataSource.DynapacIcmv, eUnit.None, 42.0F)
+    End Sub
+
     ''' <summary>A row whose direction is none of the two codes gets Unknown, so the later rows keep their own directions.</summary>
     <Theory>
     <InlineData("roller.pln", 14, 9, "")>
