@@ -7,8 +7,9 @@ Imports System.Text
 Imports Norrilia.Readers
 
 ''' <summary>
-''' Rescales one data channel with a linear function and clamps the result to 0–100. All settings
-''' live in the property collection under the eProperty IDs and are saved as a "Filter" element.
+''' Rescales one data channel with the selected linear or exponential function and clamps the
+''' result to 0–100. All settings live in the property collection under the eProperty IDs and are
+''' saved as a "Filter" element.
 ''' </summary>
 Public NotInheritable Class FunctionFilter
     Inherits LORDATIX.ObservableObject
@@ -189,7 +190,11 @@ Public NotInheritable Class FunctionFilter
         loResult = aoView.GetDataSingle(Me.Variable.ToDataSource()).Item1
 
         ' Changes the array returned by GetDataSingle in place.
-        Me.ApplyLinear(loResult, aoMatchedIndexes.AsSegment())
+        If Me.SelectedFunctionType.GetValue() = FunctionType.Exponential Then
+            Me.ApplyExponential(loResult, aoMatchedIndexes.AsSegment())
+        Else
+            Me.ApplyLinear(loResult, aoMatchedIndexes.AsSegment())
+        End If
 
         Return loResult
     End Function
@@ -204,6 +209,25 @@ Public NotInheritable Class FunctionFilter
 
         For Each lsIndex As Integer In aoIndexes
             afData(lsIndex) = lfSlope * afData(lsIndex) + lfYOffset
+
+            If afData(lsIndex) < 0 Then
+                afData(lsIndex) = 0
+            ElseIf afData(lsIndex) > 100 Then
+                afData(lsIndex) = 100
+            End If
+        Next lsIndex
+    End Sub
+
+    ''' <summary>
+    ''' y = A·e^(B·x), clamped to 0–100 like ApplyLinear. With A = 2 and B = 0.1: 10 gives 5.44,
+    ''' and 50 gives 296.8, clamped to 100.
+    ''' </summary>
+    Private Sub ApplyExponential(afData As Single(), aoIndexes As ArraySegment(Of Integer))
+        Dim lfA As Single = Me.ExponentialA.GetValue()
+        Dim lfB As Single = Me.ExponentialB.GetValue()
+
+        For Each lsIndex As Integer In aoIndexes
+            afData(lsIndex) = CSng(lfA * Math.Exp(lfB * afData(lsIndex)))
 
             If afData(lsIndex) < 0 Then
                 afData(lsIndex) = 0

@@ -37,6 +37,25 @@ Partial Public Class ProjectTests
   End Sub
 
   ''' <summary>
+  ''' A calibration set to Exponential (as a filter library may hold it), A = 2 and B = 0.05, on
+  ''' grid.csv's CCV 20, 30, 40 and 50 gives 2 * e^(0.05 * CCV): 5.44, 8.96, 14.78 and 24.36.
+  ''' </summary>
+  <Fact>
+  Public Sub ExponentialCalibrationGivesTheExponentialOfItsChannel()
+    Dim oProject = NewProjectWith("grid.csv")
+    Dim oView = oProject.MachineProjects(eMachineCategory.Compactor).ObtainDataView(eCoverageType.AllPasses)
+    Dim oCalibration As New FunctionFilter()
+    oCalibration.Variable.SetValue(eFilterVariable.IcmvCCV)
+    oCalibration.SelectedFunctionType.SetValue(FunctionType.Exponential)
+    oCalibration.ExponentialA.SetValue(2.0F)
+    oCalibration.ExponentialB.SetValue(0.05F)
+    ' Calculate is Friend; MachineDataView calls it for the air voids of a dielectric profiler.
+    Dim aResult = DirectCast(GetType(FunctionFilter).GetMethod("Calculate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+      Invoke(oCalibration, {oView, New LORDATIX.Collections.FixedList(Of Integer)({0, 1, 2, 3}, True)}), Single())
+    Assert.Equal({5.44F, 8.96F, 14.78F, 24.36F}, aResult.Select(Function(f) CSng(Math.Round(f, 2))))
+  End Sub
+
+  ''' <summary>
   ''' The AASHTO page's first "Add daily filter" in a project with paver data (thermal.log): the
   ''' data-lot group is added, and the paver's copy of its data filter holds the 180 F limit.
   ''' </summary>
