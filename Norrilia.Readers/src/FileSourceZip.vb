@@ -201,9 +201,9 @@ Public NotInheritable Class FileSourceZip : Inherits FileSource
             End If
 
         Catch ex As Exception
-            ' Exception raised, delete corrupted temp file and temp directory.
+            ' Exception raised, delete corrupted temp file.
             Utility.DeleteFile(Me.TempFile)
-            Me.TempPath = String.Empty
+            Me.TempFile = String.Empty
         End Try
 
         ' Reached after a size mismatch or an exception.
@@ -391,9 +391,9 @@ Public NotInheritable Class FileSourceZipEntry : Inherits FileSource
             End If
 
         Catch ex As Exception
-            ' Exception raised, delete corrupted temp file and temp directory.
+            ' Exception raised, delete corrupted temp file.
             Utility.DeleteFile(Me.TempFile)
-            Me.TempPath = String.Empty
+            Me.TempFile = String.Empty
         End Try
 
         Return False

@@ -161,6 +161,19 @@ Public Class ReaderImportTests
         Assert.Null(oResult.File)
     End Sub
 
+    ''' <summary>A failed extraction keeps the temp folder: the next entry is still extracted into it.</summary>
+    <Fact>
+    Public Sub ZipExtractsIntoTheTempFolderAfterAFailedExtraction()
+        Dim sFile As String = Path.Combine(mTemp, "two.zip")
+        Zip(sFile, Nothing, New KeyValuePair(Of String, Byte())("a.csv", {65}), New KeyValuePair(Of String, Byte())("b.csv", {66}))
+        Using oZip As New FileSourceZip(sFile, mTemp)
+            Assert.False(oZip.RetrieveFile("missing.csv"))
+            Assert.True(oZip.RetrieveFile("b.csv"))
+            Assert.Equal(mTemp, Path.GetDirectoryName(oZip.WorkingFile))
+            Assert.Equal({66}, File.ReadAllBytes(oZip.WorkingFile))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ImportsTaggedDataFileWrittenByTaggedDataStorage()
         Dim sFile As String = Path.Combine(mTemp, "track.tds")
