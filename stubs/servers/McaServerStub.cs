@@ -69,7 +69,7 @@ namespace Norrilia.TestServers
                     var session = Directory.GetDirectories(Folder).Select(p => Path.Combine(p, query["machine"] ?? "", query["sessionId"] + ".tds"))
                         .FirstOrDefault(f => LocalPath(f.Substring(Folder.Length)) != null && File.Exists(f));
                     if (session == null) Reply(response, 404, "text/plain", "Session not found.");
-                    else Reply(response, 200, "application/zip", Zip(new[] { session }));
+                    else Download(response, "application/zip", Zip(new[] { session }));
                     return;
                 default:
                     Reply(response, 404, "text/plain", "");

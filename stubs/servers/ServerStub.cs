@@ -93,6 +93,24 @@ namespace Norrilia.TestServers
             Reply(response, status, contentType, Encoding.UTF8.GetBytes(body), reason);
         }
 
+        /// <summary>When set, each download breaks off midway: the connection drops after half the file.</summary>
+        public bool BreakDownloads { get; set; }
+
+        /// <summary>Sends a file to download, or only its first half while BreakDownloads is set.</summary>
+        protected void Download(HttpListenerResponse response, string contentType, byte[] body)
+        {
+            if (!BreakDownloads)
+            {
+                Reply(response, 200, contentType, body);
+                return;
+            }
+            response.ContentType = contentType;
+            response.ContentLength64 = body.Length;
+            response.OutputStream.Write(body, 0, body.Length / 2);
+            response.OutputStream.Flush();
+            response.Abort();
+        }
+
         protected static void Json(HttpListenerResponse response, object value, int status = 200)
         {
             Reply(response, status, "application/json", JsonConvert.SerializeObject(value));

@@ -109,7 +109,7 @@ namespace Norrilia.TestServers
                     Reply(response, 200, "text/plain", text.ToString());
                     return;
                 case "files":
-                    if (File.Exists(local)) Reply(response, 200, "application/octet-stream", File.ReadAllBytes(local));
+                    if (File.Exists(local)) Download(response, "application/octet-stream", File.ReadAllBytes(local));
                     else Json(response, new { success = false, reason = "File not found." }, 404);
                     return;
                 default:

@@ -155,15 +155,22 @@ Public Class DownloadTests
                 oManager.Password = Secure("secret")
                 Assert.True(oManager.RetrieveFolders(CancellationToken.None).Result, oManager.ErrorMessage)
                 oManager.SelectSources(oManager.Files)
-                AssertRefusedDownloadLeavesNoFile(oManager, sFile)
+                AssertFailedDownloadsLeaveNoFile(oServer, oManager, sFile)
             End Using
         End Using
     End Sub
 
-    ''' <summary>The file goes from the server between listing and download: the download fails and leaves no file.</summary>
-    Private Shared Sub AssertRefusedDownloadLeavesNoFile(aoManager As NorriliaFileSourceManager, asServedFile As String)
-        File.Delete(asServedFile)
+    ''' <summary>
+    ''' The connection drops halfway through the download, then the file goes from the server between
+    ''' listing and download: each download fails and leaves no file.
+    ''' </summary>
+    Private Shared Sub AssertFailedDownloadsLeaveNoFile(aoServer As ServerStub, aoManager As NorriliaFileSourceManager, asServedFile As String)
         Dim oSource As FileSource = aoManager.FileSources.Single()
+        aoServer.BreakDownloads = True
+        Assert.Equal(eFileSourceResult.Failed, aoManager.RetrieveData(oSource, True, CancellationToken.None).Result)
+        Assert.False(File.Exists(oSource.WorkingFile))
+        aoServer.BreakDownloads = False
+        File.Delete(asServedFile)
         Assert.Equal(eFileSourceResult.Failed, aoManager.RetrieveData(oSource, True, CancellationToken.None).Result)
         Assert.False(File.Exists(oSource.WorkingFile))
     End Sub
@@ -207,7 +214,7 @@ Public Class DownloadTests
                 Assert.True(oManager.RetrieveProjects(CancellationToken.None).Result, oManager.ErrorMessage)
                 Assert.True(oManager.RetrieveSessions(CancellationToken.None).Result, oManager.ErrorMessage)
                 oManager.AddFiles(oManager.Sessions.Select(Function(s) s.ID))
-                AssertRefusedDownloadLeavesNoFile(oManager, sFile)
+                AssertFailedDownloadsLeaveNoFile(oServer, oManager, sFile)
             End Using
         End Using
     End Sub
