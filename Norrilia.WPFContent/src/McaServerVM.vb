@@ -90,11 +90,13 @@ Public NotInheritable Class McaServerVM
         If Model.SpatialReference Is Nothing Then
             SelectedCoordinateSystem = CoordinateSystems.First()
         Else
-            ' SingleOrDefault leaves the selection as Nothing when no entry matches, and it
-            ' throws when more than one entry matches.
+            ' SingleOrDefault gives Nothing when no entry matches, and it throws when more than
+            ' one entry matches.
             SelectedCoordinateSystem = CoordinateSystems.
                 SingleOrDefault(Function(item) item.Value IsNot Nothing AndAlso item.Value.Matches(Model.SpatialReference, False))
         End If
+        ' With no match, the first entry ("Automatically detect") is selected.
+        If SelectedCoordinateSystem Is Nothing Then SelectedCoordinateSystem = CoordinateSystems.First()
         DownloadFinishedCallback = aDownloadFinishedCallback
         ' Any StatusMessage sent through the default messenger overwrites Status.
         Messenger.Default.Register(Of StatusMessage)(Me, AddressOf ReceiveMessage)
