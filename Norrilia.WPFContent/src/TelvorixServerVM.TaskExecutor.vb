@@ -65,6 +65,7 @@ Public Class TelvorixServerVM
 		Dim liSettingsRead As Integer
 
 		Dim lbFoundServer As Boolean
+		mTelvorixServer = aoServer
 		Dim myRunspace As New Runspace
 
 		' At most three logon attempts, stopping at the first success. If all three fail, the
