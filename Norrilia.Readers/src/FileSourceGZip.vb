@@ -99,6 +99,8 @@ Public NotInheritable Class FileSourceGZip
 
   Public Overrides Function RetrieveFile(ByVal aiIndex As Integer) As Boolean
     'Ensure the file is uncompressed locally.
+    ' An index that names no file yields False and leaves an earlier extraction in place.
+    If aiIndex < 0 OrElse aiIndex >= Paths.Count Then Return False
     Try
       ' The file name is the ID plus the extension of the stored name, for example ".rtl" for
       ' "site.rtl".

@@ -174,8 +174,9 @@ Public NotInheritable Class FileSourceZip : Inherits FileSource
     ''' </summary>
     ''' <returns>True if file was successfully extracted, false otherwise.</returns>
     Public Overrides Function RetrieveFile(aiIndex As Integer) As Boolean
-        ' Exceptions, including an out-of-range aiIndex on Paths, end up in the Catch and
-        ' yield False.
+        ' An index that names no entry yields False and leaves an earlier extraction in place.
+        ' Exceptions while extracting end up in the Catch and yield False.
+        If aiIndex < 0 OrElse aiIndex >= Me.Paths.Count Then Return False
         Try
             ' Set the temp file path of the zip file contained in the temp directory.
             Me.TempFile = Path.Combine(Me.TempPath, Me.ID & Path.GetExtension(Me.Paths(aiIndex)))
@@ -216,8 +217,8 @@ Public NotInheritable Class FileSourceZip : Inherits FileSource
     ''' </summary>
     ''' <returns>True if file was successfully extracted, false otherwise.</returns>
     Public Overrides Function RetrieveFile(asPath As String) As Boolean
-        ' A case-insensitive match, unlike OpenStream(String). An unknown path gives -1, and
-        ' RetrieveFile(-1) fails on Paths(-1) inside its Try and returns False.
+        ' A case-insensitive match, unlike OpenStream(String). An unknown path gives -1, for
+        ' which RetrieveFile returns False.
         Return Me.RetrieveFile(Me.ZipFile.FindEntry(asPath, True))
     End Function
 

@@ -174,6 +174,24 @@ Public Class ReaderImportTests
         End Using
     End Sub
 
+    ''' <summary>A later call naming no entry leaves the file an earlier call extracted.</summary>
+    <Fact>
+    Public Sub ExtractedFileStaysAfterARetrieveOfNoEntry()
+        Dim sFile As String = Path.Combine(mTemp, "one.zip")
+        Zip(sFile, Nothing, New KeyValuePair(Of String, Byte())("a.csv", {65}))
+        Using oGz As New GZipOutputStream(File.Create(sFile & ".gz")), oIn = File.OpenRead(sFile)
+            oIn.CopyTo(oGz)
+        End Using
+        Using oZip As New FileSourceZip(sFile, mTemp), oGZip As New FileSourceGZip(sFile & ".gz", mTemp)
+            Assert.True(oZip.RetrieveFile("a.csv"))
+            Assert.False(oZip.RetrieveFile("missing.csv"))
+            Assert.Equal({65}, File.ReadAllBytes(oZip.WorkingFile))
+            Assert.True(oGZip.RetrieveFile())
+            Assert.False(oGZip.RetrieveFile(1))
+            Assert.Equal(File.ReadAllBytes(sFile), File.ReadAllBytes(oGZip.WorkingFile))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ImportsTaggedDataFileWrittenByTaggedDataStorage()
         Dim sFile As String = Path.Combine(mTemp, "track.tds")
