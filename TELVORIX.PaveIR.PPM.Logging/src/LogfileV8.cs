@@ -131,8 +131,8 @@ namespace TELVORIX.PaveIR.PPM.Logging {
         public string toJson() {
             StringBuilder str = new StringBuilder();
             str.AppendLine("{");
-            str.AppendLine("\"isMetric\":" + this._IsMetric.ToString() + ",");
-            str.AppendLine("\"useDistanceCorrection\":" + _UseDistanceCorrection.ToString() + ",");
+            str.AppendLine("\"isMetric\":" + this._IsMetric.ToString().ToLowerInvariant() + ",");
+            str.AppendLine("\"useDistanceCorrection\":" + _UseDistanceCorrection.ToString().ToLowerInvariant() + ",");
             str.AppendLine("\"comment\":\"" + this.Comment + "\",");
             str.AppendLine("\"creationDate\":" + this.CreationDate + ",");
             str.AppendLine("\"crewId\":\"" + CrewID + "\",");
@@ -168,7 +168,7 @@ namespace TELVORIX.PaveIR.PPM.Logging {
             str.AppendLine("\"sampleRate\":" + this.SampleRate + ",");
             str.AppendLine("\"segmentLength\":" + this.SegmentLength + ",");
             str.AppendLine("\"sensorDistance\":" + this.SensorDistance + ",");
-            str.AppendLine("\"shouldIgnore\":" + this.ShouldIgnoreSensors.ToString() + ",");
+            str.AppendLine("\"shouldIgnore\":" + this.ShouldIgnoreSensors.ToString().ToLowerInvariant() + ",");
             // getJsonIRSpots throws on a null list, so both spot lists must be set before export.
             str.AppendLine("\"singleIRSpots\":[" + getJsonIRSpots(this.SingleIRSpots) + "],");
             str.AppendLine("\"singleIRSpotsOriginal\":[" + getJsonIRSpots(this.SingleIRSpots_Original) + "],");
@@ -176,11 +176,11 @@ namespace TELVORIX.PaveIR.PPM.Logging {
             str.AppendLine("\"startStation\":" + this.StartStation + ",");
             str.AppendLine("\"startTime\":" + this.StartTime + ",");
             str.AppendLine("\"stationDistance\":" + StationDistance + ",");
-            str.AppendLine("\"stationsAscending\":" + StationsAscending.ToString() + ",");
+            str.AppendLine("\"stationsAscending\":" + StationsAscending.ToString().ToLowerInvariant() + ",");
             str.AppendLine("\"timeZoneBias\":" + this.TimeZoneBias + ",");
             str.AppendLine("\"timeZoneId\":\"" + this.TimeZoneID + "\",");
             str.AppendLine("\"uniqueId\":\"" + this.UniqueID.ToString() + "\",");
-            str.AppendLine("\"minds\":" + this.UseMINDSUpload.ToString() + ",");
+            str.AppendLine("\"minds\":" + this.UseMINDSUpload.ToString().ToLowerInvariant() + ",");
             str.AppendLine("\"version\":" + Version.ToString());
             str.AppendLine("}");
             return str.ToString();

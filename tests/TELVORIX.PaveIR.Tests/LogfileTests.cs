@@ -142,6 +142,29 @@ public class LogfileTests
     }
 
     [Fact]
+    public void JsonExportWritesBooleansAsJsonLiterals()
+    {
+        var log = new LogfileV8 { StationsAscending = true };
+        var row = new SampleRow(1);
+        row.CreateSampleSpots(new[] { 150f, 149f });
+        row.SetGPS(11.5, 48.1);
+        row.GPSPosition = new SerTypes.GPSPositionWithQuality { SatelliteCount = 8, SignalQuality = 10 };
+        log.Data = new List<ISampleRow> { row };
+        string path = Write(log, TempFile(".paveproj"));
+        try
+        {
+            string json = log.toJson();
+            Assert.Contains("\"isMetric\":true,", json);
+            Assert.Contains("\"useDistanceCorrection\":false,", json);
+            Assert.Contains("\"stationsAscending\":true,", json);
+        }
+        finally
+        {
+            File.Delete(path);
+        }
+    }
+
+    [Fact]
     public void ConvertedTextLogIsRead()
     {
         ILogfile file = LogfileFactory.CreateLogfile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "converted-v5.log"));
