@@ -190,7 +190,7 @@ Public NotInheritable Class FinalCoverageView
         Next
 
         'The allPassMatches was modified in the loops.
-        Call CreateFinalCoverage(allPassMatches.AsSegment)
+        Call CreateFinalCoverage(allPassMatches.AsSegment, True)
 
     End Sub
 
@@ -199,7 +199,7 @@ Public NotInheritable Class FinalCoverageView
     ''' </summary>
     ''' <param name="aoMatches">The index of the successful matches in the base view.</param>
     ''' <returns></returns>
-    Private Function CreateFinalCoverage(aoMatches As ArraySegment(Of Integer)) As Boolean
+    Private Function CreateFinalCoverage(aoMatches As ArraySegment(Of Integer), Optional abRebuild As Boolean = False) As Boolean
         Try
             'Historically, the PassCount array was always a one pass value
             'and it was set to the pass count in MachineDataView.CreateMapCoverage
@@ -285,18 +285,20 @@ Public NotInheritable Class FinalCoverageView
             Next
             Calculations(eDataSource.SwathSpacing) = New TGSingleArray()
 
-            ' Last: they are write-once, so when Process makes the coverage again they throw here, after
-            ' the layers above are replaced, and the Catch returns False.
+            ' They are write-once, so when Process makes the coverage again (abRebuild) they keep
+            ' the values the constructor set from the same base view.
             'The Earliest and Latest index will be set to the first and last of the coverage,
             'respectively.
             'These are necessary to display the data in the view.
-            EarliestIndex.SetValue(BaseView.EarliestIndex.GetValue())
-            ' Earliest and latest come from the base view, not from the kept records.
-            LatestIndex.SetValue(BaseView.LatestIndex.GetValue())
+            If Not abRebuild Then
+                EarliestIndex.SetValue(BaseView.EarliestIndex.GetValue())
+                ' Earliest and latest come from the base view, not from the kept records.
+                LatestIndex.SetValue(BaseView.LatestIndex.GetValue())
+            End If
 
         Catch ex As Exception
-            ' Any exception returns False, and the layers set before it stay set.
-            Return False
+            ' Any exception is passed on, as MachineDataView does, so no half-built view is used.
+            Throw
         End Try
         Return True
     End Function
