@@ -975,8 +975,8 @@ Friend NotInheritable Class PaverAnalyzer
         If aoMatches.Count = 0 Then
             lfReturnVal = 0.0F
         ElseIf aoMatches.Count = 1 Then
-            ' A single match returns aSampleLength unconverted.
-            lfReturnVal = aSampleLength
+            ' A single match is one sample length, converted from meters like the steps below.
+            UnitConversion.ConvertScalar(aSampleLength, lfReturnVal, eUnit.Distance_m, aoDistances.Item2)
         Else
             Dim laOrderedDistance() As Single
             Dim lfSampleLength As Single

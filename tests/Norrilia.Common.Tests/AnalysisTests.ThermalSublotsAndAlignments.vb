@@ -80,6 +80,43 @@ Partial Public Class AnalysisTests
     End With
   End Sub
 
+  ''' <summary>
+  ''' thermal.log cut to its first two rows and one sensor, and an operation filter whose area
+  ''' holds only the first row's point: that one point's coverage is one 1 m sample long, although
+  ''' a new project shows the distance column in feet.
+  ''' </summary>
+  <Fact>
+  Public Sub OnePointCoverageIsOneSampleLong()
+    Assert.Equal(OpenProjectResult.Success, mWorkspace.CreateProject())
+    Dim oProject = mWorkspace.Project
+    Dim sFile = Path.Combine(Workspace.TempPath, "one.log")
+    File.WriteAllLines(sFile, File.ReadAllLines(Sample("thermal.log")).Take(10).Select(Function(s) s.Replace("NumberOfSensors;3", "NumberOfSensors;1").Replace(";150.5;151;", ";").Replace(";Scanner[2];Scanner[3];", ";")))
+    Using oManager As New FileSourceManagerDataFile({sFile}, Workspace.TempPath, oProject.Servers)
+      Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, Nothing, CancellationToken.None).Single().Result)
+    End Using
+    Dim oFilter As New OperationFilter
+    ProjectFactory.InitializeFilter(oFilter, oProject)
+    oFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True)
+    Dim oFilters As New FilterLibraryCollection(oProject.FilterLibrary)
+    For Each oMachine In oProject.MachineProjects
+      oFilters.Add(oMachine.Category, oMachine.FilterLibrary)
+    Next
+    oFilters.AddFilter(oFilter, oProject.MachineProjects)
+    oProject.SelectedFilterGroup.OperationFilterKeys.Append(oFilter.Key)
+    Dim oArea = oFilter.LocationFilters.Inclusion()
+    oArea.Source.SetValue(eLocationFilterSource.Custom)
+    For Each aCorner In {({-1, -1}), ({1, -1}), ({1, 1}), ({-1, 1})}
+      oArea.AddLocation(11.5 + aCorner(0) * 0.00001, 48.1 + aCorner(1) * 0.000005, KnownSpatialReferences.GRS80)
+    Next
+    oProject.ProjectAnalysisSettings.UseCurrentSelections.SetValue(True)
+    oProject.ProjectAnalysisSettings.SelectedMachines.SetValues({CInt(eMachineCategory.Paver)})
+
+    Assert.Equal(eAnalysisStatus.Success, New ProjectAnalyzer().Analyze(oProject, CancellationToken.None).Status)
+
+    Dim oResults = Assert.Single(oProject.MachineProjects(eMachineCategory.Paver).Analyses.Values).OverallResults
+    Assert.Equal(1.0F, oResults.Single(Function(r) r.Coverage.Count > 0).Coverage(oFilter.Key).Length.GetValue(eUnit.Meter), 3)
+  End Sub
+
   ''' <summary>road.xml: one line from (500000, 5400000) 100 m north, stations from 0. Station 40 lies at (500000, 5400040).</summary>
   <Fact>
   Public Sub AlignmentStationGivesCoordinates()
