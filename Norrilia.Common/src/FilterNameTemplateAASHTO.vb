@@ -868,7 +868,9 @@ Public NotInheritable Class FilterNameTemplateAASHTO
         .OffsetUseStationing.SetValue(True)
       End With
 
-      ' A time filter for the selected date is added on every call.
+      ' The time filter is replaced by one for the selected date, so a renamed group no longer
+      ' selects its old date.
+      loMachineFilter.TimeFilters.Clear()
       Dim loSource As New TimeFilter()
       loSource.Source.SetValue(eTimeFilterSource.SpecificDate)
       loSource.SpecificValue.SetValue(aoNewInfo.SelectedDate)

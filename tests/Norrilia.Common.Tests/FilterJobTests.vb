@@ -73,6 +73,27 @@ Partial Public Class ProjectTests
   End Sub
 
   ''' <summary>
+  ''' An AASHTO daily group renamed from 1 May to 2 May: the paver's copy of its operation filter
+  ''' keeps one time filter, for 2 May.
+  ''' </summary>
+  <Fact>
+  Public Sub RenamedAashtoDailyFilterSelectsOnlyTheNewDate()
+    Dim oProject = NewProjectWith("thermal.log")
+    Dim oPaver = oProject.MachineProjects(eMachineCategory.Paver)
+    Dim oFilters As New FilterLibraryCollection(oProject.FilterLibrary)
+    oFilters.Add(oPaver.Category, oPaver.FilterLibrary)
+    Dim oTemplate = DirectCast(oProject.FilterLibrary.GroupGenerators.Item("2"), FilterNameTemplateAASHTO)
+    Dim oInfo As New AashtoFilterGroupInfo With {.Number = "7", .Lift = "2", .CenterlineOffset = "R", .SelectedDate = #5/1/2024#}
+    Dim sKey = oTemplate.CreateGroups(oProject, oFilters, oInfo)
+    Dim sOldName = oInfo.CreateName()
+    oInfo.SelectedDate = #5/2/2024#
+    Assert.Equal(sKey, oTemplate.CreateGroups(oProject, oFilters, sOldName, oInfo))
+    Dim sFilterKey = oProject.FilterLibrary.Groups(sKey).OperationFilterKeys(0)
+    Dim oPaverFilter = oPaver.FilterLibrary.OperationFilters.Single(Function(f) f.Key = sFilterKey)
+    Assert.Equal(#5/2/2024#, Assert.Single(oPaverFilter.TimeFilters).SpecificValue.GetValue())
+  End Sub
+
+  ''' <summary>
   ''' paver-stop.csv: rows 0, 5.56, 11.1, 16.7 and 22.2 m along at 150, 149, 148, 147 and 146 degrees,
   ''' the paver standing 4.5 minutes at 11.1 m. "Remove paver stops" leaves out 2 m before to 8 m
   ''' after the stop (148 and 147); a 5-20 m distance filter in the data filter keeps 149, 148 and 147.
