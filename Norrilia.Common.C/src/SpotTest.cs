@@ -666,6 +666,8 @@ namespace Norrilia.Common
           int liIndex = 0;
           foreach (var test in this)
           {
+            // Pre-3 files mark a thermal (raw data) test with pass -2 and a final coverage test with -1.
+            liIndex = test.PassNumber.GetValue();
             if (liIndex == thermalID)
             {
               test.TestGroupKey.SetValue(ThermalKey);

@@ -76,4 +76,27 @@ Partial Public Class ProjectTests
     End With
   End Sub
 
+  ''' <summary>
+  ''' A spot-test file of schema 2 holds no test groups: pass -2 (raw data) reads as thermal, -1 as
+  ''' final coverage and a numbered pass as compactor passes.
+  ''' </summary>
+  <Fact>
+  Public Sub SchemaTwoSpotTestsTakeTheirGroupFromThePass()
+    Dim oSaved As New SpotTestCollection
+    For Each iPass In {-2, -1, 3}
+      Dim oTest As New SpotTest
+      oTest.PassNumber.SetValue(iPass)
+      oSaved.Add(oTest)
+    Next
+    Dim oStream As New MemoryStream
+    Assert.True(oSaved.Write(oStream))
+    Dim aBytes = oStream.ToArray()
+    ' The schema version is the last value before the DATP section.
+    aBytes(Text.Encoding.ASCII.GetString(aBytes).IndexOf("DATP", StringComparison.Ordinal) - 4) = 2
+    Dim oRead As New SpotTestCollection
+    Assert.Equal(eFileImportResult.Success, oRead.Read(New MemoryStream(aBytes)))
+    Assert.Equal({SpotTestCollection.ThermalKey, SpotTestCollection.CompactorFinalCoverageKey, SpotTestCollection.CompactorPassesKey},
+                 oRead.Select(Function(t) t.TestGroupKey.GetValue()))
+  End Sub
+
 End Class
