@@ -264,7 +264,7 @@ Public NotInheritable Class ExcelGenerator
                                         ' Sublots whose key is not an operation filter are
                                         ' skipped.
                                         If aoProject.FilterLibrary.OperationFilters.TryGetValue(loSublot.Key, loFilter) Then
-                                            SublotReports.SummaryToTable(loGroup.Name, loFilter.Name.GetValue(), aoMachineProject.AnalysisSettings, loDataSpec.Overall.IsActive, loSublot.Value.Definitions, loAnalysisResults, loTable, True)
+                                            SublotReports.SummaryToTable(loGroup.Name, loFilter.Name.GetValue(), aoMachineProject.AnalysisSettings, loDataSpec IsNot Nothing AndAlso loDataSpec.Overall.IsActive, loSublot.Value.Definitions, loAnalysisResults, loTable, True)
                                         End If
                                     Next
                                 Next

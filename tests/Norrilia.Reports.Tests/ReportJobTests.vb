@@ -104,6 +104,29 @@ Public Class ReportJobTests
     End Sub
 
     ''' <summary>
+    ''' grid.csv with 1 m sublots, as RollerSublotSummaryHasItsCcvColumn, its CCV spec then removed: the
+    ''' Excel report with sublot details completes.
+    ''' </summary>
+    <Fact>
+    Public Sub ExcelSublotsOfAMeasurementWithoutSpec()
+        Using loProject = AnalyseEmptyGroup("grid.csv", eMachineCategory.Compactor,
+                Sub(aoRoller, aoFilter)
+                    aoRoller.AnalysisSettings.Coverages.SetValues({eCoverageType.FullCoverage})
+                    aoRoller.AnalysisSettings.Measurements.SetValues({eDataSource.CCV})
+                    aoRoller.AnalysisSettings.IncludeSublots.SetValue(True)
+                    aoRoller.AnalysisSettings.SublotLength.SetValue(1.0F, LORDATIX.Units.eUnit.Meter)
+                End Sub)
+            Dim loRoller = loProject.MachineProjects(eMachineCategory.Compactor)
+            Dim loSpec As DataSpec = Nothing
+            Assert.True(loRoller.AnalysisSettings.Specification.TryGetValue(eDataSource.CCV, loSpec))
+            loRoller.AnalysisSettings.Specification.DataSpecifications.Remove(loSpec)
+            Dim loSettings = Settings(eReportType.Excel, loProject, eCoverageType.FullCoverage, eDataSource.CCV)
+            loSettings.IncludeSublotDetails.SetValue(True)
+            Assert.True(ExcelGenerator.Create(loProject, loRoller, NewFolder(), loSettings))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' roller3.csvr analysed as in AnalysisTests.LocationFilterGivesPassCountCoverage (operation filter
     ''' "Lane 1" with a 12-cell inclusion area: 3 passes 8.33 %, 2 passes 25 %, 1 pass 41.67 %): the PDF
     ''' shows the coverage tables and the coverage workbook holds them (percent and area per bin).
