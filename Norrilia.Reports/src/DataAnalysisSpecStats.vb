@@ -160,8 +160,8 @@ Public NotInheritable Class DifferentialReports
 					loRow("StartDistance") = loResult.Differentials.StartDistance.GetValue
 					loRow("Length") = loResult.Differentials.Length.GetValue
 
-					Dim loCategory As SpecThreshold = aoCategories.ItemByKey(loResult.Differentials.CategoryKey.GetValue)
-					' An unknown category key leaves the Category cell DBNull.
+					Dim loCategory As SpecThreshold = aoCategories?.ItemByKey(loResult.Differentials.CategoryKey.GetValue)
+					' No categories, or an unknown category key, leaves the Category cell DBNull.
 					If loCategory IsNot Nothing Then
 						loRow("Category") = loCategory.Name.GetValue
 					End If

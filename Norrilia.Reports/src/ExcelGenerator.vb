@@ -289,7 +289,7 @@ Public NotInheritable Class ExcelGenerator
                                             loSublot.Value.TryGetAnalysis(eCoverageType.RawData, lnMeasurement, loAnalysisResults)
                                             Dim loFilter As OperationFilter = Nothing
                                             aoProject.FilterLibrary.OperationFilters.TryGetValue(loSublot.Key, loFilter)
-                                            If loAnalysisResults IsNot Nothing AndAlso loFilter IsNot Nothing Then
+                                            If loAnalysisResults IsNot Nothing AndAlso loFilter IsNot Nothing AndAlso loSpec IsNot Nothing Then
                                                 Semivariogram.AllSublotsToTableTransverse(loGroup.Name, loFilter.Name.GetValue(), loAnalysisResults, loSpec.Semivariogram, loTable, True)
                                             End If
                                         Next

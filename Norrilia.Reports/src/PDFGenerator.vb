@@ -907,7 +907,7 @@ Public NotInheritable Class PDFGenerator
                             AddSemivariogram(loResults2.Semivariogram)
                         End If
 
-                        If loResults2.TransverseSemivariogram IsNot Nothing Then
+                        If loResults2.TransverseSemivariogram IsNot Nothing AndAlso TypeOf loSpec Is DataSpecTemperature Then
                             moPDF.MoveDown()
                             moPDF.AddParagraph(Strings.ThermalSegregationIndex, eStyle.Bullet)
                             Dim spec As DataSpecTemperature = CType(loSpec, DataSpecTemperature)

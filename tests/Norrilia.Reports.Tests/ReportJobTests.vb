@@ -127,6 +127,30 @@ Public Class ReportJobTests
     End Sub
 
     ''' <summary>
+    ''' thermal.log with DRS and TSI results, as ExcelDrsTsiOfEmptyGroup, its temperature spec then removed:
+    ''' the Excel and PDF sublot reports are written, without the thermal segregation tables that read the spec.
+    ''' </summary>
+    <Fact>
+    Public Sub PaverSublotReportsWithoutTemperatureSpec()
+        Using loProject = AnalyseEmptyGroup("thermal.log", eMachineCategory.Paver, AddressOf SetUpDrsTsi)
+            Dim loPaver = loProject.MachineProjects(eMachineCategory.Paver)
+            Dim loSpec As DataSpecTemperature = Nothing
+            Assert.True(loPaver.AnalysisSettings.Specification.TryGetValue(Of DataSpecTemperature)(eDataSource.Temperature, loSpec))
+            loPaver.AnalysisSettings.Specification.DataSpecifications.Remove(loSpec)
+            Dim loSettings = Settings(eReportType.Excel, loProject, eCoverageType.Project, eDataSource.Temperature)
+            loSettings.IncludeSublotDetails.SetValue(True)
+            Dim lsFolder As String = NewFolder()
+            Assert.True(ExcelGenerator.Create(loProject, loPaver, lsFolder, loSettings))
+            Assert.Single(Directory.GetFiles(lsFolder, "* - Sublots - *.xlsx"))
+            loSettings = Settings(eReportType.PDF, loProject, eCoverageType.Project, eDataSource.Temperature)
+            loSettings.IncludeSublotDetails.SetValue(True)
+            Using loGenerator As New PDFGenerator()
+                Assert.True(loGenerator.Create(loProject, loPaver, lsFolder, loSettings))
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' roller3.csvr analysed as in AnalysisTests.LocationFilterGivesPassCountCoverage (operation filter
     ''' "Lane 1" with a 12-cell inclusion area: 3 passes 8.33 %, 2 passes 25 %, 1 pass 41.67 %): the PDF
     ''' shows the coverage tables and the coverage workbook holds them (percent and area per bin).
