@@ -95,8 +95,8 @@ Public NotInheritable Class QualityControlCharts
 
             Dim loSpeedSpec As DataSpec = Nothing
             AnalysisSettings.Specification.TryGetValue(eDataSource.Speed, loSpeedSpec)
-            ' The unit shown is the unit of the overall minimum in the work specification.
-            aoView.AxisY.Title = CreateAxisTitle(Strings.Mean & " " & Strings.MapRollerSpeed & " " & loSpeedSpec.Overall.MinValue.NumericInfo.Unit.ToString(LORDATIX.Units.UnitFormat.Symbol), System.Windows.HorizontalAlignment.Center)
+            ' The unit shown is the unit of the overall minimum in the work specification, if there is one.
+            aoView.AxisY.Title = CreateAxisTitle(Strings.Mean & " " & Strings.MapRollerSpeed & " " & loSpeedSpec?.Overall.MinValue.NumericInfo.Unit.ToString(LORDATIX.Units.UnitFormat.Symbol), System.Windows.HorizontalAlignment.Center)
 
         ElseIf aiChart = eQualityControlChart.eTemperature Then
 
