@@ -213,7 +213,7 @@ Public NotInheritable Class QualityControlCharts
                 Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
             End If
 
-            liCount = loSourceAnalysisResults.Count
+            liCount = If(loSourceAnalysisResults?.Count, 0)
 
             If liCount > 0 Then
 
@@ -268,7 +268,7 @@ Public NotInheritable Class QualityControlCharts
                 Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
             End If
 
-            liCount = loSourceAnalysisResults.Count
+            liCount = If(loSourceAnalysisResults?.Count, 0)
 
             If liCount > 0 Then
 
@@ -356,7 +356,7 @@ Public NotInheritable Class QualityControlCharts
                 Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.SurfaceTemperature, loSourceAnalysisResults)
             End If
 
-            liCount = loSourceAnalysisResults.Count
+            liCount = If(loSourceAnalysisResults?.Count, 0)
 
             If liCount > 0 Then
 
@@ -402,7 +402,7 @@ Public NotInheritable Class QualityControlCharts
                     Me.Results.TryGetAnalysis(eCoverageType.eDevice, eDataSource.PassCount, loSourceAnalysisResults)
                 End If
 
-                liCount = loSourceAnalysisResults.Count
+                liCount = If(loSourceAnalysisResults?.Count, 0)
 
                 If liCount > 0 Then
 
