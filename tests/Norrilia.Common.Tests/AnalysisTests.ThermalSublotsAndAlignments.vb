@@ -94,15 +94,7 @@ Partial Public Class AnalysisTests
     Using oManager As New FileSourceManagerDataFile({sFile}, Workspace.TempPath, oProject.Servers)
       Assert.Equal(eFileImportResult.Success, oProject.AddFiles(oManager, Nothing, CancellationToken.None).Single().Result)
     End Using
-    Dim oFilter As New OperationFilter
-    ProjectFactory.InitializeFilter(oFilter, oProject)
-    oFilter.DataFilter.ItemAsInt32(eFilterVariable.DesignName).SelectAll.SetValue(True)
-    Dim oFilters As New FilterLibraryCollection(oProject.FilterLibrary)
-    For Each oMachine In oProject.MachineProjects
-      oFilters.Add(oMachine.Category, oMachine.FilterLibrary)
-    Next
-    oFilters.AddFilter(oFilter, oProject.MachineProjects)
-    oProject.SelectedFilterGroup.OperationFilterKeys.Append(oFilter.Key)
+    Dim oFilter = AddLane(oProject)
     Dim oArea = oFilter.LocationFilters.Inclusion()
     oArea.Source.SetValue(eLocationFilterSource.Custom)
     For Each aCorner In {({-1, -1}), ({1, -1}), ({1, 1}), ({-1, 1})}
