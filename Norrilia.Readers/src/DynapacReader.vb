@@ -581,6 +581,7 @@ Public NotInheritable Class DynapacReader
     Dim liEPSG As Integer
     Dim loSRS As SpatialReferenceSystem = Nothing
     Dim lasParts() As String
+    Dim lsZone As String
 
     ' The expected form is "<code>, <description>". A line without a comma goes straight to the
     ' UTM check.
@@ -600,16 +601,20 @@ Public NotInheritable Class DynapacReader
     If loSRS Is Nothing Then
       'Try UTM.
       If asText.IndexOf("UTM", StringComparison.OrdinalIgnoreCase) <> -1 Then
-        'UTM zone is located at the end.
+        'UTM zone is located at the end, before the hemisphere letter.
         'Example:
         'UTM WGS84 - Zone: 13 N 
-        Integer.TryParse(asText.Substring(asText.Length - 3, 2).Trim, Globalization.NumberStyles.Integer, NumberFormatInfo.InvariantInfo, liEPSG)
-        ' The zone is taken from the two characters before the last one. "Zone: 13N" gives 13, and
-        ' "Zone: 5N" gives " 5", trimmed to 5. A failed parse yields 0, so no SRS is set.
+        asText = asText.TrimEnd()
+        lsZone = asText.Remove(asText.Length - 1).TrimEnd()
+        Integer.TryParse(lsZone.Substring(lsZone.Length - 2).Trim, Globalization.NumberStyles.Integer, NumberFormatInfo.InvariantInfo, liEPSG)
+        ' Trailing spaces are dropped, and the zone is taken from the two characters before the
+        ' last one and any spaces there. "Zone: 13 N" and "Zone: 13N" give 13, and "Zone: 5N" gives
+        ' " 5", trimmed to 5. A failed parse yields 0, so no SRS is set.
         If liEPSG > 0 Then
           'Determine the northern or southern hemisphere.
           If asText.EndsWith("N", StringComparison.OrdinalIgnoreCase) Then
-            ' Any last character other than N, in either case, selects the southern hemisphere.
+            ' Any last non-blank character other than N, in either case, selects the southern
+            ' hemisphere.
             aInit.PrimarySRS = KnownSpatialReferences.FromUTMZoneID(liEPSG, eHemisphere.North)
           Else
             aInit.PrimarySRS = KnownSpatialReferences.FromUTMZoneID(liEPSG, eHemisphere.South)

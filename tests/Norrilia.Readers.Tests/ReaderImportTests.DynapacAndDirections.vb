@@ -4,7 +4,7 @@ Imports LORDATIX.Units
 Imports Norrilia.Readers
 Imports Xunit
 
-''' <summary>Dynapac files without compaction meter data, and direction codes other than the two known ones.</summary>
+''' <summary>Dynapac files without compaction meter data or with a UTM coordinate system line, and direction codes other than the two known ones.</summary>
 Partial Public Class ReaderImportTests
 
     ''' <summary>Writes a copy of a sample whose lines aoChange edits.</summary>
@@ -42,6 +42,16 @@ Partial Public Class ReaderImportTests
                 Next
             End Sub)
         AssertImported(Import(sFile), eMachineCategory.Compactor, eCoverageType.AllPasses, 2, eDataSource.DynapacIcmv, eUnit.None, 42.0F)
+    End Sub
+
+    ''' <summary>The UTM zone and hemisphere of a coordinate system line without an EPSG code, with or without spaces before the letter and at the end.</summary>
+    <Theory>
+    <InlineData("UTM WGS84 - Zone: 13 N ", 32613)>
+    <InlineData("UTM WGS84 - Zone: 13 S", 32713)>
+    Public Sub DynapacUtmLineGivesItsZone(asLine As String, aiEPSG As Integer)
+        Dim sFile As String = Changed("passes.txt", Sub(l) l(l.IndexOf("EPSG code, coordinate system:") + 1) = asLine)
+        AssertImported(Import(sFile), eMachineCategory.Compactor, eCoverageType.AllPasses, 2, eDataSource.DynapacIcmv, eUnit.None, 42.0F,
+                       Sub(f) Assert.Equal(aiEPSG, f.SpatialReference.WellKnownID))
     End Sub
 
     ''' <summary>A row whose direction is none of the two codes gets Unknown, so the later rows keep their own directions.</summary>
