@@ -64,6 +64,16 @@ public class ProjectFileTests : IDisposable
     }
 
     [Fact]
+    public void SyncReadOfAMissingOrTruncatedFileReturnsNull()
+    {
+        Assert.Null(ProjectFile.Read(m_Path + ".missing"));
+
+        WriteSample();
+        using (var fs = new FileStream(m_Path, FileMode.Open)) fs.SetLength(fs.Length - 3);
+        Assert.Null(ProjectFile.Read(m_Path));
+    }
+
+    [Fact]
     public void AppendsOfLaterSessionsContinueTheChecksumChain()
     {
         for (int session = 0; session < 2; session++)

@@ -134,11 +134,18 @@ namespace DraraRen.SDK.Formatting
 		/// <returns>Pave report or null.</returns>
 		public static ProjectFile Read(string filename)
 		{
-			// The synchronous read passes no state, so no progress is reported and failures only
-			// reach the log.
+			// The synchronous read passes no state, so no progress is reported and a failure comes
+			// back from DoRead as an exception, which gives null.
 			ProjectFile file = new ProjectFile();
 			file.m_Filename = filename;
-			file.DoRead(null);
+			try
+			{
+				file.DoRead(null);
+			}
+			catch (Exception)
+			{
+				return null;
+			}
 			return file;
 		}
 
@@ -292,6 +299,11 @@ namespace DraraRen.SDK.Formatting
 				{
 					apState.Status.SetOperationException(ex);
 					apState.ProgressCallback(apState.Status);
+				}
+				else
+				{
+					// The synchronous read has no status to report through, so it gets the exception.
+					throw;
 				}
 			}
 		}
