@@ -104,6 +104,17 @@ public class ProjectFileTests : IDisposable
     }
 
     [Fact]
+    public void HeaderVersionWithoutFormatterIsRefused()
+    {
+        var bytes = new byte[100000];
+        System.Text.Encoding.ASCII.GetBytes("PaveProj0001").CopyTo(bytes, 0);
+        File.WriteAllBytes(m_Path, bytes);
+        var stream = new ProjectFileStream("p", m_Path);
+        Assert.Throws<OpenException>(() => stream.Open());
+        Assert.False(stream.IsOpen);
+    }
+
+    [Fact]
     public void ChangedRecordBytesAreReportedAsCorrupt()
     {
         WriteSample();

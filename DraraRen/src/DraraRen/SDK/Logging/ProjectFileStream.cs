@@ -496,6 +496,11 @@ namespace DraraRen.SDK.Logging
                 return;
               }
 
+              // Another "PaveProj" version, or a file with no known header (left at version 1), has
+              // no formatter, so its reads and appends would fail; it is refused here.
+              if (m_ProtocolVersion != 2)
+                throw new NotSupportedException(string.Format("Protocol version {0} is not supported.", m_ProtocolVersion));
+
               // Detect whether we have data or not.
               if (fs.Length > c_ProjectSettingsMaxSize)
                 m_ContainsData = true;
@@ -573,8 +578,7 @@ namespace DraraRen.SDK.Logging
 
     private BinaryFormatter CreateFormatterForProjectSettings(Stream fs)
     {
-      // Only protocol version 2 gets a formatter; otherwise null is returned and callers will fail
-      // on use.
+      // Only protocol version 2 gets a formatter; Open refuses files of any other version.
       if (m_ProtocolVersion == 2)
       {
         m_Logger.Trace("Creating SerTypesSerializer...");
