@@ -268,7 +268,7 @@ ByVal aCancelToken As CancellationToken) As FileSourceResult
     If aoSources Is Nothing Then Throw New ArgumentNullException("aoSources")
 
     For Each lFileSource In Me.FileSources.Reverse
-      If Not Me.Files.Any(Function(item) String.Equals(item.Path, lFileSource.OriginalPath, StringComparison.OrdinalIgnoreCase)) Then
+      If Not aoSources.Any(Function(item) String.Equals(item.Path, lFileSource.OriginalPath, StringComparison.OrdinalIgnoreCase)) Then
         Me.mFileSources.Remove(lFileSource)
         lFileSource.Dispose()
       End If

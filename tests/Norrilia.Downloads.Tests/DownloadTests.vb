@@ -120,6 +120,10 @@ Public Class DownloadTests
                 Assert.True(oManager.RetrieveFolders(CancellationToken.None).Result, oManager.ErrorMessage)
                 Assert.Equal({"/Projects/Road 7/FieldData/Points/a.tds", "/Road 7/Machine Control Data/.Production-Data-Compaction/Roller 7/b.tds"}, oManager.Files.Select(Function(f) f.Path))
                 oManager.SelectSources(oManager.Files)
+                ' Unticking b.tds drops its source; ticking it again brings it back.
+                oManager.SelectSources(oManager.Files.Take(1))
+                Assert.Equal({"/Projects/Road 7/FieldData/Points/a.tds"}, oManager.FileSources.Select(Function(s) s.OriginalPath))
+                oManager.SelectSources(oManager.Files)
                 AssertImported(oProject, oProject.AddFiles(oManager, Init(), CancellationToken.None))
                 Assert.True(oManager.Logoff(CancellationToken.None).Result)
             End Using
